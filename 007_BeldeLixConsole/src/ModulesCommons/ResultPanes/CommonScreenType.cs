@@ -1,0 +1,9 @@
+using System;
+
+namespace BeldeLix.Console.ModulesCommons.ResultPanes
+{
+	/// <summary>
+	/// Kinds of common result screen.
+	/// </summary>
+	public enum CommonScreenType { FILEEDITOR, DIRECTORYFILEVIEWER };
+}

@@ -1,0 +1,52 @@
+using System;
+using com.lornetro.tracecli;
+using com.lornetro.x3.comm.config;
+using com.lornetro.x3.comm.def;
+using com.lornetro.x3.comm.jet.def;
+using com.lornetro.x3.comm.objects;
+
+using BeldeLix.Console.Resources.Configuration;
+
+namespace BeldeLix.Console.Comm.Client
+{
+	/// <summary> toolkit for fluxstream 130000
+	/// </summary>
+	public class SadFsqV130:SadFsq
+	{
+		/// <summary> version number of protocol </summary>
+		protected override int ProtocolNum {get{return 130000;}}
+		/// <summary> unique key for pooling </summary>
+		protected override String PoolKey
+		{
+			// The key joins config name, host, port, user, password and protocol number, then
+			// trims and lowercases, so two clients share a pool entry only when all six match
+			// case-insensitively; a change to any of them, including the password, gives a new
+			// key.
+			get
+			{
+				return (_cfgContext.CONFIGNAME+"_"+getHostName()+"_"+getPort()+"_"+getUser()+"_"+getPwd()+"_"+ProtocolNum).Trim().ToLower();
+			}
+		}		
+
+		#region Constructors
+			
+		public SadFsqV130(String pstrHostName, String pstrPort, Config pConfig) : base(pstrHostName, pstrPort, pConfig)
+		{
+		}
+
+		public SadFsqV130(String pstrHostName, String pstrPort, String pstrUser, Config pConfig) : base(pstrHostName, pstrPort, pstrUser, pConfig){}
+
+		public SadFsqV130(String pstrHostName, String pstrPort, String pstrUser, String pstrPwd, Config pConfig) : base(pstrHostName, pstrPort, pstrUser, pstrPwd, pConfig){}
+
+		public SadFsqV130(Serveur pSrv, Config pConfig) : base(pSrv, pConfig){}
+		#endregion constructors
+		/// <summary>
+		/// Overrides the base close with a no-op, so closing a client of this version releases
+		/// nothing here.
+		/// </summary>
+		public override void close()
+		{
+			//do nothing
+		}
+	} //SadFsqV130
+}
