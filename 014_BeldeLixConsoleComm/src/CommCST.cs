@@ -32,7 +32,7 @@ namespace BeldeLix.Console.Comm
 		/// <summary>
 		/// version par défaut du protocole
 		/// </summary>
-		public static readonly String CST_DEFAULT_COMM_PROTOCOL = com.lornetro.x3.comm.util.CCommConfig.PROTOCOL_CURENT_VERSION;
+		public static readonly String CST_DEFAULT_COMM_PROTOCOL = com.adonix.x3.comm.util.CCommConfig.PROTOCOL_CURENT_VERSION;
 		/// <summary>
 		/// timeout de transaction par défaut
 		/// </summary>

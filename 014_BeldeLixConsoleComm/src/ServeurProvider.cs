@@ -4,8 +4,8 @@ using System.Collections;
 using System.Threading;
 using System.Xml;
 
-using com.lornetro.tracecli;
-using com.lornetro.x3.comm.util;
+using com.adonix.tracecli;
+using com.adonix.x3.comm.util;
 
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
@@ -581,7 +581,7 @@ namespace BeldeLix.Console.Comm
 			// Import runs only when the adxadmin file loaded; accounts alone imports nothing.
 			if (oXmlDocAdxAdmin != null ) //only adxadmin in this version
 			{
-				Console.FastDialog.alert(IConsoleAlertIcon.Information, rText.getText("msgOldAdxAccountImport"));
+				Console.FastDialog.alert(IConsoleAlertIcon.Info, rText.getText("msgOldAdxAccountImport"));
 				try
 				{											
 					// lecture des champs de la config	

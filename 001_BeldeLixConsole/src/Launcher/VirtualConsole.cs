@@ -1,7 +1,6 @@
 using System;
 using BeldeLix.Console.Modules;
 using System.Windows.Forms;
-using CommonControls;
 
 
 namespace BeldeLix.Console.Launcher

@@ -7,7 +7,6 @@ using System.Collections;
 
 using BeldeLix.Console.Resources.Configuration;
 
-using BeldeLix.Console.Resources.AdxPTK;
 
 #endregion
 

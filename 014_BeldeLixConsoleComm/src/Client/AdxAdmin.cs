@@ -1,7 +1,6 @@
 using System;
 using System.Text;
 using System.Xml;
-using BeldeLix.Console.Resources.Message;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.AdxComponents;
 using System.IO;

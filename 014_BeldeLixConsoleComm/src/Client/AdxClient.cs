@@ -3,13 +3,10 @@ using System.Collections;
 
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Traces;
-using BeldeLix.Console.Resources.ServeurProvider;
 using BeldeLix.Console.Resources.Configuration;
 
 using com.adonix.x3.comm.client.adonix;
-using com.adonix.x3.comm.protocol;
 using com.adonix.x3.comm.util;
-using com.adonix.util;
 
 namespace BeldeLix.Console.Comm.Client
 {

@@ -1,9 +1,7 @@
 using System;
 using com.adonix.tracecli;
-using com.adonix.x3.comm;
 using com.adonix.x3.comm.util;
 using com.adonix.util.reply;
-using com.adonix.util;
 using com.adonix.util.encoder;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Resources.Configuration;

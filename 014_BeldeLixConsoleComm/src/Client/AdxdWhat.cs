@@ -2,14 +2,11 @@ using System;
 
 using System.Collections;
 
-using BeldeLix.Console.Resources.ServeurProvider;
 using BeldeLix.Console.Traces;
 using BeldeLix.Console.Resources.Configuration;
 
 using com.adonix.x3.comm.client.adxwhat;
-using com.adonix.x3.comm.protocol;
 using com.adonix.x3.comm.util;
-using com.adonix.util;
 
 namespace BeldeLix.Console.Comm.Client
 {

@@ -1,5 +1,5 @@
 using System;
-using com.lornetro.tracecli;
+using com.adonix.tracecli;
 
 namespace BeldeLix.Console.Comm.Client
 {

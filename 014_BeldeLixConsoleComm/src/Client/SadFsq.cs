@@ -12,9 +12,6 @@ namespace BeldeLix.Console.Comm.Client
 	using com.adonix.tracecli;
 	using com.adonix.x3.comm.client.sadfsq;
 	using com.adonix.x3.comm.util;
-	using com.adonix.util;
-	using com.adonix.util.config;
-	using com.adonix.util.file;
 
 #pragma warning restore
 

@@ -1,9 +1,5 @@
 using System;
-using com.lornetro.tracecli;
-using com.lornetro.x3.comm.config;
-using com.lornetro.x3.comm.def;
-using com.lornetro.x3.comm.jet.def;
-using com.lornetro.x3.comm.objects;
+using com.adonix.tracecli;
 
 using BeldeLix.Console.Resources.Configuration;
 

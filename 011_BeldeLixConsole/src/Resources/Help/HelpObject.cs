@@ -102,7 +102,7 @@ namespace BeldeLix.Console.Resources.Help
                 log.DebugFormat( "Launching Help system at URL {0}", strUrlAndFile );
             }
 
-            Help.ShowHelp( pcontrol, strUrlAndFile );
+            System.Windows.Forms.Help.ShowHelp( pcontrol, strUrlAndFile );
         }
 
         public void ShowHelpTopic( Control pcontrol, string pstrTopic )
@@ -125,7 +125,7 @@ namespace BeldeLix.Console.Resources.Help
             }
 
             // The topic names a page inside the help file rather than a path on disk.
-            Help.ShowHelp( pcontrol, strUrlAndFile, HelpNavigator.Topic, pstrTopic );
+            System.Windows.Forms.Help.ShowHelp( pcontrol, strUrlAndFile, HelpNavigator.Topic, pstrTopic );
         }
 
         #endregion

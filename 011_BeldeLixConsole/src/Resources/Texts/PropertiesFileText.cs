@@ -53,6 +53,29 @@ namespace BeldeLix.Console.Resources.Texts
 		}
 
 		/// <summary>
+		/// Reads "id=text" lines; blank lines and lines starting with '#' or '!' are skipped.
+		/// </summary>
+		protected override bool load()
+		{
+			Config.GLOBALTRACE.debug(string.Format("Loading Properties Text source @filename='{0}'",
+				getFilename()));
+
+			_tblTexts = new Hashtable();
+			foreach (string strLine in File.ReadAllLines(getFilename()))
+			{
+				string strTrim = strLine.Trim();
+				int nSep = strTrim.IndexOf('=');
+				if (strTrim == "" || strTrim.StartsWith("#") || strTrim.StartsWith("!") || nSep < 1)
+				{
+					continue;
+				}
+				_tblTexts[strTrim.Substring(0, nSep).Trim()] = strTrim.Substring(nSep + 1).Trim();
+			}
+
+			return (true);
+		}
+
+		/// <summary>
 		/// Clears the table and drops it; it is null until the next load.
 		/// </summary>
 		protected override bool release()

@@ -1,0 +1,105 @@
+// Stand-in host for the outside client library: this machine plays the remote admin daemon.
+// BELDELIX_HOST_ADXDIR names the local folder that is the daemon's ADXDIR (default $HOME/.brightleaf/adxhost);
+// BELDELIX_HOST_USER / BELDELIX_HOST_PASSWORD give the one account it accepts (default Administrateur / adxadmin).
+// Only loopback names and this machine's names are served; any other host answers as an unreachable server.
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using com.adonix.util.encoder;
+using com.adonix.x3.comm.util;
+
+namespace com.adonix.x3.comm.client
+{
+	/// <summary>This machine seen as the remote host.</summary>
+	public static class LocalHost
+	{
+		public static string AdxDir
+		{
+			get
+			{
+				string dir = Environment.GetEnvironmentVariable("BELDELIX_HOST_ADXDIR");
+				if (string.IsNullOrEmpty(dir))
+					dir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".brightleaf/adxhost");
+				dir = Path.GetFullPath(dir).TrimEnd('/');
+				Directory.CreateDirectory(Path.Combine(dir, "tmp"));
+				Directory.CreateDirectory(Path.Combine(dir, "inst"));
+				return dir;
+			}
+		}
+
+		public static string User
+		{
+			get { return Environment.GetEnvironmentVariable("BELDELIX_HOST_USER") ?? "Administrateur"; }
+		}
+
+		public static string Password
+		{
+			get { return Environment.GetEnvironmentVariable("BELDELIX_HOST_PASSWORD") ?? "adxadmin"; }
+		}
+
+		/// <summary>True for loopback names and addresses and this machine's own names.</summary>
+		public static bool IsThisMachine(string host)
+		{
+			if (string.IsNullOrEmpty(host)) return false;
+			string h = host.Trim().ToLowerInvariant();
+			if (h == "localhost" || h == "::1" || h.StartsWith("127.") || h.StartsWith("localhost.")) return true;
+			string name = Dns.GetHostName().ToLowerInvariant();
+			return h == name || h == Environment.MachineName.ToLowerInvariant() || h.StartsWith(name + ".");
+		}
+
+		/// <summary>Checks host and account; fills the reply with the daemon's refusal when they don't fit.</summary>
+		public static bool Accept(string host, string user, string password, CCommReply reply)
+		{
+			if (!IsThisMachine(host))
+			{
+				reply.fail("x|CANT_OPEN|Unknown=" + host);
+				return false;
+			}
+			if (user != User || CCrypton.X3DecryptPrefixedString(password) != Password)
+			{
+				reply.fail("x|CANT_LAUNCH|Bad login=" + user);
+				return false;
+			}
+			return true;
+		}
+
+		/// <summary>Runs a command with /bin/sh (as sh -c would, the command text kept in a file) and waits for it.</summary>
+		public static int Run(string command, int timeoutMs, out string stdout, out string stderr)
+		{
+			string file = Path.GetTempFileName();
+			File.WriteAllText(file, command + "\n");
+			try { return Run(file, command, timeoutMs, out stdout, out stderr); }
+			finally { File.Delete(file); }
+		}
+
+		private static int Run(string file, string command, int timeoutMs, out string stdout, out string stderr)
+		{
+			ProcessStartInfo psi = new ProcessStartInfo("/bin/sh", "\"" + file + "\"");
+			psi.UseShellExecute = false;
+			psi.RedirectStandardOutput = true;
+			psi.RedirectStandardError = true;
+			psi.RedirectStandardInput = true;
+			psi.WorkingDirectory = AdxDir;
+			psi.EnvironmentVariables["ADXDIR"] = AdxDir;
+			if (string.IsNullOrEmpty(Environment.GetEnvironmentVariable("SHELL"))) psi.EnvironmentVariables["SHELL"] = "/bin/sh";
+			using (Process p = Process.Start(psi))
+			{
+				p.StandardInput.Close();
+				System.Threading.Tasks.Task<string> err = p.StandardError.ReadToEndAsync();
+				string outText = p.StandardOutput.ReadToEnd();
+				if (!p.WaitForExit(timeoutMs > 0 ? timeoutMs : int.MaxValue))
+				{
+					try { p.Kill(); } catch (InvalidOperationException) { }
+					stdout = outText;
+					stderr = "timeout";
+					return -1;
+				}
+				p.WaitForExit();
+				stdout = outText;
+				stderr = err.Result;
+				return p.ExitCode;
+			}
+		}
+	}
+}
