@@ -18,7 +18,7 @@ namespace BeldeLix.Console.Tests
 		{
 			Root = Path.Combine(Path.GetTempPath(), "beldelix-tests-" + Guid.NewGuid().ToString("N"));
 			AdxDir = Path.Combine(Root, "adxdir");
-			Directory.CreateDirectory(AdxDir);
+			Directory.CreateDirectory(Path.Combine(AdxDir, "inst"));
 			Environment.SetEnvironmentVariable("HOME", Path.Combine(Root, "home"));
 			Environment.SetEnvironmentVariable("BELDELIX_HOST_ADXDIR", AdxDir);
 			Environment.SetEnvironmentVariable("BELDELIX_HOST_USER", User);
