@@ -10,16 +10,12 @@ using log4net;
 
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
-using BeldeLix.Console.Comm.Util;
 using BeldeLix.Console.Configuration;
-using BeldeLix.Console.Configuration.Console;
-using BeldeLix.Console.Exceptions;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.Resources.Help;
 using BeldeLix.Console.Resources.Texts;
 using BeldeLix.Console.Traces;
-using BeldeLix.Console.Util;
 using System.Diagnostics;
 
 #endregion
@@ -149,11 +145,11 @@ namespace BeldeLix.Console.CommonControls
 			this.SuspendLayout();
 			#region icones et images de background
 
-			this.Icon = (Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "beldelix.ico", this._cfgConfig);
+			this.Icon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "beldelix.ico", this._cfgConfig);
 
-			this.pictureBox1.Image = (Image)RessourceHelper.getResource(ResourceTypes.CST_TYPE_IMAGE, "fond_dialog.jpg", this._cfgConfig);
-			this.icone.Image = (((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "install32.ico", this._cfgConfig)).ToBitmap());
-			this.pictHelp.Image = (((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "help16.ico", this._cfgConfig)).ToBitmap());
+			this.pictureBox1.Image = (Image)RessourceHelper.getResource(ResourceTypes.IMAGE, "fond_dialog.jpg", this._cfgConfig);
+			this.icone.Image = (((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "install32.ico", this._cfgConfig)).ToBitmap());
+			this.pictHelp.Image = (((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", this._cfgConfig)).ToBitmap());
 			this.icone.BackColor = Color.Transparent;
 
 			this.Text = this._txtHelper.getText("titProgress");
@@ -172,14 +168,14 @@ namespace BeldeLix.Console.CommonControls
 			// The order of these images is relied on by index elsewhere: 0 progress, 1 parameters,
 			// 2 trace, 3 install, 4 warning, 5 error, 6 check, 7 step.
 			this.imageList1.ImageSize = new Size(16, 16);
-			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "progress.ico", this._cfgConfig));
-			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "paramfiles.ico", this._cfgConfig));
-			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "trace16.ico", this._cfgConfig));
-			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "install16.ico", this._cfgConfig));
-			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "warning16.ico", this._cfgConfig));
-			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "error16.ico", this._cfgConfig));
-			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "check16.ico", this._cfgConfig));
-			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.CST_TYPE_ICON, "step16.ico", this._cfgConfig));
+			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "progress.ico", this._cfgConfig));
+			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "paramfiles.ico", this._cfgConfig));
+			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "trace16.ico", this._cfgConfig));
+			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "install16.ico", this._cfgConfig));
+			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "warning16.ico", this._cfgConfig));
+			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "error16.ico", this._cfgConfig));
+			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "check16.ico", this._cfgConfig));
+			this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "step16.ico", this._cfgConfig));
 
 			this.tabPage1.Text = this._txtHelper.getText("tbcProgress");
 			this.tabPage1.ImageIndex = 0;
@@ -1049,7 +1045,7 @@ namespace BeldeLix.Console.CommonControls
 				log.Info(MethodBase.GetCurrentMethod().Name);
 			}
 
-			HelpObject axhelpHelper = (HelpObject)RessourceHelper.getResource(ResourceTypes.CST_TYPE_HELP, "ADX_Help_Install.chm", _cfgConfig);
+			HelpObject axhelpHelper = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
 			if (axhelpHelper != null)
 			{
 				axhelpHelper.ShowHelpTopic(new Button(), "CONSOLE/ANXCONF.htm");

@@ -82,14 +82,14 @@ namespace BeldeLix.Console.CommonControls
 			_nodeParam = pxmlNodeParam;
 			_nodeDataType = pxmlNodeDataType;
 
-			Icon = (Icon)RessourceHelper.getResource(ResourceTypes.Icon, "beldelix.ico", _cfgConfig);
-			panelfond.BackgroundImage = (Image)RessourceHelper.getResource(ResourceTypes.Image, "fond_dialog.jpg", _cfgConfig);
-			icone.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.Icon, "importfld32.ico", _cfgConfig)).ToBitmap();
+			Icon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "beldelix.ico", _cfgConfig);
+			panelfond.BackgroundImage = (Image)RessourceHelper.getResource(ResourceTypes.IMAGE, "fond_dialog.jpg", _cfgConfig);
+			icone.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "importfld32.ico", _cfgConfig)).ToBitmap();
 			icone.BackColor = Color.Transparent;
 			this.Text = _txtHelper.getText("titEditParam");
 			titre.BackColor = Color.Transparent;
 			description.BackColor = Color.Transparent;
-			pictureBox1.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.Icon, "info32.ico", _cfgConfig)).ToBitmap();
+			pictureBox1.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "info32.ico", _cfgConfig)).ToBitmap();
 			checkBox1.Text = _txtHelper.getText("tipSaisieSyntax");
 			btnBrowse.Text = _txtHelper.getText("btnBrowse");
 			// Click is used because Checked already holds the toggled state by the time it fires.

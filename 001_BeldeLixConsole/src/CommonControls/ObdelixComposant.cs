@@ -13,7 +13,7 @@ namespace BeldeLix.Console.CommonControls
 	using BeldeLix.Console.Resources;
 	using BeldeLix.Console.Resources.Configuration;
 	using BeldeLix.Console.Resources.Texts;
-	using BeldeLix.Console.ObdelixComponents;
+	using BeldeLix.Console.AdxComponents;
 	using System.Reflection;
 
 		public class ObdelixComposant : System.Windows.Forms.UserControl
@@ -37,7 +37,7 @@ namespace BeldeLix.Console.CommonControls
 			private string _strCurrentCategory = "";
 			private string _strXmlPrefix = "";
 			private GetDatatypeDelegate _getDatatypeDelegateMethod;
-			private BeldeLix.Console.ObdelixComponents.CObdelixComponentStatus _componentstatus = BeldeLix.Console.ObdelixComponents.CObdelixComponentStatus.STATUS_UNKNOWN;
+			private BeldeLix.Console.AdxComponents.CAdxComponentStatus _componentstatus = BeldeLix.Console.AdxComponents.CAdxComponentStatus.UNKNOW;
 			private bool _bHelpAutoMode = true;
 			private static readonly ILog log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
 			
@@ -339,12 +339,12 @@ namespace BeldeLix.Console.CommonControls
 						switch (strValue.ToUpper())
 						{
 							case "IDLE":
-								this._componentstatus = BeldeLix.Console.ObdelixComponents.CObdelixComponentStatus.STATUS_IDLE;
+								this._componentstatus = BeldeLix.Console.AdxComponents.CAdxComponentStatus.IDLE;
 								this.btStatus.ImageIndex = 7;
 								this.btStatus.Text = this._txthelper.getText("lblIdle");
 								break;
 							case "UPDATE":
-								this._componentstatus = BeldeLix.Console.ObdelixComponents.CObdelixComponentStatus.STATUS_UPDATE;
+								this._componentstatus = BeldeLix.Console.AdxComponents.CAdxComponentStatus.UPDATE;
 								this.btStatus.ImageIndex = 6;
 								this.btStatus.Text = this._txthelper.getText("lblUpdate");
 								BackColor = ConfigCST.updateColor;
@@ -361,13 +361,13 @@ namespace BeldeLix.Console.CommonControls
 								break;
 							case "ACTIVE":
 								this.btStatus.ImageIndex = 5;
-								this._componentstatus = BeldeLix.Console.ObdelixComponents.CObdelixComponentStatus.STATUS_ACTIVE;
+								this._componentstatus = BeldeLix.Console.AdxComponents.CAdxComponentStatus.ACTIVE;
 								this.btStatus.Text = this._txthelper.getText("lblActive");
 
 								break;
 							default:
 								this.btStatus.ImageIndex = 4;
-								this._componentstatus = BeldeLix.Console.ObdelixComponents.CObdelixComponentStatus.STATUS_UNKNOWN;
+								this._componentstatus = BeldeLix.Console.AdxComponents.CAdxComponentStatus.UNKNOW;
 								BackColor = System.Drawing.Color.Red;
 								this.lbTitle.ForeColor = System.Drawing.Color.White;
 								this.btStatus.Text = this._txthelper.getText("lblUnknow");
@@ -1055,7 +1055,7 @@ namespace BeldeLix.Console.CommonControls
 													// Only the encrypted value goes into value_current
 													// and into the visible cell; the plain text is not
 													// stored.
-													updatedValue = BeldeLix.Console.Comm.Client.ObdelixServeur.cryptPasswd(updatedValue);
+													updatedValue = BeldeLix.Console.Comm.Client.AdxServeur.cryptPasswd(updatedValue);
 												}
 											}
 											catch
@@ -1322,7 +1322,7 @@ namespace BeldeLix.Console.CommonControls
 							// initbyconsole/initbyinstall and ignores the locked flag: any
 							// parameter not set at install counts as locked. In every other status
 							// the locked flag decides.
-							if (this._componentstatus == BeldeLix.Console.ObdelixComponents.CObdelixComponentStatus.STATUS_IDLE)
+							if (this._componentstatus == BeldeLix.Console.AdxComponents.CAdxComponentStatus.IDLE)
 							{
 								if (bcatbyinstall)
 								{

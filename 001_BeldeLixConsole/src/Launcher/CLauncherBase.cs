@@ -97,7 +97,7 @@ namespace BeldeLix.Console.Launcher
 						if ((port != null) && (port != "")) serveur.setPort(port);
 						if ((pwd != null) && (pwd != "")) serveur.setPwd(pwd);
 						
-						AdxAdmin adxadmfunc = new AdxAdmin(serveur, this._cfgConfig );
+						Comm.Client.AdxAdmin adxadmfunc = new Comm.Client.AdxAdmin(serveur, this._cfgConfig );
 						// The connection is closed right after the answer arrives. Only the
 						// response decides success.
 						string response = adxadmfunc.connect();

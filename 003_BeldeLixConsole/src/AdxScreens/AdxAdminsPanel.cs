@@ -75,10 +75,10 @@ namespace BeldeLix.Console.AdxScreens
             ImageList smallImgList = new ImageList();
             smallImgList.ColorDepth = ColorDepth.Depth32Bit;
             smallImgList.ImageSize = new Size(16, 16);
-            smallImgList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMG, "serverocc32.ico", _cfgConfig));
-            smallImgList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMG, "serverok32.ico", _cfgConfig));
-            smallImgList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMG, "serverko32.ico", _cfgConfig));
-            smallImgList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMG, "serverwarn32.ico", _cfgConfig));
+            smallImgList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverocc32.ico", _cfgConfig));
+            smallImgList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverok32.ico", _cfgConfig));
+            smallImgList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverko32.ico", _cfgConfig));
+            smallImgList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverwarn32.ico", _cfgConfig));
 
             tblAdxAdmins = new ListView();
             tblAdxAdmins.View = View.Details;
@@ -111,7 +111,7 @@ namespace BeldeLix.Console.AdxScreens
 						PictureBox picBox = new PictureBox();
             picBox.Size = new Size(32, 32);
             picBox.Location = new Point(16, 16);
-						picBox.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.IMG, "adxadmin32.ico", _cfgConfig)).ToBitmap();
+						picBox.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "adxadmin32.ico", _cfgConfig)).ToBitmap();
 
             Label lblTitle = new Label();
             lblTitle.FlatStyle = FlatStyle.System;
@@ -199,20 +199,20 @@ namespace BeldeLix.Console.AdxScreens
             CMenuEntry mnuDelSelectedPassword = new CMenuEntry(txt.getText("mnuDelSelectedPassword"), new EventHandler(this.ClickMnuDelSelectedPassword));
             CMenuEntry mnuSep3 = new CMenuEntry();
             CMenuEntry mnuRefresh = new CMenuEntry(txt.getText("mnuActualiser"),
-                                                    (Icon) RessourceHelper.getResource(ResourceTypes.IMG, "refresh16.ico", _cfgConfig),
+                                                    (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
                                                     new EventHandler(ClickMnuRefresh));
             CMenuEntry mnuCancel = new CMenuEntry(  txt.getText("mnuCancel"),
-                                                    (Icon) RessourceHelper.getResource(ResourceTypes.IMG, "exit16.ico", _cfgConfig),
+                                                    (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "exit16.ico", _cfgConfig),
                                                     new EventHandler(ClickMnuCancel));
             CMenuEntry mnuSave = new CMenuEntry(txt.getText("mnuSave"),
-                                                (Icon) RessourceHelper.getResource(ResourceTypes.IMG, "save16.ico", _cfgConfig),
+                                                (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "save16.ico", _cfgConfig),
                                                 new EventHandler(ClickMnuSave));
             
             CMenuEntry mnuImport = new CMenuEntry(  txt.getText("mnuOpenAdxAdminFile"),
-                                                    (Icon) RessourceHelper.getResource(ResourceTypes.IMG, "import32.ico", _cfgConfig),
+                                                    (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "import32.ico", _cfgConfig),
                                                     new EventHandler(ClickMnuImport));
             CMenuEntry mnuExport = new CMenuEntry(  txt.getText("mnuSaveAdxAdminFile"),
-                                                    (Icon) RessourceHelper.getResource(ResourceTypes.IMG, "export32.ico", _cfgConfig),
+                                                    (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "export32.ico", _cfgConfig),
                                                     new EventHandler(ClickMnuExport));
 
             mnuSep1.Separator = mnuSep2.Separator = mnuSep3.Separator = true;
@@ -238,10 +238,10 @@ namespace BeldeLix.Console.AdxScreens
         {
             IText txt = RessourceHelper.getText(_cfgConfig);
             
-            CToolBarButton tbImport = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.IMG, "import32.ico", _cfgConfig), new EventHandler(ClickMnuImport));
+            CToolBarButton tbImport = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "import32.ico", _cfgConfig), new EventHandler(ClickMnuImport));
             tbImport.ToolTipText = txt.getText("tipImpAdxAdmin");
             tbImport.Text = txt.getText("btnImpAdxAdmin");
-            CToolBarButton tbExport = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.IMG, "export32.ico", _cfgConfig), new EventHandler(ClickMnuExport));
+            CToolBarButton tbExport = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "export32.ico", _cfgConfig), new EventHandler(ClickMnuExport));
             tbExport.ToolTipText = txt.getText("tipExpAdxAdmin");
             tbExport.Text = txt.getText("btnExpAdxAdmin");
             CToolBarButton tbSep1 = new CToolBarButton();
@@ -249,11 +249,11 @@ namespace BeldeLix.Console.AdxScreens
             CToolBarButton tbSep2 = new CToolBarButton();
             tbSep2.Separator = true;
 
-            CToolBarButton tbSave = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.IMG, "save16.ico", _cfgConfig), new EventHandler(ClickMnuSave));
+            CToolBarButton tbSave = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "save16.ico", _cfgConfig), new EventHandler(ClickMnuSave));
             tbSave.Text = txt.getText("btnSave");
-            CToolBarButton tbCancel = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.IMG, "exit16.ico", _cfgConfig), new EventHandler(ClickMnuCancel));
+            CToolBarButton tbCancel = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "exit16.ico", _cfgConfig), new EventHandler(ClickMnuCancel));
             tbCancel.Text = txt.getText("btnExit");
-            CToolBarButton tbRefresh = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.IMG, "refresh16.ico", _cfgConfig), new EventHandler(ClickMnuRefresh));
+            CToolBarButton tbRefresh = new CToolBarButton((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(ClickMnuRefresh));
 
             IToolBarButton[] bt = new IToolBarButton[] {    tbImport,
                                                             tbExport,

@@ -333,9 +333,11 @@ namespace BeldeLix.Console.AdxScreens
 				// reporter les suppressions 
 				foreach(string _key in _cfgEdit.getkeys())
 				{
-					// Any key of the configuration that is not in the grid, after trimming, is
-					// deleted.
-					if(!_listeTrouve.Contains(_key))
+					// A key the grid would show (same filter as load) that is no longer in it, after
+					// trimming, is deleted; constants and other configs' keys are never shown, so
+					// they stay.
+					if(!_listeTrouve.Contains(_key) && ! _key.StartsWith(ConfigCST.CST_CONSTANT_PREFIX)
+						&& (_key.StartsWith("config." + _curTabName + ".") || _curTabName == ConfigCST.CST_DEFAULT_CONFIG))
 					{
 						_listeASupprimer.Add(_key);
 					}

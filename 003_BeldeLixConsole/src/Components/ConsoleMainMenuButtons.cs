@@ -1,7 +1,5 @@
 using System;
 using System.Windows.Forms;
-using BeldeLix.Console.Helpers;
-using BeldeLix.Telerik.WinControls.UI;
 
 namespace BeldeLix.Console.Components
 {

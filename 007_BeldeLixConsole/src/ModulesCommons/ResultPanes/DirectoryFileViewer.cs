@@ -279,13 +279,13 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 		/// </summary>
 		public override void launch()
 		{
-			_scopePane.Console.FastDialog.alert(CommonMessageIcon.FAST_DIALOG_INFO, _txtHelper.getText("msgLoadFile"));
+			_scopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgLoadFile"));
 
 			SadFsq sadfsq = new SadFsq(_serveur, _cfgConfig);
 			string responseCode = sadfsq.connect();
 			// On connection failure the progress alert is closed before the message box, so the
 			// two dialogs never show at the same time.
-			if(responseCode != ObdelixServeur.CST_RESPONSE_OK)
+			if(responseCode != AdxServeur.CST_RESPONSE_OK)
 			{
                 _scopePane.Console.FastDialog.closeAlert();
                 _scopePane.Console.StatusText = _txtHelper.getText("errCanConnect");
@@ -295,7 +295,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 			}
 			else
 			{
-				_scopePane.Console.FastDialog.alert(CommonMessageIcon.FAST_DIALOG_INFO, _txtHelper.getText("msgLoadFiles"));
+				_scopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgLoadFiles"));
 
 				this.textBox1.Text="";
 				this.scintillaEditor.Text="";
@@ -322,20 +322,20 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
                     // ls -F appends a marker to each name by type, and the grep drops every line
                     // holding "/", which removes directories. The remote path is quoted so spaces
                     // or quotes in it stay a single argument.
-                    responseCode = sadfsq.runUnixCmd("ls -F " + QuoteUnixArgument(_strDirectory) + "| grep -v \"/\"", out stderr, out mess, sadfsq.StrObdelixDir);
+                    responseCode = sadfsq.runUnixCmd("ls -F " + QuoteUnixArgument(_strDirectory) + "| grep -v \"/\"", out stderr, out mess, sadfsq.StrAdxDir);
                     sep = "/";
                 }
                 else
                 {
                     // /A:-D excludes directories and /B prints bare names only, one per line.
-                    responseCode = sadfsq.runDosCmd("dir /A:-D /B " + QuoteDosArgument(_strDirectory), out stderr, out mess, sadfsq.StrObdelixDir);
+                    responseCode = sadfsq.runDosCmd("dir /A:-D /B " + QuoteDosArgument(_strDirectory), out stderr, out mess, sadfsq.StrAdxDir);
                     sep="\\";
                 }
 
 				// The listing is read from the first out parameter and error text from the second;
 				// any non-empty error text is treated as a failure even when the response code is
 				// OK.
-				if(responseCode != ObdelixServeur.CST_RESPONSE_OK || mess != "")
+				if(responseCode != AdxServeur.CST_RESPONSE_OK || mess != "")
 				{
 					_scopePane.Console.FastDialog.closeAlert();
 					_scopePane.Console.StatusText = _txtHelper.getText("errLoadFolders");
@@ -405,7 +405,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
                 this.listView1.Sort();
 				this.listView1.EndUpdate();
 
-				((ObdelixServeur) sadfsq).close();				
+				((AdxServeur) sadfsq).close();				
 				_scopePane.Console.FastDialog.closeAlert();				
 			}
 		}
@@ -554,7 +554,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 			{
 				log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);
 			}	
-			HelpObject help=(HelpObject)RessourceHelper.getResource(ResourceTypes.HLP, "OBDELIX_Help_Install.chm", this._cfgConfig);// Open the help file
+			HelpObject help=(HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "OBDELIX_Help_Install.chm", this._cfgConfig);// Open the help file
 			if(help!=null)
 			{
 				help.ShowHelpTopic(new System.Windows.Forms.Button(), "CONSOLE/INDEX.htm");
@@ -567,11 +567,11 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 		/// <param name="pstrFile">string : chemin du fichier sur le serveur</param>
 		private void loadFile(string pstrFile)
 		{
-			_scopePane.Console.FastDialog.alert(CommonMessageIcon.FAST_DIALOG_INFO, _txtHelper.getText("msgLoadFile"));
+			_scopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgLoadFile"));
 
 			SadFsq sadfsq = new SadFsq(_serveur, _cfgConfig);
 			string responseCode = sadfsq.connect();
-			if(responseCode != ObdelixServeur.CST_RESPONSE_OK)
+			if(responseCode != AdxServeur.CST_RESPONSE_OK)
 			{
                 _scopePane.Console.FastDialog.closeAlert();
                 _scopePane.Console.StatusText = _txtHelper.getText("errCanConnect");
@@ -588,7 +588,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
                 string tempFile = RessourceHelper.getTempDirectory(_cfgConfig) + Config.PLATFORMSEP +
                                   Convert.ToString(Config.RANDOM_GENERATOR.Next()) + ".dat";
 				responseCode = sadfsq.getFile(pstrFile, tempFile);
-				if(responseCode == ObdelixServeur.CST_RESPONSE_OK)
+				if(responseCode == AdxServeur.CST_RESPONSE_OK)
 				{
 					try
 					{
@@ -718,7 +718,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 				}
 			}
 
-			((ObdelixServeur) sadfsq).close();			
+			((AdxServeur) sadfsq).close();			
 			_scopePane.Console.FastDialog.closeAlert();			
 		}
 
@@ -729,11 +729,11 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 		/// <param name="e"></param>
 		public void ClickMnuSave(object sender, EventArgs e)
 		{
-			_scopePane.Console.FastDialog.alert(CommonMessageIcon.FAST_DIALOG_INFO, _txtHelper.getText("msgSaveFile"));
+			_scopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgSaveFile"));
 
 			SadFsq sadfsq = new SadFsq(_serveur, _cfgConfig);
 			string responseCode = sadfsq.connect();
-			if(responseCode != ObdelixServeur.CST_RESPONSE_OK)
+			if(responseCode != AdxServeur.CST_RESPONSE_OK)
 			{
 				_scopePane.Console.FastDialog.closeAlert();
 				_scopePane.Console.StatusText = _txtHelper.getText("errCanConnect");
@@ -753,7 +753,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 				{
 					responseCode = sadfsq.putFile(this._strFile, this.scintillaEditor.Text);
 				}
-				if(responseCode == ObdelixServeur.CST_RESPONSE_OK)
+				if(responseCode == AdxServeur.CST_RESPONSE_OK)
 				{
 					// Resetting the label removes the "*" modified marker, and it only happens
 					// when the upload succeeded.
@@ -772,7 +772,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
                                     MessageBoxIcon.Hand);	
 				}
 			}
-			((ObdelixServeur) sadfsq).close();			
+			((AdxServeur) sadfsq).close();			
 			_scopePane.Console.FastDialog.closeAlert();			
 		}
 

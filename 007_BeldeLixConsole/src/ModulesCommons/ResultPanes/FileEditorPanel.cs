@@ -6,11 +6,9 @@ using System.Windows.Forms;
 using log4net;
 
 using BeldeLix.Console.Modules;
-using BeldeLix.Console.Exceptions;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Comm.Configuration;
 using BeldeLix.Console.Resources.Help;
 
 using Scintilla;
@@ -230,10 +228,10 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 			// Cleared before the download so a failed load does not leave an earlier change flag
 			// set.
 			_bHasModif = false;
-			_scopePane.Console.FastDialog.alert( IConsoleAlertIcon.WAIT, _txtHelper.getText( "msgLoadFile" ) );
+			_scopePane.Console.FastDialog.alert( IConsoleAlertIcon.Wait, _txtHelper.getText( "msgLoadFile" ) );
 			SadFsq lfsqServeur = new SadFsq(_serveur,_cfgConfig);
 			string status = lfsqServeur.connect();
-			if( status != ObdelixServeur.CST_RESPONSE_OK )
+			if( status != AdxServeur.CST_RESPONSE_OK )
 			{
 				_scopePane.Console.FastDialog.closeAlert();
 				_scopePane.Console.StatusText = _txtHelper.getText( "errCanConnect" );
@@ -245,7 +243,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 				// Download the resource
 				string tmpFile = RessourceHelper.getTempDirectory(_cfgConfig) + Config.PLATFORMSEP + Convert.ToString(Config.RANDOM_GENERATOR.Next())+".dat";
 				status = lfsqServeur.getFile(this._strFile, tmpFile);
-				if ( status == ObdelixServeur.CST_RESPONSE_OK )
+				if ( status == AdxServeur.CST_RESPONSE_OK )
 				{
 					// Read the file
 					try
@@ -448,11 +446,11 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 		/// <param name="e"></param>
 		public void ClickMnuSave(object sender, EventArgs e)
 		{
-			_scopePane.Console.FastDialog.alert( IConsoleAlertIcon.WAIT, _txtHelper.getText( "msgSaveFile" ) );
+			_scopePane.Console.FastDialog.alert( IConsoleAlertIcon.Wait, _txtHelper.getText( "msgSaveFile" ) );
 
 			SadFsq lfsqServeur = new SadFsq(_serveur,_cfgConfig);
 			string status = lfsqServeur.connect();
-			if( status != ObdelixServeur.CST_RESPONSE_OK )
+			if( status != AdxServeur.CST_RESPONSE_OK )
 			{
 				_scopePane.Console.FastDialog.closeAlert();
 				_scopePane.Console.StatusText = _txtHelper.getText( "errCanConnect" );
@@ -472,7 +470,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 				}
 				// The label loses its "*" and the flag is cleared only when the upload succeeds,
 				// so a failed save still counts as unsaved.
-				if ( status == ObdelixServeur.CST_RESPONSE_OK )
+				if ( status == AdxServeur.CST_RESPONSE_OK )
 				{
 					label1.Text = _strFilename;
 					_bHasModif = false;
