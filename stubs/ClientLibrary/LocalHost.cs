@@ -82,8 +82,9 @@ namespace com.adonix.x3.comm.client
 			psi.RedirectStandardInput = true;
 			psi.WorkingDirectory = AdxDir;
 			psi.EnvironmentVariables["ADXDIR"] = AdxDir;
-			// The host-side tool stand-ins (hostbin/) come first on the PATH; BELDELIX_STUBS names their folder.
-			string stubs = Path.GetDirectoryName(typeof(LocalHost).Assembly.Location);
+			// The host-side tool stand-ins (hostbin/) come first on the PATH; BELDELIX_STUBS names their folder
+			// (the output folder that holds this assembly, unless set).
+			string stubs = Environment.GetEnvironmentVariable("BELDELIX_STUBS") ?? Path.GetDirectoryName(typeof(LocalHost).Assembly.Location);
 			psi.EnvironmentVariables["BELDELIX_STUBS"] = stubs;
 			psi.EnvironmentVariables["PATH"] = Path.Combine(stubs, "hostbin") + ":" + Environment.GetEnvironmentVariable("PATH");
 			if (string.IsNullOrEmpty(Environment.GetEnvironmentVariable("SHELL"))) psi.EnvironmentVariables["SHELL"] = "/bin/sh";

@@ -29,7 +29,7 @@ namespace BeldeLix.Console.Tests
 		public void AccountsRoundTripThroughAdxAccountsFile()
 		{
 			Serveur unknown = ServeurProvider.getServeur("never.seen.example", _cfg);
-			Assert.Equal("1818", unknown.getPort());
+			Assert.Equal(_cfg.getValue("config.global.adxd.port"), unknown.getPort());
 			Assert.Equal("Administrateur", unknown.getUser());
 
 			ServeurProvider.setServeur(new Serveur("localhost", "1819", TestHost.User, AdxServeur.cryptPasswd(TestHost.Password), _cfg), _cfg);

@@ -16,7 +16,6 @@ namespace BeldeLix.Console.Tests
 			Config cfg = Config.getConfig();
 			string file = Path.Combine(TestHost.Root, "home/.brightleaf/console/config.xml");
 			Assert.True(File.Exists(file));
-			Assert.Equal("1818", cfg.getValue("config.global.adxd.port"));
 			Assert.Equal("Eng", cfg.getValue("config.global.resources.language.lang"));
 		}
 

@@ -12,6 +12,8 @@ namespace BeldeLix.Console.Tests
 		public static readonly string Root;
 		public static readonly string AdxDir;
 		public const string User = "tester";
+		/// <summary>The build's output folder (out/ at the top of the checkout).</summary>
+		public static readonly string Out = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(typeof(TestHost).Assembly.Location), "../../../out"));
 		public const string Password = "s3cret";
 
 		static TestHost()
@@ -23,6 +25,7 @@ namespace BeldeLix.Console.Tests
 			Environment.SetEnvironmentVariable("BELDELIX_HOST_ADXDIR", AdxDir);
 			Environment.SetEnvironmentVariable("BELDELIX_HOST_USER", User);
 			Environment.SetEnvironmentVariable("BELDELIX_HOST_PASSWORD", Password);
+			Environment.SetEnvironmentVariable("BELDELIX_STUBS", Out);
 		}
 
 		public static void Init() { }
