@@ -1,0 +1,108 @@
+using System.IO;
+using System.Xml;
+using BeldeLix.Console.AdxComponents;
+using BeldeLix.Console.Comm;
+using BeldeLix.Console.Comm.Client;
+using BeldeLix.Console.Launcher;
+using BeldeLix.Console.ModulesCommons;
+using BeldeLix.Console.Resources.Configuration;
+using Xunit;
+
+namespace BeldeLix.Console.Tests
+{
+	public class ModuleCtrlTests
+	{
+		private readonly Config _cfg;
+		private readonly ModuleCtrl _ctrl;
+
+		public ModuleCtrlTests()
+		{
+			TestHost.Init();
+			_cfg = Config.getConfig();
+			ServeurProvider.init(new CVirtualConsole());
+			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, _cfg), _cfg);
+			_ctrl = new ModuleCtrl(null, null, _cfg);
+		}
+
+		/// <summary>A WEB component folder seeded with the admin script, and its server document.</summary>
+		private XmlDocument SeedWebComponent(string name)
+		{
+			string path = Path.Combine(TestHost.AdxDir, name);
+			Directory.CreateDirectory(Path.Combine(path, "TOOLS/ADXADMIN"));
+			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
+			File.WriteAllText(Path.Combine(path, "TOOLS/ADXADMIN/family"), "WEB");
+			XmlDocument srv = new XmlDocument();
+			srv.LoadXml("<webserver name=\"" + name + "\" type=\"WEB\"><servername>localhost</servername><module name=\"" + name
+				+ "\" type=\"APACHE\" family=\"WEB\"><component.web.path>" + path + "</component.web.path></module></webserver>");
+			return srv;
+		}
+
+		private SadFsq Fsq()
+		{
+			return new SadFsq(ServeurProvider.getServeur("localhost", _cfg), _cfg);
+		}
+
+		[Fact]
+		public void AdminRequestsKeepTheComponentState()
+		{
+			XmlDocument srv = SeedWebComponent("web1");
+			XmlDocument req = _ctrl.getXmlRequest(srv, "setconfig"), reply;
+			req.SelectSingleNode("//data").InnerXml = "<all.apache.apacheport>8124</all.apache.apacheport>";
+			Assert.Equal(AdxServeur.CST_RESPONSE_OK, _ctrl.AdxAdminRequest(srv, Fsq(), req, out reply));
+			Assert.Equal(AdxServeur.CST_RESPONSE_OK, _ctrl.AdxAdminRequest(srv, Fsq(), _ctrl.getXmlRequest(srv, "getconfig"), out reply));
+			Assert.Equal("8124", reply.SelectSingleNode("//all.apache.apacheport").InnerText);
+
+			XmlDocument merged = _ctrl.getXmlValueFromComponent(srv);
+			Assert.Equal("8124", merged.SelectSingleNode("/x3webadmin/reply/data/params/param[@id='all.apache.apacheport']/value_current").InnerText);
+
+			req = _ctrl.getXmlRequest(srv, "start");
+			req.SelectSingleNode("//data").InnerXml = "<services><service id=\"apache\" params=\"\"/></services>";
+			Assert.Equal(AdxServeur.CST_RESPONSE_OK, _ctrl.AdxAdminRequest(srv, Fsq(), req, out reply));
+			Assert.Equal(AdxServeur.CST_RESPONSE_OK, _ctrl.AdxAdminRequest(srv, Fsq(), _ctrl.getXmlRequest(srv, "getservices"), out reply));
+			Assert.Equal("run", reply.SelectSingleNode("//service[@id='apache']/state/@status").Value);
+
+			Assert.StartsWith(CommCST.CST_ERR_MESSAGE_PREFIX, _ctrl.AdxAdminRequest(srv, Fsq(), _ctrl.getXmlRequest(srv, "nosuchrequest"), out reply));
+		}
+
+		[Fact]
+		public void LockOfAComponentHeldByAnotherConsoleIsRefused()
+		{
+			XmlDocument srv = SeedWebComponent("web2");
+			string lockFile = Path.Combine(TestHost.AdxDir, "web2/lock.lck");
+			Assert.Equal(AdxServeur.CST_RESPONSE_OK, _ctrl.AdxAdminLock(srv, Fsq()));
+			Assert.True(File.Exists(lockFile));
+			File.WriteAllText(lockFile, "otherhost/someone/1");
+			Assert.NotEqual(AdxServeur.CST_RESPONSE_OK, _ctrl.AdxAdminLock(srv, Fsq()));
+			File.Delete(lockFile);
+			Assert.Equal(AdxServeur.CST_RESPONSE_OK, _ctrl.AdxAdminLock(srv, Fsq()));
+			Assert.Equal(AdxServeur.CST_RESPONSE_OK, _ctrl.AdxAdminUnLock(srv, Fsq()));
+			Assert.False(File.Exists(lockFile));
+		}
+
+		[Fact]
+		public void StoredAccountLoadsInstallAndSolutionIsSavedOnItsHost()
+		{
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"),
+				"<install><module name=\"APP1\" type=\"X3\" family=\"APPLICATION\"><component.application.path>/p</component.application.path></module></install>");
+			Serveur srv = ServeurProvider.getServeur("localhost", _cfg);
+			Assert.True(_ctrl.chargeServeur(srv, _cfg));
+			CAdxInstall inst;
+			Assert.True(_ctrl.loadAdxInstall(out inst, srv));
+			IAdxComponent app = (IAdxComponent) inst.Components[0];
+			Assert.Equal("APP1", app.Name);
+
+			string dir = Path.Combine(TestHost.AdxDir, "SOL1");
+			Directory.CreateDirectory(dir);
+			CAdxSolution sol = new CAdxSolution("SOL1", _cfg);
+			sol.Server = "localhost";
+			sol.ConfigPath = dir;
+			sol.ComponentApplication = app;
+			Assert.Equal(AdxServeur.CST_RESPONSE_OK, _ctrl.SaveSolutionXmlAndJson(sol, _cfg));
+			XmlDocument written = new XmlDocument();
+			written.Load(Path.Combine(dir, "solution.xml"));
+			IAdxSolution back = new CAdxSolution(_cfg).fromXml(written);
+			Assert.Equal("/p", back.ComponentApplication.Path);
+			Assert.True(File.Exists(Path.Combine(dir, "solution.json")));
+		}
+	}
+}
