@@ -106,3 +106,39 @@ namespace BeldeLix.Console.Tests
 		}
 	}
 }
+
+namespace BeldeLix.Console.Tests
+{
+	using System.Windows.Forms;
+	using BeldeLix.Console.CommonControls;
+
+	public class InstallPickerTests
+	{
+		public InstallPickerTests() { TestHost.Init(); }
+
+		[Fact]
+		public void PickerListsOneFamilyOfTheHostAndReturnsTheChosenComponent()
+		{
+			Config cfg = Config.getConfig();
+			ServeurProvider.init(new CVirtualConsole());
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install>"
+				+ "<module name=\"R1\" type=\"V6\" family=\"REPORT\"><component.report.installstatus>active</component.report.installstatus></module>"
+				+ "<module name=\"W1\" type=\"APACHE\" family=\"WEB\"><component.web.installstatus>idle</component.web.installstatus></module></install>");
+			ModuleCtrl ctrl = new ModuleCtrl(null, null, cfg);
+			AdxFrmInstallation frm = new AdxFrmInstallation(AdxFrmInstallation.InstallationType.ITEM, null,
+				new AdxFrmInstallation.GetItemComponentDelegate(ctrl.GetItemComponentDelegate), new string[] { "REPORT" }, null, false, true, cfg);
+			frm.Show();
+			CoreUi.Find<TextBox>(frm, "textBox1").Text = "localhost";
+			CoreUi.Find<TextBox>(frm, "textBox3").Text = TestHost.User;
+			CoreUi.Find<TextBox>(frm, "textBox4").Text = TestHost.Password;
+			CoreUi.Find<Button>(frm, "button2").PerformClick();
+			ListView list = CoreUi.Find<ListView>(frm, "listView1");
+			Assert.Equal(1, list.Items.Count);
+			list.Items[0].Selected = true;
+			CoreUi.Find<Button>(frm, "button2").PerformClick();
+			Assert.Equal(DialogResult.OK, frm.DialogResult);
+			Assert.Equal("R1", ((IAdxComponent) frm.SelectedObject).Name);
+			frm.Close();
+		}
+	}
+}
