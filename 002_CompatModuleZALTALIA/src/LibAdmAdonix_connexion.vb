@@ -3,9 +3,7 @@ Option Explicit On
 Imports System.IO
 
 Imports BeldeLix.Console.Comm.Client
-Imports BeldeLix.Console.Resources.Storage
 Imports BeldeLix.Console.Resources.Configuration
-Imports BeldeLix.Console.Comm.Client.Database
 Imports BeldeLix.Console.Traces
 
 Partial Public Class ServeurAppli
@@ -232,22 +230,6 @@ Namespace My.Resources
                 ' culture.
                 resourceCulture = value
             End Set
-        End Property
-    End Module
-End Namespace
-
-Namespace My
-    
-    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
-     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
-    Friend Module MySettingsProperty
-        
-        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
-        Friend ReadOnly Property Settings() As Global.CompatModule.ZALTALIA.My.MySettings
-            Get
-                Return Global.CompatModule.ZALTALIA.My.MySettings.Default
-            End Get
         End Property
     End Module
 End Namespace

@@ -1,14 +1,11 @@
 #Region "Imports"
-Imports CompatModule.ADM_RESOURCES.REP_COMMON
 Imports System.Reflection
 Imports System.Resources
-Imports CompatModule.ZALTALIA.HELPFUNC
 Imports System.Xml
 Imports System.Xml.XPath
 Imports BeldeLix.Console.Comm.Client
 Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.Resources.Configuration
-Imports BeldeLix.Console.Comm.Server
 Imports System.IO
 Imports BeldeLix.Console.Traces
 Imports BeldeLix.Console.AdxComponents
@@ -30,11 +27,6 @@ Partial Public Class ServeurAppli
 #End Region
 
 #Region "Chars used"
-    ''' <summary>
-    ''' Line ending used in the rewritten file unless the folder platform is UNIX, which uses a
-    ''' bare LF.
-    ''' </summary>
-    Private Const CrLf As String = Chr(13) + Chr(10)
 #End Region
 
 #Region "High level Members"

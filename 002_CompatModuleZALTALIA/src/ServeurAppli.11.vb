@@ -149,7 +149,7 @@ Partial Public Class ServeurAppli
 
             _FldReqSrv = ServeurProvider.getServeur(_adxSolution.ComponentRuntimeMain.ServerName, cfg)
 
-            _runtimeSolutionSrv = New SrvRuntime(_adxSolution, _xmlComposantRuntime, New String() {"/WRK", "/MAIN", "/DROP", _FldReqSrv.getHostName, _FldReqSrv.getPort, _FldReqSrv.getUser, _FldReqSrv.getUser, _AdxName, _SolutionName}, _Ctrl, CType(cfg, Config))
+            _runtimeSolutionSrv = New SrvRuntime(_adxSolution, _xmlComposantRuntime, New String() {"/WRK", "/MAIN", "/DROP", _FldReqSrv.getHostName, _FldReqSrv.getPort, _FldReqSrv.getUser, _FldReqSrv.getPwd, _AdxName, _SolutionName}, _Ctrl, CType(cfg, Config))
             ' The trace handler is attached before LaunchConfigurator so traces written during the
             ' drop are monitored.
             AddHandler _runtimeSolutionSrv.ConfiguratorTrace.TraceWrited, AddressOf MonitorRuntimeTrace

@@ -27,7 +27,7 @@ Partial Public Class ServeurAppli
         Dim Fic As String, FicImp As String, BatSeq As String
         Dim ObjTexte As StreamWriter
 
-        Dim FldScriptDir As Object
+        Dim FldScriptDir As String
 
         Dim sLstDat As String, sLstSeq As String
         Dim MyFic As StreamReader

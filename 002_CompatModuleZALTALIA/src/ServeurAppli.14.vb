@@ -21,7 +21,7 @@ Partial Public Class ServeurAppli
         Dim fileName As String
         Dim ResultImport As String
         Dim ResultSeq As String
-        Dim TempDir As Object
+        Dim TempDir As String
 
         Dim FileReader As System.IO.StreamReader
         Dim LineRead As String

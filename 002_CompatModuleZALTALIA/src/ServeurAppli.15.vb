@@ -6,15 +6,9 @@ Imports System.IO
 Imports BeldeLix.Console.Comm
 Imports BeldeLix.Console.Comm.Client
 Imports BeldeLix.Console.AdxComponents
-Imports BeldeLix.Console.AdxComponents.Components
-Imports BeldeLix.Console.AdxComponents.Database
-Imports BeldeLix.Console.AdxComponents.Parameters
-Imports BeldeLix.Console.AdxComponents.Actions
 Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.Resources.Configuration
-Imports BeldeLix.Console.Resources.Reports
 Imports BeldeLix.Console.Traces
-Imports BeldeLix.Console.ModulesTools
 #End Region
 
 Partial Public Class ServeurAppli
@@ -22,8 +16,6 @@ Partial Public Class ServeurAppli
     #Region "CONSTANTES"
 
 
-    ' Pour que le code fonctionne, ne pas mettre de alt +010 et 013 dans l'éditeur de code, faire saut de ligne effectif et mettre le curseur au début de la ligne suivante
-    Const CrLf As String = Chr(13) & Chr(10)
 
 
 #End Region

@@ -13,9 +13,6 @@ Partial Public Class ServeurAppli
 #Region "Public Global Variables"
 #End Region
 
-#Region "CrLf "
-    Const CrLf As String = Chr(13) & Chr(10)
-#End Region
 
 #Region "Creation Fichiers SRF type Awk"
     ''' <summary>

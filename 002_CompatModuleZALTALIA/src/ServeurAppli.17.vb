@@ -9,7 +9,6 @@ Imports BeldeLix.Console.Resources.Configuration
 
 Partial Public Class ServeurAppli
 
-    Private Const CrLf As String = ChrW(13) & ChrW(10)
 
     ''' <summary>
     ''' Builds one .sr_ import descriptor per .srf file in the folder's import data directory.
@@ -35,7 +34,7 @@ Partial Public Class ServeurAppli
         End If
         ' This is the local scratch directory for this folder's scripts. The first srf file is
         ' downloaded here for encoding detection.
-        Dim response As Object = RessourceHelper.getTempDirectory(cfg) & Config.PLATFORMSEP & "Components" & _
+        Dim response As String = RessourceHelper.getTempDirectory(cfg) & Config.PLATFORMSEP & "Components" & _
                                                                    Config.PLATFORMSEP & _FldServer & "_" & _FldName & "_APPLICATION_" & _
                                                                    _FldType & Config.PLATFORMSEP & "Scripts"
 
@@ -54,7 +53,7 @@ Partial Public Class ServeurAppli
         ' generic path.
         If Not _FldPlatform = ConfigCST.CST_UNIX Then
             'Nouvelle fonction pour tester la nouvelle commande, on teste sur windows pour que ça soit plus rapide.
-            Dim adxSrf As String = _adxAdmSolution.AdxSadfsqCli.copyFile(Config.DEFAULTCONFIGHOME() & Config.PLATFORMSEP & "AdxSrf.exe", dir_adm & "" + FSep + "" & _FldImpData & "" + FSep + "" & "AdxSrf.exe")
+            Dim adxSrf As String = _adxAdmSolution.AdxSadfsqCli.copyFile(Config.DEFAULTCONFIGHOME & Config.PLATFORMSEP & "AdxSrf.exe", dir_adm & "" + FSep + "" & _FldImpData & "" + FSep + "" & "AdxSrf.exe")
             If adxSrf = AdxServeur.CST_RESPONSE_OK Then
                 version = CreateSrfFilesAdxSrf()
                 Dim deleteadxSrf As String = _adxAdmSolution.AdxSadfsqCli.delFile(dir_adm & "" + FSep + "" & _FldImpData & "" + FSep + "AdxSrf.exe")
@@ -153,7 +152,7 @@ Partial Public Class ServeurAppli
                     ' gawk is copied under the name awk.exe into the import data directory and
                     ' removed after use. If the copy fails, the old-style generation runs
                     ' instead.
-                    Dim adxSrf As String = _adxAdmSolution.AdxSadfsqCli.copyFile(Config.DEFAULTCONFIGHOME() & Config.PLATFORMSEP & "gawk.exe", dir_adm & "" + FSep + "" & _FldImpData & "" + FSep + "awk.exe")
+                    Dim adxSrf As String = _adxAdmSolution.AdxSadfsqCli.copyFile(Config.DEFAULTCONFIGHOME & Config.PLATFORMSEP & "gawk.exe", dir_adm & "" + FSep + "" & _FldImpData & "" + FSep + "awk.exe")
                     If adxSrf = AdxServeur.CST_RESPONSE_OK Then
                         version = CreateSrfFilesAwk()
                         Dim deleteadxSrf As String = _adxAdmSolution.AdxSadfsqCli.delFile(dir_adm & "" + FSep + "" & _FldImpData & "" + FSep + "awk.exe")

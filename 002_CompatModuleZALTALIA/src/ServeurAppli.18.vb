@@ -4,7 +4,6 @@ Imports System.Text
 Imports BeldeLix.Console
 Imports BeldeLix.Console.Traces
 Imports BeldeLix.Console.Resources.Configuration
-Imports BeldeLix.Console.Shared.Components
 Imports BeldeLix.Console.AdxComponents
 Imports System.Runtime.InteropServices
 

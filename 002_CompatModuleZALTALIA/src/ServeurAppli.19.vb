@@ -7,9 +7,6 @@ Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.Resources.Configuration
 Imports BeldeLix.Console.Traces
 Imports BeldeLix.Console.Modules
-Imports BeldeLix.Console.Modules.Util
-Imports BeldeLix.Console.AdxAdmin.Modules
-Imports BeldeLix.Console.AdxAdmin.Modules.Bases
 
 Partial Public Class ServeurAppli
 

@@ -417,7 +417,7 @@ Partial Public Class ServeurAppli
         Dim scanState As String
         If _bUpdate Then
             state = "update"
-            Me._adxSolution.ComponentRuntimeMain.Status = CAdxComponentStatus.installed
+            Me._adxSolution.ComponentRuntimeMain.Status = CAdxComponentStatus.active
         Else
             state = "idle"
             Me._adxSolution.ComponentRuntimeMain.Status = CAdxComponentStatus.idle

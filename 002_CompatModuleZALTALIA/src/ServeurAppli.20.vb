@@ -6,16 +6,9 @@ Imports System.Runtime.InteropServices
 Imports System.Xml.XPath
 Imports BeldeLix.Console.Traces
 Imports BeldeLix.Console.Comm.Client
-Imports BeldeLix.Console.Resources.Files
 Imports BeldeLix.Console.Comm
-Imports BeldeLix.Console.Modules.Commons
-Imports BeldeLix.Console.Resources.Caches
 Imports BeldeLix.Console.Resources.Configuration
-Imports BeldeLix.Console.Resources.Traces
-Imports BeldeLix.Console.Resources.Parameters
-Imports BeldeLix.Console.Resources.Location
 Imports BeldeLix.Console.Resources
-Imports BeldeLix.Console.Resources.Xml
 
 Partial Public Class ServeurAppli
 

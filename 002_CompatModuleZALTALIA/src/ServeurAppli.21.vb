@@ -3,7 +3,6 @@ Imports System.IO
 Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.Comm
 Imports BeldeLix.Console.Comm.Client
-Imports ikvm.sagex3clients
 Imports BeldeLix.Console.Resources.Configuration
 Imports BeldeLix.Console.Traces
 
@@ -852,7 +851,7 @@ initConsole:
                 Tra.info(RessourceHelper.getText(cfg).getText("lblStepBoSupIni") & " (LibAdmAdonix.CreateFolderDef)")
                 Dim adxServer As Serveur = ServeurProvider.getServeur(_adxSolution.ComponentApplication.ServerName, cfg) 'APP_SERVER
                 adxServer.setPort(_adxSolution.ComponentRuntimeMain.dictionnaryGet("runtime.adxd.adxport"))
-                Dim adxClientOne As New AdxClient(_FldNameMain, _AdonixUser, _AdonixPasswd, CodeLang, adxServer, cfg)
+                Dim adxClientOne As New AdxClient(_FldNameMain, _LornetroUser, _LornetroPasswd, CodeLang, adxServer, cfg)
                 err = adxClientOne.connect()
                 If err <> AdxServeur.CST_RESPONSE_OK Then
                     Tra.warning("Error Connecting for pgm processes (LibAdmAdonix.CreateFolderDef)")

@@ -31,7 +31,6 @@ Partial Public Class ServeurAppli
 
     End Function
 
-    Const CrLf As String = vbCrLf
 
 #Region "Test des listes"
 
@@ -44,7 +43,7 @@ Partial Public Class ServeurAppli
         'copy source hill file 
         Dim fs As StreamReader
         Dim fichierlst As String = "_lstfil" + LCase(wFldName) + ".txt"
-        Dim slist As Object = RessourceHelper.getTempDirectory(cfg) & Config.PLATFORMSEP & "Components" & Config.PLATFORMSEP & _FldServer & "_" & _FldName & "_APPLICATION_" & _FldType & Config.PLATFORMSEP & "Scripts"
+        Dim slist As String = RessourceHelper.getTempDirectory(cfg) & Config.PLATFORMSEP & "Components" & Config.PLATFORMSEP & _FldServer & "_" & _FldName & "_APPLICATION_" & _FldType & Config.PLATFORMSEP & "Scripts"
 
         fs = New StreamReader(slist & Config.PLATFORMSEP & fichierlst, Codage_8859_1)
 

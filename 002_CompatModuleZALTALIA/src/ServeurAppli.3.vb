@@ -2,8 +2,6 @@ Imports System.IO
 Imports BeldeLix.Console.Comm.Client.AdxServeur
 Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.Resources.Configuration
-Imports BeldeLix.Console.Modules.Commons.Outils
-Imports BeldeLix.Console.Modules.Commons.Adx_Certificat
 Partial Public Class ServeurAppli
 
     ''' <summary>
@@ -16,7 +14,7 @@ Partial Public Class ServeurAppli
 
         Dim script_file_name As String
         Dim script_file As StreamWriter
-        Dim scripts_dir As Object
+        Dim scripts_dir As String
         Dim ScriptFileReader As StreamReader
 
         Dim sr As String

@@ -1,7 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports CR
-Imports CR.Resolution
 
 Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.Resources.Configuration
@@ -15,7 +13,6 @@ Partial Public Class ServeurAppli
 #Region "Declaration des constantes"
 
 
-    Const CrLf As String = vbCrLf
 
 #End Region
 
@@ -105,7 +102,7 @@ Partial Public Class ServeurAppli
     ''' </returns>
     Private Function GenerationScriptsAppliUnix() As String
         Dim sr As StreamWriter
-        Dim res As Object
+        Dim res As String
         Dim strRep As String
         Dim strError As String
         Dim strResult As String

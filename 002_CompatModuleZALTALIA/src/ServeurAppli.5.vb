@@ -5,10 +5,8 @@ Imports BeldeLix.Console.Traces
 Imports BeldeLix.Console.ModulesCommons
 Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.Resources.Configuration
-Imports BeldeLix.Console.Resources.Setup
 Imports BeldeLix.Console.AdxComponents
 Imports BeldeLix.Console.Comm.Client
-Imports BeldeLix.Console.Comm.Base
 
 Partial Public Class ServeurAppli
 

@@ -8,7 +8,6 @@ Imports BeldeLix.Console.Resources.Configuration
 Imports BeldeLix.Console.Resources.Configuration.ConfigCST
 Imports BeldeLix.Console.Traces
 Imports BeldeLix.Console.AdxComponents
-Imports ConsoleModulesCommons.ADX_COMPONENTS_COMMONS
 Imports BeldeLix.Console.Comm
 Imports System.Security.Principal
 

@@ -2,23 +2,16 @@
 
 Imports System.IO
 Imports System.Runtime.InteropServices
-Imports BeldeLix.Console.Xml
 Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.Resources.Configuration
 Imports BeldeLix.Console.Comm.Client
-Imports BeldeLix.Console.Comm.Client.AdxCliEvent
 Imports BeldeLix.Console.Traces
 Imports BeldeLix.Console.AdxComponents
-Imports sage.sage3clients
 
 #End Region
 
 Partial Public Class ServeurAppli
 
-    ''' <summary>
-    ''' Lines in the generated script and command files end with CR LF.
-    ''' </summary>
-    Private Const CrLf As String = Chr(13) + Chr(10)
 
 
 #Region "Verification schema"

@@ -18,7 +18,7 @@ Partial Public Class ServeurAppli
 
         Dim CmdText As String
         ' Local directory holding the "_lstfil*.txt" list files that drive both loading loops.
-        Dim curDir As Object = RessourceHelper.getTempDirectory(cfg) & Config.PLATFORMSEP & "Components" & Config.PLATFORMSEP & Me._FldServer & "_" & Me._FldName & "_APPLICATION_" & Me._FldType & Config.PLATFORMSEP & "Scripts"
+        Dim curDir As String = RessourceHelper.getTempDirectory(cfg) & Config.PLATFORMSEP & "Components" & Config.PLATFORMSEP & Me._FldServer & "_" & Me._FldName & "_APPLICATION_" & Me._FldType & Config.PLATFORMSEP & "Scripts"
         Dim monRepertoire, monRepertoirePlatsys As String
         Dim extension As String
         Dim Resultat As String

@@ -6,14 +6,12 @@ Imports System.DateTime
 Imports System.Exception
 Imports System.IO
 Imports System.Text.RegularExpressions
-Imports ADODB
 Imports Microsoft.VisualBasic
 Imports Microsoft.VisualBasic.ControlChars
 Imports BeldeLix.Console
 Imports BeldeLix.Console.AdxComponents
 Imports BeldeLix.Console.Comm.Client
 Imports BeldeLix.Console.Resources.Configuration
-Imports BeldeLix.Console.Resources.Ressources
 Imports BeldeLix.Console.Traces
 
 #End Region

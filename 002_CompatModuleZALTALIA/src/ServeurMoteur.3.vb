@@ -5,7 +5,6 @@ Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.ModulesCommons
 Imports BeldeLix.Console.Comm
 Imports BeldeLix.console.Comm.Client
-Imports BeldeLix.Console.Thread
 Imports BeldeLix.Console.AdxComponents
 Imports BeldeLix.Console.Resources.Configuration
 Imports BeldeLix.Console.Traces
@@ -15,7 +14,6 @@ Imports System.Xml
 Imports Microsoft.Win32
 
 Partial Public Class ServeurMoteur
-    Const CrLf As String = ControlChars.CrLf
 
     Private Function SetupRegistry() As String
         Dim KeyContent As String, TmpString As String, StrRes As String
@@ -238,7 +236,7 @@ Partial Public Class ServeurMoteur
         Dim LineServices As String, Copieservices As Boolean, ErrorServiceFile As String, updateis2RequestedImp As Boolean
         Dim AdxTempConfig As String, electrical As Object, GetServiceOk As Boolean, ErrorRestoreFile As Boolean
         Dim TabPort() As String, ReadSrv As StreamReader, WriteSrv As StreamWriter, LineSeparator As String, StrRes As String
-        Dim strComponentTmpPath As Object
+        Dim strComponentTmpPath As String
         Dim warningOnUpdate As Boolean = False
 
         strComponentTmpPath = RessourceHelper.getTempDirectory(cfg) & Config.PLATFORMSEP & "Components" & Config.PLATFORMSEP & _AdxServer & "_" & _AdxName & "_" & _AdxType & Config.PLATFORMSEP & "Scripts"

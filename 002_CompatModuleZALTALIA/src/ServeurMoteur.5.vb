@@ -7,7 +7,6 @@ Imports BeldeLix.Console.Comm.Client
 Imports BeldeLix.Console.Resources
 Imports BeldeLix.Console.Resources.Configuration
 Imports BeldeLix.Console.Traces
-Imports BeldeLix.Console.Modules.GenCode
 
 
 Partial Public Class ServeurMoteur

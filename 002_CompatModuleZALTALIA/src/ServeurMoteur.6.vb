@@ -11,10 +11,6 @@ Imports BeldeLix.Console.Comm.Client
 Partial Public Class ServeurMoteur
 
     ''' <summary>
-    ''' Explicit CR LF, independent of the console platform.
-    ''' </summary>
-    Private Const CrLf As String = Chr(13) & Chr(10)
-    ''' <summary>
     ''' First line a registry import file must carry.
     ''' </summary>
     Private Const RegistryHeader As String = "Windows Registry Editor Version 5.00"
@@ -216,7 +212,7 @@ Partial Public Class ServeurMoteur
         '* Entree : aucun
         '*======================================================================
         Dim Detect As Boolean
-        Dim SzTempDir As Object
+        Dim SzTempDir As String
         Dim SzDirSep As String
         Dim SzLstSep As String
         Dim SzLigne As String

@@ -1,12 +1,9 @@
 Imports BeldeLix.Console.Resources
 Imports System.IO
-Imports BeldeLix.Console.Adxd
 Imports BeldeLix.Console.Comm
 Imports BeldeLix.Console.Resources.Configuration
 Imports BeldeLix.Console.Comm.Client
 Imports BeldeLix.Console.AdxComponents
-Imports BeldeLix.Console.Resources.Collections
-Imports BeldeLix.Console.Install
 Imports BeldeLix.Console.Traces
 
 Partial Public Class ServeurMoteur
@@ -18,7 +15,7 @@ Partial Public Class ServeurMoteur
     Private Function RemoveFilesNT() As String
 
         Dim bError As Boolean = False
-        Dim sTmpDir As Object
+        Dim sTmpDir As String
         Dim cmd As String
         Dim returncode As String
         Dim retourstderr As String
@@ -171,7 +168,7 @@ Partial Public Class ServeurMoteur
     Private Function RemoveFilesUnix() As String
 
         Dim bError As Boolean = False
-        Dim sTmpDir As Object
+        Dim sTmpDir As String
         Dim cmd As String
         Dim returncode As String
         Dim retourstderr As String

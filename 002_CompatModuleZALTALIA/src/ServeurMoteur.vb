@@ -2,8 +2,6 @@ Imports System.Net.Sockets
 Imports System.Security.Cryptography
 Imports BeldeLix.Console.Comm.Client
 Imports BeldeLix.Console.AdxComponents
-Imports BeldeLix.Console.Tools
-Imports BeldeLix.Console.Tools.Socket
 Imports BeldeLix.Console.Resources.Configuration
 Imports BeldeLix.Console.ModulesCommons
 Imports System.Xml

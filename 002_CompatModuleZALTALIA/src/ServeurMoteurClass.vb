@@ -4,13 +4,9 @@ Imports System.threading
 Imports System.Text
 Imports Microsoft.Win32
 Imports BeldeLix.Console.Comm.Client
-Imports BeldeLix.Console.Database
 Imports BeldeLix.Console.Resources
-Imports BeldeLix.Console.DGOT.Objets
-Imports BeldeLix.Console.FileCopy
 Imports BeldeLix.Console.Resources.Configuration
 Imports BeldeLix.Console.Traces
-Imports BeldeLix.Console.Utils
 Imports com.adonix.x3.comm.client.adonix
 Imports com.adonix.tracecli
 
@@ -20,7 +16,6 @@ Partial Public Class ServeurMoteur
 
 #Region "Constantes"
 
-    Private Const CrLf As String = ControlChars.CrLf
 
 #End Region
 

@@ -59,7 +59,7 @@ Public Class SrvApplication
     Private CompoServ As String
     Private Const NoCr As String = "NOCR"
 
-    Public Sub Main() Implements BeldeLix.Console.Configuration.IAdxConfigurator.Main
+    Public Sub Main()
 
         ' Created before parsing so that flags can be set on it directly. The defaults describe a
         ' plain configure run: scripts on, and no main runtime, drop, import or HTTP-only.
@@ -867,8 +867,8 @@ Public Class SrvApplication
             sa.SqlOtherFileGroup = "1"
         End If
 
-        sa.AdonixUser = Args(i + 6)
-        sa.AdonixPasswd = Args(i + 7)
+        sa.LornetroUser = Args(i + 6)
+        sa.LornetroPasswd = Args(i + 7)
 
         sa.DosRef = Args(i + 8)
         sa.DosCop = Args(i + 9)

@@ -53,12 +53,12 @@ Public Class SrvRuntime
     Const NoCr As String = "NOCR"        ' no return char. after message
 
     'variable de progression
-    Public Event ProgressChanged As EventHandler
+    Public Event ProgressChanged As EventHandler Implements IAdxConfigurator.ProgressChanged
     ''' <summary>
     ''' Returns Nothing until Main has created the engine. Callers and LaunchConfigurator must test
     ''' for Nothing.
     ''' </summary>
-    Public ReadOnly Property XmlProgress As Xml.XmlDocument
+    Public ReadOnly Property XmlProgress As Xml.XmlDocument Implements IAdxConfigurator.XmlProgress
         Get
             If sm IsNot Nothing Then Return sm.Xmlprogress
             Return Nothing
