@@ -6,16 +6,9 @@ Imports System.Runtime.InteropServices
 Imports System.Xml.XPath
 Imports BeldeLix.Console.Traces
 Imports BeldeLix.Console.Comm.Client
-Imports BeldeLix.Console.Resources.Files
 Imports BeldeLix.Console.Comm
-Imports BeldeLix.Console.Modules.Commons
-Imports BeldeLix.Console.Resources.Caches
 Imports BeldeLix.Console.Resources.Configuration
-Imports BeldeLix.Console.Resources.Traces
-Imports BeldeLix.Console.Resources.Parameters
-Imports BeldeLix.Console.Resources.Location
 Imports BeldeLix.Console.Resources
-Imports BeldeLix.Console.Resources.Xml
 
 Partial Public Class ServeurAppli
 
@@ -38,7 +31,7 @@ Partial Public Class ServeurAppli
         PathParam = RessourceHelper.getTempDirectory(cfg) & Config.PLATFORMSEP & "Components" & Config.PLATFORMSEP & _FldServer & "_" & _FldName & "_APPLICATION_" & _FldType & Config.PLATFORMSEP & "Scripts"
         Dim PlatformSep As String
         ' Remote paths use the server's separator. Local paths keep Config.PLATFORMSEP.
-        If _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp = ConfigCST.CST_UNIX Then PlatformSep = "/" Else PlatformSep = "\"
+        If _adxAdmSolution.AdxSadfsqCli.PlateForm = ConfigCST.CST_UNIX Then PlatformSep = "/" Else PlatformSep = "\"
         SourceFile = _adxAdmSolution.AdxSadfsqCli.getFile(_FldDir & PlatformSep & _FldImport & PlatformSep & "PARAM.ini", PathParam & Config.PLATFORMSEP & "" & "PARAM.ini")
         ' Anything other than CST_RESPONSE_OK is the server's error text, which is logged.
         If SourceFile <> AdxServeur.CST_RESPONSE_OK Then
