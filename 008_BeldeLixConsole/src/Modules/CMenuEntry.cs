@@ -78,7 +78,7 @@ namespace BeldeLix.Console.Modules {
 			this.Childs = pChilds;
 		}
 
-		public CMenuEntry (String pText, IMenuEntry[] pChilds) {
+		public CMenuEntry (String pText, params IMenuEntry[] pChilds) {
 			this.Text = pText;
 			this.Childs = pChilds;
 		}

@@ -19,6 +19,11 @@ namespace BeldeLix.Console.Resources.Configuration
     {
 
         /// <summary>
+        /// Exit code of a launcher whose target or configuration file can't be read.
+        /// </summary>
+        public const int CST_ERR_CONFIG = 0x1A;
+
+        /// <summary>
         /// Name of config
         /// </summary>
         public readonly string CONFIGNAME;
