@@ -14,7 +14,6 @@ using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.ModulesCommons.ResultPanes;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Tools;
 using BeldeLix.Console.Traces;
 
 using log4net;

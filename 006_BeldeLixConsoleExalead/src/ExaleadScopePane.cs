@@ -128,47 +128,47 @@ namespace BeldeLix.Console.Exalead
         log.Info( MethodBase.GetCurrentMethod().Name );
       }
 
-      CToolBarButton btnAddExaleadSmall = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exalead16new.ico", _cfgConfig),
+      CToolBarButton btnAddExaleadSmall = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exalead16new.ico", _cfgConfig),
                                                               new EventHandler(NewExalead));
       btnAddExaleadSmall.ToolTipText = _consoleTextHelper.getText("tipAddExalead");
       btnAddExaleadSmall.Text = _consoleTextHelper.getText("btnAddExalead");
-      CToolBarButton btnDelExaleadSmall = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exalead16del.ico", _cfgConfig),
+      CToolBarButton btnDelExaleadSmall = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exalead16del.ico", _cfgConfig),
                                                               new EventHandler(DelExalead));
       btnDelExaleadSmall.ToolTipText = _consoleTextHelper.getText("tipDelExalead");
       btnDelExaleadSmall.Text = _consoleTextHelper.getText("btnDelExalead");
 
-      CToolBarButton btnAddExalead = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exaleadnew24.ico", _cfgConfig),
+      CToolBarButton btnAddExalead = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadnew24.ico", _cfgConfig),
                                                               new EventHandler(NewExalead));
       btnAddExalead.ToolTipText = _consoleTextHelper.getText("tipAddExalead");
       btnAddExalead.Text = _consoleTextHelper.getText("btnAddExalead");
-      CToolBarButton btnDelExalead = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exaleaddel24.ico", _cfgConfig),
+      CToolBarButton btnDelExalead = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleaddel24.ico", _cfgConfig),
                                                               new EventHandler(DelExalead));
       btnDelExalead.ToolTipText = _consoleTextHelper.getText("tipDelExalead");
       btnDelExalead.Text = _consoleTextHelper.getText("btnDelExalead");
       CToolBarButton btnSepExalead = new CToolBarButton();
       btnSepExalead.Separator = true;
-      CToolBarButton btnRefreshExalead = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "refresh_exalead24.ico", _cfgConfig),
+      CToolBarButton btnRefreshExalead = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh_exalead24.ico", _cfgConfig),
                                                               new EventHandler(RefreshExalead));
       btnRefreshExalead.ToolTipText = _consoleTextHelper.getText("tipRefreshExalead");
       CToolBarButton btnSepHelp = new CToolBarButton();
       btnSepHelp.Separator = true;
-      CToolBarButton btnHelpExalead = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "help24.ico", _cfgConfig),
+      CToolBarButton btnHelpExalead = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help24.ico", _cfgConfig),
                                                             new EventHandler(HelpExalead));
       btnHelpExalead.ToolTipText = _consoleTextHelper.getText("tipHelpExalead");
 
       CMenuEntry mnuNewExaleadMaster = new CMenuEntry(_consoleTextHelper.getText("mnuNewExalead"),
-                                                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exalead16new.ico", _cfgConfig),
+                                                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exalead16new.ico", _cfgConfig),
                                                 new EventHandler(NewExalead));
 
       CMenuEntry mnuDelExaleadMaster = new CMenuEntry(_consoleTextHelper.getText("mnuSupprExalead"),
-                                                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exalead16del.ico", _cfgConfig),
+                                                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exalead16del.ico", _cfgConfig),
                                                 new EventHandler(DelExalead));
 
       CMenuEntry mnuSepExaleadMaster = new CMenuEntry();
       mnuSepExaleadMaster.Separator = true;
 
       CMenuEntry mnuRefreshExaleadMaster = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshExalead"),
-                                                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "refresh_exalead.ico", _cfgConfig),
+                                                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh_exalead.ico", _cfgConfig),
                                                 new EventHandler(RefreshExalead));
 
       // _module must already be set here, because its ModuleText labels the top menu. The Module
@@ -184,25 +184,25 @@ namespace BeldeLix.Console.Exalead
         getSelectedElement();
 
         CMenuEntry mnuAffExaleadServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffExaleadServer"),
-                                                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exaleadconfig16.ico", _cfgConfig),
+                                                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadconfig16.ico", _cfgConfig),
                                                 new EventHandler(menuExaleadServer_Clicked));
-        CToolBarButton btnAffExaleadServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exaleadconfig24.ico", _cfgConfig),
+        CToolBarButton btnAffExaleadServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadconfig24.ico", _cfgConfig),
                                                 new EventHandler(menuExaleadServer_Clicked));
         btnAffExaleadServer.ToolTipText = _consoleTextHelper.getText("tbcConfig");
         btnAffExaleadServer.Text = _consoleTextHelper.getText("btnConfig");
 
         CMenuEntry mnuAffExaleadRuntimes = new CMenuEntry(_consoleTextHelper.getText("mnuAffExaleadRuntimes"),
-                                                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exaleadruns16.ico", _cfgConfig),
+                                                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadruns16.ico", _cfgConfig),
                                                 new EventHandler(menuExaleadRuntimes_Clicked));
-        CToolBarButton btnAffExaleadRuntimes = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exaleadruns24.ico", _cfgConfig),
+        CToolBarButton btnAffExaleadRuntimes = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadruns24.ico", _cfgConfig),
                                                 new EventHandler(menuExaleadRuntimes_Clicked));
         btnAffExaleadRuntimes.ToolTipText = _consoleTextHelper.getText("tbcExaleadRuntimes");
         btnAffExaleadRuntimes.Text = _consoleTextHelper.getText("btnExaleadRuntimes");
 
         CMenuEntry mnuAffExaleadPublications = new CMenuEntry(_consoleTextHelper.getText("mnuAffExaleadPublications"),
-                                                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exaleadlink16.ico", _cfgConfig),
+                                                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadlink16.ico", _cfgConfig),
                                                 new EventHandler(menuPublications_Clicked));
-        CToolBarButton btnAffExaleadPublications = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exaleadlink24.ico", _cfgConfig),
+        CToolBarButton btnAffExaleadPublications = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadlink24.ico", _cfgConfig),
                                                 new EventHandler(menuPublications_Clicked));
         btnAffExaleadPublications.ToolTipText = _consoleTextHelper.getText("tbcPublications");
         btnAffExaleadPublications.Text = _consoleTextHelper.getText("btnPublications");
@@ -274,7 +274,7 @@ namespace BeldeLix.Console.Exalead
         // keeps the name as it was stored.
         string exaleadserver = Serveur.getFullHostName(xmlDefinition.SelectSingleNode("./servername").InnerText, _cfgConfig);
 
-        Icon btnIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "examaster16.ico", _cfgConfig);
+        Icon btnIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "examaster16.ico", _cfgConfig);
         // Title example: for name X1 with label Prod, the title is "Prod [ID : X1]". With an empty
         // label it becomes "X1", the localized word from motOn, the full host name, then "[ID :
         // X1]".
@@ -321,7 +321,7 @@ namespace BeldeLix.Console.Exalead
         log.Info( MethodBase.GetCurrentMethod().Name );
       }
 
-      AdxFrmInstallation.InstallationType instType = AdxFrmInstallation.InstallationType.CREATE;
+      AdxFrmInstallation.InstallationType instType = AdxFrmInstallation.InstallationType.ITEM;
       AdxFrmInstallation.GetItemComponentDelegate setFilterForInstallItem = new AdxFrmInstallation.GetItemComponentDelegate(_exaleadCtrl.GetItemComponentDelegate);
       string[] fltVersionArray = new string[] { "EXALEAD" };
       string[] baseCptsOfComponent = new string[] { "MASTER" };
@@ -384,7 +384,7 @@ namespace BeldeLix.Console.Exalead
           title = exaleadname + " " + _consoleTextHelper.getText("motOn") + " " + exaleadserver + " " + title;
         }
 
-        Icon btnIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "examaster16.ico", _cfgConfig);
+        Icon btnIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "examaster16.ico", _cfgConfig);
         CModuleScopeElement exaleadmasterelem = new CModuleScopeElement( title, btnIcon);
         exaleadmasterelem.Select += new CancelEventHandler(elem_Select);
         exaleadmasterelem.DoubleClick += new EventHandler(elem_DoubleClick);
@@ -714,7 +714,7 @@ namespace BeldeLix.Console.Exalead
             // The wait alert is closed on each error path before its message box, so the box is
             // not hidden behind it. It is opened again for the runtimes step and closed for good
             // after close().
-            this.Console.FastDialog.alert( IConsoleAlertIcon.WAIT, _consoleTextHelper.getText("msgLoadExaleadPubs"));
+            this.Console.FastDialog.alert( IConsoleAlertIcon.Wait, _consoleTextHelper.getText("msgLoadExaleadPubs"));
 
             //3. RECUPERATION DES PUBLICATIONS
 
@@ -790,7 +790,7 @@ namespace BeldeLix.Console.Exalead
                       }
                       else
                       {
-                        solutionelem.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "appliverrou16.ico", _cfgConfig);
+                        solutionelem.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", _cfgConfig);
                       }
 
                       lstChildElements.Add(solutionelem);
@@ -832,7 +832,7 @@ namespace BeldeLix.Console.Exalead
 
             //4. RECUPERATION DE L'EXECUTION EXALEAD
 
-            this.Console.FastDialog.alert( IConsoleAlertIcon.WAIT, _consoleTextHelper.getText("msgLoadExaleadRuntimes"));
+            this.Console.FastDialog.alert( IConsoleAlertIcon.Wait, _consoleTextHelper.getText("msgLoadExaleadRuntimes"));
             string rundatafile = pxmlExaleadServer.DocumentElement.SelectSingleNode("./module/exalead.files.datapath").InnerText;
             if (adxserverpull.PlateForm == ConfigCST.CST_UNIX) rundatafile = rundatafile + ConfigCST.CST_UNIX_SEP + ExaleadCtrl.CST_RUNTIMES_FILENAME;
             else rundatafile = rundatafile + ConfigCST.CST_WIN32_SEP + ExaleadCtrl.CST_RUNTIMES_FILENAME;
@@ -895,11 +895,11 @@ namespace BeldeLix.Console.Exalead
                       updateelem.Tag = pxmlExaleadServer;
                       if (adxComposant.Type == "SEARCH")
                       {
-                        updateelem.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exasearch16.ico", _cfgConfig);
+                        updateelem.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exasearch16.ico", _cfgConfig);
                       }
                       else
                       {
-                        updateelem.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exabuild16.ico", _cfgConfig);
+                        updateelem.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exabuild16.ico", _cfgConfig);
                       }
 
                       lstChildElements.Add(updateelem);

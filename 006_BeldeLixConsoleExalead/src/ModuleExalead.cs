@@ -94,13 +94,13 @@ namespace BeldeLix.Console.Exalead
 			_consoleTextHelper = (IText)RessourceHelper.getText(_moduleConfig);
 			ModuleText = _consoleTextHelper.getText("lblModule" + ModuleName);
 			_consoleTraceHelper = _moduleConfig.MODULETRACE;
-			Icon obj = (Icon)RessourceHelper.getResource(ResourceTypes.ICONS, CST_MODULE_ICON_NAME, _moduleConfig);
+			Icon obj = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, CST_MODULE_ICON_NAME, _moduleConfig);
 			if (obj != null) {
 				ModuleIcon = obj;
 				_consoleTraceHelper.info(string.Format("Module {0} icon loaded", ModuleName));
 			} else {
 				_consoleTraceHelper.error(string.Format("Module {0} icon not found, using defaults", ModuleName));
-				ModuleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "unknow32.ico", _moduleConfig);
+				ModuleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "unknow32.ico", _moduleConfig);
 			}
 
 			return (true);

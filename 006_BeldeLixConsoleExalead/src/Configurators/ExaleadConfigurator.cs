@@ -14,7 +14,6 @@ namespace BeldeLix.Console.Exalead.Configurators
 	using BeldeLix.Console;
 	using BeldeLix.Console.Configuration;
 	using BeldeLix.Console.AdxComponents;
-	using BeldeLix.Console.Actions;
 	using BeldeLix.Console.Resources;
 	using BeldeLix.Console.Resources.Configuration;
 	using BeldeLix.Console.Resources.Texts;
@@ -69,8 +68,8 @@ namespace BeldeLix.Console.Exalead.Configurators
 		                           ExaleadCtrl   pexaCtrl,
 								   Config        pConfig) : this(pxmlCompExalead,
 							                                   pstrCommand,
-							                                   null,
-							                                   null,
+							                                   (IAdxSolution)null,
+							                                   (XmlDocument)null,
 							                                   pexaCtrl,
 							                                   pConfig)
 		{
@@ -187,9 +186,17 @@ namespace BeldeLix.Console.Exalead.Configurators
 							lstSteps.Add(_txtHelper.getText("lblStepMajAdxIns"));
 							lstSteps.Add(_txtHelper.getText("lblStepMajPubs"));
 							break;
-						// UPDATE adds no steps, so both step arrays are empty for this status. A
-						// command not listed in this switch also leaves the arrays empty.
+						// A command not listed in this switch leaves both step arrays empty.
 						case "UPDATE":
+							lstSteps.Add(_txtHelper.getText("lblStepExaServiceStop"));
+							lstSteps.Add(_txtHelper.getText("lblStepExaServiceUnConf"));
+							lstSteps.Add(_txtHelper.getText("lblStepExaUpdateLic"));
+							lstSteps.Add(_txtHelper.getText("lblStepExaServiceConf"));
+							lstSteps.Add(_txtHelper.getText("lblStepExaPostinstall"));
+							lstSteps.Add(_txtHelper.getText("lblStepExaAdminPwd"));
+							lstSteps.Add(_txtHelper.getText("lblStepExaServiceRestart"));
+							lstSteps.Add(_txtHelper.getText("lblStepMajAdxIns"));
+							lstSteps.Add(_txtHelper.getText("lblStepMajPubs"));
 							break;
 						default:
 							throw new ApplicationException(_txtHelper.getText("errIncorrectParam"));
@@ -1153,11 +1160,9 @@ namespace BeldeLix.Console.Exalead.Configurators
 				return "ko";
 			}
 
-			// Here the datapath is joined directly to "bin/…" with no separator in between, so it
-			// must end with one. The result of this command is not checked, and the step returns
-			// "ok" either way.
+			// The result of this command is not checked, and the step returns "ok" either way.
 			if (_adxAdmAdxInstall.getPlatForm()==ConfigCST.CST_UNIX){
-				pstrCmd = "$SHELL "+_xmlExalead.SelectSingleNode("/module/exalead.files.datapath").InnerText + "bin/buildgct";
+				pstrCmd = "$SHELL "+_xmlExalead.SelectSingleNode("/module/exalead.files.datapath").InnerText + "/bin/buildgct";
 			}
 			else{
 				pstrCmd = _xmlExalead.SelectSingleNode("/module/exalead.files.datapath").InnerText + "\\bin\\buildgct.exe";
@@ -1213,7 +1218,7 @@ namespace BeldeLix.Console.Exalead.Configurators
 				return "ko";
 			}
 
-			pstrCmd = "copy /Y "+_xmlExalead.SelectSingleNode("/module/exalead.tools.path").InnerText	+pstrSep
+			pstrCmd = (_adxAdmAdxInstall.getPlatForm()==ConfigCST.CST_UNIX?"cp ":"copy /Y ")+_xmlExalead.SelectSingleNode("/module/exalead.tools.path").InnerText	+pstrSep
 					+ "sage.jar "
 					+_xmlExalead.SelectSingleNode("/module/exalead.files.datapath").InnerText	+pstrSep
 					+ "javabin";
@@ -1899,7 +1904,7 @@ namespace BeldeLix.Console.Exalead.Configurators
 			String pstrCmd;
 			if (_adxAdmAdxInstall.getPlatForm()==ConfigCST.CST_UNIX){
 				pstrCmd= "cd " + _xmlExalead.SelectSingleNode("/module/exalead.files.datapath").InnerText + "/bin\n"
-						+"./cvinit.sh start";
+						+"./cvinit.sh status";
 			}
 			else{
 				pstrCmd= "net start";
@@ -1958,7 +1963,7 @@ namespace BeldeLix.Console.Exalead.Configurators
 				String pstrRetour;
 				String pstrRegle;
 				// The current license is saved as license.txt.sav before it is overwritten.
-				pstrCmd = "copy /Y "+pstrLicFilePath+" "+pstrLicFilePath+".sav";
+				pstrCmd = (_adxAdmAdxInstall.getPlatForm()==ConfigCST.CST_UNIX?"cp ":"copy /Y ")+pstrLicFilePath+" "+pstrLicFilePath+".sav";
 
 				retour = _adxAdmAdxInstall.AdxSadfsqCli.runCmd(pstrCmd,out pstrRetour,out pstrRegle);
 				if (retour!=AdxServeur.CST_RESPONSE_OK || pstrRegle!="") {
@@ -2051,8 +2056,9 @@ namespace BeldeLix.Console.Exalead.Configurators
 			_traceHelper.info(_txtHelper.getText("msgBeginExaServiceDelete"));
 			String buffCmd;
 			if (_adxAdmAdxInstall.getPlatForm()==ConfigCST.CST_UNIX){
-				// Unregistering is not supported on Unix and always returns "ko".
-				return "ko";
+				// On Unix serviceConf registers no service (cvinit.sh only starts it): nothing to unregister.
+				_traceHelper.info(_txtHelper.getText("msgEndExaServiceDelete"));
+				return "ok";
 			}
 			buffCmd=_xmlExalead.SelectSingleNode("/module/exalead.files.datapath").InnerText+"\\bin\\unregisterservice.exe";
 			// If unregisterservice.exe is not present, there is nothing to unregister and the step
@@ -2102,7 +2108,7 @@ namespace BeldeLix.Console.Exalead.Configurators
 				String pstrCmd;
 				if (_adxAdmAdxInstall.getPlatForm()==ConfigCST.CST_UNIX){
 					pstrCmd= "cd " + _xmlExalead.SelectSingleNode("/module/exalead.files.datapath").InnerText + "/bin\n"
-						    +"./cvinit.sh start";
+						    +"./cvinit.sh stop";
 				}
 				else{
 					pstrCmd= "net stop \"Exalead CloudView - "+_xmlExalead.SelectSingleNode("/module/component.exalead.name").InnerText+"\"";

@@ -39,7 +39,7 @@ namespace BeldeLix.Console.Exalead.Forms
 				userTextBox.Text = "Admin";
 				pwdTextBox.Text = "";
 					
-				panel1.BackgroundImage = (Image) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_IMAGE,"account.jpg", _cfgConfig);
+				panel1.BackgroundImage = (Image) RessourceHelper.getResource(ResourceTypes.IMAGE,"account.jpg", _cfgConfig);
 				
 				resultLabel.ImageAlign = System.Drawing.ContentAlignment.TopLeft;
 				resultLabel.TextAlign = System.Drawing.ContentAlignment.TopCenter;
@@ -88,7 +88,7 @@ namespace BeldeLix.Console.Exalead.Forms
 					System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow;
 					if(strRetour.StartsWith(CommCST.CST_ERR_MESSAGE_PREFIX))
 					{
-						resultLabel.Image = (Image) ((Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON, "error16.ico",_cfgConfig )).ToBitmap();  
+						resultLabel.Image = (Image) ((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "error16.ico",_cfgConfig )).ToBitmap();  
 						resultLabel.Text = _txtHelper.getText("errConnectEchec");
 						switch(strRetour)
 						{
@@ -129,7 +129,7 @@ namespace BeldeLix.Console.Exalead.Forms
 					}
 					else
 					{
-						resultLabel.Image = (Image) ((Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON, "check16.ico",_cfgConfig )).ToBitmap();
+						resultLabel.Image = (Image) ((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "check16.ico",_cfgConfig )).ToBitmap();
 						resultLabel.Text = _txtHelper.getText("msgTitConnectOk");
 						// The short pause leaves the success icon visible before the dialog closes
 						// with OK.

@@ -24,33 +24,19 @@ using log4net;
 #endregion
 
 #region CommonControls
-using ComTools;
 #endregion
 
 #region ConsoleModulesCommons
 using BeldeLix.Console.Modules;
-using BeldeLix.Console.Modules.Permissions;
-using BeldeLix.Console.Modules.Task;
-using BeldeLix.Console.ModulesCommons.Files;
-using BeldeLix.Console.ModulesCommons.Filters;
-using BeldeLix.Console.ModulesCommons.Input;
-using BeldeLix.Console.ModulesCommons.ListView;
-using BeldeLix.Console.ModulesCommons.OperationModules;
 using BeldeLix.Console.ModulesCommons.ResultPanes;
-using BeldeLix.Console.ModulesCommons.TreeViewMouseHandler;
-using BeldeLix.Console.ModulesCommons.Types;
-using BeldeLix.Console.ModulesCommons.UserControl;
 #endregion
 
 #region ConsoleModulesDll
-using BeldeLix.Console.Console;
 #endregion
 
 #region ConsoleRessourcesDll
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Resources.Console;
-using BeldeLix.Console.Resources.Labels;
 #endregion
 
 namespace BeldeLix.Console.Exalead.ResultPanes
@@ -109,7 +95,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 
       this.SuspendLayout();
 
-      this.icoSol.Image = ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.SOD, "exalead.ico", this._cfgConfig)).ToBitmap();
+      this.icoSol.Image = ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exalead.ico", this._cfgConfig)).ToBitmap();
       // The root element must carry a "name" attribute and the document must contain
       // module/component.exalead.version; if either is absent, the indexer returns null and
       // InnerText throws NullReferenceException.

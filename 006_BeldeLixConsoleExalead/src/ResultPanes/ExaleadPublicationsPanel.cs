@@ -82,7 +82,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
             label3.Text = _txtHelper.getText("tbcPublications");
             // Texts and icons are set here, after InitializeComponent, so that they follow the
             // current console language and resource set.
-            icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "exaleadlink32.ico", _cfgConfig)).ToBitmap();
+            icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadlink32.ico", _cfgConfig)).ToBitmap();
             column1.Text = _txtHelper.getText("hdrIdSolution");
             column2.Text = _txtHelper.getText("hdrLabelSolution");
             column3.Text = _txtHelper.getText("hdrPublishFolders");
@@ -102,21 +102,21 @@ namespace BeldeLix.Console.Exalead.ResultPanes
             // locked-application icon given to rows of solutions that no longer exist, 1 is a
             // plain folder, 2 is an archive folder and 6 is the folder-list icon of the tab.
             // Inserting or reordering an icon here shifts all of them.
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "appliverrou16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "fld16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "hfld16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "main16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "runtime16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "test16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "lstfld16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "2servers16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "odbc16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "pub16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fld16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "hfld16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "main16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "test16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "lstfld16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "2servers16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "odbc16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", _cfgConfig));
             // Product icons added later in launch are appended after these thirteen fixed images,
             // so a solution row always gets an index of 13 or more and never 0.
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "exalead16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "doc16.ico", _cfgConfig));
-            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "verrou16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exalead16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doc16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "verrou16.ico", _cfgConfig));
             // Index 6 is lstfld16.ico, the seventh image added above.
             tabDossiers.ImageIndex = 6;
             // The folder tab stays disabled until a row that has folder data is selected in
@@ -368,25 +368,25 @@ namespace BeldeLix.Console.Exalead.ResultPanes
             #endregion
             // action : Ajouter une solution e publier
             CMenuEntry mitAdd = new CMenuEntry(_txtHelper.getText("tipAddPublish"),
-                (Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "exaleadpub16new.ico", _cfgConfig));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadpub16new.ico", _cfgConfig));
             // The menu, the toolbar and their handlers are built separately, so an action added
             // here must also be added in contructActionToolBar to appear in both places.
             mitAdd.Clicked += new System.EventHandler(this.ButtonAdd_Click);
             // action : Supprimer une publication
             CMenuEntry mitDel = new CMenuEntry(_txtHelper.getText("tipDelPublish"),
-                (Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "exaleadpub16del.ico", _cfgConfig));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadpub16del.ico", _cfgConfig));
             mitDel.Clicked += new System.EventHandler(this.ButtonDel_Click);
             // action : Mise e jour de la publication
             CMenuEntry mitUpd = new CMenuEntry(_txtHelper.getText("tipApplyPublish"),
-                (Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "exaleadpub16refresh.ico", _cfgConfig));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadpub16refresh.ico", _cfgConfig));
             mitUpd.Clicked += new System.EventHandler(this.ButtonPublish_Click);
 
             // Separator entry between the publication actions and the refresh/help entries.
             CMenuEntry mmiReposition = new CMenuEntry();
             mmiReposition.Separator = true;
 
-            CMenuEntry mmiHelp = new CMenuEntry(_txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "help16.ico", _cfgConfig), new System.EventHandler(this.HelpEdit));
-            CMenuEntry mmiRefresh = new CMenuEntry(_txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "refresh16.ico", _cfgConfig), new System.EventHandler(this.refresh_ButtonClick));
+            CMenuEntry mmiHelp = new CMenuEntry(_txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new System.EventHandler(this.HelpEdit));
+            CMenuEntry mmiRefresh = new CMenuEntry(_txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new System.EventHandler(this.refresh_ButtonClick));
 
             // The order of this array is the order shown in the context menu.
             _actionMenu = new CMenuEntry[] { mitAdd, mitDel, mitUpd, mmiReposition, mmiRefresh, mmiHelp };
@@ -404,17 +404,17 @@ namespace BeldeLix.Console.Exalead.ResultPanes
             }
             #endregion
             // action : Ajouter une solution e publier
-            CToolBarButton actAdd = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "exaleadpub16new.ico", _cfgConfig));
+            CToolBarButton actAdd = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadpub16new.ico", _cfgConfig));
             actAdd.Clicked += new System.EventHandler(this.ButtonAdd_Click);
             actAdd.ToolTipText = _txtHelper.getText("tipAddPublish");
             actAdd.Text = _txtHelper.getText("btnAddPublish");
             // action : Supprimer une publication
-            CToolBarButton actDel = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "exaleadpub16del.ico", _cfgConfig));
+            CToolBarButton actDel = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadpub16del.ico", _cfgConfig));
             actDel.Clicked += new System.EventHandler(this.ButtonDel_Click);
             actDel.ToolTipText = _txtHelper.getText("tipDelPublish");
             actDel.Text = _txtHelper.getText("btnUnpublish");
             // action : Mise e jour de la publication
-            CToolBarButton actUpd = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "exaleadpub16refresh.ico", _cfgConfig));
+            CToolBarButton actUpd = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadpub16refresh.ico", _cfgConfig));
             actUpd.Clicked += new System.EventHandler(this.ButtonPublish_Click);
             actUpd.ToolTipText = _txtHelper.getText("tipApplyPublish");
             actUpd.Text = _txtHelper.getText("btnPublish");
@@ -423,9 +423,9 @@ namespace BeldeLix.Console.Exalead.ResultPanes
             CToolBarButton sep = new CToolBarButton();
             sep.Separator = true;
 
-            CToolBarButton actRefresh = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "refresh16.ico", _cfgConfig), new System.EventHandler(this.refresh_ButtonClick));
+            CToolBarButton actRefresh = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new System.EventHandler(this.refresh_ButtonClick));
             actRefresh.ToolTipText = _txtHelper.getText("tipRefreshScreen");
-            CToolBarButton actHelp = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.SIGEADXICO, "help16.ico", _cfgConfig), new System.EventHandler(this.HelpEdit));
+            CToolBarButton actHelp = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new System.EventHandler(this.HelpEdit));
             actHelp.ToolTipText = _txtHelper.getText("tipHelp");
 
             // The order of this array is the order of the toolbar buttons.
@@ -485,7 +485,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
             IAdxComponent c = CAdxComponentFactory.getAdxComponentFromType("EXALEAD", true, _cfgConfig).fromXml(xmlModConfig);
             // Any status other than FULL_FILL means the module is not fully configured, and
             // nothing can be published.
-            if (c.Status != CAdxComponentStatus.FULL_FILL)
+            if (c.Status != CAdxComponentStatus.ACTIVE)
             {
                 System.Windows.Forms.MessageBox.Show(_txtHelper.getText("msgExaleadNeedConfig"), _txtHelper.getText("msgExaleadRecupPub"),
                     System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error);
@@ -526,7 +526,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
                 }
                 else
                 {
-                    _exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WORKING, _txtHelper.getText("msgLoadExaleadPubs"));
+                    _exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgLoadExaleadPubs"));
                     string fileName = _xmlExaleadServer.DocumentElement.SelectSingleNode("./module/exalead.files.datapath").InnerText;
                     // The path separator depends on the platform of the connected server, not on
                     // the console machine.
@@ -615,7 +615,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
                                                 }
                                                 // Any failure after this point also ends in the red
                                                 // row built in the catch below.
-                                                _exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.RUNNING, _txtHelper.getText("msgUpdateSolution") + "(" + unasol.Name + ")");
+                                                _exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgUpdateSolution") + "(" + unasol.Name + ")");
                                                 // recupere les infos des dossiers de publications
                                                 SadFsq solutionSadFsq = new SadFsq(serveursol.getHostName(), serveursol.getPort(), serveursol.getUser(), serveursol.getPwd(), _cfgConfig);
                                                 strRC = solutionSadFsq.connect();
@@ -944,7 +944,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
                     _exaleadScopePane.Console.FastDialog.closeAlert();
                     return false;
                 }
-                _exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.RUNNING, _txtHelper.getText("msgUpdateSolution") + "(" + pAdxSol.Name + ")");
+                _exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgUpdateSolution") + "(" + pAdxSol.Name + ")");
                 // connexion au serveur
                 SadFsq solutionSadFsq = new SadFsq(serveur.getHostName(), serveur.getPort(), serveur.getUser(), serveur.getPwd(), _cfgConfig);
                 string strRC = solutionSadFsq.connect();
@@ -1390,7 +1390,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
             #endregion
             // Opens the installation help file at the search server page; nothing happens if the
             // help resource cannot be found.
-            HelpObject h = (HelpObject)RessourceHelper.getResource(ResourceTypes.ADXHELP, "ADX_Help_Install.chm", _cfgConfig);
+            HelpObject h = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
             if (h != null)
             {
                 h.ShowHelpTopic(new Button(), "CONSOLE/SRVEXALEAD.htm");

@@ -28,7 +28,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 		#endregion
 		
 		#region Attributs
-		private CommonControls.AdxComposant		compRuntime;
+		private CommonControls.ObdelixComposant		compRuntime;
 		private XmlDocument						xmlComp;
 		private System.Windows.Forms.ToolBar toolBar1;
 		private System.Windows.Forms.ToolBarButton btRunStart;
@@ -80,11 +80,11 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			toolBar1.ImageList					= new ImageList();
 			toolBar1.ImageList.ColorDepth		= ColorDepth.Depth32Bit;
 			toolBar1.ImageList.ImageSize		= new Size(16,16);
-			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"start16.ico",_cfgConfig));
-			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"stop16.ico",_cfgConfig));
-			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"restart16.ico",_cfgConfig));
-			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"refresh16.ico",_cfgConfig));
-			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"help16.ico",_cfgConfig));
+			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"start16.ico",_cfgConfig));
+			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"stop16.ico",_cfgConfig));
+			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"restart16.ico",_cfgConfig));
+			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico",_cfgConfig));
+			toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico",_cfgConfig));
 			
 			// These indices follow the order in which the icons were added to toolBar1.ImageList
 			// above: start, stop, restart, refresh, help.
@@ -123,7 +123,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			panel4.Visible				= false;
 
 			label3.Text					= _txtHelper.getText("tbcRuntimes");
-			icoSol.Image				= ((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"exaleadruns32.ico",_cfgConfig)).ToBitmap();
+			icoSol.Image				= ((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"exaleadruns32.ico",_cfgConfig)).ToBitmap();
 		}
 		#endregion
 		
@@ -291,15 +291,15 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			
 			ArrayList lstMenuItem = new ArrayList();
 			
-			CMenuEntry mnuItemAdd	= new CMenuEntry(_txtHelper.getText("mnuAddExaleadRuntime"),(Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"exaleadrun16new.ico",_cfgConfig));
+			CMenuEntry mnuItemAdd	= new CMenuEntry(_txtHelper.getText("mnuAddExaleadRuntime"),(Icon)RessourceHelper.getResource(ResourceTypes.ICON,"exaleadrun16new.ico",_cfgConfig));
 			mnuItemAdd.Clicked += new System.EventHandler(this.addRuntime_Click);
 			lstMenuItem.Add(mnuItemAdd);
 			
-			CMenuEntry mnuItemConf	= new CMenuEntry(_txtHelper.getText("mnuConfigureExaleadRuntime"),(Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"exaleadrun16conf.ico",_cfgConfig));
+			CMenuEntry mnuItemConf	= new CMenuEntry(_txtHelper.getText("mnuConfigureExaleadRuntime"),(Icon)RessourceHelper.getResource(ResourceTypes.ICON,"exaleadrun16conf.ico",_cfgConfig));
 			mnuItemConf.Clicked += new System.EventHandler(this.ConfigRuntime_Click);
 			lstMenuItem.Add(mnuItemConf);
 			
-			CMenuEntry mnuItemDel	= new CMenuEntry(_txtHelper.getText("mnuUnConfigureExaleadRuntime"),(Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"exaleadrun16del.ico",_cfgConfig));
+			CMenuEntry mnuItemDel	= new CMenuEntry(_txtHelper.getText("mnuUnConfigureExaleadRuntime"),(Icon)RessourceHelper.getResource(ResourceTypes.ICON,"exaleadrun16del.ico",_cfgConfig));
 			mnuItemDel.Clicked += new System.EventHandler(this.DeleteRuntime_Click);
 			lstMenuItem.Add(mnuItemDel);
 
@@ -308,10 +308,10 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			lstMenuItem.Add(mnuItemSep);
 
 			// refresh
-			CMenuEntry mnuItemRefresh = new CMenuEntry(_txtHelper.getText("btnRefresh"),(Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"refresh16.ico",_cfgConfig), new System.EventHandler(this.refresh_ButtonClick));
+			CMenuEntry mnuItemRefresh = new CMenuEntry(_txtHelper.getText("btnRefresh"),(Icon)RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico",_cfgConfig), new System.EventHandler(this.refresh_ButtonClick));
 			lstMenuItem.Add(mnuItemRefresh);
 			
-			CMenuEntry mnuItemHelp		= new CMenuEntry(_txtHelper.getText("btnHelp"),(Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"help16.ico",_cfgConfig), new System.EventHandler(this.HelpExalead));
+			CMenuEntry mnuItemHelp		= new CMenuEntry(_txtHelper.getText("btnHelp"),(Icon)RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico",_cfgConfig), new System.EventHandler(this.HelpExalead));
 			lstMenuItem.Add(mnuItemHelp);
 			
 			// The ArrayList is converted to a typed array because the base class exposes the menu
@@ -329,17 +329,17 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				log.Info(System.Reflection.MethodInfo.GetCurrentMethod().Name);
 			}
 
-			CToolBarButton btnAddRun		= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"exaleadrun16new.ico",_cfgConfig));
+			CToolBarButton btnAddRun		= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"exaleadrun16new.ico",_cfgConfig));
 			btnAddRun.Clicked				+= new System.EventHandler(this.addRuntime_Click);
 			btnAddRun.ToolTipText			= _txtHelper.getText("tipAddExaleadRuntime");
 			btnAddRun.Text					= _txtHelper.getText("btnAddExaleadRuntime");
 			
-			CToolBarButton btnRunConfig		= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"exaleadrun16conf.ico",_cfgConfig));
+			CToolBarButton btnRunConfig		= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"exaleadrun16conf.ico",_cfgConfig));
 			btnRunConfig.ToolTipText		= _txtHelper.getText("tipConfigureExaleadRuntime");
 			btnRunConfig.Text				= _txtHelper.getText("btnConfigureExaleadRuntime");
 			btnRunConfig.Clicked			+= new System.EventHandler(this.ConfigRuntime_Click);
 			
-			CToolBarButton btnDelRun		= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"exaleadrun16del.ico",_cfgConfig));
+			CToolBarButton btnDelRun		= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"exaleadrun16del.ico",_cfgConfig));
 			btnDelRun.ToolTipText			= _txtHelper.getText("tipDeconfigureExaleadRuntime");
 			btnDelRun.Text					= _txtHelper.getText("btnDeconfigureExaleadRuntime");
 			btnDelRun.Clicked				+= new System.EventHandler(this.DeleteRuntime_Click);
@@ -347,13 +347,13 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			CToolBarButton spacer1			= new CToolBarButton();
 			spacer1.Separator				= true;
 			
-			CToolBarButton btnRefresh		= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"refresh16.ico",_cfgConfig), new System.EventHandler(this.refresh_ButtonClick));
+			CToolBarButton btnRefresh		= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico",_cfgConfig), new System.EventHandler(this.refresh_ButtonClick));
 			btnRefresh.ToolTipText			= _txtHelper.getText("tipRefreshScreen");
 			
 			CToolBarButton spacer2			= new CToolBarButton();
 			spacer2.Separator				= true;
 
-			CToolBarButton btnHelp			= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.EMBEDDED,"help16.ico",_cfgConfig), new System.EventHandler(this.HelpExalead));
+			CToolBarButton btnHelp			= new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico",_cfgConfig), new System.EventHandler(this.HelpExalead));
 			btnHelp.ToolTipText				= _txtHelper.getText("tipHelp");
 
 			// The array order is the toolbar display order, with separators between the runtime
@@ -429,7 +429,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			}
 
 			_exaleadScopePane.Console.StatusText	= _txtHelper.getText("msgLoadExaleadRuntimes");
-			_exaleadScopePane.Console.FastDialog.alert(ConsoleIcons.CST_CONSOLEICON_WAIT,_txtHelper.getText("msgLoadExaleadRuntimes"));
+			_exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait,_txtHelper.getText("msgLoadExaleadRuntimes"));
 			
 			// The server name comes from the module's server XML. A missing servername node makes
 			// SelectSingleNode return null, and that fails here.
@@ -451,7 +451,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				return;
 			}
 			
-			_exaleadScopePane.Console.FastDialog.alert(ConsoleIcons.CST_CONSOLEICON_WAIT,_txtHelper.getText("msgLoadExaleadPubs"));
+			_exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait,_txtHelper.getText("msgLoadExaleadPubs"));
 			string pathFileName = _xmlExaleadServer.DocumentElement.SelectSingleNode("./module/exalead.files.datapath").InnerText;
 
 			if(sadFsq.PlateForm == ConfigCST.CST_UNIX)
@@ -616,7 +616,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 							li.ImageIndex = lvRuntimes.SmallImageList.Images.Count - 1;
 							// An updated component gets the update colour. Other statuses keep the
 							// default background.
-							if(adxComp.Status == CAdxComponentStatus.UPDATED)
+							if(adxComp.Status == CAdxComponentStatus.UPDATE)
 							{
 								li.BackColor			= ConfigCST.updateColor;
 							}
@@ -671,7 +671,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				// The start, stop and restart buttons act only on an installed runtime whose
 				// parameters were loaded by activating its row. A row that was only selected
 				// leaves xmlComp null, so nothing happens.
-				if((adxComposant == null) || (adxComposant.Status == CAdxComponentStatus.NOT_INSTALLED) || (xmlComp == null))
+				if((adxComposant == null) || (adxComposant.Status == CAdxComponentStatus.IDLE) || (xmlComp == null))
 				{
 					return;
 				}
@@ -819,7 +819,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				
 				// The status column holds display text. It is uppercased before conversion so the
 				// comparison with the status values does not depend on case.
-				if(ModuleCtrl.convertStatus(liCurrRuntime.SubItems[6].Text.ToUpper()) == CAdxComponentStatus.UPDATED)
+				if(ModuleCtrl.convertStatus(liCurrRuntime.SubItems[6].Text.ToUpper()) == CAdxComponentStatus.UPDATE)
 				{
 					liCurrRuntime.BackColor	= ConfigCST.updateColor;
 				}
@@ -892,7 +892,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				// exists at a time. compRuntime always refers to the one shown.
 				panel4.Controls.Clear();
 				
-				compRuntime					= new CommonControls.AdxComposant(_cfgConfig);
+				compRuntime					= new CommonControls.ObdelixComposant(_cfgConfig);
 				compRuntime.Dock			= System.Windows.Forms.DockStyle.Fill;
 				compRuntime.Font			= new System.Drawing.Font("Microsoft Sans Serif", 8.25F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, ((System.Byte)(0)));
 				compRuntime.Location		= new System.Drawing.Point(3, 3);
@@ -901,7 +901,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				compRuntime.TabIndex		= 0;
 				panel4.Controls.Add(compRuntime);
 				
-				compRuntime.init(new CommonControls.AdxComposant.GetDatatypeDelegate(_exaleadCtrl.GetDatatypeForParamExalead),_cfgConfig);
+				compRuntime.init(new CommonControls.ObdelixComposant.GetDatatypeDelegate(_exaleadCtrl.GetDatatypeForParamExalead),_cfgConfig);
 				compRuntime.Icon			= ModuleCtrl.getComponentIco("EXALEAD",liSelRuntime.SubItems[5].Text,ModuleCtrl.convertStatus(liSelRuntime.SubItems[6].Text.ToUpper()),_cfgConfig);
 				compRuntime.Title			= ModuleCtrl.getComponentTitle("EXALEAD",liSelRuntime.SubItems[5].Text,liSelRuntime.SubItems[1].Text,_cfgConfig);
 				// The editor's values are read from the /repository part of the built document.
@@ -947,7 +947,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			{
 				// Affichage des composants compatibles.
 				CommonControls.AdxFrmInstallation frmInstall	= 
-					new CommonControls.AdxFrmInstallation(CommonControls.AdxFrmInstallation.InstallationType.INSTALLABLES,
+					new CommonControls.AdxFrmInstallation(CommonControls.AdxFrmInstallation.InstallationType.ITEM,
 					null,new CommonControls.AdxFrmInstallation.GetItemComponentDelegate(_exaleadCtrl.GetItemComponentDelegate),
 					new string[]{"EXALEAD"},
 					new string[]{"BUILD",
@@ -1027,7 +1027,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				if(MessageBox.Show(_txtHelper.getText("msgConfirmUnConfig"),_txtHelper.getText("titConfirmAsk"),MessageBoxButtons.YesNo,MessageBoxIcon.Question) == DialogResult.Yes)
 				{
 					// Si le status est déjà en NOT_INSTALLED alors échec.
-					if(((IAdxComponent)lvRuntimes.SelectedItems[0].Tag).Status == CAdxComponentStatus.NOT_INSTALLED)
+					if(((IAdxComponent)lvRuntimes.SelectedItems[0].Tag).Status == CAdxComponentStatus.IDLE)
 					{
 						refresh_ButtonClick(null,null);
 						return;

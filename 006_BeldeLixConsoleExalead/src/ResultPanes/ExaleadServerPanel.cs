@@ -16,7 +16,6 @@ using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Resources.Scripts;
 using BeldeLix.Console.Resources.Help;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
@@ -30,7 +29,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 	{
 
 		private XmlDocument _xmlDict;
-		private AdxComposant adxComposant1;
+		private ObdelixComposant adxComposant1;
 
 		public ExaleadServerPanel() :  base()
 		{
@@ -42,7 +41,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);
 			if (log.IsDebugEnabled) log.Debug("[pmodExalead=\"" + pmodExalead + "\",pxmlExalead=\"" + pxmlExalead + "\",pConfig=\"" + pConfig + "\"]");
 			InitializeComponent();
-			this.icoSol.Image =  ((Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON, "exaleadconfig32.ico",_cfgConfig)).ToBitmap();
+			this.icoSol.Image =  ((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "exaleadconfig32.ico",_cfgConfig)).ToBitmap();
 			this.label3.Text = _txtHelper.getText("tbcConfig");
             adxComposant1.ValueChanged             += new PropertyChangedEventHandler(AdxComposant_ValueChanged);
             adxComposant1.BeforeValueChanged       += new CancelEventHandler(AdxComposant_BeforeValueChanged);
@@ -53,7 +52,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				
 		private void InitializeComponent() 
 		{
-			this.adxComposant1 = new AdxComposant();
+			this.adxComposant1 = new ObdelixComposant();
 			this.panel1.SuspendLayout();
 			this.panel2.SuspendLayout();
 			this.SuspendLayout();
@@ -91,12 +90,12 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			
 			CMenuEntry ebtnConfigure = new CMenuEntry(
 				_txtHelper.getText("btnConf"),
-				(Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON , "exaleadconfig16.ico",_cfgConfig)
+				(Icon) RessourceHelper.getResource(ResourceTypes.ICON , "exaleadconfig16.ico",_cfgConfig)
 				);
 			ebtnConfigure.Clicked += new EventHandler(ButtonConfigure_Click);			
 			CMenuEntry ebtnUnconfigure = new CMenuEntry(
 				_txtHelper.getText("btnDeconf"),
-				(Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON , "exaleaddeconfig16.ico",_cfgConfig)
+				(Icon) RessourceHelper.getResource(ResourceTypes.ICON , "exaleaddeconfig16.ico",_cfgConfig)
 				);
 			ebtnUnconfigure.Clicked += new EventHandler(ButtonUnConfigure_Click);
 	
@@ -105,13 +104,13 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 						
 			CMenuEntry ebtnHelp = new CMenuEntry(
 				_txtHelper.getText("btnHelp"),
-				(Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON , "help16.ico",_cfgConfig),
+				(Icon) RessourceHelper.getResource(ResourceTypes.ICON , "help16.ico",_cfgConfig),
 				new EventHandler(HelpExalead));
 			
 			
 			CMenuEntry ebtnRefresh = new CMenuEntry(
 				_txtHelper.getText("btnRefresh"),
-				(Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON , "refresh16.ico",_cfgConfig),
+				(Icon) RessourceHelper.getResource(ResourceTypes.ICON , "refresh16.ico",_cfgConfig),
 				new EventHandler(this.refresh_ButtonClick));
 			
 			
@@ -129,12 +128,12 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 		{
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);
 			
-			CToolBarButton ebtnConfigure = new CToolBarButton( (Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON ,  "exaleadconfig16.ico",_cfgConfig));
+			CToolBarButton ebtnConfigure = new CToolBarButton( (Icon) RessourceHelper.getResource(ResourceTypes.ICON ,  "exaleadconfig16.ico",_cfgConfig));
 			ebtnConfigure.ToolTipText = _txtHelper.getText("tipConfigExalead");
 			ebtnConfigure.Text = _txtHelper.getText("btnConfigExalead");
 			ebtnConfigure.Clicked += new EventHandler(ButtonConfigure_Click);
 			
-			CToolBarButton ebtnUnconfigure = new CToolBarButton( (Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON , "exaleaddeconfig16.ico",_cfgConfig));
+			CToolBarButton ebtnUnconfigure = new CToolBarButton( (Icon) RessourceHelper.getResource(ResourceTypes.ICON , "exaleaddeconfig16.ico",_cfgConfig));
 			ebtnUnconfigure.ToolTipText = _txtHelper.getText("tipDeconfExalead");
 			ebtnUnconfigure.Text = _txtHelper.getText("btnDeconfExalead");
 			ebtnUnconfigure.Clicked += new EventHandler(ButtonUnConfigure_Click);
@@ -143,13 +142,13 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			sep1.Separator = true;
             
 			CToolBarButton ebtnRefresh = new CToolBarButton(
-				(Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON , "refresh16.ico",_cfgConfig),
+				(Icon) RessourceHelper.getResource(ResourceTypes.ICON , "refresh16.ico",_cfgConfig),
 				new EventHandler(this.refresh_ButtonClick));
 			ebtnRefresh.ToolTipText =  _txtHelper.getText("tipRefreshScreen");
 			
 			
 			CToolBarButton ebtnHelp = new CToolBarButton(
-				(Icon) RessourceHelper.getResource(ResourceTypes.CST_RESTYPE_ICON , "help16.ico",_cfgConfig),
+				(Icon) RessourceHelper.getResource(ResourceTypes.ICON , "help16.ico",_cfgConfig),
 				new EventHandler(HelpExalead));
 			ebtnHelp.ToolTipText =  _txtHelper.getText("tipHelp");
 
@@ -182,7 +181,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 		
 			// The grid must be initialised with the datatype lookup before any values are loaded
 			// into it in launch.
-			adxComposant1.init(new AdxComposant.GetDatatypeDelegate(_exaleadCtrl.GetDatatypeForParamExalead), _cfgConfig);
+			adxComposant1.init(new ObdelixComposant.GetDatatypeDelegate(_exaleadCtrl.GetDatatypeForParamExalead), _cfgConfig);
 			
 			adxComposant1.Title = ModuleCtrl.getComponentTitle(
                "EXALEAD",              
@@ -258,7 +257,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				{
 					// The "config" and "unconfig" strings choose the operation the configurator
 					// performs.
-					ExaleadConfigurator cfg = new ExaleadConfigurator(getUpdatedExalead(), "config",null,null, _exaleadCtrl, _cfgConfig);
+					ExaleadConfigurator cfg = new ExaleadConfigurator(getUpdatedExalead(), "config",(IAdxSolution)null,(XmlDocument)null, _exaleadCtrl, _cfgConfig);
 					AdxFrmProgress frmProgress = new AdxFrmProgress(cfg, _cfgConfig);
 					frmProgress.ShowDialog();
 					// Progress output is copied to the module trace only when it is not the global
@@ -287,7 +286,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 					MessageBoxButtons.YesNo,
 					MessageBoxIcon.Question) == DialogResult.Yes)
 				{
-					ExaleadConfigurator cfg = new ExaleadConfigurator(getUpdatedExalead(), "unconfig",null,null, _exaleadCtrl, _cfgConfig);
+					ExaleadConfigurator cfg = new ExaleadConfigurator(getUpdatedExalead(), "unconfig",(IAdxSolution)null,(XmlDocument)null, _exaleadCtrl, _cfgConfig);
 					AdxFrmProgress frmProgress = new AdxFrmProgress(cfg,_cfgConfig);
 					frmProgress.ShowDialog();
 					if (_traceHelper != Config.GLOBALTRACE )
@@ -533,7 +532,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);
 			HelpObject helpObjChm = (HelpObject)
 				RessourceHelper.getResource(
-				ResourceTypes.CST_RESTYPE_CHM,
+				ResourceTypes.HELP,
 				"ADX_Help_Install.chm",
 				_cfgConfig);
 			if (helpObjChm != null) 

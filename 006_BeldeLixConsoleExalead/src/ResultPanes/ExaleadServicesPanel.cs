@@ -58,7 +58,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 			InitializeComponent();
 
 			label3.Text = _txtHelper.getText("tbcAdminSvc");
-			icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "services32.ico", _cfgConfig)).ToBitmap();
+			icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services32.ico", _cfgConfig)).ToBitmap();
 
 
 			column1.Text = _txtHelper.getText("hdrServices");
@@ -69,11 +69,11 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 
 			// Start is added twice so the image indexes line up with the buttons below: 0 start, 1
 			// start with arguments, 2 stop, 3 restart, 4 refresh.
-			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "start16.ico", _cfgConfig));
-			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "start16.ico", _cfgConfig));
-			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "stop16.ico", _cfgConfig));
-			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "restart16.ico", _cfgConfig));
-			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "refresh16.ico", _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "start16.ico", _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "start16.ico", _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "stop16.ico", _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "restart16.ico", _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig));
 			btStart.ImageIndex = 0;
 			btStartArgs.ImageIndex = 1;
 			btStop.ImageIndex = 2;
@@ -227,7 +227,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 					MessageBox.Show(_txtHelper.getText("errConnectEchec") + "\r\n" + strRetour, _txtHelper.getText("errConnectEchec"), MessageBoxButtons.OK,
 					                MessageBoxIcon.Error);
 				} else {
-					_exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFORMATION, _txtHelper.getText("msgLoadExaleadServices"));
+					_exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgLoadExaleadServices"));
 					string strCommand = "net start";
 					string strStdOutput;
 					string strErrOutput;
@@ -420,9 +420,9 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 					                MessageBoxIcon.Error);
 				} else {
 					if (pstrCommand == "start") {
-						_exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFORMATION, _txtHelper.getText("msgCommandLaunchStart"));
+						_exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgCommandLaunchStart"));
 					} else {
-						_exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFORMATION, _txtHelper.getText("msgCommandLaunchStop"));
+						_exaleadScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgCommandLaunchStop"));
 					}
 
 					string strCommand;
