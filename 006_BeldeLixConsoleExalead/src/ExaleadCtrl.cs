@@ -97,8 +97,8 @@ namespace BeldeLix.Console.Exalead
 					MM_ExaleadButtons[0].Childs[5].Checked = true;
 					break;
 				case ExaleadScreenType.PUBLICATIONS:
-					TB_ExaleadButtons[5].Pushed = true;
-					MM_ExaleadButtons[0].Childs[5].Checked = true;
+					TB_ExaleadButtons[6].Pushed = true;
+					MM_ExaleadButtons[0].Childs[6].Checked = true;
 					break;
 			}
 			

@@ -199,6 +199,14 @@ namespace BeldeLix.Console.Exalead
         btnAffExaleadRuntimes.ToolTipText = _consoleTextHelper.getText("tbcExaleadRuntimes");
         btnAffExaleadRuntimes.Text = _consoleTextHelper.getText("btnExaleadRuntimes");
 
+        CMenuEntry mnuAffExaleadServices = new CMenuEntry(_consoleTextHelper.getText("mnuAffExaleadServices"),
+                                                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadserv16.ico", _cfgConfig),
+                                                new EventHandler(menuExaleadServices_Clicked));
+        CToolBarButton btnAffExaleadServices = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadserv24.ico", _cfgConfig),
+                                                new EventHandler(menuExaleadServices_Clicked));
+        btnAffExaleadServices.ToolTipText = _consoleTextHelper.getText("tbcExaleadServices");
+        btnAffExaleadServices.Text = _consoleTextHelper.getText("btnExaleadServices");
+
         CMenuEntry mnuAffExaleadPublications = new CMenuEntry(_consoleTextHelper.getText("mnuAffExaleadPublications"),
                                                 (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exaleadlink16.ico", _cfgConfig),
                                                 new EventHandler(menuPublications_Clicked));
@@ -214,12 +222,13 @@ namespace BeldeLix.Console.Exalead
         btnSepExalead2.Separator = true;
 
 
-        mnuExalead.Childs = new CMenuEntry[] {mnuNewExaleadMaster, mnuDelExaleadMaster, mnuSepExaleadMaster, mnuAffExaleadServer, mnuAffExaleadRuntimes, mnuAffExaleadPublications, mnuSepExaleadSolutions, mnuRefreshExaleadMaster };
+        mnuExalead.Childs = new CMenuEntry[] {mnuNewExaleadMaster, mnuDelExaleadMaster, mnuSepExaleadMaster, mnuAffExaleadServer, mnuAffExaleadRuntimes, mnuAffExaleadServices, mnuAffExaleadPublications, mnuSepExaleadSolutions, mnuRefreshExaleadMaster };
         this.ModuleExalead.ModuleToolBar = new CToolBarButton[] {btnAddExalead,
                                                                       btnDelExalead,
                                                                       btnSepExalead,
                                                                       btnAffExaleadServer,
                                                                       btnAffExaleadRuntimes,
+                                                                      btnAffExaleadServices,
                                                                       btnAffExaleadPublications};
       }
       else
@@ -463,11 +472,11 @@ namespace BeldeLix.Console.Exalead
             }
             else if (btn.Text == _consoleTextHelper.getText("btnExaleadRuntimes"))
             {
-              _exaleadCtrl.loadExaleadPublicationsResultPane(xmlDef);
+              _exaleadCtrl.loadExaleadRuntimesResultPane(xmlDef);
             }
             else if (btn.Text == _consoleTextHelper.getText("btnExaleadServices"))
             {
-              _exaleadCtrl.loadExaleadPublicationsResultPane(xmlDef);
+              _exaleadCtrl.loadExaleadServicesResultPane(xmlDef);
             }
             else if (btn.Text == _consoleTextHelper.getText("btnPublications"))
             {
