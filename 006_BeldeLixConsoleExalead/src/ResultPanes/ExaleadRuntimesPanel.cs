@@ -743,8 +743,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				return false;
 			}
 			
-			
-			return true;
+			return runRuntimeCmd(srvRuntime,pItem,"start");
 		}
 
 		/// <summary>
@@ -773,7 +772,125 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 				return false;
 			}
 
-			
+			return runRuntimeCmd(srvRuntime,pItem,"stop");
+		}
+
+		/// <summary>
+		/// Starts or stops the runtime's instance on its host, as the configurator does for the
+		/// search server: cvinit.sh of its data folder on Unix, the "Exalead CloudView - name"
+		/// service elsewhere. The state column shows the result.
+		/// </summary>
+		protected bool runRuntimeCmd(Serveur psrvRuntime, ListViewItem pItem, string pstrVerb)
+		{
+			IAdxComponent adxRuntime	= (IAdxComponent)pItem.Tag;
+			SadFsq sadFsq				= new SadFsq(psrvRuntime,_cfgConfig);
+			string strRes				= sadFsq.connect();
+			if(strRes == AdxServeur.CST_RESPONSE_OK)
+			{
+				string strCmd;
+				if(sadFsq.PlateForm == ConfigCST.CST_UNIX)
+					strCmd	= "cd " + adxRuntime.dictionnaryGet("exalead.files.datapath") + "/bin\n./cvinit.sh " + pstrVerb;
+				else
+					strCmd	= "net " + pstrVerb + " \"Exalead CloudView - " + adxRuntime.Name + "\"";
+				string strOut, strErr;
+				strRes = sadFsq.runCmd(strCmd,out strOut,out strErr);
+				sadFsq.close();
+			}
+			if(strRes != AdxServeur.CST_RESPONSE_OK)
+			{
+				MessageBox.Show(_txtHelper.getText("errCommandLaunch") + "\r\n" + strRes,_txtHelper.getText("titGetExaleadRuns"),MessageBoxButtons.OK,MessageBoxIcon.Error);
+				return false;
+			}
+			pItem.SubItems[4].Text	= _txtHelper.getText(pstrVerb == "start" ? "lblStateStart" : "lblStateStop");
+			return true;
+		}
+
+		/// <summary>
+		/// Rewrites the search server's runtimes file: the entry of the runtime named pstrName on
+		/// pstrServer is removed, then padxRuntime (when given) is appended in its place.
+		/// </summary>
+		protected bool majRuntimesFile(string pstrName, string pstrServer, IAdxComponent padxRuntime)
+		{
+			Serveur srvMachine	= ServeurProvider.getServeur(_xmlExaleadServer.DocumentElement.SelectSingleNode("./servername").InnerText,_cfgConfig);
+			if(!_exaleadCtrl.chargeServeur(srvMachine,_cfgConfig))
+			{
+				return false;
+			}
+			SadFsq sadFsq		= new SadFsq(srvMachine,_cfgConfig);
+			string strRes		= sadFsq.connect();
+			if(strRes == AdxServeur.CST_RESPONSE_OK)
+			{
+				string pathFileName	= _xmlExaleadServer.DocumentElement.SelectSingleNode("./module/exalead.files.datapath").InnerText
+					+ (sadFsq.PlateForm == ConfigCST.CST_UNIX ? ConfigCST.CST_UNIX_SEP : ConfigCST.CST_WIN32_SEP) + ExaleadCtrl.CST_RUNTIMES_FILENAME;
+				XmlDocument xmlRuns	= new XmlDocument();
+				xmlRuns.LoadXml("<runtimes/>");
+				string strContent;
+				if(sadFsq.isFileExist(pathFileName) == AdxServeur.CST_RESPONSE_OK)
+				{
+					strRes	= sadFsq.readFile(pathFileName,out strContent);
+					if(strRes == AdxServeur.CST_RESPONSE_OK) xmlRuns.LoadXml(strContent);
+				}
+				if(strRes == AdxServeur.CST_RESPONSE_OK)
+				{
+					foreach(XmlNode xnRun in xmlRuns.SelectNodes("/runtimes/module"))
+					{
+						IAdxComponent adxRun	= CAdxComponentFactory.getAdxComponentFromType("EXALEAD",true,_cfgConfig);
+						XmlDocument xmlRun		= new XmlDocument();
+						xmlRun.LoadXml(xnRun.OuterXml);
+						adxRun.fromXml(xmlRun);
+						if(adxRun.Name == pstrName && adxRun.ServerName == pstrServer)
+						{
+							xmlRuns.DocumentElement.RemoveChild(xnRun);
+							break;
+						}
+					}
+					if(padxRuntime != null) xmlRuns.DocumentElement.AppendChild(xmlRuns.ImportNode(padxRuntime.toXml().DocumentElement,true));
+					strRes	= sadFsq.putFile(pathFileName,xmlRuns.OuterXml);
+				}
+				sadFsq.close();
+			}
+			if(strRes != AdxServeur.CST_RESPONSE_OK)
+			{
+				MessageBox.Show(_txtHelper.getText("errPutFile") + "\r\n" + strRes,_txtHelper.getText("titGetExaleadRuns"),MessageBoxButtons.OK,MessageBoxIcon.Error);
+				return false;
+			}
+			return true;
+		}
+
+		/// <summary>
+		/// Writes the runtime's values, with the install status pstrStatus, into the installation
+		/// list of its own host (as the configurator's majadxinstall does for the search server).
+		/// </summary>
+		protected bool majRuntimeAdxInstall(IAdxComponent padxRuntime, string pstrStatus)
+		{
+			Serveur srvAdxInstall	= ServeurProvider.getServeur(padxRuntime.ServerName,_cfgConfig);
+			if(!_exaleadCtrl.chargeServeur(srvAdxInstall,_cfgConfig))
+			{
+				return false;
+			}
+			AdxAdmin adxConnector	= new AdxAdmin(srvAdxInstall.getHostName(),srvAdxInstall.getPort(),srvAdxInstall.getUser(),srvAdxInstall.getPwd(),_cfgConfig);
+			string strRes			= adxConnector.connect();
+			CAdxInstall adxInstall	= null;
+			if(strRes == AdxServeur.CST_RESPONSE_OK) strRes = adxConnector.getAdxInstall(out adxInstall);
+			if(strRes == AdxServeur.CST_RESPONSE_OK)
+			{
+				strRes = _txtHelper.getText("errCompNotFoundAdxInstall");
+				padxRuntime.dictionnarySet("component.exalead.installstatus",pstrStatus);
+				foreach(IAdxComponent currComp in adxInstall.Components)
+				{
+					if((currComp.Name == padxRuntime.Name) && (currComp.Type == padxRuntime.Type) && (currComp.Family == padxRuntime.Family))
+					{
+						currComp.fromXml(padxRuntime.toXml());
+						strRes = adxConnector.setAdxInstall(adxInstall);
+					}
+				}
+			}
+			adxConnector.close();
+			if(strRes != AdxServeur.CST_RESPONSE_OK)
+			{
+				MessageBox.Show(_txtHelper.getText("errPutAdxInstall") + "\r\n" + strRes,_txtHelper.getText("titGetExaleadRuns"),MessageBoxButtons.OK,MessageBoxIcon.Error);
+				return false;
+			}
 			return true;
 		}
 		#endregion
@@ -956,8 +1073,8 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 
 				if(frmInstall.ShowDialog() == DialogResult.OK)
 				{
-					bool bUpdate = true;
 					IAdxComponent selObject = (IAdxComponent)frmInstall.SelectedObject;
+					bool bUpdate = majRuntimesFile(selObject.Name,selObject.ServerName,selObject);
 
 					if(bUpdate)
 					{
@@ -994,7 +1111,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 					IAdxComponent tmpComp = getUpdatedRuntimeComponent();
 					string strRuntimeName = ((IAdxComponent)lvRuntimes.SelectedItems[0].Tag).Name;
 					string strRuntimeSer  = ((IAdxComponent)lvRuntimes.SelectedItems[0].Tag).ServerName;
-					
+					if(majRuntimeAdxInstall(tmpComp,"active")) majRuntimesFile(strRuntimeName,strRuntimeSer,tmpComp);
 				}
 				catch(Exception ex)
 				{
@@ -1032,7 +1149,8 @@ namespace BeldeLix.Console.Exalead.ResultPanes
 						refresh_ButtonClick(null,null);
 						return;
 					}
-					
+					IAdxComponent adxRuntime = getUpdatedRuntimeComponent();
+					if(majRuntimeAdxInstall(adxRuntime,"idle")) majRuntimesFile(adxRuntime.Name,adxRuntime.ServerName,null);
 					refresh_ButtonClick(null,null);
 				}
 			}
