@@ -297,7 +297,7 @@ namespace BeldeLix.Console.Report
 			{
 				try
 				{
-					_Console.FastDialog.alert(IConsoleAlertIcon.INFO, _consoleTextHelper.getText("msgOldReportsImport"));
+					_Console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgOldReportsImport"));
 					XmlDocument reports = new XmlDocument();
 					reports.InnerXml = "<reportservers/>";
 					string[] projectsdirs = Directory.GetDirectories(solutionhome);

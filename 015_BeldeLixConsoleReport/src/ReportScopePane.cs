@@ -102,22 +102,22 @@ namespace BeldeLix.Console.Report
 		{
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodInfo.GetCurrentMethod().Name);
 			
-			CToolBarButton newReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.imgICO,"report16new.ico", _cfgConfig), new EventHandler(NewReportServer));
+			CToolBarButton newReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"report16new.ico", _cfgConfig), new EventHandler(NewReportServer));
 			
 			newReportSmallButton.ToolTipText = _consoleTextHelper.getText("tipAddReport");
 			newReportSmallButton.Text = _consoleTextHelper.getText("btnAddReport");
 			
-			CToolBarButton suppReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.imgICO,"report16del.ico", _cfgConfig), new EventHandler(DelReportServer));
+			CToolBarButton suppReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"report16del.ico", _cfgConfig), new EventHandler(DelReportServer));
 			
 			suppReportSmallButton.ToolTipText = _consoleTextHelper.getText("tipDelReport");
             suppReportSmallButton.Text = _consoleTextHelper.getText("btnDelReport");
 			
-			CToolBarButton newReportBigButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.imgICO,"report32new.ico", _cfgConfig), new EventHandler(NewReportServer));
+			CToolBarButton newReportBigButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"report32new.ico", _cfgConfig), new EventHandler(NewReportServer));
 			
 			newReportBigButton.ToolTipText = _consoleTextHelper.getText("tipAddReport");
 			newReportBigButton.Text = _consoleTextHelper.getText("btnAddReport");
 			
-			CToolBarButton suppReportBigButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.imgICO,"report32del.ico", _cfgConfig), new EventHandler(DelReportServer));
+			CToolBarButton suppReportBigButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"report32del.ico", _cfgConfig), new EventHandler(DelReportServer));
 			
 			suppReportBigButton.ToolTipText = _consoleTextHelper.getText("tipDelReport");
             suppReportBigButton.Text = _consoleTextHelper.getText("btnDelReport");
@@ -125,22 +125,22 @@ namespace BeldeLix.Console.Report
             CToolBarButton siep1 = new CToolBarButton();
             siep1.Separator = true;
 			
-			CToolBarButton refreshReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.imgICO,"refresh16.ico", _cfgConfig), new EventHandler(RefreshReportServer));
+			CToolBarButton refreshReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico", _cfgConfig), new EventHandler(RefreshReportServer));
 			
 			refreshReportSmallButton.ToolTipText = _consoleTextHelper.getText("tipRefreshReport");
             
             CToolBarButton siep2 = new CToolBarButton();
             siep2.Separator = true;
             
-            CToolBarButton helpReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.imgICO,"help16.ico", _cfgConfig), new EventHandler(HelpReportServer));
+            CToolBarButton helpReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico", _cfgConfig), new EventHandler(HelpReportServer));
             
             helpReportSmallButton.ToolTipText = _consoleTextHelper.getText("tipHelpReport");
             
-        	CMenuEntry menuNewReport = new CMenuEntry(_consoleTextHelper.getText("mnuNewReport"), (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "report16new.ico", _cfgConfig), new EventHandler(NewReportServer));
-			CMenuEntry menuDelReport = new CMenuEntry(_consoleTextHelper.getText("mnuSupprReport"), (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "report16del.ico", _cfgConfig), new EventHandler(DelReportServer));
+        	CMenuEntry menuNewReport = new CMenuEntry(_consoleTextHelper.getText("mnuNewReport"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report16new.ico", _cfgConfig), new EventHandler(NewReportServer));
+			CMenuEntry menuDelReport = new CMenuEntry(_consoleTextHelper.getText("mnuSupprReport"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report16del.ico", _cfgConfig), new EventHandler(DelReportServer));
 			CMenuEntry siep3 = new CMenuEntry();
 			siep3.Separator = true;
-			CMenuEntry menuRefreshReport = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshReport"), (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "refresh16.ico", _cfgConfig), new EventHandler(RefreshReportServer));
+			CMenuEntry menuRefreshReport = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshReport"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(RefreshReportServer));
 			
 			CMenuEntry emplReports = new CMenuEntry(this._module.ModuleText,
 			                                             menuNewReport, menuDelReport,
@@ -153,18 +153,18 @@ namespace BeldeLix.Console.Report
 			if (this.getSelectedElement() != null) {
 				IModuleScopeElement newElem = this.getSelectedElement();
 				
-				CMenuEntry menuAffReportServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffReportServer"), (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "report32.ico", _cfgConfig), new EventHandler(menuReportServer_Clicked));
-				CToolBarButton toolReportServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "report32.ico", _cfgConfig), new EventHandler(menuReportServer_Clicked));
+				CMenuEntry menuAffReportServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffReportServer"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report32.ico", _cfgConfig), new EventHandler(menuReportServer_Clicked));
+				CToolBarButton toolReportServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report32.ico", _cfgConfig), new EventHandler(menuReportServer_Clicked));
 				toolReportServer.ToolTipText = _consoleTextHelper.getText("tbcConfig");
 				toolReportServer.Text = _consoleTextHelper.getText("btnConfig");
 				
-				CMenuEntry menuAffReportServerServices = new CMenuEntry(_consoleTextHelper.getText("mnuAffReportServerServices"), (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "services16.ico", _cfgConfig), new EventHandler(menuServices_Clicked));
-				CToolBarButton toolReportServerServices = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "services32.ico", _cfgConfig), new EventHandler(menuServices_Clicked));
+				CMenuEntry menuAffReportServerServices = new CMenuEntry(_consoleTextHelper.getText("mnuAffReportServerServices"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services16.ico", _cfgConfig), new EventHandler(menuServices_Clicked));
+				CToolBarButton toolReportServerServices = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services32.ico", _cfgConfig), new EventHandler(menuServices_Clicked));
 				toolReportServerServices.ToolTipText = _consoleTextHelper.getText("tbcAdminSvc");
 				toolReportServerServices.Text = _consoleTextHelper.getText("btnAdmin");
 				
-				CMenuEntry menuAffReportServerFolders = new CMenuEntry(_consoleTextHelper.getText("mnuAffReportServerFolders"), (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "pub16.ico", _cfgConfig), new EventHandler(menuFolders_Clicked));
-				CToolBarButton toolReportServerFolders = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "pub32.ico", _cfgConfig), new EventHandler(menuFolders_Clicked));
+				CMenuEntry menuAffReportServerFolders = new CMenuEntry(_consoleTextHelper.getText("mnuAffReportServerFolders"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", _cfgConfig), new EventHandler(menuFolders_Clicked));
+				CToolBarButton toolReportServerFolders = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub32.ico", _cfgConfig), new EventHandler(menuFolders_Clicked));
 				toolReportServerFolders.ToolTipText = _consoleTextHelper.getText("tbcPublications");
 				toolReportServerFolders.Text = _consoleTextHelper.getText("btnPublications");
 				
@@ -228,7 +228,7 @@ namespace BeldeLix.Console.Report
 				string comment = reportServerNode.SelectSingleNode("./comment").InnerText;
 				string adxComponentServerName = Serveur.getFullHostName(reportServerNode.SelectSingleNode("./servername").InnerText, _cfgConfig);
 				
-				Icon ico = (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "report16.ico", _cfgConfig);
+				Icon ico = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report16.ico", _cfgConfig);
 				
 				// For example, a server named R1 with label "Main" shows "Main [ID : R1]". Without
 				// a label it shows the name, the "motOn" text and the full host name, then "[ID :
@@ -270,7 +270,7 @@ namespace BeldeLix.Console.Report
         {
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodInfo.GetCurrentMethod().Name);
 			
-			AdxFrmInstallation.InstallationType type = AdxFrmInstallation.InstallationType.BROWSE_COMPONENT;
+			AdxFrmInstallation.InstallationType type = AdxFrmInstallation.InstallationType.ITEM;
 			AdxFrmInstallation.GetItemComponentDelegate deleg = new AdxFrmInstallation.GetItemComponentDelegate(_reportCtrl.GetItemComponentDelegate);
 			AdxFrmInstallation frm = new AdxFrmInstallation(type, null, deleg, new string[]{"REPORT"},
 			                                                 null, false, true, _cfgConfig);
@@ -321,7 +321,7 @@ namespace BeldeLix.Console.Report
 					text = name + " " + _consoleTextHelper.getText("motOn") + " " + serverName + " " + text;
 				}
 				
-				CModuleScopeElement elemNew = new CModuleScopeElement(text, (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "report16.ico", _cfgConfig));
+				CModuleScopeElement elemNew = new CModuleScopeElement(text, (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report16.ico", _cfgConfig));
 				elemNew.Select += new System.ComponentModel.CancelEventHandler(this.elem_Select);
 				elemNew.DoubleClick += new System.EventHandler(this.elem_DoubleClick);
 				
@@ -404,7 +404,7 @@ namespace BeldeLix.Console.Report
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodInfo.GetCurrentMethod().Name);
 			
 			BeldeLix.Console.Resources.Help.HelpObject help =
-				(BeldeLix.Console.Resources.Help.HelpObject)RessourceHelper.getResource(ResourceTypes.htmHELP, "ADX_Help_Install.chm",  _cfgConfig);
+				(BeldeLix.Console.Resources.Help.HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm",  _cfgConfig);
 			
 			if (help != null)
 				help.ShowHelpTopic(new Button(), "CONSOLE/SRVEDIT.htm");
@@ -441,7 +441,7 @@ namespace BeldeLix.Console.Report
 					Serveur srv = ServeurProvider.getServeur(xmlReportServerOld.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 					
 					if (_reportCtrl.chargeServeur(srv, _cfgConfig)) {
-						_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
 						
 						SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
 						string rep = srvSadFsq.connect();
@@ -473,7 +473,7 @@ namespace BeldeLix.Console.Report
 						// requested: no previous selection, or the previous one was a different
 						// server.
 						if (verrouiller) {
-							_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchLock"));
+							_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 						
 						SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
@@ -542,7 +542,7 @@ namespace BeldeLix.Console.Report
 					Serveur srv = ServeurProvider.getServeur(xmlReportServerOld.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 					
 					if (_reportCtrl.chargeServeur(srv, _cfgConfig)) {
-						_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
 						
 						SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
 						string rep = srvSadFsq.connect();
@@ -571,7 +571,7 @@ namespace BeldeLix.Console.Report
 					if (_reportCtrl.chargeServeur(srv, _cfgConfig)) {
 						
 						if (verrouiller) {
-							_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchLock"));
+							_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 						
 						SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
@@ -632,7 +632,7 @@ namespace BeldeLix.Console.Report
 					Serveur srv = ServeurProvider.getServeur(xmlReportServerOld.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 					
 					if (_reportCtrl.chargeServeur(srv, _cfgConfig)) {
-						_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
 						
 						SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
 						string rep = srvSadFsq.connect();
@@ -661,7 +661,7 @@ namespace BeldeLix.Console.Report
 					if (_reportCtrl.chargeServeur(srv, _cfgConfig)) {
 						
 						if (verrouiller) {
-							_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchLock"));
+							_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 						
 						SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
@@ -727,7 +727,7 @@ namespace BeldeLix.Console.Report
 				Serveur srv = ServeurProvider.getServeur(oldXmlReportServer.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 				
 				if (_reportCtrl.chargeServeur(srv, _cfgConfig)) {
-					_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
+					_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
 					
 					SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
 					string rep = srvSadFsq.connect();
@@ -755,7 +755,7 @@ namespace BeldeLix.Console.Report
 				
 				if (_reportCtrl.chargeServeur(srv, _cfgConfig)) {
 					
-					_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchLock"));
+					_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchLock"));
 					
 					SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
 					string rep = srvSadFsq.connect();
@@ -840,7 +840,7 @@ namespace BeldeLix.Console.Report
 				Serveur srv = ServeurProvider.getServeur(oldXmlReportServer.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 				
 				if (_reportCtrl.chargeServeur(srv, _cfgConfig)) {
-					_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
+					_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
 					
 					SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
 					string rep = srvSadFsq.connect();
@@ -868,7 +868,7 @@ namespace BeldeLix.Console.Report
 				
 				if (_reportCtrl.chargeServeur(srv, _cfgConfig)) {
 					
-					_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchLock"));
+					_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchLock"));
 					
 					SadFsq srvSadFsq = new SadFsq(srv, _cfgConfig);
 					string rep = srvSadFsq.connect();
@@ -944,7 +944,7 @@ namespace BeldeLix.Console.Report
 						MessageBox.Show(_consoleTextHelper.getText("errConnectEchec") + "\r\n" + rep, _consoleTextHelper.getText("msgRecupPub"), MessageBoxButtons.OK, MessageBoxIcon.Hand);
 					} else {
 						
-						_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgRecupPub"));
+						_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgRecupPub"));
 						
 						XmlDocument resultXmlDocument = null;
 						// A cached getadxsols reply stored in the server document is reused
@@ -980,7 +980,7 @@ namespace BeldeLix.Console.Report
 									
 									string element = "";
 									
-									_console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgRecupPub"));
+									_console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgRecupPub"));
 									
 									CModuleScopeElement elemSol = new CModuleScopeElement();
 									elemSol.DoubleClick += new System.EventHandler(this.elemFold_DoubleClick);
@@ -1014,7 +1014,7 @@ namespace BeldeLix.Console.Report
 									} else {
 										element = "[ID:" + adxsolution + "]";
 										
-										elemSol.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "appliverrou16.ico", _cfgConfig);
+										elemSol.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", _cfgConfig);
 										elemSol.ElementText = element;
 									}
 									
@@ -1041,11 +1041,11 @@ namespace BeldeLix.Console.Report
 											if (folder.Attributes["archiveof"] != null) {
 												string repOf = folder.Attributes["archiveof"].InnerText;
 												
-												elemFolder.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "hfld16.ico", _cfgConfig);
+												elemFolder.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "hfld16.ico", _cfgConfig);
 												_lstArchiveElements.Add(repOf, elemFolder);
 												
 											} else {
-												elemFolder.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.imgICO, "fld16.ico", _cfgConfig);
+												elemFolder.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fld16.ico", _cfgConfig);
 												_lstReportElements.Add(folderName, elemFolder);
 											}
 										}
@@ -1128,7 +1128,7 @@ namespace BeldeLix.Console.Report
 				
 				if (_reportCtrl.chargeServeur(srvRef, _cfgConfig)) {
 					
-					this.Console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
+					this.Console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgCommandLaunchUnLock"));
 					
 					SadFsq srvSadFsq = new SadFsq(srvRef, _cfgConfig);
 					string rep;

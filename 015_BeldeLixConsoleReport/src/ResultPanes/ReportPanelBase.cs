@@ -8,11 +8,8 @@ using System.Reflection;
 using System.Drawing;
 using System.Drawing.Printing;
 using BeldeLix.Console.AdxComponents;
-using BeldeLix.Console.Resources.Localisation;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.Resources;
-using BeldeLix.Console.CommDiags;
-using BeldeLix.Console.NetWork;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons.ResultPanes;
 

@@ -12,7 +12,6 @@ namespace BeldeLix.Console.Report.ResultPanes
     using BeldeLix.Console.Resources;
     using BeldeLix.Console.Resources.Configuration;
     using BeldeLix.Console.Resources.Help;
-    using BeldeLix.Console.Resources.Text;
     using System;
     using System.Collections;
     using System.ComponentModel;
@@ -67,7 +66,7 @@ namespace BeldeLix.Console.Report.ResultPanes
             }
             this.InitializeComponent();
             base.label3.Text = base._txtHelper.getText("tbcPublications");
-            this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "pub32.ico", base._cfgConfig)).ToBitmap();
+            this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub32.ico", base._cfgConfig)).ToBitmap();
             this.column1.Text = base._txtHelper.getText("hdrIdSolution");
             this.column2.Text = base._txtHelper.getText("hdrLabelSolution");
             this.column3.Text = base._txtHelper.getText("hdrPublishFolders");
@@ -85,19 +84,19 @@ namespace BeldeLix.Console.Report.ResultPanes
             this.tabAdxSrv.Text = base._txtHelper.getText("tbcSrvSolution");
             this.tabOdbc.Text = base._txtHelper.getText("tbcSrvOdbc");
             this.label4.Text = base._txtHelper.getText("lblPublishInfo");
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "appliverrou16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "fld16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "hfld16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "main16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "runtime16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "test16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "lstfld16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "2servers16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "odbc16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "pub16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "report16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "doc16.ico", base._cfgConfig));
-            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "verrou16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fld16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "hfld16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "main16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "test16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "lstfld16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "2servers16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "odbc16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doc16.ico", base._cfgConfig));
+            this.imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "verrou16.ico", base._cfgConfig));
             this.tabDossiers.ImageIndex = 6;
             this.tabAdxSrv.ImageIndex = 7;
             this.tabOdbc.ImageIndex = 8;
@@ -132,7 +131,7 @@ namespace BeldeLix.Console.Report.ResultPanes
                     base._reportScopePane.Console.FastDialog.closeAlert();
                     return null;
                 }
-                base._reportScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ICO_INFO, base._txtHelper.getText("msgUpdateSolution") + "(" + pAdxSol.Name + ")");
+                base._reportScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, base._txtHelper.getText("msgUpdateSolution") + "(" + pAdxSol.Name + ")");
                 SadFsq fsq = new SadFsq(serveur.getHostName(), serveur.getPort(), serveur.getUser(), serveur.getPwd(), this._cfgConfig);
                 string str = fsq.connect();
                 if (str != AdxServeur.CST_RESPONSE_OK)
@@ -166,7 +165,7 @@ namespace BeldeLix.Console.Report.ResultPanes
                 solution.fromXml(document2);
                 // Only configured solutions can be published; their solution.xml is expected to
                 // hold the database and runtime modules read below.
-                if (solution.ComponentApplication.Status != CAdxComponentStatus.CONFIGURED)
+                if (solution.ComponentApplication.Status != CAdxComponentStatus.ACTIVE)
                 {
                     fsq.close();
                     base._reportScopePane.Console.FastDialog.closeAlert();
@@ -586,16 +585,16 @@ namespace BeldeLix.Console.Report.ResultPanes
             {
                 log.Info(MethodBase.GetCurrentMethod().Name);
             }
-            CMenuEntry entry = new CMenuEntry(base._txtHelper.getText("tipAddPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "applinew16.ico", base._cfgConfig));
+            CMenuEntry entry = new CMenuEntry(base._txtHelper.getText("tipAddPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applinew16.ico", base._cfgConfig));
             entry.Clicked += new EventHandler(this.ButtonAdd_Click);
-            CMenuEntry entry2 = new CMenuEntry(base._txtHelper.getText("tipDelPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "applidel16.ico", base._cfgConfig));
+            CMenuEntry entry2 = new CMenuEntry(base._txtHelper.getText("tipDelPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applidel16.ico", base._cfgConfig));
             entry2.Clicked += new EventHandler(this.ButtonDel_Click);
-            CMenuEntry entry4 = new CMenuEntry(base._txtHelper.getText("tipApplyPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "pub16.ico", base._cfgConfig));
+            CMenuEntry entry4 = new CMenuEntry(base._txtHelper.getText("tipApplyPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", base._cfgConfig));
             entry4.Clicked += new EventHandler(this.ButtonPublish_Click);
             CMenuEntry entry5 = new CMenuEntry();
             entry5.Separator = true;
-            CMenuEntry entry7 = new CMenuEntry(base._txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "help16.ico", base._cfgConfig), new EventHandler(this.HelpEdit));
-            CMenuEntry entry8 = new CMenuEntry(base._txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "refresh16.ico", base._cfgConfig), new EventHandler(this.refresh_ButtonClick));
+            CMenuEntry entry7 = new CMenuEntry(base._txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", base._cfgConfig), new EventHandler(this.HelpEdit));
+            CMenuEntry entry8 = new CMenuEntry(base._txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", base._cfgConfig), new EventHandler(this.refresh_ButtonClick));
             base._actionMenu = new CMenuEntry[] { entry, entry2, entry4, entry5, entry8, entry7 };
         }
 
@@ -605,24 +604,24 @@ namespace BeldeLix.Console.Report.ResultPanes
             {
                 log.Info(MethodBase.GetCurrentMethod().Name);
             }
-            CToolBarButton button = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "applinew16.ico", base._cfgConfig));
+            CToolBarButton button = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applinew16.ico", base._cfgConfig));
             button.Clicked += new EventHandler(this.ButtonAdd_Click);
             button.ToolTipText = base._txtHelper.getText("tipAddPublish");
             button.Text = base._txtHelper.getText("btnAddPublish");
-            CToolBarButton button2 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "applidel16.ico", base._cfgConfig));
+            CToolBarButton button2 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applidel16.ico", base._cfgConfig));
             button2.Clicked += new EventHandler(this.ButtonDel_Click);
             button2.ToolTipText = base._txtHelper.getText("tipDelPublish");
             button2.Text = base._txtHelper.getText("btnUnpublish");
-            CToolBarButton button4 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "pub16.ico", base._cfgConfig));
+            CToolBarButton button4 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", base._cfgConfig));
             button4.Clicked += new EventHandler(this.ButtonPublish_Click);
             button4.ToolTipText = base._txtHelper.getText("tipApplyPublish");
             button4.Text = base._txtHelper.getText("btnPublish");
             CToolBarButton button5 = new CToolBarButton();
             button5.Separator = true;
 
-            CToolBarButton button7 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "refresh16.ico", base._cfgConfig), new EventHandler(this.refresh_ButtonClick));
+            CToolBarButton button7 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", base._cfgConfig), new EventHandler(this.refresh_ButtonClick));
             button7.ToolTipText = base._txtHelper.getText("tipRefreshScreen");
-            CToolBarButton button8 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.FICHIER_ICONE, "help16.ico", base._cfgConfig), new EventHandler(this.HelpEdit));
+            CToolBarButton button8 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", base._cfgConfig), new EventHandler(this.HelpEdit));
             button8.ToolTipText = base._txtHelper.getText("tipHelp");
             base._actionToolBar = new CToolBarButton[] { button, button2, button4, button5, button7, button8 };
         }
@@ -633,7 +632,7 @@ namespace BeldeLix.Console.Report.ResultPanes
             {
                 log.Info(MethodBase.GetCurrentMethod().Name);
             }
-            HelpObject obj2 = (HelpObject)RessourceHelper.getResource(ResourceTypes.AIDE, "ADX_Help_Install.chm", this._cfgConfig);
+            HelpObject obj2 = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", this._cfgConfig);
             if (obj2 != null)
             {
                 obj2.ShowHelpTopic(new Button(), "CONSOLE/SRVEDIT.htm");
@@ -1007,7 +1006,7 @@ namespace BeldeLix.Console.Report.ResultPanes
                 }
                 else
                 {
-                    base._reportScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ICO_INFO_PROGRESS, base._txtHelper.getText("msgRecupPub"));
+                    base._reportScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, base._txtHelper.getText("msgRecupPub"));
                     XmlDocument document = null;
                     // A reply cached in the report-server document is reused instead of asking the
                     // server again; the add, remove and publish handlers delete this cache so that
@@ -1078,7 +1077,7 @@ namespace BeldeLix.Console.Report.ResultPanes
                                 string str6 = base._txtHelper.getText("motNo");
                                 num = 0;
                                 item = null;
-                                base._reportScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ICO_INFO_PROGRESS, base._txtHelper.getText("msgRecupPub"));
+                                base._reportScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, base._txtHelper.getText("msgRecupPub"));
                                 if (list2.Contains(strId))
                                 {
                                     str3 = ((IAdxSolution)list2[strId]).Server;
@@ -1245,7 +1244,7 @@ namespace BeldeLix.Console.Report.ResultPanes
             XmlDocument xmlDoc = new XmlDocument();
             xmlDoc.LoadXml(this._xmlReportServer.DocumentElement.SelectSingleNode("./module").OuterXml);
             IAdxComponent component = CAdxComponentFactory.getAdxComponentFromType("REPORT", true, this._cfgConfig).fromXml(xmlDoc);
-            if (component.Status != CAdxComponentStatus.CONFIGURED)
+            if (component.Status != CAdxComponentStatus.ACTIVE)
             {
                 base.load();
                 MessageBox.Show(base._txtHelper.getText("msgReportNeedConfig"), base._txtHelper.getText("msgReportRecupPub"), MessageBoxButtons.OK, MessageBoxIcon.Hand);

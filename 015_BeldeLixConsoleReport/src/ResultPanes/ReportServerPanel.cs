@@ -21,7 +21,7 @@ namespace BeldeLix.Console.Report.ResultPanes
     public class ReportServerPanel : ReportPanelBase
     {
         private static readonly ILog log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
-        private BeldeLix.Console.CommonControls.AdxComposant adxComposant1;
+        private BeldeLix.Console.CommonControls.ObdelixComposant adxComposant1;
 
         public ReportServerPanel(ModuleReportServer pmodReportServer, XmlDocument pxmlReportServer, Config pConfig)
             : base(pmodReportServer, pxmlReportServer, pConfig)
@@ -38,7 +38,7 @@ namespace BeldeLix.Console.Report.ResultPanes
         #region Windows Form Designer generated code
         private void InitializeComponent()
         {
-            this.adxComposant1 = new BeldeLix.Console.CommonControls.AdxComposant();
+            this.adxComposant1 = new BeldeLix.Console.CommonControls.ObdelixComposant();
             this.panel1.SuspendLayout();
             this.panel2.SuspendLayout();
             this.SuspendLayout();
@@ -73,21 +73,21 @@ namespace BeldeLix.Console.Report.ResultPanes
         {
             if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
 
-            CMenuEntry conf_Menu = new CMenuEntry(_txtHelper.getText("btnConf"), RessourceHelper.getResource(ResourceTypes.IMAGE_ICO, "reportconfig16.ico", _cfgConfig));
+            CMenuEntry conf_Menu = new CMenuEntry(_txtHelper.getText("btnConf"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "reportconfig16.ico", _cfgConfig));
             conf_Menu.Clicked += new EventHandler(configure_ButtonClick);
 
             CMenuEntry deconf_Menu = new CMenuEntry(_txtHelper.getText("btnDeconf"),
-                RessourceHelper.getResource(ResourceTypes.IMAGE_ICO, "reportdeconfig16.ico", _cfgConfig));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "reportdeconfig16.ico", _cfgConfig));
             deconf_Menu.Clicked += new EventHandler(unconfigure_ButtonClick);
 
             CMenuEntry separator_Menu = new CMenuEntry();
             separator_Menu.Separator = true;
 
             CMenuEntry help_Menu = new CMenuEntry(_txtHelper.getText("btnHelp"),
-                RessourceHelper.getResource(ResourceTypes.IMAGE_ICO, "help16.ico", _cfgConfig), new EventHandler(HelpEdit));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new EventHandler(HelpEdit));
 
             CMenuEntry refresh_Menu = new CMenuEntry(_txtHelper.getText("btnRefresh"),
-                RessourceHelper.getResource(ResourceTypes.IMAGE_ICO, "refresh16.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
                 new EventHandler(this.refresh_ButtonClick));
 
             // The order matters: the separator sits between configuration and the refresh/help
@@ -100,13 +100,13 @@ namespace BeldeLix.Console.Report.ResultPanes
             if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
 
             CToolBarButton conf_ToolButton = new CToolBarButton(
-                RessourceHelper.getResource(ResourceTypes.IMAGE_ICO, "reportconfig16.ico", _cfgConfig));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "reportconfig16.ico", _cfgConfig));
             conf_ToolButton.ToolTipText = _txtHelper.getText("tipConfigReport");
             conf_ToolButton.Text = _txtHelper.getText("btnConfigReport");
             conf_ToolButton.Clicked += new EventHandler(configure_ButtonClick);
 
             CToolBarButton deconf_ToolButton = new CToolBarButton(
-                RessourceHelper.getResource(ResourceTypes.IMAGE_ICO, "reportdeconfig16.ico", _cfgConfig));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "reportdeconfig16.ico", _cfgConfig));
             deconf_ToolButton.ToolTipText = _txtHelper.getText("tipDeconfReport");
             deconf_ToolButton.Text = _txtHelper.getText("btnDeconfReport");
             deconf_ToolButton.Clicked += new EventHandler(unconfigure_ButtonClick);
@@ -115,12 +115,12 @@ namespace BeldeLix.Console.Report.ResultPanes
             separator_ToolButton.Separator = true;
 
             CToolBarButton refresh_ToolButton = new CToolBarButton(
-                RessourceHelper.getResource(ResourceTypes.IMAGE_ICO, "refresh16.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
                 new EventHandler(this.refresh_ButtonClick));
             refresh_ToolButton.ToolTipText = _txtHelper.getText("tipRefreshScreen");
 
             CToolBarButton help_ToolButton = new CToolBarButton(
-                RessourceHelper.getResource(ResourceTypes.IMAGE_ICO, "help16.ico", _cfgConfig), new EventHandler(HelpEdit));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new EventHandler(HelpEdit));
             help_ToolButton.ToolTipText = _txtHelper.getText("tipHelp");
 
             // Same order as the context menu, so both show the actions alike.
@@ -153,7 +153,7 @@ namespace BeldeLix.Console.Report.ResultPanes
             if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
 
             _reportScopePane.Console.StatusText = _txtHelper.getText("msgReportDict");
-            _reportScopePane.Console.FastDialog.alert(ConsoleFastDialog.TYPE_MINIMUM_BLOCK_INFORMATION,
+            _reportScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info,
                                                       _txtHelper.getText("msgReportDict"));
 
             try
@@ -276,7 +276,7 @@ namespace BeldeLix.Console.Report.ResultPanes
                 }
                 else
                 {
-                    _reportScopePane.Console.FastDialog.alert(ConsoleFastDialog.TYPE_MINIMUM_BLOCK_INFORMATION, _txtHelper.getText("msgReportVerifPublish"));
+                    _reportScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgReportVerifPublish"));
 
                     XmlDocument xmlAdxSols = null;
                     // A cached getadxsols reply is reused rather than queried again, so the answer
@@ -457,7 +457,7 @@ namespace BeldeLix.Console.Report.ResultPanes
         {
             if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
 
-            BeldeLix.Console.Resources.Help.HelpObject helper = (BeldeLix.Console.Resources.Help.HelpObject) RessourceHelper.getResource(ResourceTypes.HELP_CHM, "ADX_Help_Install.chm", _cfgConfig);
+            BeldeLix.Console.Resources.Help.HelpObject helper = (BeldeLix.Console.Resources.Help.HelpObject) RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
             if(helper != null)
             {
                 // A fresh Button serves only as the parent control for the help call.

@@ -86,7 +86,7 @@ namespace BeldeLix.Console.Report.ResultPanes
 			//
 			// Icone de la console
 			//
-			this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.SYSTEM,"services32.ico",this._cfgConfig)).ToBitmap();
+			this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"services32.ico",this._cfgConfig)).ToBitmap();
 			//
 			// Configuration des composants du panel des écrans
 			// Initialisation des textes
@@ -97,11 +97,11 @@ namespace BeldeLix.Console.Report.ResultPanes
 			this.column4.Text = this._txtHelper.getText("hdrDescription");
 			// The order of these Add calls fixes the image indices 0 to 4 that the toolbar buttons
 			// use below; inserting an icon in between shifts every button image.
-			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.SYSTEM,"start16.ico",this._cfgConfig)));
-			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.SYSTEM,"startargs16.ico",this._cfgConfig)));
-			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.SYSTEM,"stop16.ico",this._cfgConfig)));
-			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.SYSTEM,"restart16.ico",this._cfgConfig)));
-			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.SYSTEM,"refresh16.ico",this._cfgConfig)));
+			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"start16.ico",this._cfgConfig)));
+			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"startargs16.ico",this._cfgConfig)));
+			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"stop16.ico",this._cfgConfig)));
+			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"restart16.ico",this._cfgConfig)));
+			this.imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico",this._cfgConfig)));
 			//
 			// Boutons de la barre d'outils
 			//
@@ -327,7 +327,7 @@ namespace BeldeLix.Console.Report.ResultPanes
 				//
 				// Message de chargement en cours
 				//
-				this._reportScopePane.Console.FastDialog.alert(Modules.IConsoleAlertIcon.INFORMATION,this._txtHelper.getText("msgLoadReportServices"));
+				this._reportScopePane.Console.FastDialog.alert(Modules.IConsoleAlertIcon.Info,this._txtHelper.getText("msgLoadReportServices"));
 				//
 				// Accès à la fonction status des services par la Racine du report server
 				//
@@ -625,9 +625,9 @@ namespace BeldeLix.Console.Report.ResultPanes
 					// Action en cours
 					//
 					if(pstrCommand == "start")
-						this._reportScopePane.Console.FastDialog.alert(Modules.IConsoleAlertIcon.INFORMATION,this._txtHelper.getText("msgCommandLaunchStart"));
+						this._reportScopePane.Console.FastDialog.alert(Modules.IConsoleAlertIcon.Info,this._txtHelper.getText("msgCommandLaunchStart"));
 					else
-						this._reportScopePane.Console.FastDialog.alert(Modules.IConsoleAlertIcon.INFORMATION,this._txtHelper.getText("msgCommandLaunchStop"));
+						this._reportScopePane.Console.FastDialog.alert(Modules.IConsoleAlertIcon.Info,this._txtHelper.getText("msgCommandLaunchStop"));
 					//
 					// Appel au serveur pour lancer la commande sur le service
 					//
