@@ -9,7 +9,6 @@ using log4net;
 
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Components;
-using BeldeLix.Console.FastControls;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.Modules;
@@ -151,7 +150,7 @@ namespace BeldeLix.Console.Solution
       _consoleTraceHelper = _moduleConfig.MODULETRACE;
       _consoleTraceHelper.info(string.Format(_consoleTextHelper.getText("Module {0} traces activées"), ModuleName));
       //Récupère et charge l'icône du module
-      Icon moduleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_RESOURCE, CST_MODULE_ICON_NAME, _moduleConfig);
+      Icon moduleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, CST_MODULE_ICON_NAME, _moduleConfig);
       if (moduleIcon != null)
       {
         ModuleIcon = moduleIcon;
@@ -161,7 +160,7 @@ namespace BeldeLix.Console.Solution
       {
         _consoleTraceHelper.error(string.Format(_consoleTextHelper.getText("Module {0} icône non trouvée, utilisation de la valeur par défaut"), ModuleName));
         // Falls back to a generic icon when the module icon resource is not found.
-        ModuleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_RESOURCE, "unknow32.ico", _moduleConfig);
+        ModuleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "unknow32.ico", _moduleConfig);
       }//End if
 
       return true;
@@ -252,7 +251,7 @@ namespace BeldeLix.Console.Solution
           try
           {
             // The alert stays open for the whole import and is closed in the finally block.
-            _Console.FastDialog.alert(IConsoleAlertIcon.Information, _consoleTextHelper.getText("msgOldSolutionsImport"));
+            _Console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgOldSolutionsImport"));
 
             XmlDocument xmlSolutions = new XmlDocument();
             xmlSolutions.InnerXml = "<solutions/>";

@@ -110,5 +110,15 @@ namespace BeldeLix.Console.Solution
         /// </summary>
         public static readonly string CST_COMPONENT_DATABASE_MANUALCONF_KEY = "component.database.manualconf";
 
+
+        // Icons of the main panel's menu and toolbar
+        public static readonly string CST_ICO_SAVE = "save16.ico";
+        public static readonly string CST_ICO_DATABASE = "database16.ico";
+        public static readonly string CST_ICO_APPLICATION = "application16.ico";
+        public static readonly string CST_ICO_HTTP = "http16.ico";
+        public static readonly string CST_ICO_UNCONFIGURE = "unconfigure16.ico";
+        public static readonly string CST_ICO_HELP = "help16.ico";
+        public static readonly string CST_ICO_REFRESH = "refresh16.ico";
+
     }
 }

@@ -116,7 +116,7 @@ namespace BeldeLix.Console.Solution
 				this._console.StatusText = this._textHelper.getText("errCanGetSolution");
 				return false;
 			}
-			this._console.FastDialog.alert(IConsoleAlertIcon.alert, this._textHelper.getText("msgLoadSolution"));
+			this._console.FastDialog.alert(IConsoleAlertIcon.Info, this._textHelper.getText("msgLoadSolution"));
 
 			AdxAdmin admn = new AdxAdmin(srv.getHostName(), srv.getPort(), srv.getUser(), srv.getPwd(), this._cfgConfig);
 
@@ -234,7 +234,7 @@ namespace BeldeLix.Console.Solution
 				if (!this.chargeServeur(srv, this._cfgConfig))
 					return false;
 			if (_pbConfirm)
-				this._moduleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.alert, this._textHelper.getText("msgSaveSolution"));
+				this._moduleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._textHelper.getText("msgSaveSolution"));
 			try
 			{
 				AdxAdmin admn = new AdxAdmin(srv.getHostName(), srv.getPort(), srv.getUser(), srv.getPwd(), _pConfig);
@@ -387,7 +387,7 @@ namespace BeldeLix.Console.Solution
 
 				if (this.chargeServeur(srvAppli, this._cfgConfig))
 				{
-					this._moduleSolutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.alert, text.getText("msgLoadFolders"));
+					this._moduleSolutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, text.getText("msgLoadFolders"));
 
 					SadFsqV130 sadfsq = new SadFsqV130(srvAppli, this._cfgConfig);
 					string response = sadfsq.connect();
@@ -408,7 +408,7 @@ namespace BeldeLix.Console.Solution
 							sr.ReadLine();
 							while (sr.Peek() > 0)
 							{
-								this._moduleSolutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.alert, text.getText("msgLoadFolders"));
+								this._moduleSolutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, text.getText("msgLoadFolders"));
 
 								string s1 = sr.ReadLine();
 								// The first line of adxvolumes is skipped, as are comments and
@@ -523,7 +523,7 @@ namespace BeldeLix.Console.Solution
 
 				if (this.chargeServeur(srvAppli, this._cfgConfig))
 				{
-					this._moduleSolutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.alert, text.getText("msgLoadFolders"));
+					this._moduleSolutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, text.getText("msgLoadFolders"));
 
 					SadFsq sadfsq = new SadFsq(srvAppli, this._cfgConfig);
 					string response = sadfsq.connect();
@@ -967,7 +967,7 @@ namespace BeldeLix.Console.Solution
 								string response = sdfsq.connect();
 								if (sdfsq.PlateForm == ConfigCST.CST_WIN64)
 								{
-									this._console.FastDialog.alert(IConsoleAlertIcon.alert, this._textHelper.getText("titGetDBVer"));
+									this._console.FastDialog.alert(IConsoleAlertIcon.Info, this._textHelper.getText("titGetDBVer"));
 									string dbHome = pComponent.Solution.ComponentDatabase.dictionnaryGet("database.software.dbhome");
 									if (dbHome != null && dbHome != "")
 									{
@@ -1243,7 +1243,7 @@ namespace BeldeLix.Console.Solution
 
 			if (this.chargeServeur(srv, this._cfgConfig))
 			{
-				this._console.FastDialog.alert(IConsoleAlertIcon.alert, this._textHelper.getText("msgLoadingChoices"));
+				this._console.FastDialog.alert(IConsoleAlertIcon.Info, this._textHelper.getText("msgLoadingChoices"));
 				SadFsq sdfsq = new SadFsq(srv, this._cfgConfig);
 				string response = sdfsq.connect();
 				if (response == AdxServeur.CST_RESPONSE_OK)
@@ -1354,7 +1354,7 @@ namespace BeldeLix.Console.Solution
 
 			if (this.chargeServeur(srv, this._cfgConfig))
 			{
-				this._console.FastDialog.alert(IConsoleAlertIcon.alert, this._textHelper.getText("msgLoadingChoices"));
+				this._console.FastDialog.alert(IConsoleAlertIcon.Info, this._textHelper.getText("msgLoadingChoices"));
 				SadFsq sdfsq = new SadFsq(srv, this._cfgConfig);
 				string response = sdfsq.connect();
 				if (response == AdxServeur.CST_RESPONSE_OK)
@@ -1747,7 +1747,7 @@ namespace BeldeLix.Console.Solution
 
 			if (this.chargeServeur(srv, this._cfgConfig))
 			{
-				this._console.FastDialog.alert(IConsoleAlertIcon.alert, this._textHelper.getText("msgLoadingChoices"));
+				this._console.FastDialog.alert(IConsoleAlertIcon.Info, this._textHelper.getText("msgLoadingChoices"));
 				SadFsq sdfsq = new SadFsq(srv, this._cfgConfig);
 				string response = sdfsq.connect();
 				if (response == AdxServeur.CST_RESPONSE_OK)

@@ -16,7 +16,6 @@ using BeldeLix.Console.Resources.Texts;
 using BeldeLix.Console.Traces;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.AdxComponents;
-using BeldeLix.Console.Resources.StdPanes;
 using BeldeLix.Console.CommonControls;
 
 namespace BeldeLix.Console.Solution
@@ -106,15 +105,15 @@ namespace BeldeLix.Console.Solution
 			ArrayList smallToolsBtns  = new ArrayList();
 
 			CMenuEntry mnuNewSolution     = new CMenuEntry(_consoleTextHelper.getText("mnuNewSolution"),
-														   (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "solution16new.ico", _cfgConfig),
+														   (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "solution16new.ico", _cfgConfig),
 														   new EventHandler(this.NewSolution));
 
 			CMenuEntry mnuImportSolution  = new CMenuEntry(_consoleTextHelper.getText("mnuImportSolution"), 
-														   (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "solution16import.ico", _cfgConfig),
+														   (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "solution16import.ico", _cfgConfig),
 														   new EventHandler(this.ImportSolution));
 
 			CMenuEntry mnuDelSolution     = new CMenuEntry(_consoleTextHelper.getText("mnuSupprSolution"),
-														   (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "solution16del.ico", _cfgConfig),
+														   (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "solution16del.ico", _cfgConfig),
 														   new EventHandler(this.DelSolution));
 
 			CMenuEntry mnuSep1 = new CMenuEntry();
@@ -124,7 +123,7 @@ namespace BeldeLix.Console.Solution
 			mnuSep2.Separator = true;
 
 			CMenuEntry mnuRefreshSolution     = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshSolution"),
-														   (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "refresh16.ico", _cfgConfig),
+														   (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
 														   new EventHandler(this.RefreshSolution));
 
 			CMenuEntry mnuSolutions       = new CMenuEntry(Module.ModuleText);
@@ -134,15 +133,15 @@ namespace BeldeLix.Console.Solution
 			menuEntrys.Add(mnuDelSolution);
 			menuEntrys.Add(mnuSep1);
 
-			CToolBarButton btnNewSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "solution32new.ico", _cfgConfig), new EventHandler(this.NewSolution));
+			CToolBarButton btnNewSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "solution32new.ico", _cfgConfig), new EventHandler(this.NewSolution));
 			btnNewSolution.ToolTipText = _consoleTextHelper.getText("tipAddSolution");
 			btnNewSolution.Text        = _consoleTextHelper.getText("btnAddSolution");
 
-			CToolBarButton btnImportSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "consoleImport32.ico", _cfgConfig), new EventHandler(this.ImportSolution));
+			CToolBarButton btnImportSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "consoleImport32.ico", _cfgConfig), new EventHandler(this.ImportSolution));
 			btnImportSolution.ToolTipText = _consoleTextHelper.getText("tipImportSolution");
 			btnImportSolution.Text        = _consoleTextHelper.getText("btnImportSolution");
 
-			CToolBarButton btnDelSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "solution16del.ico", _cfgConfig), new EventHandler(this.DelSolution));
+			CToolBarButton btnDelSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "solution16del.ico", _cfgConfig), new EventHandler(this.DelSolution));
 			btnDelSolution.ToolTipText = _consoleTextHelper.getText("tipDelSolution");
 			btnDelSolution.Text        = _consoleTextHelper.getText("btnDelSolution");
 
@@ -152,10 +151,10 @@ namespace BeldeLix.Console.Solution
 			CToolBarButton btnSep2  = new CToolBarButton();
 			btnSep2.Separator       = true;
 
-			CToolBarButton btnRefreshSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "refresh16.ico", _cfgConfig), new EventHandler(this.RefreshSolution));
+			CToolBarButton btnRefreshSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.RefreshSolution));
 			btnRefreshSolution.ToolTipText = _consoleTextHelper.getText("tipRefreshSolution");
 
-			CToolBarButton btnHelpSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "help16.ico", _cfgConfig), new EventHandler(this.HelpSolution));
+			CToolBarButton btnHelpSolution  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new EventHandler(this.HelpSolution));
 			btnHelpSolution.ToolTipText = _consoleTextHelper.getText("tipHelpSolution");
 
 			smallToolsBtns.Add(btnNewSolution);
@@ -184,10 +183,10 @@ namespace BeldeLix.Console.Solution
 				menuEntrys.Add(mnuSolution);
 				smallToolsBtns.Add(btnSolution);
 
-				CMenuEntry mnuRuntimes     = new CMenuEntry(_consoleTextHelper.getText("mnuAffRuns"),(Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "services16.ico", _cfgConfig),
+				CMenuEntry mnuRuntimes     = new CMenuEntry(_consoleTextHelper.getText("mnuAffRuns"),(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services16.ico", _cfgConfig),
 															new EventHandler(this.menuRuntimes_Clicked));
 
-				CToolBarButton btnRuntimes  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "services32.ico", _cfgConfig), new EventHandler(this.menuRuntimes_Clicked));
+				CToolBarButton btnRuntimes  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services32.ico", _cfgConfig), new EventHandler(this.menuRuntimes_Clicked));
 
 				btnRuntimes.ToolTipText = _consoleTextHelper.getText("tbcRuntimes");
 				btnRuntimes.Text        = _consoleTextHelper.getText("tbcRuntimes");
@@ -196,10 +195,10 @@ namespace BeldeLix.Console.Solution
 				smallToolsBtns.Add(btnRuntimes);
 
 				CMenuEntry mnuScripts     = new CMenuEntry(_consoleTextHelper.getText("mnuAffScripts"),
-														   (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "dbfiles16.ico", _cfgConfig),
+														   (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "dbfiles16.ico", _cfgConfig),
 														   new EventHandler(this.menuScripts_Clicked));
 
-				CToolBarButton btnScripts  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "dbfiles32.ico", _cfgConfig), new EventHandler(this.menuScripts_Clicked));
+				CToolBarButton btnScripts  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "dbfiles32.ico", _cfgConfig), new EventHandler(this.menuScripts_Clicked));
 
 				btnScripts.ToolTipText = _consoleTextHelper.getText("tbcScripts");
 				btnScripts.Text        = _consoleTextHelper.getText("tbcScripts");
@@ -211,19 +210,19 @@ namespace BeldeLix.Console.Solution
 				if (selectedSol.Type != "BI")
 				{
 					CMenuEntry mnuLinks     = new CMenuEntry(_consoleTextHelper.getText("mnuAffLinks"),
-														   (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "serverlink16.ico", _cfgConfig),
+														   (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverlink16.ico", _cfgConfig),
 														   new EventHandler(this.menuLinks_Clicked));
 
-					CToolBarButton btnLinks  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "serverlink32.ico", _cfgConfig), new EventHandler(this.menuLinks_Clicked));
+					CToolBarButton btnLinks  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverlink32.ico", _cfgConfig), new EventHandler(this.menuLinks_Clicked));
 
 					btnLinks.ToolTipText = _consoleTextHelper.getText("tbcLinkServer");
 					btnLinks.Text        = _consoleTextHelper.getText("btnLinkServer");
 
 					CMenuEntry mnuFolders     = new CMenuEntry(_consoleTextHelper.getText("mnuAffFolders"),
-														   (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "lstfld16.ico", _cfgConfig),
+														   (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "lstfld16.ico", _cfgConfig),
 														   new EventHandler(this.menuFolders_Clicked));
 
-					CToolBarButton btnFolders  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "folders32.ico", _cfgConfig), new EventHandler(this.menuFolders_Clicked));
+					CToolBarButton btnFolders  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "folders32.ico", _cfgConfig), new EventHandler(this.menuFolders_Clicked));
 
 					btnFolders.ToolTipText = _consoleTextHelper.getText("tbcFolders");
 					btnFolders.Text        = _consoleTextHelper.getText("btnFolders");
@@ -241,11 +240,11 @@ namespace BeldeLix.Console.Solution
 
 
 				CMenuEntry mnuProps       = new CMenuEntry(_consoleTextHelper.getText("mnuPropSol"),
-														   (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "install16.ico", _cfgConfig),
+														   (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "install16.ico", _cfgConfig),
 														   new EventHandler(this.menuProps_Clicked));
 
 				CMenuEntry mnuEditSol     = new CMenuEntry(_consoleTextHelper.getText("mnuEditSol"),
-														   (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "xml16.ico", _cfgConfig),
+														   (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "xml16.ico", _cfgConfig),
 														   new EventHandler(this.menuEditSol_Clicked));
 
 				menuEntrys.Add(mnuSep2);
@@ -490,7 +489,7 @@ namespace BeldeLix.Console.Solution
 				string elementDatabaseName = ServeurProvider.getServeur(padxSol.ComponentDatabase.ServerName,_cfgConfig).getHostName();
 				elementDatabaseName = elementDatabaseName + " - " + padxSol.ComponentDatabase.Name;
 				
-				Icon elementDatabaseIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "bd16.ico", _cfgConfig);
+				Icon elementDatabaseIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bd16.ico", _cfgConfig);
 
 				CModuleScopeElement solElementDatabase = new CModuleScopeElement(elementDatabaseName, elementDatabaseIcon);
 
@@ -503,7 +502,7 @@ namespace BeldeLix.Console.Solution
 				string elementApplicationName = ServeurProvider.getServeur(padxSol.ComponentApplication.ServerName, _cfgConfig).getHostName();
 				elementApplicationName = elementApplicationName + " - " + padxSol.ComponentApplication.Name;
 
-				Icon elementApplicationIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "appli16.ico", _cfgConfig);
+				Icon elementApplicationIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appli16.ico", _cfgConfig);
 
 				CModuleScopeElement solElementApplication = new CModuleScopeElement(elementApplicationName, elementApplicationIcon);
 
@@ -523,7 +522,7 @@ namespace BeldeLix.Console.Solution
 
 				elementRuntimeName = elementRuntimeName + " - " + padxSol.ComponentRuntimeMain.Name + " (" + runtimePort + ")";
 
-				Icon elementRuntimeIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "main16.ico", _cfgConfig);
+				Icon elementRuntimeIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "main16.ico", _cfgConfig);
         
 				CModuleScopeElement solElementRuntime = new CModuleScopeElement(elementRuntimeName, elementRuntimeIcon);
 
@@ -548,7 +547,7 @@ namespace BeldeLix.Console.Solution
 
 						elementCompSubRuntimeName = elementCompSubRuntimeName + " - " + component.Name + " (" + runtimeCompSubPort + ")";
 
-						Icon elementCompSubRuntimeIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "runtime16.ico", _cfgConfig);
+						Icon elementCompSubRuntimeIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16.ico", _cfgConfig);
         
 						CModuleScopeElement solElementCompSubRuntime = new CModuleScopeElement(elementCompSubRuntimeName, elementCompSubRuntimeIcon);
 
@@ -574,7 +573,7 @@ namespace BeldeLix.Console.Solution
 
                         elementTestRuntimeName = elementTestRuntimeName + " - " + component.Name + " (" + testRuntimePort + ")";
 
-                        Icon elementTestRuntimeIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "test16.ico", _cfgConfig);
+                        Icon elementTestRuntimeIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "test16.ico", _cfgConfig);
 
                         CModuleScopeElement solElementTestRuntime = new CModuleScopeElement(elementTestRuntimeName, elementTestRuntimeIcon);
 
@@ -599,7 +598,7 @@ namespace BeldeLix.Console.Solution
 
 								elementCompSubRuntimeName = elementCompSubRuntimeName + " - " + compTest.Name + " (" + runtimeCompSubPort + ")";
 
-								Icon elementCompSubRuntimeIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "runtime16.ico", _cfgConfig);
+								Icon elementCompSubRuntimeIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16.ico", _cfgConfig);
         
 								CModuleScopeElement solElementCompSubRuntime = new CModuleScopeElement(elementCompSubRuntimeName, elementCompSubRuntimeIcon);
 
@@ -627,7 +626,7 @@ namespace BeldeLix.Console.Solution
 						string elementLabel = ServeurProvider.getServeur(component.ServerName, _cfgConfig).getHostName();
 
 						elementLabel = elementLabel + " - " + component.Name;
-						Icon elementIcon =  ModuleCtrl.getComponentIco(component.Family, component.Type, CAdxComponentStatus.UNKNOWN, _cfgConfig);
+						Icon elementIcon =  ModuleCtrl.getComponentIco(component.Family, component.Type, CAdxComponentStatus.UNKNOW, _cfgConfig);
         
 						CModuleScopeElement solElement = new CModuleScopeElement(elementLabel, elementIcon);
 
@@ -674,7 +673,7 @@ namespace BeldeLix.Console.Solution
 
 			// Folders are read only when the application component was found. Otherwise this
 			// returns null and the application node gets no children.
-			if (appliComponent.Status != CAdxComponentStatus.NOT_FOUND)
+			if (appliComponent.Status != CAdxComponentStatus.IDLE)
 			{
 				this.Console.StatusText = _consoleTextHelper.getText("msgLoadFolders");
 				Serveur appliServer = ServeurProvider.getServeur(appliComponent.ServerName, _cfgConfig);
@@ -769,11 +768,11 @@ namespace BeldeLix.Console.Solution
 
 										if (intFolderHistOriginId == 0)
 										{
-											folderElt.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "fld16.ico", _cfgConfig);
+											folderElt.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fld16.ico", _cfgConfig);
 										}
 										else
 										{
-											folderElt.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IcoFile, "hfld16.ico", _cfgConfig);
+											folderElt.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "hfld16.ico", _cfgConfig);
 										}
 										folderElt.Tag = padxSol;
 										folderElt.DoubleClick += new EventHandler(this.elem_DoubleClickFolder);
@@ -1116,7 +1115,7 @@ namespace BeldeLix.Console.Solution
 		{
 			if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
 
-			BeldeLix.Console.Resources.Help.HelpObject ho = (BeldeLix.Console.Resources.Help.HelpObject)RessourceHelper.getResource(ResourceTypes.CHMFile, "ADX_Help_Install.chm", _cfgConfig);
+			BeldeLix.Console.Resources.Help.HelpObject ho = (BeldeLix.Console.Resources.Help.HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
 
 			if (ho != null)
 			{

@@ -524,7 +524,7 @@ namespace BeldeLix.Console.Solution
 			}
 
 			IAdxSolution adxSolution = loadSolutionFromHost();
-            if (adxSolution.ComponentApplication.Status != CAdxComponentStatus.CST_AdxComponentUninstalled)
+            if (adxSolution.ComponentApplication.Status != CAdxComponentStatus.IDLE)
             {
                 if (log.IsFatalEnabled) log.Fatal("Application component already configured !");
                 _cfgConfig.MODULETRACE.fatal("Application component already configured !");
@@ -608,7 +608,7 @@ namespace BeldeLix.Console.Solution
             }
 
             IAdxSolution adxSolution = loadSolutionFromHost();
-            if (adxSolution.ComponentDatabase.Status != CAdxComponentStatus.CST_AdxComponentUninstalled)
+            if (adxSolution.ComponentDatabase.Status != CAdxComponentStatus.IDLE)
             {
                 if (log.IsFatalEnabled) log.Fatal("Database component already configured !");
                 _cfgConfig.MODULETRACE.fatal("Database component already configured !");
@@ -771,9 +771,9 @@ namespace BeldeLix.Console.Solution
             IAdxSolution adxSolution = loadSolutionFromHost();
            
             // Solution must be configured
-            if (adxSolution.ComponentRuntimeMain.Status != CAdxComponentStatus.CST_AdxComponentConfigured
-                || adxSolution.ComponentDatabase.Status != CAdxComponentStatus.CST_AdxComponentConfigured
-                || adxSolution.ComponentApplication.Status != CAdxComponentStatus.CST_AdxComponentConfigured)
+            if (adxSolution.ComponentRuntimeMain.Status != CAdxComponentStatus.ACTIVE
+                || adxSolution.ComponentDatabase.Status != CAdxComponentStatus.ACTIVE
+                || adxSolution.ComponentApplication.Status != CAdxComponentStatus.ACTIVE)
             {
                 if (log.IsFatalEnabled) log.Fatal("Solution must be configured !");
                 _cfgConfig.MODULETRACE.fatal("Solution must be configured !");

@@ -434,8 +434,8 @@ namespace BeldeLix.Console.Solution.Configurators
                         // Raises the process count to at least 200 and leaves higher values
                         // unchanged; for example 150 becomes 200 and 300 stays 300. A value that
                         // is not an integer is left as it is, because the exception is swallowed.
-                        if (int.Parse(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oranbprocess").InnerText) < 200)
-                            _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oranbprocess").InnerText = "200";
+                        if (int.Parse(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oranbprocess").InnerText) < 200)
+                            _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oranbprocess").InnerText = "200";
                     }
                     catch (Exception)
                     {
@@ -447,8 +447,8 @@ namespace BeldeLix.Console.Solution.Configurators
                     {
                         // The same floor of 200 applies to the number of data files, with the same
                         // handling for a non-numeric value.
-                        if (int.Parse(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oranbfiles").InnerText) < 200)
-                            _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oranbfiles").InnerText = "200";
+                        if (int.Parse(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oranbfiles").InnerText) < 200)
+                            _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oranbfiles").InnerText = "200";
                     }
                     catch (Exception)
                     {
@@ -553,24 +553,24 @@ namespace BeldeLix.Console.Solution.Configurators
 
             if (_adxSolution.ComponentDatabase.Type == "ORACLE")
             {
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.dbdirtra").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradiridx").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirdat").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirlog1").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirlog2").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirscr").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirsys").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirtmp").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirundo").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirdmp").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.dbdirtra").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradiridx").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirdat").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirlog1").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirlog2").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirscr").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirsys").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirtmp").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirundo").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirdmp").InnerText).Append(strPlat);
 
             }
             else //SQL
             {
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.dbdirtra").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.sqldirdat").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.sqldirlog").InnerText).Append(strPlat);
-                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.sqldirscr").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.dbdirtra").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.sqldirdat").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.sqldirlog").InnerText).Append(strPlat);
+                sbReq.Append("mkdir ").Append(_xmlComposantdatabase.SelectSingleNode("/module/database.adonix.sqldirscr").InnerText).Append(strPlat);
             }
 
             //Execution
@@ -584,9 +584,9 @@ namespace BeldeLix.Console.Solution.Configurators
             // Entrée du nom de fichier
             string strServeurRuntimeDir;
             if (_adxSolution.ComponentDatabase.Type == "ORACLE")        
-                strServeurRuntimeDir = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirscr").InnerText;
+                strServeurRuntimeDir = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirscr").InnerText;
             else       
-                strServeurRuntimeDir = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.sqldirscr").InnerText;  
+                strServeurRuntimeDir = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.sqldirscr").InnerText;  
             
 
             // ajout sep plateforme
@@ -666,7 +666,7 @@ namespace BeldeLix.Console.Solution.Configurators
             // Verif oracle
             if (_adxSolution.ComponentDatabase.Type == "ORACLE")
             {
-                string strSid = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.orasid").InnerText;
+                string strSid = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.orasid").InnerText;
             
                 // Fichier sql de verification
                 strFilepath = _adxAdmAdxInstall.AdxSadfsqCli.StrAdxDirTmp + strSep + "exit.sql";
@@ -800,9 +800,9 @@ namespace BeldeLix.Console.Solution.Configurators
             else  // SQL
             {
                 string strServerName = _xmlComposantdatabase.SelectSingleNode("/module/component.database.servername").InnerText;
-                string strSqlInstance = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.sqlinstance").InnerText;
+                string strSqlInstance = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.sqlinstance").InnerText;
                 string strSqlInternalPwd = AdxServeur.decryptPasswd( _xmlComposantdatabase.SelectSingleNode("/module/database.software.sqlinternalpwd").InnerText);
-                string strDatabase  = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.sqlbase").InnerText;
+                string strDatabase  = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.sqlbase").InnerText;
                 // Single quotes are doubled so the name can sit inside a SQL literal; for example
                 // O'Neil becomes O''Neil.
                 string strDatabaseSql = strDatabase.Replace("'", "''");
@@ -955,7 +955,7 @@ namespace BeldeLix.Console.Solution.Configurators
             // Vérification de l'environnement Oracle
             //
             string strDb = _xmlComposantdatabase.SelectSingleNode("/module/database.software.dbhome").InnerText;
-            string strSid = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.orasid").InnerText;
+            string strSid = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.orasid").InnerText;
 
             // On Unix the check connects as SYS AS SYSDBA through sqlplus; on Windows it looks for
             // the user in the ORA_DBA local group.
@@ -1117,7 +1117,7 @@ namespace BeldeLix.Console.Solution.Configurators
             // Vérification de l'environnement Oracle
             //
             string strDb = _xmlComposantdatabase.SelectSingleNode("/module/database.software.dbhome").InnerText;
-            string strSid = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.orasid").InnerText;
+            string strSid = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.orasid").InnerText;
 
             // Constitution de la chaine
             string strSep;
@@ -1170,7 +1170,7 @@ namespace BeldeLix.Console.Solution.Configurators
 
             string strDb = _xmlComposantdatabase.SelectSingleNode("/module/database.software.dbhome").InnerText;
             string strServerName = _xmlComposantdatabase.SelectSingleNode("/module/component.database.servername").InnerText;
-            string strSqlInstance = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.sqlinstance").InnerText;
+            string strSqlInstance = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.sqlinstance").InnerText;
             string strSqlInternalPwd = AdxServeur.decryptPasswd( _xmlComposantdatabase.SelectSingleNode("/module/database.software.sqlinternalpwd").InnerText);
             // The master database is queried to prove that sa can log in and that the instance
             // answers.
@@ -1315,9 +1315,9 @@ namespace BeldeLix.Console.Solution.Configurators
             // Répertoire des éditions
             string strServeurRuntimeDir;
             if (_adxSolution.ComponentDatabase.Type == "ORACLE")        
-                strServeurRuntimeDir = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.oradirscr").InnerText;
+                strServeurRuntimeDir = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.oradirscr").InnerText;
             else       
-                strServeurRuntimeDir = _xmlComposantdatabase.SelectSingleNode("/module/database.lornetro.sqldirscr").InnerText;  
+                strServeurRuntimeDir = _xmlComposantdatabase.SelectSingleNode("/module/database.adonix.sqldirscr").InnerText;  
             
 
 

@@ -9,7 +9,6 @@ using BeldeLix.Console.Traces;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.Resources.Texts;
 using BeldeLix.Console.Comm.Client;
-using BeldeLix.Console.Persistency;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Resources;
@@ -1389,8 +1388,8 @@ namespace BeldeLix.Console.Solution.Configurators
                     strWorkOS = this._adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.software.dbhome");
                 }
                 string strServer = this._adxSolutionSrc.ComponentDatabase.ServerName;
-                string strInstance = this._adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.lornetro.sqlinstance");
-                string strBase = this._adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.lornetro.sqlbase");
+                string strInstance = this._adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.adonix.sqlinstance");
+                string strBase = this._adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.adonix.sqlbase");
                 string strPwd = AdxServeur.decryptPasswd(_strDBAdminPasswd);
 
                 StringBuilder sbCmd = new StringBuilder();
@@ -2190,7 +2189,7 @@ namespace BeldeLix.Console.Solution.Configurators
 
                     strCmd = "Call " + _adxSolutionSrc.ComponentRuntimeMain.Path + @"\bin\env.bat" + "\r\n";
 
-                    strCmd = strCmd + @"osql -S " + _adxSolutionSrc.ComponentDatabase.ServerName + @"\" + _adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.lornetro.sqlinstance") + " -U sa -d " + _adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.lornetro.sqlbase") + @" -i " + _adxSolutionSrc.ComponentRuntimeMain.Path + @"\tmp\" + pstrFolder + ".sql -P " + AdxServeur.decryptPasswd(_adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.software.sqlinternalpwd")) + "\r\n";
+                    strCmd = strCmd + @"osql -S " + _adxSolutionSrc.ComponentDatabase.ServerName + @"\" + _adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.adonix.sqlinstance") + " -U sa -d " + _adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.adonix.sqlbase") + @" -i " + _adxSolutionSrc.ComponentRuntimeMain.Path + @"\tmp\" + pstrFolder + ".sql -P " + AdxServeur.decryptPasswd(_adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.software.sqlinternalpwd")) + "\r\n";
                 }
 
                 strRetour = _sadfsqSolutionSrc.putFile(_adxSolutionSrc.ComponentRuntimeMain.Path + pstrSep + "tmp" + pstrSep + pstrFolder + ".sql", strSql);
@@ -2248,7 +2247,7 @@ namespace BeldeLix.Console.Solution.Configurators
                         strCmd = strCmd + "sqlplus system/" + AdxServeur.decryptPasswd(_adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) + " @" + this._adxSolutionSrc.ComponentRuntimeMain.Path + @"\tmp\" + pstrFolder + ".sql" + "\r\n";
                     }
                     strCmd += "adxora -b "
-                                  + _adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.lornetro.orasid")
+                                  + _adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.adonix.orasid")
                                   + " -u " + pstrFolder
                                   + " -p " + pstrPwd
                                   + " " + pstrFolder;

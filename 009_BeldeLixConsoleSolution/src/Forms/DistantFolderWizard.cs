@@ -9,9 +9,7 @@ using System.Windows.Forms;
 using System.Text.RegularExpressions;
 using log4net;
 using BeldeLix.Console.Resources;
-using BeldeLix.Console.CadxTrace;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Sound;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using SolFrm = BeldeLix.Console.Solution.Forms.Components;
@@ -82,7 +80,7 @@ namespace BeldeLix.Console.Solution.Forms
             wizardFrame5 = new SolFrm.WizardFrameTypExp(psolAdxSol, _solCtrl, pConfig);
 			wizardFrame7 = new SolFrm.WizardFrameTypImp(psolAdxSol, _solCtrl, pConfig);
 			this.Text = _txtHelper.getText("titDistantFolder");
-            icone.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICOS_ICON, "netflds32.ico", pConfig)).ToBitmap();
+            icone.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "netflds32.ico", pConfig)).ToBitmap();
             _bAlltype = false;
             _bActive = false;
             _compDelegate = new GetItemComponentDelegate(_solCtrl.GetItemComponentDelegate);

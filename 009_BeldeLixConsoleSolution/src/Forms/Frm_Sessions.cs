@@ -75,10 +75,10 @@ namespace BeldeLix.Console.Solution.Forms
 			_txtHelper			= RessourceHelper.getText( _cfgConfig );
 
 
-			this.Icon			= (Icon) RessourceHelper.getResource( ResourceTypes.Icon, "beldelix.ico",_cfgConfig);
-			this.panelfond.BackgroundImage = (Image) RessourceHelper.getResource( ResourceTypes.Image, "fond_dialog.jpg",_cfgConfig);
-			this.icone.Image   = ((Icon) RessourceHelper.getResource( ResourceTypes.Icon, "usrworld32.ico",_cfgConfig)).ToBitmap();
-			this.pictHelp.Image   = ((Icon) RessourceHelper.getResource( ResourceTypes.Icon, "help16.ico",_cfgConfig)).ToBitmap();
+			this.Icon			= (Icon) RessourceHelper.getResource( ResourceTypes.ICON, "beldelix.ico",_cfgConfig);
+			this.panelfond.BackgroundImage = (Image) RessourceHelper.getResource( ResourceTypes.IMAGE, "fond_dialog.jpg",_cfgConfig);
+			this.icone.Image   = ((Icon) RessourceHelper.getResource( ResourceTypes.ICON, "usrworld32.ico",_cfgConfig)).ToBitmap();
+			this.pictHelp.Image   = ((Icon) RessourceHelper.getResource( ResourceTypes.ICON, "help16.ico",_cfgConfig)).ToBitmap();
 
 			icone.BackColor = Color.Transparent;
 
@@ -290,7 +290,7 @@ namespace BeldeLix.Console.Solution.Forms
 
 			// ====================================================
 			// Aide en ligne
-			HelpObject			helpHelper = (HelpObject) RessourceHelper.getResource(ResourceTypes.Help, "ADX_Help_Install.chm", _cfgConfig);
+			HelpObject			helpHelper = (HelpObject) RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
 			// A temporary button serves as the parent control for the help window.
 			Button tmpbtn = new Button ();
 			if ( helpHelper != null )

@@ -61,7 +61,7 @@ namespace BeldeLix.Console.Solution.Forms {
 			_txtHelper = RessourceHelper.getText(_cfgConfig);
 			Text = _txtHelper.getText("titImpDossiers");
 
-			icone.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.Icon, "importfld32.ico", _cfgConfig)).ToBitmap();
+			icone.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "importfld32.ico", _cfgConfig)).ToBitmap();
 
 			// folder import admin
 			_bAlltype = false;
@@ -160,7 +160,7 @@ namespace BeldeLix.Console.Solution.Forms {
                  log.Info(MethodBase.GetCurrentMethod().Name);
             }
 
-			HelpObject h = (HelpObject)RessourceHelper.getResource(ResourceTypes.Help, "ADX_Help_Install.chm", _cfgConfig);
+			HelpObject h = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
 			if (h != null) {
 				h.ShowHelpTopic(new System.Windows.Forms.Button(), "CONSOLE/INDEX.htm");
 			}

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.IO;
+using System.Drawing;
 using System.Windows.Forms;
 
 using BeldeLix.Console.AdxComponents;
@@ -9,8 +10,6 @@ using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Comm;
-using BeldeLix.Console.Gui;
-using BeldeLix.Console.Gui.Collections;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 
@@ -64,7 +63,7 @@ namespace BeldeLix.Console.Solution.Forms
             setEtape1();
 
             this.Text = _txtHelper.getText("titNewSolution");
-            this.icone.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.icones, "solution32new.ico", _cfgConfig)).ToBitmap();
+            this.icone.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "solution32new.ico", _cfgConfig)).ToBitmap();
 
             // Application reuse is off unless the module parameter is TRUE, ON or YES, in any
             // case. A missing parameter (null) leaves it off.
@@ -727,7 +726,7 @@ namespace BeldeLix.Console.Solution.Forms
             component.Type = "ORACLE";
             component.ServerName = sServer.ToLower();
             component.Version = this._compApplication.Version;
-            component.Status = CAdxComponentStatus.ADXCOMPONENT_STATUS_RUNNING;
+            component.Status = CAdxComponentStatus.ACTIVE;
 
             component.dictionnaryAdd("component.database.path", sDatabase);
             component.dictionnaryAdd("component.database.platform", sOSType);
@@ -790,7 +789,7 @@ namespace BeldeLix.Console.Solution.Forms
             component.Type = "SQLSERVER";
             component.ServerName = sServer.ToLower();
             component.Version = this._compApplication.Version;
-            component.Status = CAdxComponentStatus.ADXCOMPONENT_STATUS_RUNNING;
+            component.Status = CAdxComponentStatus.ACTIVE;
             component.dictionnaryAdd("component.database.path", sDatabase);
             component.dictionnaryAdd("component.database.platform", sOSType);
             component.dictionnaryAdd("component.database.manualconf", Boolean.TrueString);

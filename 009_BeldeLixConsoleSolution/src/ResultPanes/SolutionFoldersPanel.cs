@@ -14,7 +14,6 @@ using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Configuration;
 using BeldeLix.Console.Modules;
-using BeldeLix.Console.Modules.toolbarButtons;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.Resources.Help;
@@ -42,7 +41,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 		{
 			InitializeComponent();
 			label3.Text = _txtHelper.getText("tbcFolders");
-			this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "folders32.ico", _cfgConfig)).ToBitmap();
+			this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "folders32.ico", _cfgConfig)).ToBitmap();
 		}
 
 		#region InitializeComponent
@@ -106,7 +105,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
 			// The folder list control is built before the status check, so it is in place even
 			// when load returns false.
-			if (_adxSolution.ComponentApplication.Status != CAdxComponentStatus.AC_OK || _adxSolution.ComponentDatabase.Status != CAdxComponentStatus.AC_OK || _adxSolution.ComponentRuntimeMain.Status != CAdxComponentStatus.AC_OK)
+			if (_adxSolution.ComponentApplication.Status != CAdxComponentStatus.ACTIVE || _adxSolution.ComponentDatabase.Status != CAdxComponentStatus.ACTIVE || _adxSolution.ComponentRuntimeMain.Status != CAdxComponentStatus.ACTIVE)
 			{
 				MessageBox.Show(this._txtHelper.getText("msgSolutionNeedConfig"), this._txtHelper.getText("msgLoadFolders"), MessageBoxButtons.OK, MessageBoxIcon.Stop);
 				return false;
@@ -123,34 +122,34 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			}
 			//ajout	  
 			CMenuEntry _actionMenuImp = new CMenuEntry(this._txtHelper.getText("btnImport"), 
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "importfld16.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "importfld16.ico", _cfgConfig));
 			_actionMenuImp.Clicked+=new EventHandler(this.btFolder_Click);
 			
 			CMenuEntry _actionMenuExport = new CMenuEntry(this._txtHelper.getText("btnExportFld"),
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exportfld16.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exportfld16.ico", _cfgConfig));
 			_actionMenuExport.Clicked+=new EventHandler(this.btExport_Click);
 
 			CMenuEntry _actionMenuFolderDup = new CMenuEntry(this._txtHelper.getText("btnDupliFld"),
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "folders32.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "folders32.ico", _cfgConfig));
 			_actionMenuFolderDup.Clicked+=new EventHandler(this.btDupFolder_Click);
 
 			CMenuEntry _actionMenuWorldDup = new CMenuEntry(this._txtHelper.getText("btnImpDistFld"),
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "pub16.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", _cfgConfig));
 			_actionMenuWorldDup.Clicked+=new EventHandler(this.btWorldFolder_Click);
 
 			CMenuEntry _actionMenuPassword = new CMenuEntry(this._txtHelper.getText("btnPassFld"),
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "fldpass16.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fldpass16.ico", _cfgConfig));
 			_actionMenuPassword.Clicked+=new EventHandler(this.btPwd_Click);
 		
 			//refresh
 			CMenuEntry _actionMenuSeparator  = new CMenuEntry();
 			_actionMenuSeparator.Separator = true;
 			CMenuEntry _actionMenuHelp = new CMenuEntry(this._txtHelper.getText("btnHelp"), 
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "help16.ico", _cfgConfig),
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig),
 				new EventHandler(this.HelpSolution));
 
 			CMenuEntry _actionMenuRefresh = new CMenuEntry(this._txtHelper.getText("btnRefresh"),
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "refresh16.ico", _cfgConfig),
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
 				new EventHandler(this.refresh_ButtonClick));
 		
 			// The menu carries only import, copy from another installation, refresh and help.
@@ -170,31 +169,31 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
 			//ajout appel
 			CToolBarButton _tbtnAddImp = new CToolBarButton(
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "importfld16.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "importfld16.ico", _cfgConfig));
 			_tbtnAddImp.ToolTipText = this._txtHelper.getText("lblImportFld");
 			_tbtnAddImp.Text = this._txtHelper.getText("btnImportFld");
 			_tbtnAddImp.Clicked +=new EventHandler(this.btFolder_Click);
 			
 			CToolBarButton _tbtnAddExport = new CToolBarButton(
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "exportfld16.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "exportfld16.ico", _cfgConfig));
 			_tbtnAddExport.ToolTipText = this._txtHelper.getText("lblExportFld");
 			_tbtnAddExport.Text = this._txtHelper.getText("btnExportFld");
 			_tbtnAddExport.Clicked +=new EventHandler(this.btExport_Click);
 
 			CToolBarButton _tbtnAddFldDup = new CToolBarButton(
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "folders32.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "folders32.ico", _cfgConfig));
 			_tbtnAddFldDup.ToolTipText = this._txtHelper.getText("lblDupliFld");
 			_tbtnAddFldDup.Text = this._txtHelper.getText("btnDupliFld");
 			_tbtnAddFldDup.Clicked +=new EventHandler(this.btDupFolder_Click);
 
 			CToolBarButton _tbtnAddFldWorldDup = new CToolBarButton(
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "pub16.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", _cfgConfig));
 			_tbtnAddFldWorldDup.ToolTipText = this._txtHelper.getText("lblImpWFld");
 			_tbtnAddFldWorldDup.Text = this._txtHelper.getText("btnImpDistFld");
 			_tbtnAddFldWorldDup.Clicked +=new EventHandler(this.btWorldFolder_Click);
 
 			CToolBarButton _tbtnAddFldPassword = new CToolBarButton(
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "fldpass16.ico", _cfgConfig));
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fldpass16.ico", _cfgConfig));
 			_tbtnAddFldPassword.ToolTipText = this._txtHelper.getText("lblPassFld");
 			_tbtnAddFldPassword.Text = this._txtHelper.getText("btnPassFld");
 			_tbtnAddFldPassword.Clicked +=new EventHandler(this.btPwd_Click);
@@ -206,12 +205,12 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			_tbtnSeparator2.Separator = true;
 
 			CToolBarButton _tbtnRefresh = new CToolBarButton(
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "refresh16.ico", _cfgConfig),
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
 				new EventHandler(refresh_ButtonClick));
 			_tbtnRefresh.ToolTipText =this._txtHelper.getText("tipRefreshScreen");
 		
 			CToolBarButton _tbtnHelp = new CToolBarButton(
-				(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "help16.ico", _cfgConfig),
+				(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig),
 				new EventHandler(HelpSolution));
 			_tbtnHelp.ToolTipText = this._txtHelper.getText("tipHelp");
 
@@ -240,7 +239,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
 			if (_xmlDoc != null)
 			{
-				if (_adxSolution.ComponentApplication.Status == CAdxComponentStatus.AC_OK && _adxSolution.ComponentDatabase.Status == CAdxComponentStatus.AC_OK && _adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.AC_OK)
+				if (_adxSolution.ComponentApplication.Status == CAdxComponentStatus.ACTIVE && _adxSolution.ComponentDatabase.Status == CAdxComponentStatus.ACTIVE && _adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.ACTIVE)
 				{
 					Frm_ImpFold frmex = new Frm_ImpFold(this._adxSolution, _solutionCtrl, _scopePane.Console, this._cfgConfig);
 					if (frmex.ShowDialog()== DialogResult.OK)
@@ -343,7 +342,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			}
 			if (_xmlDoc != null)
 			{
-				if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.AC_OK && this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.AC_OK && this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.AC_OK)
+				if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.ACTIVE && this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.ACTIVE && this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.ACTIVE)
 				{
 					DistantFolderWizard wizard = new DistantFolderWizard(this._adxSolution,this._xmlDoc, this._solutionCtrl, this._cfgConfig);
 					if (wizard.ShowDialog()==DialogResult.OK)
@@ -491,7 +490,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			}
 			if (_xmlDoc != null)
 			{
-				if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.AC_OK && this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.AC_OK && this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.AC_OK)
+				if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.ACTIVE && this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.ACTIVE && this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.ACTIVE)
 				{
 					if (wizard1.SelectedFolder != null)
 					{
@@ -549,7 +548,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 							Serveur serv = ServeurProvider.getServeur(this._adxSolution.ComponentApplication.ServerName, this._cfgConfig);
 							if(this._solutionCtrl.chargeServeur(serv, this._cfgConfig))
 							{
-								this._solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WAIT, this._txtHelper.getText( "titVerifFolder"));
+								this._solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, this._txtHelper.getText( "titVerifFolder"));
 
 								//callback fsq
 								SadFsq fsq = new SadFsq(serv, this._cfgConfig);
@@ -781,7 +780,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			}
 			if (_xmlDoc != null)
 			{
-				if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.AC_OK && this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.AC_OK && this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.AC_OK)
+				if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.ACTIVE && this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.ACTIVE && this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.ACTIVE)
 				{
 					if (wizard1.SelectedFolder != null)
 					{
@@ -813,7 +812,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 							Serveur serv = ServeurProvider.getServeur(this._adxSolution.ComponentApplication.ServerName, this._cfgConfig);
 							if(this._solutionCtrl.chargeServeur(serv, this._cfgConfig))
 							{
-								this._solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WAIT, this._txtHelper.getText( "titVerifFolder"));
+								this._solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, this._txtHelper.getText( "titVerifFolder"));
 
 								//callback fsq
 								SadFsq fsq = new SadFsq(serv, this._cfgConfig);
@@ -925,7 +924,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			}
 			if (_xmlDoc != null)
 			{
-				if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.AC_OK && this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.AC_OK && this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.AC_OK)
+				if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.ACTIVE && this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.ACTIVE && this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.ACTIVE)
 				{
 					if (wizard1.SelectedFolder != null)
 					{
@@ -978,7 +977,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 							Serveur serv = ServeurProvider.getServeur(this._adxSolution.ComponentApplication.ServerName, this._cfgConfig);
 							if(this._solutionCtrl.chargeServeur(serv, this._cfgConfig))
 							{
-								this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WAIT, this._txtHelper.getText( "msgPwdCheck"));
+								this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, this._txtHelper.getText( "msgPwdCheck"));
 
 								//callback fsq
 								SadFsq fsq = new SadFsq(serv, this._cfgConfig);

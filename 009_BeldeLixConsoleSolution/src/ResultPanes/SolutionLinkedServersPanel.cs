@@ -70,8 +70,8 @@ namespace BeldeLix.Console.Solution.ResultPanes {
 			/// Constructeur
 			/// </summary>
 			public ItemUpdater(System.Windows.Forms.ListViewItem plvItem
-							, BeldeLix.Console.Solution.ResultPanes.SolutionCtrl psolutionCtrl
-							, BeldeLix.Console.Solution.ResultPanes.SolutionScopePane psolutionScopePane
+							, BeldeLix.Console.Solution.SolutionCtrl psolutionCtrl
+							, BeldeLix.Console.Solution.SolutionScopePane psolutionScopePane
 							, BeldeLix.Console.Resources.Configuration.Config pConfig) {
 				if (log.IsInfoEnabled) {
 					log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);

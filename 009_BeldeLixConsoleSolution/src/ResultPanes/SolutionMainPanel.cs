@@ -27,9 +27,9 @@ namespace BeldeLix.Console.Solution.ResultPanes {
     public class SolutionMainPanel : SolutionPanelBase, IModuleResultPane {
         private System.Windows.Forms.Splitter splitter1;
         private System.Windows.Forms.Splitter splitter2;
-        private AdxComposant adxCompDatabase;
-        private AdxComposant adxCompApplication;
-        private AdxComposant adxCompMainRuntime;
+        private ObdelixComposant adxCompDatabase;
+        private ObdelixComposant adxCompApplication;
+        private ObdelixComposant adxCompMainRuntime;
 
         private static readonly ILog log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
 
@@ -63,11 +63,11 @@ namespace BeldeLix.Console.Solution.ResultPanes {
 
 
         private void InitializeComponent() {
-            this.adxCompDatabase = new BeldeLix.Console.CommonControls.AdxComposant();
+            this.adxCompDatabase = new BeldeLix.Console.CommonControls.ObdelixComposant();
             this.splitter1 = new System.Windows.Forms.Splitter();
-            this.adxCompApplication = new BeldeLix.Console.CommonControls.AdxComposant();
+            this.adxCompApplication = new BeldeLix.Console.CommonControls.ObdelixComposant();
             this.splitter2 = new System.Windows.Forms.Splitter();
-            this.adxCompMainRuntime = new BeldeLix.Console.CommonControls.AdxComposant();
+            this.adxCompMainRuntime = new BeldeLix.Console.CommonControls.ObdelixComposant();
             this.panel1.SuspendLayout();
             this.panel2.SuspendLayout();
             this.SuspendLayout();
@@ -146,7 +146,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                 log.Info(MethodBase.GetCurrentMethod().Name);
             }
             CMenuEntry save = new CMenuEntry(this._txtHelper.getText("btnSaveSolution"),
-                                       BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+                                       BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                         SolutionCST.CST_ICO_SAVE,
                                                                                         this._cfgConfig) as Icon,
                                        new System.EventHandler(this.Save_ButtonClick));
@@ -155,19 +155,19 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             separatorConfig.Separator = true;
 
             CMenuEntry configData = new CMenuEntry(this._txtHelper.getText("btnData"),
-                                       BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+                                       BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                         SolutionCST.CST_ICO_DATABASE,
                                                                                         this._cfgConfig) as Icon,
                                        new System.EventHandler(this.ConfigDatabase_ButtonClick));
 
             CMenuEntry configAppli = new CMenuEntry(this._txtHelper.getText("btnAppli"),
-                           BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+                           BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                             SolutionCST.CST_ICO_APPLICATION,
                                                                             this._cfgConfig) as Icon,
                            new System.EventHandler(this.ConfigAppli_ButtonClick));
 
             CMenuEntry configHTTP = new CMenuEntry(this._txtHelper.getText("btnConfHttp"),
-                       BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+                       BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                         SolutionCST.CST_ICO_HTTP,
                                                                         this._cfgConfig) as Icon,
                        new System.EventHandler(this.ConfigHTTP_ButtonClick));
@@ -177,7 +177,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
 
 
             CMenuEntry deconfSoluton = new CMenuEntry(this._txtHelper.getText("btnDeconf"),
-                                                       BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+                                                       BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                         SolutionCST.CST_ICO_UNCONFIGURE,
                                                                                                         this._cfgConfig) as Icon,
                                                        new System.EventHandler(this.DeconfSoluton_ButtonClick));
@@ -186,7 +186,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             separatorHelp.Separator = true;
 
             CMenuEntry help = new CMenuEntry(this._txtHelper.getText("btnHelp"),
-                                               BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+                                               BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                 SolutionCST.CST_ICO_HELP,
                                                                                                 this._cfgConfig) as Icon,
                                                new System.EventHandler(this.HelpSolution));
@@ -195,7 +195,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             separatorRefresh.Separator = true;
 
             CMenuEntry refresh = new CMenuEntry(this._txtHelper.getText("btnRefresh"),
-                                               BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+                                               BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                 SolutionCST.CST_ICO_REFRESH,
                                                                                                 this._cfgConfig) as Icon,
                                                new System.EventHandler(this.refresh_ButtonClick));
@@ -208,7 +208,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             if (log.IsInfoEnabled) {
                 log.Info(MethodBase.GetCurrentMethod().Name);
             }
-            CToolBarButton save = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+            CToolBarButton save = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                      SolutionCST.CST_ICO_SAVE,
                                                                                                      this._cfgConfig) as System.Drawing.Icon,
                                                       new System.EventHandler(this.Save_ButtonClick));
@@ -218,21 +218,21 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             CToolBarButton separatorConfig = new CToolBarButton();
             separatorConfig.Separator = true;
 
-            CToolBarButton configData = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+            CToolBarButton configData = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                      SolutionCST.CST_ICO_DATABASE,
                                                                                                      this._cfgConfig) as System.Drawing.Icon,
                                                       new System.EventHandler(this.ConfigDatabase_ButtonClick));
             configData.ToolTipText = this._txtHelper.getText("tipConfigData");
             configData.Text = this._txtHelper.getText("btnConfigData");
 
-            CToolBarButton configAppli = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+            CToolBarButton configAppli = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                      SolutionCST.CST_ICO_APPLICATION,
                                                                                                      this._cfgConfig) as System.Drawing.Icon,
                                                       new System.EventHandler(this.ConfigAppli_ButtonClick));
             configAppli.ToolTipText = this._txtHelper.getText("tipAppliMain");
             configAppli.Text = this._txtHelper.getText("btnAppliMain");
 
-            CToolBarButton configHTTP = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+            CToolBarButton configHTTP = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                           SolutionCST.CST_ICO_HTTP,
                                                                                                           this._cfgConfig) as System.Drawing.Icon,
                                                           new System.EventHandler(this.ConfigHTTP_ButtonClick));
@@ -242,7 +242,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             CToolBarButton separatorDeconf = new CToolBarButton();
             separatorDeconf.Separator = true;
 
-            CToolBarButton deconfSoluton = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+            CToolBarButton deconfSoluton = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                      SolutionCST.CST_ICO_UNCONFIGURE,
                                                                                                      this._cfgConfig) as System.Drawing.Icon,
                                                       new System.EventHandler(this.DeconfSoluton_ButtonClick));
@@ -252,7 +252,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             CToolBarButton separatorRefresh = new CToolBarButton();
             separatorRefresh.Separator = true;
 
-            CToolBarButton refresh = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+            CToolBarButton refresh = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                      SolutionCST.CST_ICO_REFRESH,
                                                                                                      this._cfgConfig) as System.Drawing.Icon,
                                                       new System.EventHandler(this.refresh_ButtonClick));
@@ -261,7 +261,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             CToolBarButton separator = new CToolBarButton();
             separator.Separator = true;
 
-            CToolBarButton help = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICONE,
+            CToolBarButton help = new CToolBarButton(BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON,
                                                                                                      SolutionCST.CST_ICO_HELP,
                                                                                                      this._cfgConfig) as System.Drawing.Icon,
                                                       new System.EventHandler(this.HelpSolution));
@@ -288,13 +288,13 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             }
             // Any database type other than "ORACLE" gets the SQL Server datatype mapping.
             if (this._adxSolution.ComponentDatabase.Type == "ORACLE") {
-                this.adxCompMainRuntime.init(new AdxComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamOra), this._cfgConfig);
-                this.adxCompDatabase.init(new AdxComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamOra), this._cfgConfig);
-                this.adxCompApplication.init(new AdxComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamOra), this._cfgConfig);
+                this.adxCompMainRuntime.init(new ObdelixComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamOra), this._cfgConfig);
+                this.adxCompDatabase.init(new ObdelixComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamOra), this._cfgConfig);
+                this.adxCompApplication.init(new ObdelixComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamOra), this._cfgConfig);
             } else {
-                this.adxCompMainRuntime.init(new AdxComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamSQL), this._cfgConfig);
-                this.adxCompDatabase.init(new AdxComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamSQL), this._cfgConfig);
-                this.adxCompApplication.init(new AdxComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamSQL), this._cfgConfig);
+                this.adxCompMainRuntime.init(new ObdelixComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamSQL), this._cfgConfig);
+                this.adxCompDatabase.init(new ObdelixComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamSQL), this._cfgConfig);
+                this.adxCompApplication.init(new ObdelixComposant.GetDatatypeDelegate(_solutionCtrl.GetDatatypeForParamSQL), this._cfgConfig);
             }
 
             this.adxCompMainRuntime.Title = ModuleCtrl.getComponentTitle(this._adxSolution.ComponentRuntimeMain, this._cfgConfig);
@@ -331,39 +331,39 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             try {
                 // Chargement de la base de donnée
                 this._solutionScopePane.Console.StatusText = this._txtHelper.getText("msgLoadDatabase");
-                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ALERT_INFO, this._txtHelper.getText("msgLoadDatabase"));
+                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgLoadDatabase"));
                 this.adxCompDatabase.chargeComponentFromXml(_solutionCtrl.getXmlValueFromComponent(this._adxSolution.ComponentDatabase), "/repository");
 
                 // Chargement de l'application
                 this._solutionScopePane.Console.StatusText = this._txtHelper.getText("msgLoadAppli");
-                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ALERT_INFO, this._txtHelper.getText("msgLoadAppli"));
+                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgLoadAppli"));
                 this.adxCompApplication.chargeComponentFromXml(_solutionCtrl.getXmlValueFromComponent(this._adxSolution.ComponentApplication), "/repository");
                 
                 // Chargement du runtime principal
                 this._solutionScopePane.Console.StatusText = this._txtHelper.getText("msgLoadMain");
-                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ALERT_INFO, this._txtHelper.getText("msgLoadMain"));
+                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgLoadMain"));
                 this.adxCompMainRuntime.chargeComponentFromXml(_solutionCtrl.getXmlValueFromComponent(this._adxSolution.ComponentRuntimeMain), "/repository");
 
                 // Ajout de l'eventuel message de modification depuis la derniere configuration
-                if (this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.INSTALLED && this.adxCompDatabase.Changed) {
-                    this.adxCompDatabase.AddTipMsg(AdxToolTip.CST_NWARN, this._txtHelper.getText("msgChangeDetect"));
+                if (this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.ACTIVE && this.adxCompDatabase.Changed) {
+                    this.adxCompDatabase.AddTipMsg(ObdelixToolTip.CST_NWARN, this._txtHelper.getText("msgChangeDetect"));
                 }
 
-                if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.INSTALLED && this.adxCompApplication.Changed) {
-                    this.adxCompApplication.AddTipMsg(AdxToolTip.CST_NWARN, this._txtHelper.getText("msgChangeDetect"));
+                if (this._adxSolution.ComponentApplication.Status == CAdxComponentStatus.ACTIVE && this.adxCompApplication.Changed) {
+                    this.adxCompApplication.AddTipMsg(ObdelixToolTip.CST_NWARN, this._txtHelper.getText("msgChangeDetect"));
                 }
 
-                if (this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.INSTALLED && this.adxCompMainRuntime.Changed) {
-                    this.adxCompMainRuntime.AddTipMsg(AdxToolTip.CST_NWARN, this._txtHelper.getText("msgChangeDetect"));
+                if (this._adxSolution.ComponentRuntimeMain.Status == CAdxComponentStatus.ACTIVE && this.adxCompMainRuntime.Changed) {
+                    this.adxCompMainRuntime.AddTipMsg(ObdelixToolTip.CST_NWARN, this._txtHelper.getText("msgChangeDetect"));
                 }
 
 
-                if (this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.INSTALLED) {
+                if (this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.ACTIVE) {
                     // The service check runs only when the manual-configuration flag is absent or
                     // equals "False", ignoring case. Any other value skips the check.
                     if ((!this._adxSolution.ComponentDatabase.dictionnaryContainsKey("component.database.manualconf")) || (String.Compare(this._adxSolution.ComponentDatabase.dictionnaryGet("component.database.manualconf"), "False", true) == 0)) {
                         this._solutionScopePane.Console.StatusText = this._txtHelper.getText("msgVerifBaseRunning");
-                        this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ALERT_INFO, this._txtHelper.getText("msgVerifBaseRunning"));
+                        this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgVerifBaseRunning"));
                         Serveur serveurDb = ServeurProvider.getServeur(this._adxSolution.ComponentDatabase.ServerName, this._cfgConfig);
                         if (_solutionCtrl.chargeServeur(serveurDb, this._cfgConfig)) {
                             string strServiceName = "";
@@ -373,7 +373,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                                     // The instance name is upper-cased before being added to the
                                     // process or service name, so the name checked is always in
                                     // upper case.
-                                    string sid = this._adxSolution.ComponentDatabase.dictionnaryGet("database.lornetro.orasid").ToUpper();
+                                    string sid = this._adxSolution.ComponentDatabase.dictionnaryGet("database.adonix.orasid").ToUpper();
                                     if (String.Compare(this._adxSolution.ComponentDatabase.dictionnaryGet("component.database.platform"), ConfigCST.CST_UNIX, true) == 0) {
                                         // sous UNIX on verifie que le processus d'instance est actif
                                         strServiceName = "ora_pmon_" + sid;
@@ -383,12 +383,12 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                                     }
                                     strServiceStatut = _solutionCtrl.isServiceStarted(strServiceName, serveurDb.getHostName());
                                     if (strServiceStatut != "OK") {
-                                        this.adxCompDatabase.AddTipMsg(AdxToolTip.CST_NINFO, strServiceStatut);
-                                        this.adxCompDatabase.AddTipMsg(AdxToolTip.CST_NWARN, this._txtHelper.getText("errAppliBaseNotStart"));
+                                        this.adxCompDatabase.AddTipMsg(ObdelixToolTip.CST_NINFO, strServiceStatut);
+                                        this.adxCompDatabase.AddTipMsg(ObdelixToolTip.CST_NWARN, this._txtHelper.getText("errAppliBaseNotStart"));
                                     }
                                     break;
                                 case "SQLSERVER":
-                                    string instance = this._adxSolution.ComponentDatabase.dictionnaryGet("database.lornetro.sqlinstance").ToUpper();
+                                    string instance = this._adxSolution.ComponentDatabase.dictionnaryGet("database.adonix.sqlinstance").ToUpper();
                                     strServiceName = @"MSSQL$" + instance;
                                     strServiceStatut = _solutionCtrl.isServiceStarted(strServiceName, serveurDb.getHostName());
                                     // Tries the second service-name form, "SQL Server (instance)",
@@ -399,9 +399,9 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                                         string strEchec = strServiceStatut;
                                         strServiceStatut = _solutionCtrl.isServiceStarted(strServiceName, serveurDb.getHostName());
                                         if (strServiceStatut != "OK") {
-                                            this.adxCompDatabase.AddTipMsg(AdxToolTip.CST_NINFO, strEchec);
-                                            this.adxCompDatabase.AddTipMsg(AdxToolTip.CST_NINFO, strServiceStatut);
-                                            this.adxCompDatabase.AddTipMsg(AdxToolTip.CST_NWARN, this._txtHelper.getText("errAppliBaseNotStart"));
+                                            this.adxCompDatabase.AddTipMsg(ObdelixToolTip.CST_NINFO, strEchec);
+                                            this.adxCompDatabase.AddTipMsg(ObdelixToolTip.CST_NINFO, strServiceStatut);
+                                            this.adxCompDatabase.AddTipMsg(ObdelixToolTip.CST_NWARN, this._txtHelper.getText("errAppliBaseNotStart"));
                                         }
                                     }
                                     break;
@@ -427,7 +427,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
         private void updateOraDbVer() {
             Serveur serveurDb = ServeurProvider.getServeur(this._adxSolution.ComponentDatabase.ServerName, this._cfgConfig);
             if (_solutionCtrl.chargeServeur(serveurDb, this._cfgConfig)) {
-                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ALERT_INFO, this._txtHelper.getText("msgGetDBVer"));
+                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgGetDBVer"));
                 SadFsq connectBase = new SadFsq(serveurDb, this._cfgConfig);
                 if (connectBase.connect() == AdxServeur.CST_RESPONSE_OK) {
                     string strOraHome = this.adxCompDatabase.getValue("database.software.dbhome");
@@ -552,7 +552,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                 } else {
                     Serveur serveurDb = ServeurProvider.getServeur(this._adxSolution.ComponentDatabase.ServerName, this._cfgConfig);
                     if (_solutionCtrl.chargeServeur(serveurDb, this._cfgConfig)) {
-                        this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ALERT_INFO, this._txtHelper.getText("msgGetDBVer"));
+                        this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgGetDBVer"));
                         SadFsq connectBase = new SadFsq(serveurDb, this._cfgConfig);
                         if (connectBase.connect() == AdxServeur.CST_RESPONSE_OK) {
                             Hashtable lstClient = new Hashtable();
@@ -602,10 +602,10 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                     this.adxCompMainRuntime.setValue("runtime.login.adxservicepwd", "");
                 }
 
-            } else if (!bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf")) && e.PropertyName == "database.lornetro.orasid") {
+            } else if (!bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf")) && e.PropertyName == "database.adonix.orasid") {
                 Serveur serveurDb = ServeurProvider.getServeur(this._adxSolution.ComponentDatabase.ServerName, this._cfgConfig);
                 if (_solutionCtrl.chargeServeur(serveurDb, this._cfgConfig)) {
-                    this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ALERT_INFO, this._txtHelper.getText("msgVerifSid"));
+                    this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgVerifSid"));
                     SadFsq connectBase = new SadFsq(serveurDb, this._cfgConfig);
                     if (connectBase.connect() == AdxServeur.CST_RESPONSE_OK) {
                         // Win32 is the default: "net start" lists running services, which are
@@ -748,12 +748,12 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             IAdxComponent compMainRuntime = this.getUpdatedRuntimeComponent();
             IAdxComponent appComp = this.getUpdatedApplicationComponent();
 
-            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ALERT_INFO, this._txtHelper.getText("msgSaveAdxInstallComps"));
+            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgSaveAdxInstallComps"));
 
             // Marks an installed main runtime whose values changed as MODIFIED before it is
             // pushed, so its stored state records changes since the last configuration.
-            if (compMainRuntime.Status == CAdxComponentStatus.INSTALLED && this.adxCompMainRuntime.Changed) {
-                compMainRuntime.Status = CAdxComponentStatus.MODIFIED;
+            if (compMainRuntime.Status == CAdxComponentStatus.ACTIVE && this.adxCompMainRuntime.Changed) {
+                compMainRuntime.Status = CAdxComponentStatus.UPDATE;
             }
 
             // Saves in a fixed order: application, then database, then main runtime, then the
@@ -928,7 +928,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
 
                 // A main runtime that is not installed is dropped without checking connected users
                 // or the service port.
-                if (mainComp.Status != CAdxComponentStatus.INSTALLED) {
+                if (mainComp.Status != CAdxComponentStatus.ACTIVE) {
                     if (MessageBox.Show(this._txtHelper.getText("msgDeconfSolution"), this._txtHelper.getText("tipDeconfSolution"), MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question) == DialogResult.Yes) {
 
                         try {
@@ -1011,7 +1011,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             }
 
             // Controle de l'etat d'activation de la base de donnee
-            if ((this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.IMPORTED) || (bPermitForce && MessageBox.Show(this._txtHelper.getText("msgLaunchDbActive"), this._txtHelper.getText("titDatabaseConfiguration"), MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question) == DialogResult.Yes)) {
+            if ((this._adxSolution.ComponentDatabase.Status == CAdxComponentStatus.IDLE) || (bPermitForce && MessageBox.Show(this._txtHelper.getText("msgLaunchDbActive"), this._txtHelper.getText("titDatabaseConfiguration"), MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question) == DialogResult.Yes)) {
 
                 // Controle de la cohérence des paramétres saisies 
                 if (this.verifDatabaseParams()) {
@@ -1123,90 +1123,90 @@ namespace BeldeLix.Console.Solution.ResultPanes {
             // With manual configuration, each directory is required. Otherwise an empty one
             // defaults under component.database.path. Example: path "/u01/db" gives
             // "/u01/db/dump".
-            if (this.adxCompDatabase.getValue("database.lornetro.oradirdmp") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.oradirdmp") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBDmpDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.oradirdmp", this.adxCompDatabase.getValue("component.database.path") + strSep + "dump");
+                this.adxCompDatabase.setValue("database.adonix.oradirdmp", this.adxCompDatabase.getValue("component.database.path") + strSep + "dump");
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.oradirsys") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.oradirsys") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBSysDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.oradirsys", this.adxCompDatabase.getValue("component.database.path") + strSep + "system");
+                this.adxCompDatabase.setValue("database.adonix.oradirsys", this.adxCompDatabase.getValue("component.database.path") + strSep + "system");
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.oradirtmp") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.oradirtmp") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBTmpDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
                 // The temporary and undo directories default to the system directory, so the
                 // system directory must be resolved first.
-                this.adxCompDatabase.setValue("database.lornetro.oradirtmp", this.adxCompDatabase.getValue("database.lornetro.oradirsys"));
+                this.adxCompDatabase.setValue("database.adonix.oradirtmp", this.adxCompDatabase.getValue("database.adonix.oradirsys"));
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.oradirundo") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.oradirundo") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBUndoDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.oradirundo", this.adxCompDatabase.getValue("database.lornetro.oradirsys"));
+                this.adxCompDatabase.setValue("database.adonix.oradirundo", this.adxCompDatabase.getValue("database.adonix.oradirsys"));
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.oradirscr") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.oradirscr") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBScriptDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.oradirscr", this.adxCompDatabase.getValue("component.database.path") + strSep + "scripts");
+                this.adxCompDatabase.setValue("database.adonix.oradirscr", this.adxCompDatabase.getValue("component.database.path") + strSep + "scripts");
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.oradirlog2") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.oradirlog2") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBLog2DirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.oradirlog2", this.adxCompDatabase.getValue("component.database.path") + strSep + "log2");
+                this.adxCompDatabase.setValue("database.adonix.oradirlog2", this.adxCompDatabase.getValue("component.database.path") + strSep + "log2");
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.oradirlog1") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.oradirlog1") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBLog1DirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.oradirlog1", this.adxCompDatabase.getValue("component.database.path") + strSep + "log1");
+                this.adxCompDatabase.setValue("database.adonix.oradirlog1", this.adxCompDatabase.getValue("component.database.path") + strSep + "log1");
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.oradirdat") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.oradirdat") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBDataDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.oradirdat", this.adxCompDatabase.getValue("component.database.path") + strSep + "data");
+                this.adxCompDatabase.setValue("database.adonix.oradirdat", this.adxCompDatabase.getValue("component.database.path") + strSep + "data");
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.dbdirtra") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.dbdirtra") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBTraceDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.dbdirtra", this.adxCompDatabase.getValue("component.database.path") + strSep + "traces");
+                this.adxCompDatabase.setValue("database.adonix.dbdirtra", this.adxCompDatabase.getValue("component.database.path") + strSep + "traces");
             }
-            if (this.adxCompDatabase.getValue("database.lornetro.oradiridx") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.oradiridx") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBIdxDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.oradiridx", this.adxCompDatabase.getValue("component.database.path") + strSep + "index");
+                this.adxCompDatabase.setValue("database.adonix.oradiridx", this.adxCompDatabase.getValue("component.database.path") + strSep + "index");
             }
 
             // These values have no default and are always required, whatever the configuration
             // mode.
-            if (this.adxCompDatabase.getValue("database.lornetro.orasid") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.orasid") == "") {
                 MessageBox.Show(this._txtHelper.getText("errDBSidRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                 return false;
             }
@@ -1235,7 +1235,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
         }
 
         protected virtual bool verifDatabaseParamsSQLServer() {
-            if (this.adxCompDatabase.getValue("database.lornetro.sqlbase") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.sqlbase") == "") {
                 MessageBox.Show(this._txtHelper.getText("errDBNameRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                 return false;
             }
@@ -1245,7 +1245,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                 return false;
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.sqlinstance") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.sqlinstance") == "") {
                 MessageBox.Show(this._txtHelper.getText("errDBInstanceRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                 return false;
             }
@@ -1255,37 +1255,37 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                 return false;
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.sqldirdat") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.sqldirdat") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBDataDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
                 // SQL Server defaults always use a backslash, whatever the platform.
-                this.adxCompDatabase.setValue("database.lornetro.sqldirdat", this.adxCompDatabase.getValue("component.database.path") + @"\data");
+                this.adxCompDatabase.setValue("database.adonix.sqldirdat", this.adxCompDatabase.getValue("component.database.path") + @"\data");
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.sqldirlog") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.sqldirlog") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBLogDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.sqldirlog", this.adxCompDatabase.getValue("component.database.path") + @"\logs");
+                this.adxCompDatabase.setValue("database.adonix.sqldirlog", this.adxCompDatabase.getValue("component.database.path") + @"\logs");
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.sqldirscr") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.sqldirscr") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBScriptsDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.sqldirscr", this.adxCompDatabase.getValue("component.database.path") + @"\scripts");
+                this.adxCompDatabase.setValue("database.adonix.sqldirscr", this.adxCompDatabase.getValue("component.database.path") + @"\scripts");
             }
 
-            if (this.adxCompDatabase.getValue("database.lornetro.dbdirtra") == "") {
+            if (this.adxCompDatabase.getValue("database.adonix.dbdirtra") == "") {
                 if (bool.Parse(this.adxCompDatabase.getValue("component.database.manualconf"))) {
                     MessageBox.Show(this._txtHelper.getText("errDBTraceDirRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                     return false;
                 }
-                this.adxCompDatabase.setValue("database.lornetro.dbdirtra", this.adxCompDatabase.getValue("component.database.path") + @"\traces");
+                this.adxCompDatabase.setValue("database.adonix.dbdirtra", this.adxCompDatabase.getValue("component.database.path") + @"\traces");
             }
 
             return true;

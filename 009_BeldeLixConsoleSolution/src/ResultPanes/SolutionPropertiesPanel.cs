@@ -5,10 +5,7 @@ using System.Windows.Forms;
 
 using RessourceConsole = BeldeLix.Console.Resources;
 using ConsoleAdxComponents = BeldeLix.Console.AdxComponents;
-using Resource = BeldeLix.Console.AdxComponents.Resource;
-using Contrat = BeldeLix.Console.AdxComponents.Contratdev;
 using ModuleCommons = BeldeLix.Console.Modules;
-using BeldeLix.Console.Installer;
 using System.Reflection;
 using System.Resources;
 using BeldeLix.Console.Solution.Forms.Components;
@@ -219,7 +216,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			{
 				// This progress alert must be closed on every failure path before showing an error
 				// box.
-				_modSolution.ModuleScopePane.Console.FastDialog.alert(ModuleCommons.IConsoleAlertIcon.alert, _txtHelper.getText("msgSaveSolution"));
+				_modSolution.ModuleScopePane.Console.FastDialog.alert(ModuleCommons.IConsoleAlertIcon.Info, _txtHelper.getText("msgSaveSolution"));
 
 				AdxAdmin oAdxAdmin = new AdxAdmin(oServeur.getHostName(), oServeur.getPort(), oServeur.getUser(), oServeur.getPwd(), _cfgConfig);
                 string Response = oAdxAdmin.connect();
@@ -293,7 +290,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
             RessourceConsole.Help.HelpObject m_oHelp;
 			// The help resource may come back null; the topic is then not shown.
-			m_oHelp = (RessourceConsole.Help.HelpObject)(RessourceConsole.RessourceHelper.getResource(RessourceConsole.ResourceTypes.HELPFILE, "ADX_Help_Install.chm", _cfgConfig));
+			m_oHelp = (RessourceConsole.Help.HelpObject)(RessourceConsole.RessourceHelper.getResource(RessourceConsole.ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig));
 
             if (m_oHelp != null)
             {

@@ -19,7 +19,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
     using BeldeLix.Console.CommonControls;
     using BeldeLix.Console.Comm;
     using BeldeLix.Console.Comm.Client;
-    using CompatModule;
+    using ZALTALIA = CompatModule.ZALTALIA;
     using BeldeLix.Console.Configuration;
     using BeldeLix.Console.ModulesCommons;
     using BeldeLix.Console.ModulesCommons.ResultPanes;
@@ -47,7 +47,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
         /// <summary>
         /// The compRuntime
         /// </summary>
-        private AdxComposant compRuntime;
+        private ObdelixComposant compRuntime;
 
         /// <summary>
         /// The xmlComp
@@ -187,12 +187,12 @@ namespace BeldeLix.Console.Solution.ResultPanes
             this.toolBar1.ImageList.ImageSize = new System.Drawing.Size(16, 16);
             // The order of these images fixes the ImageIndex values assigned to the buttons below.
             // Adding or reordering one means renumbering those.
-            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "start16.ico", this._cfgConfig));
-            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "stop16.ico", this._cfgConfig));
-            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "restart16.ico", this._cfgConfig));
-            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "users16.ico", this._cfgConfig));
-            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "refresh16.ico", this._cfgConfig));
-            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "help16.ico", this._cfgConfig));
+            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "start16.ico", this._cfgConfig));
+            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "stop16.ico", this._cfgConfig));
+            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "restart16.ico", this._cfgConfig));
+            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "users16.ico", this._cfgConfig));
+            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", this._cfgConfig));
+            this.toolBar1.ImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", this._cfgConfig));
 
             this.btRunStart.ImageIndex = 0;
             this.btRunStop.ImageIndex = 1;
@@ -232,7 +232,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
             this.panel4.Visible = false;
 
             this.label3.Text = this._txtHelper.getText("tbcRuntimes");
-            this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "services32.ico", this._cfgConfig)).ToBitmap();
+            this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services32.ico", this._cfgConfig)).ToBitmap();
         }	// constructor
 
         /// <summary>
@@ -404,15 +404,15 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
             ArrayList lstMenues = new ArrayList();
             CMenuEntry mnu;
-            mnu = new CMenuEntry(this._txtHelper.getText("mnuAddRuntime"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "runtime16new.ico", this._cfgConfig));
+            mnu = new CMenuEntry(this._txtHelper.getText("mnuAddRuntime"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16new.ico", this._cfgConfig));
             mnu.Clicked += new EventHandler(this.addRuntime_Click);
             lstMenues.Add(mnu);
 
-            mnu = new CMenuEntry(this._txtHelper.getText("mnuConfigureRuntime"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "runtime16link.ico", this._cfgConfig));
+            mnu = new CMenuEntry(this._txtHelper.getText("mnuConfigureRuntime"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16link.ico", this._cfgConfig));
             mnu.Clicked += new EventHandler(this.ConfigRuntime_Click);
             lstMenues.Add(mnu);
 
-            mnu = new CMenuEntry(this._txtHelper.getText("mnuUnConfigureRuntime"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "runtime16del.ico", this._cfgConfig));
+            mnu = new CMenuEntry(this._txtHelper.getText("mnuUnConfigureRuntime"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16del.ico", this._cfgConfig));
             mnu.Clicked += new EventHandler(this.DeleteRuntime_Click);
             lstMenues.Add(mnu);
 
@@ -420,19 +420,19 @@ namespace BeldeLix.Console.Solution.ResultPanes
             mnu.Separator = true;
             lstMenues.Add(mnu);
 
-            mnu = new CMenuEntry(this._txtHelper.getText("mnuEditAdxVolume"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "runtimeadxvolumes32.ico", this._cfgConfig));
+            mnu = new CMenuEntry(this._txtHelper.getText("mnuEditAdxVolume"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtimeadxvolumes32.ico", this._cfgConfig));
             mnu.Clicked += new EventHandler(this.adxVolume_Click);
             lstMenues.Add(mnu);
 
-            mnu = new CMenuEntry(this._txtHelper.getText("mnuEditEnv"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "bat16.ico", this._cfgConfig));
+            mnu = new CMenuEntry(this._txtHelper.getText("mnuEditEnv"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bat16.ico", this._cfgConfig));
             mnu.Clicked += new EventHandler(this.mnuEditEnv_Click);
             lstMenues.Add(mnu);
 
-            mnu = new CMenuEntry(this._txtHelper.getText("mnuEditAdCrap"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "bat16.ico", this._cfgConfig));
+            mnu = new CMenuEntry(this._txtHelper.getText("mnuEditAdCrap"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bat16.ico", this._cfgConfig));
             mnu.Clicked += new EventHandler(this.mnuEditAdCrap_Click);
             lstMenues.Add(mnu);
 
-            mnu = new CMenuEntry(this._txtHelper.getText("mnuEditTmpDir"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "tree16.ico", this._cfgConfig));
+            mnu = new CMenuEntry(this._txtHelper.getText("mnuEditTmpDir"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "tree16.ico", this._cfgConfig));
             mnu.Clicked += new EventHandler(this.mnuEditTmpDir_Click);
             lstMenues.Add(mnu);
 
@@ -440,9 +440,9 @@ namespace BeldeLix.Console.Solution.ResultPanes
             mnu.Separator = true;
             lstMenues.Add(mnu);
 
-            mnu = new CMenuEntry(this._txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "refresh16.ico", this._cfgConfig), new EventHandler(this.refresh_ButtonClick));
+            mnu = new CMenuEntry(this._txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", this._cfgConfig), new EventHandler(this.refresh_ButtonClick));
             lstMenues.Add(mnu);
-            mnu = new CMenuEntry(this._txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "help16.ico", this._cfgConfig), new EventHandler(this.HelpSolution));
+            mnu = new CMenuEntry(this._txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", this._cfgConfig), new EventHandler(this.HelpSolution));
             lstMenues.Add(mnu);
 
             this._actionMenu = (CMenuEntry[])lstMenues.ToArray(typeof(CMenuEntry));
@@ -455,17 +455,17 @@ namespace BeldeLix.Console.Solution.ResultPanes
         {
 	        if(log.IsInfoEnabled){log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);} 
 			
-			CToolBarButton tbt = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "runtime16new.ico", this._cfgConfig));
+			CToolBarButton tbt = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16new.ico", this._cfgConfig));
             tbt.Clicked += new EventHandler(this.addRuntime_Click);
             tbt.ToolTipText = this._txtHelper.getText("tipAddRuntime");
             tbt.Text = this._txtHelper.getText("btnAddRuntime");
 
-            CToolBarButton tbt1 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "runtime16link.ico", this._cfgConfig));
+            CToolBarButton tbt1 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16link.ico", this._cfgConfig));
             tbt1.ToolTipText = this._txtHelper.getText("tipConfigureRuntime");
             tbt1.Text = this._txtHelper.getText("btnConfigureRuntime");
             tbt1.Clicked += new EventHandler(this.ConfigRuntime_Click);
 
-            CToolBarButton tbt2 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "runtime16del.ico", this._cfgConfig));
+            CToolBarButton tbt2 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16del.ico", this._cfgConfig));
             tbt2.ToolTipText = this._txtHelper.getText("tipDeconfigureRuntime");
             tbt2.Text = this._txtHelper.getText("btnDeconfigureRuntime");
             tbt2.Clicked += new EventHandler(this.DeleteRuntime_Click);
@@ -473,7 +473,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
             CToolBarButton tbt3 = new CToolBarButton();
             tbt3.Separator = true;
 
-            CToolBarButton tbt4 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "runtimeadxvolumes32.ico", this._cfgConfig));
+            CToolBarButton tbt4 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtimeadxvolumes32.ico", this._cfgConfig));
             tbt4.ToolTipText = this._txtHelper.getText("tipEditAdxVolume");
             tbt4.Text = this._txtHelper.getText("btnEditAdxVolume");
             tbt4.Clicked += new EventHandler(this.adxVolume_Click);
@@ -481,13 +481,13 @@ namespace BeldeLix.Console.Solution.ResultPanes
             CToolBarButton tbt5 = new CToolBarButton();
             tbt5.Separator = true;
 
-            CToolBarButton tbt6 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "refresh16.ico", this._cfgConfig), new EventHandler(this.refresh_ButtonClick));
+            CToolBarButton tbt6 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", this._cfgConfig), new EventHandler(this.refresh_ButtonClick));
             tbt6.ToolTipText = this._txtHelper.getText("tipRefreshScreen");
 
             CToolBarButton tbt7 = new CToolBarButton();
             tbt7.Separator = true;
 
-            CToolBarButton tbt8 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE_ICON, "help16.ico", this._cfgConfig), new EventHandler(this.HelpSolution));
+            CToolBarButton tbt8 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", this._cfgConfig), new EventHandler(this.HelpSolution));
             tbt8.ToolTipText = this._txtHelper.getText("tipHelp");
 
             this._actionToolBar = new CToolBarButton[] { tbt, tbt1, tbt2, tbt3, tbt4, tbt5, tbt6, tbt7, tbt8 };
@@ -578,7 +578,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
             this._solutionScopePane.Console.StatusText = this._txtHelper.getText("msgLoadFull");
             // The alert stays open while every server is contacted in turn on the UI thread. It is
             // closed at the end of the loop.
-            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, this._txtHelper.getText("msgLoadFull"));
+            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgLoadFull"));
 
             foreach (ListViewItem currentItem in this.lvRuntimes.Items)
             {
@@ -652,7 +652,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                                 this.lvRuntimes.SmallImageList.Images.Add(ModuleCtrl.getComponentIco("RUNTIME", oRuntime.Type, comp.Status, this._cfgConfig));
                                 currentItem.ImageIndex = this.lvRuntimes.SmallImageList.Images.Count -1;
 
-                                if (comp.Status == CAdxComponentStatus.CST_CST_TO_UPDATE)
+                                if (comp.Status == CAdxComponentStatus.UPDATE)
                                     currentItem.BackColor = ConfigCST.updateColor;
 
                                 currentItem.SubItems[0].Text = oRuntime.Name;
@@ -713,7 +713,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                     // xmlComp is filled only by lvRuntimes_ItemActivate, so a runtime must have
                     // been activated before start, stop, restart or users do anything. Runtimes
                     // marked not installed are ignored as well.
-                    if (component != null && component.Status != CAdxComponentStatus.CST_CST_NOT_INSTALL && this.xmlComp != null)
+                    if (component != null && component.Status != CAdxComponentStatus.IDLE && this.xmlComp != null)
                     {
                         switch (this.toolBar1.Buttons.IndexOf(e.Button))
                         {
@@ -790,7 +790,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
             {
                 return false;
             }	// if (!this._solutionCtrl.chargeServeur(serveur))        
-            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, this._txtHelper.getText("msgCommandLaunchStart"));
+            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgCommandLaunchStart"));
 
 
             // Use the port of the runtime
@@ -826,7 +826,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
             String strResult = "", strErr = "";
             SadFsq oSadFsq;
-            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, this._txtHelper.getText("msgCommandLaunchStart"));
+            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgCommandLaunchStart"));
             if (serveur.PlateForm == ConfigCST.CST_UNIX)
             {
                 String strUser = xmlRuntime.SelectSingleNode("/repository/params/param[@id='runtime.login.adxserviceusr']/value_current").InnerText;
@@ -917,7 +917,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
             {
                 return false;
             }	// if (!this._solutionCtrl.chargeServeur(serveur))        
-            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, this._txtHelper.getText("msgCommandLaunchStop"));
+            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgCommandLaunchStop"));
 
 
             // Use the port of the runtime
@@ -983,7 +983,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                 }
             }
 
-            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, this._txtHelper.getText("msgCommandLaunchStop"));
+            this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgCommandLaunchStop"));
             String strResult = "", strErr = "";
             String result = "";
             SadFsq oSadFsq;
@@ -1078,7 +1078,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                 ListViewItem oItem = this.lvRuntimes.SelectedItems[0];
                 // The update color is applied again when a row is selected, based on the status
                 // text in column 6.
-                if (ModuleCtrl.convertStatus(oItem.SubItems[6].Text.ToUpper()) == CAdxComponentStatus.CST_CST_TO_UPDATE)
+                if (ModuleCtrl.convertStatus(oItem.SubItems[6].Text.ToUpper()) == CAdxComponentStatus.UPDATE)
                     oItem.BackColor = ConfigCST.updateColor;
             }	// if (this.lvRuntimes.SelectedItems.Count > 0 )
         }	// lvRuntimes_SelectedItemChange
@@ -1137,7 +1137,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                 // to ValueChanged.
                 this.panel4.Controls.Clear();
 
-                this.compRuntime = new AdxComposant(this._cfgConfig);
+                this.compRuntime = new ObdelixComposant(this._cfgConfig);
                 this.compRuntime.Dock = System.Windows.Forms.DockStyle.Fill;
                 this.compRuntime.Font = new System.Drawing.Font("Microsoft Sans Serif", 8.25F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, ((System.Byte)(0)));
                 this.compRuntime.Location = new System.Drawing.Point(3, 3);
@@ -1149,9 +1149,9 @@ namespace BeldeLix.Console.Solution.ResultPanes
                 // The datatype lookup for parameters depends on the database type. Anything other
                 // than "ORACLE" uses the SQL lookup.
                 if (this._adxSolution.ComponentDatabase.Type == "ORACLE")
-                    this.compRuntime.init(new AdxComposant.GetDatatypeDelegate(this._solutionCtrl.GetDatatypeForParamOra), this._cfgConfig);
+                    this.compRuntime.init(new ObdelixComposant.GetDatatypeDelegate(this._solutionCtrl.GetDatatypeForParamOra), this._cfgConfig);
                 else
-                    this.compRuntime.init(new AdxComposant.GetDatatypeDelegate(this._solutionCtrl.GetDatatypeForParamSQL), this._cfgConfig);
+                    this.compRuntime.init(new ObdelixComposant.GetDatatypeDelegate(this._solutionCtrl.GetDatatypeForParamSQL), this._cfgConfig);
 
                 this.compRuntime.Icon = ModuleCtrl.getComponentIco("RUNTIME", oItem.SubItems[5].Text, ModuleCtrl.convertStatus(oItem.SubItems[6].Text.ToUpper()), this._cfgConfig);
                 this.compRuntime.Title = ModuleCtrl.getComponentTitle("RUNTIME", oItem.SubItems[5].Text, oItem.SubItems[1].Text, this._cfgConfig);
@@ -1203,7 +1203,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			types[0] = "TEST";
 			types[1] = "FULL";
               
-			AdxFrmInstallation.InstallationType insType = AdxFrmInstallation.InstallationType.ADD;
+			AdxFrmInstallation.InstallationType insType = AdxFrmInstallation.InstallationType.ITEM;
 			var frmInst = new AdxFrmInstallation(insType, null,
 												new AdxFrmInstallation.GetItemComponentDelegate(this._solutionCtrl.GetItemComponentDelegate),
 												families, types, false,
@@ -1327,7 +1327,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                 }
                 // A runtime that was never installed is only removed from the solution and saved.
                 // No remote run is made.
-                if (((IAdxComponent)this.lvRuntimes.SelectedItems[0].Tag).Status == CAdxComponentStatus.CST_CST_NOT_INSTALL)
+                if (((IAdxComponent)this.lvRuntimes.SelectedItems[0].Tag).Status == CAdxComponentStatus.IDLE)
                 {
                     this._adxSolution.Components.Remove((IAdxComponent)this.lvRuntimes.SelectedItems[0].Tag);
                     this._solutionCtrl.saveSolution(this._adxSolution, true, this._cfgConfig);
@@ -1596,7 +1596,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                 Serveur serveur = ServeurProvider.getServeur(cloneComp.ServerName, this._cfgConfig);
                 if (this._solutionCtrl.chargeServeur(serveur, this._cfgConfig))
                 {
-                    this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, this._txtHelper.getText("msgLoadFile"));
+                    this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgLoadFile"));
 
                     SadFsq oSadFsq = new SadFsq(serveur, this._cfgConfig);
                     String result = oSadFsq.connect();
@@ -1635,7 +1635,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                             else
                                     if (dlgResult == DialogResult.Yes)
                             {
-                                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, this._txtHelper.getText("msgLoadFile"));
+                                this._solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, this._txtHelper.getText("msgLoadFile"));
 
                                 // Copie (soit .std (Unix), soit 8, 9 ou rien.bat (Windows))
                                 String strCommand;
@@ -1720,7 +1720,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 	        if(log.IsInfoEnabled){log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);} 
 			
 			// If the help file resource is not found, nothing is shown.
-			Resources.Help.HelpObject helpObj = (Resources.Help.HelpObject)RessourceHelper.getResource(ResourceTypes.HELP_OBJECT, "ADX_Help_Install.chm", this._cfgConfig);
+			Resources.Help.HelpObject helpObj = (Resources.Help.HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", this._cfgConfig);
             if (helpObj != null)
                 helpObj.ShowHelpTopic(new Button(), "CONSOLE/PROC.htm");
         }	// HelpSolution
@@ -1916,7 +1916,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
 
                     // get runtime satus: IDLE if component not installed
-                    if (((IAdxComponent)this._lvItem.Tag).Status != CAdxComponentStatus.CST_CST_NOT_INSTALL)
+                    if (((IAdxComponent)this._lvItem.Tag).Status != CAdxComponentStatus.IDLE)
                     {
                         // The probe uses the runtime's own port from column 2.
                         serveur.setPort(this._lvItem.SubItems[2].Text);
@@ -1958,7 +1958,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                         }	// if (!strAdxDir.StartsWith(Comm.CommCST.CST_ERR_MESSAGE_PREFIX))
 
                         oAdxAdm.close();
-                    }// if (Status != CAdxComponentStatus.CST_CST_NOT_INSTALL)
+                    }// if (Status != CAdxComponentStatus.IDLE)
                     else
                     {
                         // A runtime that is not installed is shown as idle and is not probed, but
@@ -1969,7 +1969,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                             this.strTxtVersion = version;
                         else
                             this.strTxtVersion = "???";
-                    }	// if (Status == CAdxComponentStatus.CST_CST_NOT_INSTALL)
+                    }	// if (Status == CAdxComponentStatus.IDLE)
 
                 }	// if (this._solutionCtrl.chargeServeur(serveur))
                 try

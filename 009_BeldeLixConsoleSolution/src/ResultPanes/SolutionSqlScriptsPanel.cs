@@ -13,17 +13,9 @@ namespace BeldeLix.Console.Solution.ResultPanes
     using BeldeLix.Console.Resources.Configuration;
     using BeldeLix.Console.AdxComponents;
     using Scintilla;
-    using Scintilla.Enums;
     using Scintilla.Configuration;
     using Scintilla.Configuration.SciTE;
-    using Scintilla.Lexers;
-    using Scintilla.Structures;
     using Scintilla.Printing;
-    using Scintilla.Formatting;
-    using Scintilla.Forms;
-    using Scintilla.Forms.ReplaceExFindReplaceDialog;
-    using Scintilla.Forms.FreezableFindReplaceDialog;
-    using Scintilla_Manager.Scintilla.Forms;
 
 	using log4net;
 
@@ -69,26 +61,26 @@ namespace BeldeLix.Console.Solution.ResultPanes
 		
 			// The order fixes indexes into imglist1: 0 is the file icon used by label4, 1 is the
 			// warning icon.
-			imglist1.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"txt32.ico",_cfgConfig)); // sql
-			imglist1.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"warning32.ico",_cfgConfig)); // warning
+			imglist1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"txt32.ico",_cfgConfig)); // sql
+			imglist1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"warning32.ico",_cfgConfig)); // warning
 
 			label4.ImageIndex		= 0;
 			pictureBox1.Image		= imglist1.Images[1];
 
-			imglist2.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"shell16.ico",_cfgConfig)); // shell
-			imglist2.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"txt16.ico",_cfgConfig)); // txt
-			imglist2.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"sql16.ico",_cfgConfig)); // sql
-			imglist2.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"bat16.ico",_cfgConfig)); // bat
-			imglist2.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"traces16.ico",_cfgConfig)); // log
-			imglist2.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"trace16.ico",_cfgConfig)); // trs
-			imglist2.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"ora32.ico",_cfgConfig)); // ora
-			imglist2.Images.Add(RessourceHelper.getResource(ResourceTypes.ICON,"reg16.ico",_cfgConfig)); // reg
+			imglist2.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"shell16.ico",_cfgConfig)); // shell
+			imglist2.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"txt16.ico",_cfgConfig)); // txt
+			imglist2.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"sql16.ico",_cfgConfig)); // sql
+			imglist2.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"bat16.ico",_cfgConfig)); // bat
+			imglist2.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"traces16.ico",_cfgConfig)); // log
+			imglist2.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"trace16.ico",_cfgConfig)); // trs
+			imglist2.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"ora32.ico",_cfgConfig)); // ora
+			imglist2.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"reg16.ico",_cfgConfig)); // reg
 
 			label6.Text		= _txtHelper.getText("lblWarning");
 			label5.Text		= _txtHelper.getText("wngModifScripts");		
 
 			// ICON
-			icoSol.Image	= RessourceHelper.getResource(ResourceTypes.ICON,"dbfiles32.ico",_cfgConfig).ToBitmap();
+			icoSol.Image	= ((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"dbfiles32.ico",_cfgConfig)).ToBitmap();
 
             FileInfo fi = new FileInfo(System.Windows.Forms.Application.ExecutablePath);
             // The editor styling comes from global.properties beside the executable; without it
@@ -349,38 +341,40 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			protected override void constructActionMenu()
 			{
 				CMenuEntry mnuSave     = new CMenuEntry(	_txtHelper.getText("btnSave"), 
-					RessourceHelper.getResource(ResourceTypes.ICON,"save16.ico",_cfgConfig), 
+					(Icon)RessourceHelper.getResource(ResourceTypes.ICON,"save16.ico",_cfgConfig), 
 					new EventHandler(save_ButtonClick) );
 
 				_actionMenu             = new CMenuEntry[]{
 					 mnuSave, 
 					 new CMenuEntry(), 
 					 new CMenuEntry(	_txtHelper.getText("btnRefresh"),	
-						 RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico",_cfgConfig),	
+						 (Icon)RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico",_cfgConfig),	
 						 new EventHandler(refresh_ButtonClick) ),
 					 new CMenuEntry(), 
 					 new CMenuEntry(	_txtHelper.getText("btnHelp"), 
-						 RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico",_cfgConfig), 
+						 (Icon)RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico",_cfgConfig), 
 						 new EventHandler(HelpSolution) )};          
 			}
 
 			protected override void contructActionToolBar()
 			{
-				CToolBarButton btnSave  = new CToolBarButton(RessourceHelper.getResource(ResourceTypes.ICON,"save16.ico",_cfgConfig));
+				CToolBarButton btnSave  = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"save16.ico",_cfgConfig));
 				btnSave.Clicked         += new EventHandler(save_ButtonClick);
 				btnSave.ToolTipText     = _txtHelper.getText("tipScriptsSave");
 				btnSave.Text        = _txtHelper.getText("btnScriptsSave");
 
+				CToolBarButton btnRefresh = new CToolBarButton(	(Icon)RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico",_cfgConfig), 
+																	  new EventHandler(refresh_ButtonClick));
+				btnRefresh.ToolTipText = _txtHelper.getText("tipRefreshSolution");
+				CToolBarButton btnHelp = new CToolBarButton(	(Icon)RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico",_cfgConfig), 
+																	  new EventHandler(HelpSolution));
+				btnHelp.ToolTipText = _txtHelper.getText("tipHelp");
 				_actionToolBar          = new CToolBarButton[]{
 																  btnSave, 
 																  new CToolBarButton(), 
-																  new CToolBarButton(	RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico",_cfgConfig), 
-																	  new EventHandler(refresh_ButtonClick),
-																	  _txtHelper.getText("tipRefreshSolution") ),
+																  btnRefresh,
 																  new CToolBarButton(), 
-																  new CToolBarButton(	RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico",_cfgConfig), 
-																	  new EventHandler(HelpSolution),
-																	  _txtHelper.getText("tipHelp") ) };          
+																  btnHelp };          
 				}
 
 			#endregion 
@@ -403,7 +397,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
                 if ( _solutionCtrl.chargeServeur(pSrv, _cfgConfig) )
                 {
-                    _solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, _txtHelper.getText("msgLoadScriptFile"));
+                    _solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgLoadScriptFile"));
 
                     SadFsq pFsq	= new SadFsq(pSrv, _cfgConfig);
 
@@ -511,7 +505,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
                 if ( _solutionCtrl.chargeServeur(pSrv, _cfgConfig) )
                 {
-                    _solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, _txtHelper.getText("msgSaveScriptFile"));
+                    _solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgSaveScriptFile"));
 
                     SadFsq pFsq	= new SadFsq(pSrv, _cfgConfig);
 
@@ -573,7 +567,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 
                     if ( _solutionCtrl.chargeServeur(pSrv, _cfgConfig) )
                     {
-                        _solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Information, _txtHelper.getText("msgLoadScriptsFiles"));
+                        _solutionScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgLoadScriptsFiles"));
 
                         // Fabrication du client
                         SadFsq pFsq	= new SadFsq(pSrv, _cfgConfig);
@@ -644,7 +638,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
                                     // A missing trace folder is expected while the database
                                     // component is still TOINSTALL, so no error box is shown for
                                     // that folder alone; the script folder still reports.
-                                    if ( !(REP == REP_RES && _adxSolution.ComponentDatabase.Status == CAdxComponentStatus.TOINSTALL ) )
+                                    if ( !(REP == REP_RES && _adxSolution.ComponentDatabase.Status == CAdxComponentStatus.IDLE ) )
                                     {
                                         _solutionScopePane.Console.FastDialog.closeAlert();
                                         _solutionScopePane.Console.StatusText	= _txtHelper.getText("errLoadFolders");

@@ -38,8 +38,8 @@ namespace BeldeLix.Console.Solution.Forms.Components {
             // Requis pour la prise en charge du concepteur Windows Forms
             //
             InitializeComponent();
-			this.listView1.SmallImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.Icon, "fld16.ico", _cfgConfig));
-			this.listView1.SmallImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.Icon, "hfld16.ico", _cfgConfig));
+			this.listView1.SmallImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fld16.ico", _cfgConfig));
+			this.listView1.SmallImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "hfld16.ico", _cfgConfig));
 
 			// Labels
 			columnHeader1.Text = _txtHelper.getText("hdrFolder");

@@ -108,7 +108,7 @@ namespace BeldeLix.Console.Solution.Forms.Components
 			label3.Text = _txtHelper.getText ("msgSGBDAdminPWD");
 			button1.Text = _txtHelper.getText ("msgDetect");
 			this.raz();
-			pictureBox1.Image = (Image)RessourceHelper.getResource(ResourceTypes.Images, "wizard.png", _cfgConfig);	
+			pictureBox1.Image = (Image)RessourceHelper.getResource(ResourceTypes.IMAGE, "wizard.png", _cfgConfig);	
 		}
 		
 		/// <summary>
@@ -394,7 +394,7 @@ namespace BeldeLix.Console.Solution.Forms.Components
 				{
 					return;
 				}
-				_solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WARNING, _txtHelper.getText("msgDetectHisto"));
+				_solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Warning, _txtHelper.getText("msgDetectHisto"));
 				serveur = new SadFsqV130(sageServeur, _cfgConfig);
 				strScript = "";
 				try

@@ -116,7 +116,7 @@ namespace BeldeLix.Console.Solution.Forms.Components
 			// The page is reset after the labels are set. The credentials are filled in later,
 			// when AdxSolSrc is assigned.
 			raz();
-			this.pictureBox1.Image = (System.Drawing.Image)RessourceHelper.getResource(ResourceTypes.COMMONSNET, "wizard.png", _cfgConfig);
+			this.pictureBox1.Image = (System.Drawing.Image)RessourceHelper.getResource(ResourceTypes.IMAGE, "wizard.png", _cfgConfig);
 		}
 
         /// <summary>
@@ -366,7 +366,7 @@ namespace BeldeLix.Console.Solution.Forms.Components
 
 			if (fsqSG!=null)
 			{
-				_solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Pending, _txtHelper.getText("msgCheckFolders"));
+				_solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgCheckFolders"));
 				string strRC=fsqSG.connect();
 				if (strRC!=AdxServeur.CST_RESPONSE_OK)
 				{
@@ -412,7 +412,7 @@ namespace BeldeLix.Console.Solution.Forms.Components
 							{
 								// The pending alert is shown again on every line because each
 								// question dialog closes it.
-								_solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Pending, _txtHelper.getText("msgCheckFolders"));
+								_solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgCheckFolders"));
 								string strLigne=sr.ReadLine().Trim();
 								// Lines starting with # are skipped. Each other line loses its
 								// first two characters to give a volume root, so "A /data" gives
@@ -544,7 +544,7 @@ namespace BeldeLix.Console.Solution.Forms.Components
 
 			if (fsqSG!=null)
 			{
-				_solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Pending, _txtHelper.getText("msgCheckUser"));
+				_solutionCtrl.ModuleSolution.ModuleScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgCheckUser"));
 				string strRC=fsqSG.connect();
 				if (strRC!=AdxServeur.CST_RESPONSE_OK)
 				{

@@ -81,6 +81,8 @@ namespace BeldeLix.Console.Resources.Configuration
 		public static readonly string CST_UNIX				= "UNIX";
 		public static readonly string CST_WIN32				= "WIN32";
 		public static readonly string CST_WIN64				= "WIN64";
+		/// <summary>Name of the admin daemon's own installation solution (accepted by the solution name check).</summary>
+		public static readonly string CST_INSTALL_SOLUTION_ADXADMIN = "SOLUTION_ADXADMIN_INSTALL";
 		public static readonly string CST_UNIX_SEP			= "/";
 		public static readonly string CST_WIN32_SEP			= "\\";
 		public static readonly string CST_WIN32_X86			= "x86";
