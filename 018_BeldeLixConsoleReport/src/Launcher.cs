@@ -219,7 +219,7 @@ namespace BeldeLix.Console.Report
         [CommandLineSwitch("publishSet", "Flag to update publish information for Contoso X3 Report Server")]
         public string PublishFlagSet
         {
-            // Same file handling as -C, but an empty argument sends an empty setx3world request;
+            // Same file handling as -C, but an empty argument sends an empty setadxsols request;
             // the command sent is setadxsols, which replaces the published solution set.
             set
             {
@@ -258,7 +258,7 @@ namespace BeldeLix.Console.Report
                 else
                 {
                     xmlPublish = new XmlDocument();
-                    xmlPublish.LoadXml("<x3webadmin><request id=\"setx3world\"><data/></request></x3webadmin>");
+                    xmlPublish.LoadXml("<x3webadmin><request id=\"setadxsols\"><data/></request></x3webadmin>");
                 }
 
                 publishReport(xmlPublish, "setadxsols");
@@ -603,7 +603,7 @@ namespace BeldeLix.Console.Report
 
                 // Solution and install files describe report servers as module elements of family
                 // REPORT whose path and server name sit in component.report.* children; a
-                // "reports" file uses plain configpath and servername children instead.
+                // "reportservers" file (reports.xml) uses plain configpath and servername children instead.
                 if (strfileType == "solution" || strfileType == "install")
                 {
                     target_report_elementlist = xmlReportTemplate.SelectNodes("/" + strfileType + "/module[@family='REPORT']");
@@ -671,9 +671,9 @@ namespace BeldeLix.Console.Report
                         }
                     }
                 }
-                else if (strfileType == "reports")
+                else if (strfileType == "reportservers")
                 {
-                    target_report_elementlist = xmlReportTemplate.SelectNodes("/reports/report");
+                    target_report_elementlist = xmlReportTemplate.SelectNodes("/reportservers/reportserver");
 
                     iTargetReportCount = target_report_elementlist.Count;
                     if (iTargetReportCount == 0)
@@ -702,7 +702,7 @@ namespace BeldeLix.Console.Report
                         if ((ReportName != null) && (ReportName.Trim() != ""))
                         {
                             // Search for report by name
-                            target_report_element = xmlReportTemplate.SelectSingleNode("/reports/report[@name='" + ReportName.Trim() + "']");
+                            target_report_element = xmlReportTemplate.SelectSingleNode("/reportservers/reportserver[@name='" + ReportName.Trim() + "']");
 
                             if (target_report_element == null)
                             {
@@ -944,10 +944,10 @@ namespace BeldeLix.Console.Report
             }
 
             // A config path already present in the definition is kept; only an empty one is filled
-            // from the remote module's configpath.
+            // from the remote module's component path.
             if (AdxXmlDefTargetReport.DocumentElement.SelectSingleNode("./configpath").InnerText == null || AdxXmlDefTargetReport.DocumentElement.SelectSingleNode("./configpath").InnerText.Trim() == "")
             {
-                AdxXmlDefTargetReport.DocumentElement.SelectSingleNode("./configpath").InnerText = remote_report_component.SelectSingleNode("./configpath").InnerText;
+                AdxXmlDefTargetReport.DocumentElement.SelectSingleNode("./configpath").InnerText = remote_report_component.SelectSingleNode("./component.report.path").InnerText;
             }
             
             // A report server not yet known locally is added under its name and the list is saved,
