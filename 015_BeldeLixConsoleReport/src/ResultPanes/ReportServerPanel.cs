@@ -405,10 +405,9 @@ namespace BeldeLix.Console.Report.ResultPanes
                 return;
             }
 
-            // With force-reset enabled, removal still runs only while solutions publish; with
-            // none, the else branch removes it anyway. Each branch queries reportStillpublish
-            // once, so a failed lookup counts as still publishing.
-            if (bForce && this.reportStillpublish())
+            // With force-reset enabled, removal runs without checking the publications; without
+            // it, reportStillpublish is queried once, so a failed lookup counts as still publishing.
+            if (bForce)
             {
                 this.unconfigure();
             }
