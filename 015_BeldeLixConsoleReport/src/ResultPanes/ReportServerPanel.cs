@@ -32,6 +32,7 @@ namespace BeldeLix.Console.Report.ResultPanes
             InitializeComponent();
 
             label3.Text = _txtHelper.getText("tbcConfig");
+            adxComposant1.init(new ObdelixComposant.GetDatatypeDelegate(_reportCtrl.GetDatatypeForParam), _cfgConfig);
             adxComposant1.ValueChanged += new System.ComponentModel.PropertyChangedEventHandler(this.AdxComposant_ValueChanged);
 
         }
