@@ -919,8 +919,16 @@ namespace BeldeLix.Console
 		/// </summary>
 		private ModuleSection selectedSection()
 		{
+			return sectionOf(tvScope.SelectedNode);
+		}
+
+		/// <summary>
+		/// The module section of a node of the tree.
+		/// </summary>
+		private ModuleSection sectionOf(TreeNode pNode)
+		{
 			if (_panelState == ModulesPanelState.Single) return _currentSection;
-			TreeNode node = tvScope.SelectedNode;
+			TreeNode node = pNode;
 			while (node != null && node.Parent != null) node = node.Parent;
 			return (node != null) ? node.Tag as ModuleSection : null;
 		}
@@ -928,15 +936,22 @@ namespace BeldeLix.Console
 		private IModuleScopeElement getSelectedElement(ModuleSection pSection)
 		{
 			if (tvScope.InvokeRequired) return (IModuleScopeElement) tvScope.Invoke(new GetElementDelegate(getSelectedElement), new object[] { pSection });
-			IModuleScopeElement element = (tvScope.SelectedNode != null) ? tvScope.SelectedNode.Tag as IModuleScopeElement : null;
-			return (element != null && selectedSection() == pSection) ? element : null;
+			// While a node is being selected, its element is the one selected.
+			TreeNode node = _nodeSelecting ?? tvScope.SelectedNode;
+			IModuleScopeElement element = (node != null) ? node.Tag as IModuleScopeElement : null;
+			return (element != null && sectionOf(node) == pSection) ? element : null;
 		}
+
+		/// <summary>
+		/// The node whose element is being asked to accept its selection.
+		/// </summary>
+		private TreeNode _nodeSelecting;
 
 		private void selectElement(IModuleScopeElement pElement)
 		{
 			if (tvScope.InvokeRequired) { tvScope.Invoke(new MethodInvoker(delegate { selectElement(pElement); })); return; }
 			TreeNode node = findNode(tvScope.Nodes, pElement);
-			if (node != null) tvScope.SelectedNode = node;
+			if (node != null && node != _nodeSelecting) tvScope.SelectedNode = node;
 		}
 
 		private delegate IModuleScopeElement GetElementDelegate(ModuleSection pSection);
@@ -949,10 +964,18 @@ namespace BeldeLix.Console
 			if (_bUpdatingTree) return;
 			IModuleScopeElement element = e.Node.Tag as IModuleScopeElement;
 			IModuleScopeElement previous = (tvScope.SelectedNode != null) ? tvScope.SelectedNode.Tag as IModuleScopeElement : null;
-			if (element != null && !element.moduleScopeElementSelect())
+			_nodeSelecting = e.Node;
+			try
 			{
-				e.Cancel = true;
-				return;
+				if (element != null && !element.moduleScopeElementSelect())
+				{
+					e.Cancel = true;
+					return;
+				}
+			}
+			finally
+			{
+				_nodeSelecting = null;
 			}
 			if (previous != null && previous != element) previous.moduleScopeElementUnSelected();
 		}

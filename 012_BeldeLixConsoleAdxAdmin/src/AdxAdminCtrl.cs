@@ -116,7 +116,7 @@ namespace BeldeLix.Console.AdxAdmin
                 if (this.chargeServeur(pSrv, _cfgConfig))
                 {
                     //Affichage du sablier
-                    _moduleAdxAdminScopePane.Console.FastDialog.alert(IConsoleAlertIcon.PROGRESS, _textHelper.getText("msgLoadFile"));
+                    _moduleAdxAdminScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _textHelper.getText("msgLoadFile"));
 
                     //Line de connection au serveur
                     Comm.Client.AdxAdmin pAdxAdmin = new Comm.Client.AdxAdmin(pSrv.getHostName(), pSrv.getPort(), pSrv.getUser(), pSrv.getPwd(), _cfgConfig);
@@ -175,7 +175,7 @@ namespace BeldeLix.Console.AdxAdmin
                 if (this.chargeServeur(pSrv, _cfgConfig))
                 {
                     //Affichage du sablier
-                    _moduleAdxAdminScopePane.Console.FastDialog.alert(IConsoleAlertIcon.PROGRESS, _textHelper.getText("msgLoadFile"));
+                    _moduleAdxAdminScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _textHelper.getText("msgLoadFile"));
 
                     //Line de connection au serveur
                     Comm.Client.AdxAdmin pAdxAdmin = new Comm.Client.AdxAdmin(pSrv.getHostName(), pSrv.getPort(), pSrv.getUser(), pSrv.getPwd(), _cfgConfig);
@@ -230,7 +230,7 @@ namespace BeldeLix.Console.AdxAdmin
                 if (this.chargeServeur(pSrv, _cfgConfig))
                 {
                     //Affichage du sablier
-                    _moduleAdxAdminScopePane.Console.FastDialog.alert(IConsoleAlertIcon.PROGRESS, _textHelper.getText("msgLoadFile"));
+                    _moduleAdxAdminScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _textHelper.getText("msgLoadFile"));
 
                     //Line de connection au serveur
                     Comm.Client.AdxAdmin pAdxAdmin = new Comm.Client.AdxAdmin(pSrv.getHostName(), pSrv.getPort(), pSrv.getUser(), pSrv.getPwd(), _cfgConfig);
@@ -304,7 +304,7 @@ namespace BeldeLix.Console.AdxAdmin
             if (this.chargeServeur(pSrv, _cfgConfig))
             {
                 //Affichage du sablier
-                _moduleAdxAdminScopePane.Console.FastDialog.alert(IConsoleAlertIcon.PROGRESS, _textHelper.getText("msgDelFiles"));
+                _moduleAdxAdminScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _textHelper.getText("msgDelFiles"));
 
                 //Line de connection au serveur
                 Comm.Client.AdxAdmin pAdxAdmin = new Comm.Client.AdxAdmin(pSrv.getHostName(), pSrv.getPort(), pSrv.getUser(), pSrv.getPwd(), _cfgConfig);

@@ -7,6 +7,8 @@ using System.Windows.Forms;
 using log4net;
 
 using BeldeLix.Console.Comm;
+using BeldeLix.Console.Comm.Client;
+using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
@@ -142,7 +144,7 @@ namespace BeldeLix.Console.AdxAdmin
             // Every call creates fresh buttons and entries and replaces the published arrays
             // wholesale. Nothing built by an earlier call is reused.
             CToolBarButton btnNewAdxAdmin = new CToolBarButton(
-                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "newadxadmin16.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "newadxadmin16.ico", _cfgConfig),
                 new EventHandler(NewAdxAdmin)
             );
 
@@ -150,7 +152,7 @@ namespace BeldeLix.Console.AdxAdmin
             btnNewAdxAdmin.Text = _consoleTextHelper.getText("btnAddAdxAdmin");
 
             CToolBarButton btnAdxAdminDel = new CToolBarButton(
-                 (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "deladxadmin16.ico", _cfgConfig),
+                 (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "deladxadmin16.ico", _cfgConfig),
                 new EventHandler(DelAdxAdmin)
             );
 
@@ -159,7 +161,7 @@ namespace BeldeLix.Console.AdxAdmin
 
 
             CToolBarButton ScopeBtnNewAdxAdmin = new CToolBarButton(
-                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "adxadmin24add.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "adxadmin24add.ico", _cfgConfig),
                 new EventHandler(NewAdxAdmin)
                 );
 
@@ -167,7 +169,7 @@ namespace BeldeLix.Console.AdxAdmin
             ScopeBtnNewAdxAdmin.Text = _consoleTextHelper.getText("btnAddAdxAdmin");
 
             CToolBarButton ScopeBtnAdxAdminDel = new CToolBarButton(
-                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "adxadmin24del.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "adxadmin24del.ico", _cfgConfig),
                 new EventHandler(DelAdxAdmin)
                 );
 
@@ -179,7 +181,7 @@ namespace BeldeLix.Console.AdxAdmin
             ScopeBtnAdxAdminCuvege4.Separator = true;
 
             CToolBarButton ScopeBtnAdxAdminRefresh = new CToolBarButton(
-                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "refresh16.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
                 new EventHandler(RefreshAdxAdmin)
             );
 
@@ -189,7 +191,7 @@ namespace BeldeLix.Console.AdxAdmin
             ScopeBtnAdxAdminCuvege6.Separator = true;
 
             CToolBarButton ScopeBtnAdxAdminHelp = new CToolBarButton(
-                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "help16.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig),
                 new EventHandler(HelpAdxAdmin)
             );
 
@@ -198,12 +200,12 @@ namespace BeldeLix.Console.AdxAdmin
             // Menu entries and toolbar buttons share the same handler methods, so a click from
             // either path ends up in one place.
             CMenuEntry mnuNewAdxAdmin = new CMenuEntry(_consoleTextHelper.getText("mnuNewAdxAdmin"),
-                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "deladxadmin16.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "deladxadmin16.ico", _cfgConfig),
                 new EventHandler(NewAdxAdmin)
             );
 
             CMenuEntry mnuSupprAdxAdmin = new CMenuEntry(_consoleTextHelper.getText("mnuSupprAdxAdmin"),
-                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "deladxadmin16.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "deladxadmin16.ico", _cfgConfig),
                 new EventHandler(DelAdxAdmin)
             );
 
@@ -211,12 +213,12 @@ namespace BeldeLix.Console.AdxAdmin
             seperator1.Separator = true;
 
             CMenuEntry mnuAdxAdminRefresh = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshAdxAdmin"),
-                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "refresh16.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
                 new EventHandler(RefreshAdxAdmin)
             );
 
-            // The children given here are always replaced in both branches below. Only the arrays
-            // assigned there reach the module menu.
+            // The children given here are replaced in both branches below: new server always, delete
+            // and the per-server entries with a selection.
             CMenuEntry menuRoot = new CMenuEntry(_module.ModuleText,
                                         new CMenuEntry[] {
                                              mnuNewAdxAdmin,
@@ -231,12 +233,12 @@ namespace BeldeLix.Console.AdxAdmin
                 this.getSelectedElement();
 
                 CMenuEntry mnuAdxInstallEdit = new CMenuEntry(_consoleTextHelper.getText("mnuAdxInstallEdit"),
-                (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "modadx32.ico", _cfgConfig),
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "modadx32.ico", _cfgConfig),
                    new EventHandler(menuAdxInstallEdit_Clicked)
                 );
 
                 CToolBarButton btnAdxInstallEdit = new CToolBarButton(
-                    (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "modadx32.ico", _cfgConfig),
+                    (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "modadx32.ico", _cfgConfig),
                     new EventHandler(menuAdxInstallEdit_Clicked)
                 );
 
@@ -244,12 +246,12 @@ namespace BeldeLix.Console.AdxAdmin
                 btnAdxInstallEdit.Text = _consoleTextHelper.getText("btnAdxInstallEdit");
 
                 CMenuEntry mnuAdxLstSolEdit = new CMenuEntry(_consoleTextHelper.getText("mnuAdxLstSolEdit"),
-                    (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "lstsol32.ico", _cfgConfig),
+                    (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "lstsol32.ico", _cfgConfig),
                     new EventHandler(menuAdxLstSolsEdit_Clicked)
                 );
 
                 CToolBarButton btnAdxLstSolEdit = new CToolBarButton(
-                    (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "lstsol32.ico", _cfgConfig),
+                    (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "lstsol32.ico", _cfgConfig),
                     new EventHandler(menuAdxLstSolsEdit_Clicked)
                 );
 
@@ -257,12 +259,12 @@ namespace BeldeLix.Console.AdxAdmin
                 btnAdxLstSolEdit.Text = _consoleTextHelper.getText("btnAdxLstSolEdit");
 
                 CMenuEntry mnuAdxTmpEdit = new CMenuEntry(_consoleTextHelper.getText("mnuAdxTmpEdit"),
-                    (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "dirfileview24.ico", _cfgConfig),
+                    (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "dirfileview24.ico", _cfgConfig),
                     new EventHandler(menuAdxTmpEdit_Clicked)
                 );
 
                 CToolBarButton btnAdxTmpEdit = new CToolBarButton(
-                    (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "dirfileview24.ico", _cfgConfig),
+                    (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "dirfileview24.ico", _cfgConfig),
                     new EventHandler(menuAdxTmpEdit_Clicked)
                 );
 
@@ -270,7 +272,7 @@ namespace BeldeLix.Console.AdxAdmin
                 btnAdxTmpEdit.Text = _consoleTextHelper.getText("btnAdxTmpEdit");
 
                 CMenuEntry mnuAdxTmpReset = new CMenuEntry(_consoleTextHelper.getText("mnuAdxTmpReset"),
-                    (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "deldirfiles24.ico", _cfgConfig),
+                    (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "deldirfiles24.ico", _cfgConfig),
                     new EventHandler(menuAdxTmpReset_Clicked)
                 );
 
@@ -284,6 +286,9 @@ namespace BeldeLix.Console.AdxAdmin
                 // menus keep the same refresh entry.
                 menuRoot.Childs = new CMenuEntry[]
 				  {
+					  mnuNewAdxAdmin,
+					  mnuSupprAdxAdmin,
+					  seperator1,
 					  mnuAdxInstallEdit,
                       mnuAdxLstSolEdit,
                       mnuAdxTmpEdit,
@@ -301,6 +306,9 @@ namespace BeldeLix.Console.AdxAdmin
 
                 this.ScopeSmallToolBar = new CToolBarButton[]
 				  {
+					  ScopeBtnNewAdxAdmin,
+					  ScopeBtnAdxAdminDel,
+					  ScopeBtnAdxAdminCuvege4,
 					  ScopeBtnAdxAdminRefresh,
 					  ScopeBtnAdxAdminCuvege6,
 					  ScopeBtnAdxAdminHelp
@@ -315,6 +323,8 @@ namespace BeldeLix.Console.AdxAdmin
 			  {
                 menuRoot.Childs = new CMenuEntry[]
 				  {
+					  mnuNewAdxAdmin,
+					  seperator1,
 					  mnuAdxAdminRefresh
 				  };
 
@@ -329,6 +339,8 @@ namespace BeldeLix.Console.AdxAdmin
 
 				this.ScopeSmallToolBar = new CToolBarButton[]
 				  {
+                      ScopeBtnNewAdxAdmin,
+                      ScopeBtnAdxAdminCuvege4,
                       ScopeBtnAdxAdminRefresh,
 					  ScopeBtnAdxAdminCuvege6,
 					  ScopeBtnAdxAdminHelp
@@ -377,7 +389,7 @@ namespace BeldeLix.Console.AdxAdmin
 
 				CModuleScopeElement mdlConfigElem = new CModuleScopeElement(
 					key,
-					(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "adm16.ico", _cfgConfig)
+					(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "adm16.ico", _cfgConfig)
 				);
 
 				mdlConfigElem.Select += new CancelEventHandler(elem_Select);
@@ -410,6 +422,21 @@ namespace BeldeLix.Console.AdxAdmin
         public void NewAdxAdmin(object sender, EventArgs e)
         {
             if (log.IsInfoEnabled) { log.Info(MethodInfo.GetCurrentMethod().Name); }
+
+            // The host is asked first; its account then goes through the same form as on the
+            // accounts screen, which closes only once the host accepts it.
+            string strHost = Microsoft.VisualBasic.Interaction.InputBox(_consoleTextHelper.getText("lblServer"), _consoleTextHelper.getText("mnuNewAdxAdmin"), "", -1, -1).Trim();
+            if (strHost == "")
+            {
+                return;
+            }
+            Serveur srv = ServeurProvider.getServeur(strHost, _cfgConfig);
+            AdxAccountForm frmAdxAccount = new AdxAccountForm(srv, _cfgConfig);
+            if (frmAdxAccount.ShowDialog() == DialogResult.OK)
+            {
+                ServeurProvider.setServeur(srv, _cfgConfig);
+                createElements();
+            }
         }
 
         /// <summary>
@@ -425,6 +452,18 @@ namespace BeldeLix.Console.AdxAdmin
 				_console.setModulePanel(null))
 			{
 				string strKey = (string) tmpElem.Tag;
+				// The accounts left are saved as the accounts screen saves them.
+				Hashtable tblAccounts = new Hashtable();
+				foreach (string strServer in ServeurProvider.getCachedServerNameList(_cfgConfig))
+				{
+					if (strServer != strKey)
+					{
+						tblAccounts.Add(strServer, ServeurProvider.getServeur(strServer, _cfgConfig));
+					}
+				}
+				ServeurProvider.saveFile(tblAccounts, _cfgConfig);
+				ServeurProvider.reloadAdxAccounts(_cfgConfig);
+				createElements();
 			}
         }
 
@@ -452,7 +491,7 @@ namespace BeldeLix.Console.AdxAdmin
         {
             if (log.IsInfoEnabled) { log.Info(MethodInfo.GetCurrentMethod().Name); }
 
-            HelpObject hlpHelpFile = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELPFILE, "ADX_Help_Install.chm", _cfgConfig);
+            HelpObject hlpHelpFile = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
             // If the help resource is not found, nothing is shown.
             if (hlpHelpFile != null)
             {

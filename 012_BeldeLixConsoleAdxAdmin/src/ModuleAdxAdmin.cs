@@ -1,7 +1,6 @@
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Resources.Files;
 using BeldeLix.Console.Resources.Texts;
 using BeldeLix.Console.ModulesCommons.ResultPanes;
 using BeldeLix.Console.Comm.Client;
