@@ -233,3 +233,19 @@ Namespace My.Resources
         End Property
     End Module
 End Namespace
+
+Namespace My
+    
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module MySettingsProperty
+        
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+        Friend ReadOnly Property Settings() As Global.CompatModule.ZALTALIA.My.MySettings
+            Get
+                Return Global.CompatModule.ZALTALIA.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
