@@ -1,5 +1,6 @@
 // Stand-in for the outside adxwhat client (host facts): ADXDIR is LocalHost's folder, other names come from
-// this machine's environment; the Windows-only names answer empty.
+// this machine's environment; the Windows-only names answer empty. A runtime port whose listener is not started
+// refuses the connection (see LocalHost.Answers).
 using System;
 using com.adonix.tracecli;
 using com.adonix.x3.comm.util;
@@ -35,6 +36,11 @@ namespace com.adonix.x3.comm.client.adxwhat
 		{
 			CCommReply reply = new CCommReply();
 			if (!LocalHost.Accept(_config.Host, _config.User, _config.Pass, reply)) return reply;
+			if (!LocalHost.Answers(_config.Port))
+			{
+				reply.fail("x|CONNECT|Connection refused=" + _config.Host + ":" + _config.Port);
+				return reply;
+			}
 			if (name == "ADXDIR") reply.setValue(LocalHost.AdxDir);
 			else if (name == "PROCESSOR_ARCHITEW6432" || name == "WINDIR") reply.setValue("");
 			else reply.setValue(Environment.GetEnvironmentVariable(name) ?? "");

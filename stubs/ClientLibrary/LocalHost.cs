@@ -2,10 +2,15 @@
 // BELDELIX_HOST_ADXDIR names the local folder that is the daemon's ADXDIR (default $HOME/.brightleaf/adxhost);
 // BELDELIX_HOST_USER / BELDELIX_HOST_PASSWORD give the one account it accepts (default Administrateur / adxadmin).
 // Only loopback names and this machine's names are served; any other host answers as an unreachable server.
+// The port of a runtime of this host (runtime.adxd.adxport of a RUNTIME module in inst/adxinstalls.xml) answers
+// only while its listener (the adxd stand-in, stubs/HostTools) runs; every other port is the admin daemon's.
+// The host's system files (/etc/...) read as this machine's, but what is written to them is kept in ADXDIR/.host/etc.
 using System;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
+using System.Net.Sockets;
+using System.Xml;
 using com.adonix.util.encoder;
 using com.adonix.x3.comm.util;
 
@@ -62,6 +67,34 @@ namespace com.adonix.x3.comm.client
 				return false;
 			}
 			return true;
+		}
+
+		/// <summary>The local path of a remote file: a system file (/etc/...) is its copy in ADXDIR/.host, made on first use.</summary>
+		public static string HostPath(string path)
+		{
+			if (path == null || !path.StartsWith("/etc/")) return path;
+			string kept = AdxDir + "/.host" + path;
+			if (!File.Exists(kept) && File.Exists(path))
+			{
+				Directory.CreateDirectory(Path.GetDirectoryName(kept));
+				File.Copy(path, kept);
+			}
+			return kept;
+		}
+
+		/// <summary>False for the port of a runtime of this host whose listener is not started.</summary>
+		public static bool Answers(string port)
+		{
+			string file = Path.Combine(AdxDir, "inst/adxinstalls.xml");
+			if (string.IsNullOrEmpty(port) || !File.Exists(file)) return true;
+			XmlDocument doc = new XmlDocument();
+			try { doc.Load(file); } catch (XmlException) { return true; }
+			bool runtimePort = false;
+			foreach (XmlNode node in doc.SelectNodes("//module[@family='RUNTIME']/runtime.adxd.adxport"))
+				runtimePort |= node.InnerText.Trim() == port.Trim();
+			if (!runtimePort) return true;
+			try { using (TcpClient client = new TcpClient()) client.Connect(IPAddress.Loopback, int.Parse(port)); return true; }
+			catch (SocketException) { return false; }
 		}
 
 		/// <summary>Runs a command with /bin/sh (as sh -c would, the command text kept in a file) and waits for it.</summary>

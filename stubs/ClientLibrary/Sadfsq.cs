@@ -1,5 +1,5 @@
-// Stand-in for the outside sadfsq client (remote files and commands): the files are this machine's,
-// commands run with /bin/sh -c. Host and account are checked as LocalHost says.
+// Stand-in for the outside sadfsq client (remote files and commands): the files are this machine's (its system
+// files /etc/... as kept by LocalHost.HostPath), commands run with /bin/sh -c. Host and account are checked as LocalHost says.
 using System;
 using System.IO;
 using System.Text;
@@ -12,7 +12,7 @@ namespace com.adonix.x3.comm.client.sadfsq
 	public class CSadFsqFile
 	{
 		private readonly string _path;
-		public CSadFsqFile(string path) { _path = path; }
+		public CSadFsqFile(string path) { _path = LocalHost.HostPath(path); }
 		public string getPath() { return _path; }
 	}
 
@@ -107,7 +107,7 @@ namespace com.adonix.x3.comm.client.sadfsq
 		/// <summary>Copies the local file to the remote path.</summary>
 		public CCommReply askPutFile(string remote, string local)
 		{
-			return Do(local, r => File.Copy(local, remote, true));
+			return Do(local, r => File.Copy(local, LocalHost.HostPath(remote), true));
 		}
 
 		public CCommReply askGetFile(CSadFsqFile remote, string local)
@@ -131,7 +131,7 @@ namespace com.adonix.x3.comm.client.sadfsq
 
 		public CCommReply askGetSize(string remote)
 		{
-			return Do(remote, r => r.setValue(new FileInfo(remote).Length.ToString()));
+			return Do(remote, r => r.setValue(new FileInfo(LocalHost.HostPath(remote)).Length.ToString()));
 		}
 
 		/// <summary>Runs the command and waits for it; any text on stderr makes the reply fail.</summary>

@@ -109,8 +109,9 @@ namespace BeldeLix.Console.Comm.Client
                 getPwd() + "_" +
                 pstrVar;
             // The cache is read only while connected. A disconnected instance first runs connect,
-            // which itself calls AskWhat, before the cache is used.
-            if (isServerConnected() && _lstWhatAskCache.ContainsKey(strCacheKey))
+            // which itself calls AskWhat, before the cache is used; the ADXDIR answer that connect
+            // checks always comes from the server, so a server that stopped is seen as stopped.
+            if (isServerConnected() && pstrVar != CommCST.CST_ADXDIR && _lstWhatAskCache.ContainsKey(strCacheKey))
             {
                 return (String)_lstWhatAskCache[strCacheKey];
             }

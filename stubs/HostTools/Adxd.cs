@@ -1,0 +1,29 @@
+// Stand-in for the runtime listener (adxd) of a runtime on its host; this machine is the host.
+// The adxd script (out/hostbin/adxd, copied into <runtime path>/bin) runs it as `adxd -s <port>`: it listens on
+// the loopback port until killed, which is what the host's admin client sees of a started runtime
+// (a runtime whose port does not answer is stopped).
+using System;
+using System.Net;
+using System.Net.Sockets;
+
+namespace BeldeLix.Stubs.HostTools
+{
+	static class Program
+	{
+		static int Main(string[] args)
+		{
+			int port = Array.IndexOf(args, "-s") >= 0 && Array.IndexOf(args, "-s") + 1 < args.Length ? int.Parse(args[Array.IndexOf(args, "-s") + 1]) : 0;
+			if (port <= 0)
+			{
+				Console.Error.WriteLine("adxd: usage: adxd -s <port>");
+				return 1;
+			}
+			TcpListener listener = new TcpListener(IPAddress.Loopback, port);
+			listener.Start();
+			while (true)
+			{
+				listener.AcceptTcpClient().Close();
+			}
+		}
+	}
+}
