@@ -138,7 +138,7 @@ Partial Public Class ServeurAppli
             Tra.info("File X3APPLI.ini retrieved with success. (LibAdmAdonix.GenerationScriptsAppliUnix)")
         Else
             Tra.info("File X3APPLI.ini does not exist, it will be created.(LibAdmAdonix.GenerationScriptsAppliUnix)")
-            sr = New StreamWriter(res & "\X3APPLI.ini", False, Codage_8859_1)
+            sr = New StreamWriter(res & Config.PLATFORMSEP & "X3APPLI.ini", False, Codage_8859_1)
             Select Case UCase(_DbType)
                 Case "ORACLE" : iniDBVer = "CR Oracle" + _DbVer
                     iniDBInst = _OraSid
@@ -410,7 +410,7 @@ Partial Public Class ServeurAppli
         ' On update, only a local x3.new marker is written. On creation, the .users and .passwd
         ' files are created on the server; touch leaves existing files' contents intact.
         If _bUpdate = True Then
-            sr = New StreamWriter(res & "\x3.new", False, Codage_8859_1)
+            sr = New StreamWriter(res & Config.PLATFORMSEP & "X3.new", False, Codage_8859_1)
             sr.Write(" ")
             sr.Close()
         Else

@@ -84,7 +84,7 @@ Partial Public Class ServeurAppli
         Dim strOut, strErr As String
         Dim strCmd As String
 
-        strFolder = RessourceHelper.getTempDirectory(cfg) + Config.PLATFORMSEP + "Components" + Config.PLATFORMSEP + _FldServer + "_" + _FldName + "_APPLICATION_" + _FldType + Config.PLATFORMSEP + "\Scripts"
+        strFolder = RessourceHelper.getTempDirectory(cfg) + Config.PLATFORMSEP + "Components" + Config.PLATFORMSEP + _FldServer + "_" + _FldName + "_APPLICATION_" + _FldType + Config.PLATFORMSEP + "Scripts"
         strDbScript = "_adxcreate" + LCase(_FldNameMain)
 
         'FIRST STEP : SEND FILE X3APPLI.INI

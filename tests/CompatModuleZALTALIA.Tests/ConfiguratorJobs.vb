@@ -1,4 +1,5 @@
 Imports System.IO
+Imports BeldeLix.Console.AdxComponents
 Imports Xunit
 
 ''' <summary>The jobs of the configurators, run as the Solution module runs them, on a solution whose hosts are this machine.</summary>
@@ -7,11 +8,60 @@ Public Class ConfiguratorJobs
         TestHost.Init()
     End Sub
 
+    Private Shared Function Runtime(h As SolutionHost, comp As IAdxComponent, ParamArray args() As String) As String
+        Return SolutionHost.Run(New SrvRuntime(h.Sol, comp.toXml(), args, h.Ctrl, h.Cfg))
+    End Function
+
     <Fact>
     Public Sub RuntimeMainIsConfiguredAndStarted()
         Using h As New SolutionHost("idle", "idle")
-            Dim trace As String = SolutionHost.Run(New SrvRuntime(h.Sol, h.Sol.ComponentRuntimeMain.toXml(), {"/MAIN"}, h.Ctrl, h.Cfg))
-            Assert.Contains("[End]", trace)
+            Assert.Contains("[End]", Runtime(h, h.Sol.ComponentRuntimeMain, "/MAIN"))
+            Assert.True(SolutionHost.Listening(h.Port))
+            Assert.Equal("active", h.Installed("RUNTIME").SelectSingleNode("component.runtime.installstatus").InnerText)
+            Assert.Contains("ADXDIR=" & h.Sol.ComponentRuntimeMain.Path, File.ReadAllText(h.Sol.ComponentRuntimeMain.Path & "/.profile"))
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("TEST")>
+    <InlineData("FULL")>
+    Public Sub AdditionalRuntimeIsConfiguredAndStarted(type As String)
+        Using h As New SolutionHost("active", "active")
+            Dim rt As IAdxComponent = h.AddRuntime(type)
+            Assert.Contains("[End]", Runtime(h, rt, "/" & type))
+            Assert.True(SolutionHost.Listening(rt.dictionnaryGet("runtime.adxd.adxport")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RuntimeDropStopsItAndRemovesItsFiles()
+        Using h As New SolutionHost("idle", "idle")
+            Runtime(h, h.Sol.ComponentRuntimeMain, "/MAIN")
+            Dim rt As IAdxComponent = h.Sol.ComponentRuntimeMain
+            rt.Status = CAdxComponentStatus.ACTIVE
+            Assert.Contains("[End]", Runtime(h, rt, "/MAIN", "/drop"))
+            Assert.False(SolutionHost.Listening(h.Port))
+            Assert.False(File.Exists(rt.Path & "/.profile"))
+            Assert.Null(h.Sol.ComponentRuntimeMain)
+        End Using
+    End Sub
+
+    Private Shared Function Application(h As SolutionHost, ParamArray args() As String) As String
+        Return SolutionHost.Run(New SrvApplication(h.Sol, h.Sol.ComponentApplication.toXml(), h.Sol.ComponentRuntimeMain.toXml(), args, h.Ctrl, h.Cfg))
+    End Function
+
+    <Fact>
+    Public Sub ApplicationIsConfiguredAndItsDataLoaded()
+        Using h As New SolutionHost("idle", "idle")
+            Runtime(h, h.Sol.ComponentRuntimeMain, "/MAIN")
+            Assert.EndsWith("[End]", Application(h, "/valfil").TrimEnd())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ApplicationIsConfiguredWithItsMainRuntime()
+        Using h As New SolutionHost("idle", "idle")
+            Assert.EndsWith("[End]", Application(h, "/valfil", "/main").TrimEnd())
         End Using
     End Sub
 End Class

@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.Diagnostics
 Imports System.IO
 Imports System.Net
@@ -23,23 +24,23 @@ Public Class SolutionHost
     Public ReadOnly Sol As CAdxSolution
     Public ReadOnly Dir As String
     Public ReadOnly Port As String
+    Private ReadOnly _ports As New List(Of String)
 
     Public Sub New(appStatus As String, rtStatus As String)
         ServeurProvider.init(New CVirtualConsole())
         ServeurProvider.setServeur(New Serveur("localhost", "1818", TestHost.User, TestHost.Password, Cfg), Cfg)
         Ctrl = New ModuleCtrl(Nothing, Nothing, Cfg)
         Dir = Path.Combine(TestHost.Root, "sol" & Guid.NewGuid().ToString("N").Substring(0, 6))
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start() : Port = CType(l.LocalEndpoint, IPEndPoint).Port.ToString() : l.Stop()
-        Seed("runtime/bin", "adxd", "valfil") : Seed("runtime/ebin", "adcrap") : Seed("oracle/bin", "sqlplus", "imp", "impdp")
-        For Each d As String In {"runtime/tmp", "app/X3_PUB", "app/SEED/FIL", "app/SEED/FILPLATSYS", "app/SEED/FILPLAT"}
+        Port = NewPort()
+        Seed("oracle/bin", "sqlplus", "imp", "impdp")
+        For Each d As String In {"app/X3_PUB", "app/X3/FIL", "app/X3/FILPLATSYS", "app/X3/FILPLAT"}
             Directory.CreateDirectory(Path.Combine(Dir, d))
         Next
         For Each ext As String In {".dat", ".fde", ".ora"}
-            File.WriteAllText(Path.Combine(Dir, "app/SEED/FILPLAT/ABANK" & ext), "ABANK" & ext)
+            File.WriteAllText(Path.Combine(Dir, "app/X3/FILPLAT/ABANK" & ext), "ABANK" & ext)
         Next
-        File.WriteAllText(Path.Combine(Dir, "app/SEED/FILPLATSYS/ADOSSIER.srf"), "ADOSSIER")
-        File.WriteAllText(Path.Combine(Dir, "app/SEED/FILPLATSYS/ADOSSIER.ora"), "ADOSSIER")
+        File.WriteAllText(Path.Combine(Dir, "app/X3/FILPLATSYS/ADOSSIER.srf"), "ADOSSIER")
+        File.WriteAllText(Path.Combine(Dir, "app/X3/FILPLATSYS/ADOSSIER.ora"), "ADOSSIER")
 
         Sol = New CAdxSolution("SOL" & Port, Cfg)
         Sol.Server = "localhost" : Sol.Label = "Solution" : Sol.ConfigPath = Path.Combine(Dir, "app")
@@ -47,12 +48,40 @@ Public Class SolutionHost
             "component.database.manualconf", "False", "component.database.platform", "UNIX", "database.software.dbhome", Path.Combine(Dir, "oracle"),
             "database.adonix.orasid", "X3", "database.software.oraport", "1521", "database.software.sqlsystempwd", AdxServeur.cryptPasswd("manager"))
         Sol.ComponentApplication = Comp("APPLICATION", "X3", "APP", appStatus, "app",
-            "application.folders.flddirmain", Path.Combine(Dir, "app/SEED"), "application.folders.fldlegislation", "FRA",
+            "application.folders.flddirmain", Path.Combine(Dir, "app/X3"), "application.folders.fldlegislation", "FRA",
             "application.http.apachedir", "", "application.http.hostnamepublic", "localhost", "application.http.portpublic", "80")
-        Sol.ComponentRuntimeMain = Comp("RUNTIME", "MAIN", "RT", rtStatus, "runtime",
-            "runtime.adxd.adxport", Port, "runtime.adxd.adxlan", "ENG", "runtime.login.adxserviceusr", TestHost.User,
+        Sol.ComponentRuntimeMain = Runtime("MAIN", rtStatus, Port)
+        Save()
+    End Sub
+
+    Private Function NewPort() As String
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start() : _ports.Add(CType(l.LocalEndpoint, IPEndPoint).Port.ToString()) : l.Stop()
+        Return _ports(_ports.Count - 1)
+    End Function
+
+    Private Function Runtime(type As String, status As String, rtPort As String) As IAdxComponent
+        Seed("rt" & type & "/bin", "adxd", "valfil") : Seed("rt" & type & "/ebin", "adcrap")
+        Directory.CreateDirectory(Path.Combine(Dir, "rt" & type & "/tmp"))
+        Dim c As IAdxComponent = Comp("RUNTIME", type, "RT" & type, status, "rt" & type,
+            "runtime.adxd.adxport", rtPort, "runtime.adxd.adxlan", "ENG", "runtime.login.adxserviceusr", TestHost.User,
             "runtime.login.adxservicepwd", AdxServeur.cryptPasswd(TestHost.Password), "runtime.adxd.adxserialpath", Path.Combine(Dir, "serial"),
             "runtime.odbc.dbhome", Path.Combine(Dir, "oracle"), "runtime.odbc.dblink", "", "runtime.http.hostnamepublic", "localhost", "runtime.http.portpublic", "80")
+        c.Name = "RT" & type & rtPort
+        Return c
+    End Function
+
+    ''' <summary>An additional runtime (TEST or FULL) of the solution, idle.</summary>
+    Public Function AddRuntime(type As String) As IAdxComponent
+        Dim c As IAdxComponent = Runtime(type, "idle", NewPort())
+        c.Solution = Sol
+        Sol.Components.Add(c)
+        Save()
+        Return c
+    End Function
+
+    ''' <summary>Writes the host's adxinstalls.xml and the solution.xml of the solution's components.</summary>
+    Public Sub Save()
         Dim inst As New CAdxInstall(Cfg)
         For Each c As IAdxComponent In Sol.Components
             inst.Components.Add(c)
@@ -60,6 +89,18 @@ Public Class SolutionHost
         inst.toXml().Save(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"))
         Sol.toXml().Save(Path.Combine(Sol.ConfigPath, "solution.xml"))
     End Sub
+
+    ''' <summary>True while a listener answers on the port.</summary>
+    Public Shared Function Listening(rtPort As String) As Boolean
+        Try
+            Using c As New TcpClient()
+                c.Connect(IPAddress.Loopback, CInt(rtPort))
+            End Using
+            Return True
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
 
     Private Sub Seed(folder As String, ParamArray tools() As String)
         Directory.CreateDirectory(Path.Combine(Dir, folder))
@@ -96,7 +137,7 @@ Public Class SolutionHost
 
     ''' <summary>Stops the runtime listener a job started (found by its port).</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim p As New ProcessStartInfo("/bin/sh", "-c ""ps -eo pid,args | grep 'adxd.exe -s " & Port & "$' | grep -v grep | awk '{print $1}'""")
+        Dim p As New ProcessStartInfo("/bin/sh", "-c ""ps -eo pid,args | grep -E 'adxd.exe -s (" & String.Join("|", _ports) & ")$' | grep -v grep | awk '{print $1}'""")
         p.UseShellExecute = False : p.RedirectStandardOutput = True
         Using ps As Process = Process.Start(p)
             For Each pid As String In ps.StandardOutput.ReadToEnd().Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
