@@ -64,4 +64,27 @@ Public Class ConfiguratorJobs
             Assert.EndsWith("[End]", Application(h, "/valfil", "/main").TrimEnd())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub SolutionDropRemovesItsRuntimeAndDescription()
+        Using h As New SolutionHost("idle", "idle")
+            Application(h, "/valfil", "/main")
+            Assert.EndsWith("[End]", Application(h, "/drop").TrimEnd())
+            Assert.False(SolutionHost.Listening(h.Port))
+            Assert.False(File.Exists(Path.Combine(h.Sol.ConfigPath, "solution.xml")))
+            Assert.Equal("idle", h.Installed("APPLICATION").SelectSingleNode("component.application.installstatus").InnerText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HttpOnlyAddsTheSolutionAliasToApache()
+        Using h As New SolutionHost("active", "active")
+            Dim conf As String = Path.Combine(h.Dir, "apache/conf/httpd.conf")
+            Directory.CreateDirectory(Path.GetDirectoryName(conf))
+            File.WriteAllText(conf, "Listen 8080" & vbLf)
+            h.Sol.ComponentApplication.dictionnarySet("application.http.apachedir", Path.Combine(h.Dir, "apache"))
+            Assert.EndsWith("[End]", Application(h, "/HTTP").TrimEnd())
+            Assert.Contains("A_D_O_N_I_X_Solution_Alias_START", File.ReadAllText(conf))
+        End Using
+    End Sub
 End Class

@@ -49,7 +49,8 @@ Public Class SolutionHost
             "database.adonix.orasid", "X3", "database.software.oraport", "1521", "database.software.sqlsystempwd", AdxServeur.cryptPasswd("manager"))
         Sol.ComponentApplication = Comp("APPLICATION", "X3", "APP", appStatus, "app",
             "application.folders.flddirmain", Path.Combine(Dir, "app/X3"), "application.folders.fldlegislation", "FRA",
-            "application.http.apachedir", "", "application.http.hostnamepublic", "localhost", "application.http.portpublic", "80")
+            "application.http.apachedir", "", "application.http.hostnamepublic", "localhost", "application.http.portpublic", "80",
+            "application.http.alias", "", "application.http.port", "", "application.http.url", "")
         Sol.ComponentRuntimeMain = Runtime("MAIN", rtStatus, Port)
         Save()
     End Sub
