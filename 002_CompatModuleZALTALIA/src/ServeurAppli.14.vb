@@ -329,7 +329,7 @@ Partial Public Class ServeurAppli
 
         ' Copie du fichier du poste vers le serveur d'applications avec les proprietes DOS
         _adxAdmSolution.AdxSadfsqCli.setLongTimeout()
-        result = _adxAdmSolution.AdxSadfsqCli.copyFile(TempDir & Config.PLATFORMSEP & seqName & ".sql", CmdResult & "\" & seqName & ".sql")
+        result = _adxAdmSolution.AdxSadfsqCli.copyFile(TempDir & Config.PLATFORMSEP & seqName & ".sql", CmdResult & "/" & seqName & ".sql")
         If result <> AdxServeur.CST_RESPONSE_OK Then
             _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
             Tra.error("Error when sending file " & seqName & ".sql on application server : " & result & ". (LibAdmAdonix.GenScriptsImpFldUnix)")
@@ -347,7 +347,7 @@ Partial Public Class ServeurAppli
 
 
         ' Copie du fichier du poste vers le serveur d'applications avec les proprietes DOS
-        result = _adxAdmSolution.AdxSadfsqCli.copyFile(TempDir & Config.PLATFORMSEP & seqName & ".sh", CmdResult & "\" & seqName & ".sh")
+        result = _adxAdmSolution.AdxSadfsqCli.copyFile(TempDir & Config.PLATFORMSEP & seqName & ".sh", CmdResult & "/" & seqName & ".sh")
         If result <> AdxServeur.CST_RESPONSE_OK Then
             Tra.error("Error when sending file " & seqName & ".sh on application server : " & result & ". (LibAdmAdonix.GenScriptsImpFldUnix)")
             Return result

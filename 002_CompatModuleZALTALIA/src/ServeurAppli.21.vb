@@ -80,9 +80,8 @@ Partial Public Class ServeurAppli
         Dim Bk_TraFile As String = "_adxsql" & LCase(_FldImport) & ".tra"
         Dim SepDir As String
 
-        ' SepDir follows StrAdxDirTmp and builds the remote paths for file transfers; the command
-        ' paths below use PlateForm instead.
-        If _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp = Configuration.ConfigCST.CST_UNIX Then
+        ' SepDir follows the platform and builds the remote paths for file transfers.
+        If _adxAdmSolution.AdxSadfsqCli.PlateForm = Configuration.ConfigCST.CST_UNIX Then
             SepDir = "/"
         Else
             SepDir = "\"

@@ -87,4 +87,23 @@ Public Class ConfiguratorJobs
             Assert.Contains("A_D_O_N_I_X_Solution_Alias_START", File.ReadAllText(conf))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub FolderImportLoadsTheSavedFolder()
+        Using h As New SolutionHost("idle", "idle")
+            Application(h, "/valfil", "/main")
+            Dim svg As String = Path.Combine(h.Dir, "app/DEMO/SVG")
+            Directory.CreateDirectory(svg)
+            File.WriteAllText(Path.Combine(h.Dir, "app/FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=""X3""><LANGS>ENG;FRA</LANGS></FOLDER></ACTUAL></INFOFOLDERS>")
+            File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/PARAM.ini"), String.Join(vbLf, {"ADS", "DOSSIER", "4", "", "#", "ADA", "#", "ADE", "#", ""}))
+            File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/APL.ini"), "[APL]" & vbLf & "adxmother(0) = ""X3""" & vbLf & "adxlan = ""ENG""" & vbLf)
+            For Each t As String In {"ABANK", "ACCES"}
+                For Each ext As String In {".dat", ".fde", ".srf"}
+                    File.WriteAllText(Path.Combine(svg, t & ext), t & ext)
+                Next
+                File.WriteAllText(Path.Combine(svg, t & ".seq"), "42" & vbLf)
+            Next
+            Assert.EndsWith("[End]", Application(h, "/IMPFLD", "DEMO", "SVG", "false", "", "", "", TestHost.User, TestHost.Password, "X3", "", "DEMO", "", "false").TrimEnd())
+        End Using
+    End Sub
 End Class

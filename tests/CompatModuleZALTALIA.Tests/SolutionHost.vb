@@ -39,8 +39,11 @@ Public Class SolutionHost
         For Each ext As String In {".dat", ".fde", ".ora"}
             File.WriteAllText(Path.Combine(Dir, "app/X3/FILPLAT/ABANK" & ext), "ABANK" & ext)
         Next
-        File.WriteAllText(Path.Combine(Dir, "app/X3/FILPLATSYS/ADOSSIER.srf"), "ADOSSIER")
-        File.WriteAllText(Path.Combine(Dir, "app/X3/FILPLATSYS/ADOSSIER.ora"), "ADOSSIER")
+        For Each t As String In {"ADOSSIER", "ADOSACT", "ADOSDIM"}
+            ' a folder table description: 4 header lines, the number of fields, then name, type, -, dimension
+            File.WriteAllText(Path.Combine(Dir, "app/X3/FILPLATSYS/" & t & ".srf"), t)
+            File.WriteAllText(Path.Combine(Dir, "app/X3/FILPLATSYS/" & t & ".ora"), t & vbLf & "1" & vbLf & "1" & vbLf & "1" & vbLf & "1" & vbLf & "DOSSIER" & vbTab & "4" & vbTab & "0" & vbTab & "1" & vbTab & vbLf)
+        Next
 
         Sol = New CAdxSolution("SOL" & Port, Cfg)
         Sol.Server = "localhost" : Sol.Label = "Solution" : Sol.ConfigPath = Path.Combine(Dir, "app")
