@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Xml
 Imports BeldeLix.Console.AdxComponents
 Imports Xunit
 
@@ -12,10 +13,23 @@ Public Class ConfiguratorJobs
         Return SolutionHost.Run(New SrvRuntime(h.Sol, comp.toXml(), args, h.Ctrl, h.Cfg))
     End Function
 
+    Private Shared Function Application(h As SolutionHost, ParamArray args() As String) As String
+        Dim conf As New SrvApplication(h.Sol, h.Sol.ComponentApplication.toXml(), h.Sol.ComponentRuntimeMain.toXml(), args, h.Ctrl, h.Cfg)
+        Dim trace As String = SolutionHost.Run(conf)
+        For Each status As XmlNode In conf.XmlProgress.SelectNodes("/progress/step/status")
+            Assert.Contains(status.InnerText, {"ok", "warn"})
+        Next
+        Return trace
+    End Function
+
+    Private Shared Function Database() As String
+        Return File.ReadAllText(Path.Combine(TestHost.AdxDir, "tmp/database.log"))
+    End Function
+
     <Fact>
     Public Sub RuntimeMainIsConfiguredAndStarted()
         Using h As New SolutionHost("idle", "idle")
-            Assert.Contains("[End]", Runtime(h, h.Sol.ComponentRuntimeMain, "/MAIN"))
+            Assert.EndsWith("[End]", Runtime(h, h.Sol.ComponentRuntimeMain, "/MAIN").TrimEnd())
             Assert.True(SolutionHost.Listening(h.Port))
             Assert.Equal("active", h.Installed("RUNTIME").SelectSingleNode("component.runtime.installstatus").InnerText)
             Assert.Contains("ADXDIR=" & h.Sol.ComponentRuntimeMain.Path, File.ReadAllText(h.Sol.ComponentRuntimeMain.Path & "/.profile"))
@@ -28,7 +42,7 @@ Public Class ConfiguratorJobs
     Public Sub AdditionalRuntimeIsConfiguredAndStarted(type As String)
         Using h As New SolutionHost("active", "active")
             Dim rt As IAdxComponent = h.AddRuntime(type)
-            Assert.Contains("[End]", Runtime(h, rt, "/" & type))
+            Assert.EndsWith("[End]", Runtime(h, rt, "/" & type).TrimEnd())
             Assert.True(SolutionHost.Listening(rt.dictionnaryGet("runtime.adxd.adxport")))
         End Using
     End Sub
@@ -39,29 +53,34 @@ Public Class ConfiguratorJobs
             Runtime(h, h.Sol.ComponentRuntimeMain, "/MAIN")
             Dim rt As IAdxComponent = h.Sol.ComponentRuntimeMain
             rt.Status = CAdxComponentStatus.ACTIVE
-            Assert.Contains("[End]", Runtime(h, rt, "/MAIN", "/drop"))
+            Assert.EndsWith("[End]", Runtime(h, rt, "/MAIN", "/drop").TrimEnd())
             Assert.False(SolutionHost.Listening(h.Port))
             Assert.False(File.Exists(rt.Path & "/.profile"))
             Assert.Null(h.Sol.ComponentRuntimeMain)
         End Using
     End Sub
 
-    Private Shared Function Application(h As SolutionHost, ParamArray args() As String) As String
-        Return SolutionHost.Run(New SrvApplication(h.Sol, h.Sol.ComponentApplication.toXml(), h.Sol.ComponentRuntimeMain.toXml(), args, h.Ctrl, h.Cfg))
-    End Function
-
     <Fact>
     Public Sub ApplicationIsConfiguredAndItsDataLoaded()
         Using h As New SolutionHost("idle", "idle")
             Runtime(h, h.Sol.ComponentRuntimeMain, "/MAIN")
             Assert.EndsWith("[End]", Application(h, "/valfil").TrimEnd())
+            Assert.True(SolutionHost.Progressed > 0)
+            Assert.Contains("valfil -s X3 ABANK", Database())
+            Assert.False(File.Exists(Path.Combine(h.Dir, "app/X3/FIL/ABANK.dat")))
+            Assert.Equal("active", h.Installed("APPLICATION").SelectSingleNode("component.application.installstatus").InnerText)
+            Assert.Contains("<component.application.installstatus>active<", File.ReadAllText(Path.Combine(h.Sol.ConfigPath, "solution.xml")))
         End Using
     End Sub
 
     <Fact>
     Public Sub ApplicationIsConfiguredWithItsMainRuntime()
         Using h As New SolutionHost("idle", "idle")
-            Assert.EndsWith("[End]", Application(h, "/valfil", "/main").TrimEnd())
+            Dim trace As String = Application(h, "/valfil", "/main")
+            Assert.EndsWith("[End]", trace.TrimEnd())
+            Assert.Contains("Launching main runtime configuration", trace)
+            Assert.True(SolutionHost.Listening(h.Port))
+            Assert.Contains("adcrap -p manager -r X3", Database())
         End Using
     End Sub
 
@@ -77,6 +96,28 @@ Public Class ConfiguratorJobs
     End Sub
 
     <Fact>
+    Public Sub FolderImportLoadsTheSavedFolder()
+        Using h As New SolutionHost("idle", "idle")
+            Application(h, "/valfil", "/main")
+            Dim svg As String = Path.Combine(h.Dir, "app/DEMO/SVG")
+            Directory.CreateDirectory(svg)
+            For Each t As String In {"ABANK", "ACCES"}
+                For Each ext As String In {".dat", ".fde", ".srf"}
+                    File.WriteAllText(Path.Combine(svg, t & ext), t & ext)
+                Next
+                File.WriteAllText(Path.Combine(svg, t & ".seq"), "42" & vbLf)
+            Next
+            File.WriteAllText(Path.Combine(h.Dir, "app/FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=""X3""><LANGS>ENG;FRA</LANGS></FOLDER></ACTUAL></INFOFOLDERS>")
+            File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/PARAM.ini"), String.Join(vbLf, {"ADS", "DOSSIER", "4", "", "#", "ADA", "#", "ADE", "#", ""}))
+            File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/APL.ini"), "[APL]" & vbLf & "adxmother(0) = ""X3""" & vbLf & "adxlan = ""ENG""" & vbLf)
+            Assert.EndsWith("[End]", Application(h, "/IMPFLD", "DEMO", "SVG", "false", "", "", "", TestHost.User, TestHost.Password, "X3", "", "DEMO", "", "false").TrimEnd())
+            Assert.Contains("adcrap -p manager -r X3 -d 400 -i 220 DEMO DEMO", Database())
+            Assert.Contains("valfil -s DEMO ACCES", Database())
+            Assert.Contains("insert into X3.ADOSSIER", Database())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub HttpOnlyAddsTheSolutionAliasToApache()
         Using h As New SolutionHost("active", "active")
             Dim conf As String = Path.Combine(h.Dir, "apache/conf/httpd.conf")
@@ -84,26 +125,16 @@ Public Class ConfiguratorJobs
             File.WriteAllText(conf, "Listen 8080" & vbLf)
             h.Sol.ComponentApplication.dictionnarySet("application.http.apachedir", Path.Combine(h.Dir, "apache"))
             Assert.EndsWith("[End]", Application(h, "/HTTP").TrimEnd())
-            Assert.Contains("A_D_O_N_I_X_Solution_Alias_START", File.ReadAllText(conf))
+            Assert.Contains("Alias ""/Lornetro_" & h.Sol.Name & """", File.ReadAllText(conf))
         End Using
     End Sub
 
     <Fact>
-    Public Sub FolderImportLoadsTheSavedFolder()
+    Public Sub ApplicationUnknownFlagGivesIncorrectParameters()
         Using h As New SolutionHost("idle", "idle")
-            Application(h, "/valfil", "/main")
-            Dim svg As String = Path.Combine(h.Dir, "app/DEMO/SVG")
-            Directory.CreateDirectory(svg)
-            File.WriteAllText(Path.Combine(h.Dir, "app/FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=""X3""><LANGS>ENG;FRA</LANGS></FOLDER></ACTUAL></INFOFOLDERS>")
-            File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/PARAM.ini"), String.Join(vbLf, {"ADS", "DOSSIER", "4", "", "#", "ADA", "#", "ADE", "#", ""}))
-            File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/APL.ini"), "[APL]" & vbLf & "adxmother(0) = ""X3""" & vbLf & "adxlan = ""ENG""" & vbLf)
-            For Each t As String In {"ABANK", "ACCES"}
-                For Each ext As String In {".dat", ".fde", ".srf"}
-                    File.WriteAllText(Path.Combine(svg, t & ext), t & ext)
-                Next
-                File.WriteAllText(Path.Combine(svg, t & ".seq"), "42" & vbLf)
-            Next
-            Assert.EndsWith("[End]", Application(h, "/IMPFLD", "DEMO", "SVG", "false", "", "", "", TestHost.User, TestHost.Password, "X3", "", "DEMO", "", "false").TrimEnd())
+            Dim trace As String = SolutionHost.Run(New SrvApplication(h.Sol, h.Sol.ComponentApplication.toXml(), h.Sol.ComponentRuntimeMain.toXml(), {"/BOGUS"}, h.Ctrl, h.Cfg))
+            Assert.Contains("Incorrect parameters.", trace)
+            Assert.Contains("configuration aborted", trace)
         End Using
     End Sub
 End Class

@@ -132,10 +132,14 @@ Public Class SolutionHost
         Return doc.SelectSingleNode("//module[@family='" & family & "']")
     End Function
 
+    ''' <summary>Progress reports (ProgressChanged) of the last run.</summary>
+    Public Shared Progressed As Integer
+
     ''' <summary>Runs the configurator as the Solution module does; returns its trace.</summary>
     Public Shared Function Run(conf As BeldeLix.Console.Configuration.IAdxConfigurator) As String
+        Progressed = 0
+        AddHandler conf.ProgressChanged, Sub(sender, e) Progressed += 1
         conf.LaunchConfigurator()
-        File.AppendAllText("/tmp/vbtrace.txt", CType(conf.ConfiguratorTrace, BeldeLix.Console.Traces.MemoryTrace).getTraceContent()) 'DEBUG
         Return CType(conf.ConfiguratorTrace, BeldeLix.Console.Traces.MemoryTrace).getTraceContent()
     End Function
 
