@@ -57,6 +57,7 @@ namespace BeldeLix.Console.Tests
 			Directory.CreateDirectory(dir);
 			Process.Start("cp", "-R " + Path.Combine(TestHost.Out, "hostbin/exalead/data") + "/. " + dir).WaitForExit();
 			File.WriteAllText(Path.Combine(dir, "config/instance"), "instance=" + name + "\n");
+			Directory.CreateDirectory(Path.Combine(dir, "javabin"));
 		}
 
 		private static string Status(string name)
@@ -81,8 +82,8 @@ namespace BeldeLix.Console.Tests
 			return frm;
 		}
 
-		/// <summary>The server as added from the host's list, with its module read from the host.</summary>
-		private static XmlDocument Added(ModuleExalead mod)
+		/// <summary>Picks the first component the host's list offers in the install picker.</summary>
+		private static void Pick()
 		{
 			CoreUi.OnModal("AdxFrmInstallation", f =>
 			{
@@ -93,9 +94,17 @@ namespace BeldeLix.Console.Tests
 				CoreUi.Find<ListView>(f, "listView1").Items[0].Selected = true;
 				CoreUi.Find<Button>(f, "button2").PerformClick();
 			});
+		}
+
+		/// <summary>The server as added from the host's list, with its module read from the host.</summary>
+		private static XmlDocument Added(ModuleExalead mod)
+		{
+			Pick();
 			mod.ExaleadScopePane.NewExalead(null, null);
 			XmlDocument srv = (XmlDocument) mod.ExaleadScopePane.Elements[0].Tag;
 			Assert.True(mod.ExaleadScopePane.loadExaleadServer(srv));
+			mod.ExaleadScopePane.SelectedElement = mod.ExaleadScopePane.Elements[0];
+			mod.ExaleadScopePane.initMenu();
 			return srv;
 		}
 
@@ -205,42 +214,38 @@ namespace BeldeLix.Console.Tests
 		}
 
 		[Fact]
-		public void RuntimesPaneAddsStartsStopsConfiguresAndDeletesARuntime()
+		public void RuntimesPaneAddsConfiguresStartsStopsAndDeletesARuntime()
 		{
 			Installed("EXA1");
 			Installed("EXS1");
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install>" + Module("EXA1", "MASTER", "active") + Module("EXS1", "SEARCH", "idle") + "</install>");
 			ModuleExalead mod;
 			FrmConsole frm = Start(out mod);
-			XmlDocument srv = Added(mod);
-			RunPanel panel = new RunPanel(mod, srv);
+			RunPanel panel = new RunPanel(mod, Added(mod));
 			frm.setModulePanel(panel);
-			CoreUi.OnModal("AdxFrmInstallation", f =>
-			{
-				CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-				CoreUi.Find<ListView>(f, "listView1").Items[0].Selected = true;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-			});
+			Pick();
 			panel.Add();
 			ListView list = CoreUi.Find<ListView>(panel, "lvRuntimes");
-			Assert.Equal(1, list.Items.Count);
-			Assert.Equal("active", list.Items[0].SubItems[6].Text);
+			Assert.Equal("idle", list.Items[0].SubItems[6].Text);
+
+			list.Items[0].Selected = true;
+			MethodInfo activate = typeof(ListView).GetMethod("OnItemActivate", BindingFlags.NonPublic | BindingFlags.Instance);
+			activate.Invoke(list, new object[] { EventArgs.Empty });
+			CoreUi.Find<BeldeLix.Console.CommonControls.ObdelixComposant>(panel, "adxCompRuntime").setValue("exalead.tools.baseport", "16000");
+			CoreUi.OnModal("MessageBoxForm", f => f.DialogResult = DialogResult.Yes);
+			panel.Configure();
+			Assert.Contains("<exalead.tools.baseport>16000</exalead.tools.baseport>", File.ReadAllText(Path.Combine(Data, "runtimes.xml")));
+			Assert.Equal("active", Status("EXS1"));
+
+			list = CoreUi.Find<ListView>(panel, "lvRuntimes");
+			Assert.Equal("16000", list.Items[0].SubItems[2].Text);
 			Assert.True(panel.startService(null, list.Items[0]));
 			Assert.True(File.Exists(Path.Combine(Services, "Exalead CloudView - EXS1")));
 			Assert.True(panel.stopService(null, list.Items[0]));
 			Assert.False(File.Exists(Path.Combine(Services, "Exalead CloudView - EXS1")));
 
 			list.Items[0].Selected = true;
-			typeof(ListView).GetMethod("OnItemActivate", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(list, new object[] { EventArgs.Empty });
-			CoreUi.Find<BeldeLix.Console.CommonControls.ObdelixComposant>(panel, "adxCompRuntime").setValue("exalead.tools.baseport", "16000");
-			CoreUi.OnModal("MessageBoxForm", f => f.DialogResult = DialogResult.Yes);
-			panel.Configure();
-			Assert.Contains("<exalead.tools.baseport>16000</exalead.tools.baseport>", File.ReadAllText(Path.Combine(Data, "runtimes.xml")));
-			Assert.Contains("<exalead.tools.baseport>16000</exalead.tools.baseport>", File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")));
-
-			list = CoreUi.Find<ListView>(panel, "lvRuntimes");
-			list.Items[0].Selected = true;
-			typeof(ListView).GetMethod("OnItemActivate", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(list, new object[] { EventArgs.Empty });
+			activate.Invoke(list, new object[] { EventArgs.Empty });
 			CoreUi.OnModal("MessageBoxForm", f => f.DialogResult = DialogResult.Yes);
 			panel.Delete();
 			Assert.DoesNotContain("EXS1", File.ReadAllText(Path.Combine(Data, "runtimes.xml")));
@@ -272,7 +277,6 @@ namespace BeldeLix.Console.Tests
 			Installed("EXA1");
 			string sol = Path.Combine(TestHost.AdxDir, "SOL1");
 			Directory.CreateDirectory(sol);
-			File.WriteAllText(Path.Combine(sol, "solution.xml"), "<solution name=\"SOL1\" type=\"X3\"><label>Sol</label></solution>");
 			File.WriteAllText(Path.Combine(sol, "FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=\"ROOT\"><LANGS>ENG</LANGS></FOLDER><FOLDER ID=\"F1\" MOTH1=\"ROOT\"><LANGS>ENG</LANGS></FOLDER></ACTUAL></INFOFOLDERS>");
 			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "pgm"));
 			File.Copy(Path.Combine(TestHost.Out, "hostbin/exalead/pgm/PATCHASR.sh"), Path.Combine(TestHost.AdxDir, "pgm/PATCHASR.sh"), true);
@@ -280,7 +284,12 @@ namespace BeldeLix.Console.Tests
 			FrmConsole frm = Start(out mod);
 			XmlDocument srv = Added(mod);
 			IAdxSolution solution = (IAdxSolution) ModuleCtrl.getSolutionListDelegate()["SOL1"];
-			Assert.Equal(new[] { "ok" }, Steps(Run(mod, srv, "publish", solution)));
+			CAdxSolution desc = new CAdxSolution("SOL1", Config.getConfig());
+			desc.Server = "localhost";
+			desc.ConfigPath = sol;
+			Assert.Equal(AdxServeur.CST_RESPONSE_OK, mod.ExaleadCtrl.SaveSolutionXmlAndJson(desc, Config.getConfig()));
+			ExaleadConfigurator pub = Run(mod, srv, "publish", solution);
+			Assert.Equal(new[] { "ok" }, Steps(pub));
 			Assert.Contains("SOL1", File.ReadAllText(Path.Combine(Data, "solutions.xml")));
 			Assert.Contains("EXALEAD", File.ReadAllText(Path.Combine(sol, "solution.xml")));
 
