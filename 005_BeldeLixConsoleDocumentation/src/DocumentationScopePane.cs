@@ -9,10 +9,10 @@ using System.Xml;
 using log4net;
 
 
-using BeldeLix.Console.ObdelixComponents;
 using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Comm;
+using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Resources;
@@ -191,38 +191,38 @@ namespace BeldeLix.Console.Documentation
 				log.Info(MethodBase.GetCurrentMethod().Name);
 			}
 			//Barre d'outils de l'arborescence
-			CToolBarButton buttAddDoc = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICO, "doc16new.ico", this._cfgConfig), new System.EventHandler(this.NewDoc));
+			CToolBarButton buttAddDoc = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doc16new.ico", this._cfgConfig), new System.EventHandler(this.NewDoc));
 			buttAddDoc.ToolTipText = this._consoleTextHelper.getText("tipAddDoc");
 			buttAddDoc.Text = this._consoleTextHelper.getText("btnAddDoc");
-			CToolBarButton buttDelDoc = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICO, "doc16del.ico", this._cfgConfig), new System.EventHandler(this.DelDoc));
+			CToolBarButton buttDelDoc = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doc16del.ico", this._cfgConfig), new System.EventHandler(this.DelDoc));
 			buttDelDoc.ToolTipText = this._consoleTextHelper.getText("tipDelDoc");
 			buttDelDoc.Text = this._consoleTextHelper.getText("btnDelDoc");
 
 			//Barre d'outils de la vue
-			CToolBarButton viewButtAddDocServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICO, "docsrv32new.ico", this._cfgConfig), new System.EventHandler(this.NewDoc));
+			CToolBarButton viewButtAddDocServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "docsrv32new.ico", this._cfgConfig), new System.EventHandler(this.NewDoc));
 			viewButtAddDocServer.ToolTipText = this._consoleTextHelper.getText("tipAddDoc");
 			viewButtAddDocServer.Text = this._consoleTextHelper.getText("btnAddDoc");
-			CToolBarButton viewButtDelDocServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICO, "docsrv32del.ico", this._cfgConfig), new System.EventHandler(this.DelDoc));
+			CToolBarButton viewButtDelDocServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "docsrv32del.ico", this._cfgConfig), new System.EventHandler(this.DelDoc));
 			viewButtDelDocServer.ToolTipText = this._consoleTextHelper.getText("tipDelDoc");
 			viewButtDelDocServer.Text = this._consoleTextHelper.getText("btnDelDoc");
 			CToolBarButton viewButtSep = new CToolBarButton();
 			viewButtSep.Separator = true;
 
-			CToolBarButton buttRefreshDoc = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICO, "refresh16.ico", this._cfgConfig), new System.EventHandler(this.RefreshDoc));
+			CToolBarButton buttRefreshDoc = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", this._cfgConfig), new System.EventHandler(this.RefreshDoc));
 			buttRefreshDoc.ToolTipText = this._consoleTextHelper.getText("tipRefreshDoc");
 		
 			CToolBarButton viewButtSep2 = new CToolBarButton();
 			viewButtSep2.Separator = true;
-			CToolBarButton viewButtHelp = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICO, "help16.ico", this._cfgConfig), new System.EventHandler(this.HelpDoc));
+			CToolBarButton viewButtHelp = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", this._cfgConfig), new System.EventHandler(this.HelpDoc));
 			viewButtHelp.ToolTipText = this._consoleTextHelper.getText("tipHelpDoc");;
 		
 
 			//Menu de l'arborescence
-			CMenuEntry menuArboAddDoc = new CMenuEntry(this._consoleTextHelper.getText("mnuNewDoc") , (Icon)RessourceHelper.getResource(ResourceTypes.ICO, "doc16new.ico", this._cfgConfig), new System.EventHandler(this.NewDoc));
-			CMenuEntry menuArboDelDoc = new CMenuEntry(this._consoleTextHelper.getText("mnuSupprDoc") , (Icon)RessourceHelper.getResource(ResourceTypes.ICO, "doc16del.ico", this._cfgConfig), new System.EventHandler(this.DelDoc));
+			CMenuEntry menuArboAddDoc = new CMenuEntry(this._consoleTextHelper.getText("mnuNewDoc") , (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doc16new.ico", this._cfgConfig), new System.EventHandler(this.NewDoc));
+			CMenuEntry menuArboDelDoc = new CMenuEntry(this._consoleTextHelper.getText("mnuSupprDoc") , (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doc16del.ico", this._cfgConfig), new System.EventHandler(this.DelDoc));
 			CMenuEntry menuArboSep = new CMenuEntry();
 			menuArboSep.Separator = true;
-			CMenuEntry menuArboRefreshDoc = new CMenuEntry(this._consoleTextHelper.getText("mnuRefreshDoc"), (Icon)RessourceHelper.getResource(ResourceTypes.ICO, "refresh16.ico", this._cfgConfig), new System.EventHandler(this.RefreshDoc));
+			CMenuEntry menuArboRefreshDoc = new CMenuEntry(this._consoleTextHelper.getText("mnuRefreshDoc"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", this._cfgConfig), new System.EventHandler(this.RefreshDoc));
 			CMenuEntry menuScope = new CMenuEntry(_module.ModuleText, new CMenuEntry[]{
 				menuArboAddDoc,
 				menuArboDelDoc,
@@ -235,12 +235,12 @@ namespace BeldeLix.Console.Documentation
 				IModuleScopeElement elem = this.getSelectedElement();
 
 				//Menu de l'arborescence
-				CMenuEntry menuArboDocServer = new CMenuEntry(this._consoleTextHelper.getText("mnuAffDocumentationServer") , (Icon)RessourceHelper.getResource(ResourceTypes.ICO, "docsrv16.ico", this._cfgConfig), new System.EventHandler(this.menuDocumentationServer_Clicked));
-				CToolBarButton viewButtDocServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICO, "docsrv32.ico", this._cfgConfig), new System.EventHandler(this.menuDocumentationServer_Clicked));
+				CMenuEntry menuArboDocServer = new CMenuEntry(this._consoleTextHelper.getText("mnuAffDocumentationServer") , (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "docsrv16.ico", this._cfgConfig), new System.EventHandler(this.menuDocumentationServer_Clicked));
+				CToolBarButton viewButtDocServer = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "docsrv32.ico", this._cfgConfig), new System.EventHandler(this.menuDocumentationServer_Clicked));
 				viewButtDocServer.ToolTipText = this._consoleTextHelper.getText("tbcConfig");
 				viewButtDocServer.Text = this._consoleTextHelper.getText("btnConfig");
-				CMenuEntry menuArboDocPub = new CMenuEntry(this._consoleTextHelper.getText("mnuAffDocPublications") , (Icon)RessourceHelper.getResource(ResourceTypes.ICO, "doclink16.ico", this._cfgConfig), new System.EventHandler(this.menuPublications_Clicked));
-				CToolBarButton viewButtDocPub = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICO, "doclink24.ico", this._cfgConfig), new System.EventHandler(this.menuPublications_Clicked));
+				CMenuEntry menuArboDocPub = new CMenuEntry(this._consoleTextHelper.getText("mnuAffDocPublications") , (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doclink16.ico", this._cfgConfig), new System.EventHandler(this.menuPublications_Clicked));
+				CToolBarButton viewButtDocPub = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doclink24.ico", this._cfgConfig), new System.EventHandler(this.menuPublications_Clicked));
 				viewButtDocPub.ToolTipText = this._consoleTextHelper.getText("tbcPublications");
 				viewButtDocPub.Text = this._consoleTextHelper.getText("btnPublications");
 
@@ -345,7 +345,7 @@ namespace BeldeLix.Console.Documentation
 				string sDocComment = nodeDoc.SelectSingleNode("./comment").InnerText;
 				string sSrvName = Serveur.getFullHostName(nodeDoc.SelectSingleNode("./servername").InnerText , this._cfgConfig);
 
-				Icon _icDynFolder = (Icon)RessourceHelper.getResource(ResourceTypes.ICO, "docsrv16.ico", this._cfgConfig);
+				Icon _icDynFolder = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "docsrv16.ico", this._cfgConfig);
 				// With name "DOC1" and an empty label, the caption reads "DOC1 <motOn text> host
 				// [ID : DOC1]". With the label "Main", it reads "Main [ID : DOC1]".
 				string sComp = string.Format("[ID : {0}]", sDocName);
@@ -394,14 +394,14 @@ namespace BeldeLix.Console.Documentation
 			}
 
 			//Appel fenêtre secondaire des docs
-			ObdelixFrmInstallation.InstallationType insType = ObdelixFrmInstallation.InstallationType.ServerInstall;
+			AdxFrmInstallation.InstallationType insType = AdxFrmInstallation.InstallationType.ITEM;
 			// DocumentationCtrl must be assigned before this handler runs, or a
 			// NullReferenceException is thrown here.
-			ObdelixFrmInstallation.GetItemComponentDelegate aDelegateResponse = new ObdelixFrmInstallation.GetItemComponentDelegate(this._documentationCtrl.GetItemComponentDelegate);
-			ObdelixFrmInstallation oForm1 = new ObdelixFrmInstallation(insType, null , aDelegateResponse , new string[]{"DOC"}, null , false , true , this._cfgConfig);
+			AdxFrmInstallation.GetItemComponentDelegate aDelegateResponse = new AdxFrmInstallation.GetItemComponentDelegate(this._documentationCtrl.GetItemComponentDelegate);
+			AdxFrmInstallation oForm1 = new AdxFrmInstallation(insType, null , aDelegateResponse , new string[]{"DOC"}, null , false , true , this._cfgConfig);
 			if (oForm1.ShowDialog()==DialogResult.OK)
 			{
-				IObdelixComponent obdelixSelectedComponent = (IObdelixComponent)oForm1.SelectedObject;
+				IAdxComponent obdelixSelectedComponent = (IAdxComponent)oForm1.SelectedObject;
 				//Gestion de l'existence préalable de la documentation
 				if (!this.ModuleDocumentation.getDocumentationServerList().Contains(obdelixSelectedComponent.Name) || (MessageBox.Show( this._consoleTextHelper.getText("errDocIdentifiantExist") , this._consoleTextHelper.getText("titImportDoc"), MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes))
 				{
@@ -442,7 +442,7 @@ namespace BeldeLix.Console.Documentation
 						sComp = idx + " " + this._consoleTextHelper.getText("motOn") + " " + server +" "+sComp;
 					}
 					
-					CModuleScopeElement elemConfig = new CModuleScopeElement(sComp, (Icon)RessourceHelper.getResource(ResourceTypes.ICO, "docsrv16.ico", this._cfgConfig) );
+					CModuleScopeElement elemConfig = new CModuleScopeElement(sComp, (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "docsrv16.ico", this._cfgConfig) );
 					elemConfig.Select += new CancelEventHandler(elem_Select);
 					elemConfig.DoubleClick += new EventHandler(elem_DoubleClick);
 					//Tag
@@ -724,9 +724,9 @@ namespace BeldeLix.Console.Documentation
 					retour = sadFs.connect();
 					// Publications are only read when the second connection answers
 					// CST_RESPONSE_OK. Otherwise nothing is closed or shown.
-					if (retour == ObdelixServeur.CST_RESPONSE_OK)
+					if (retour == AdxServeur.CST_RESPONSE_OK)
 					{
-						this.Console.FastDialog.alert( IConsoleAlertIcon.INFORMATION, this._consoleTextHelper.getText("msgLoadDocPubs"));
+						this.Console.FastDialog.alert( IConsoleAlertIcon.Info, this._consoleTextHelper.getText("msgLoadDocPubs"));
 						//Chargement du fichier de publication
 						string strPathFileDocPubs = pxmlDocServer.DocumentElement.SelectSingleNode("./module/component.doc.path").InnerText;
 						// The separator follows the server platform. For example, the path
@@ -742,11 +742,11 @@ namespace BeldeLix.Console.Documentation
 						}
 						// If the publish file is absent, the tree is left unchanged with no
 						// message, and the connection is still closed below.
-						if (sadFs.isFileExist(strPathFileDocPubs) == ObdelixServeur.CST_RESPONSE_OK)
+						if (sadFs.isFileExist(strPathFileDocPubs) == AdxServeur.CST_RESPONSE_OK)
 						{
 							byte[] bufXmlDoc = null;
 							retour = sadFs.getFile(strPathFileDocPubs , out bufXmlDoc);
-							if (retour != ObdelixServeur.CST_RESPONSE_OK)
+							if (retour != AdxServeur.CST_RESPONSE_OK)
 							{
 								this.Console.StatusText = this._consoleTextHelper.getText("errGetDocPubs");
 								this.Console.FastDialog.closeAlert();
@@ -775,7 +775,7 @@ namespace BeldeLix.Console.Documentation
 									if (cptNodeList.Count > 0) 
 									{
 										//Acquisition de la liste des solutions de la console.
-										CObdelixSolutionList oSolList = ModuleCtrl.getSolutionListDelegate();
+										CAdxSolutionList oSolList = ModuleCtrl.getSolutionListDelegate();
 										ArrayList solElemList = new ArrayList();
 
 										//Parcours de la liste des noeuds dans la publication de la documentation
@@ -786,7 +786,7 @@ namespace BeldeLix.Console.Documentation
 											xmldocSol.LoadXml(nodeSol.OuterXml);
 
 											// Création de la solution.
-											IObdelixSolution sol = CObdelixSolutionFactory.getObdelixSolutionFromType(nodeSol.Attributes["type"].InnerText , true , this._cfgConfig);
+											IAdxSolution sol = CAdxSolutionFactory.getAdxSolutionFromType(nodeSol.Attributes["type"].InnerText , true , this._cfgConfig);
 											sol.fromXmlDef(xmldocSol);
 						
 											//cration d'un ScopeElement: pour faire le lien avec sol dans l'arborescence
@@ -804,13 +804,13 @@ namespace BeldeLix.Console.Documentation
 											// depend on this.
 											elemSol.Tag = pxmlDocServer;
 											//Le nom est identique et le server aussi?
-											if ( (oSolList.Contains(sol.Name)) && ( ((IObdelixSolution)(oSolList[sol.Name])).Server == sol.Server))
+											if ( (oSolList.Contains(sol.Name)) && ( ((IAdxSolution)(oSolList[sol.Name])).Server == sol.Server))
 											{
 												elemSol.ElementIcon = ModuleCtrl.getProductIcon(sol.Type , true , this._cfgConfig); 
 											}
 											else
 											{
-												elemSol.ElementIcon = (Icon)RessourceHelper.getResource( ResourceTypes.ICO, "appliverrou16.ico" , this._cfgConfig);
+												elemSol.ElementIcon = (Icon)RessourceHelper.getResource( ResourceTypes.ICON, "appliverrou16.ico" , this._cfgConfig);
 											}
 											solElemList.Add(elemSol);
 

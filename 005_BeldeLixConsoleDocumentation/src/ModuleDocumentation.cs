@@ -127,14 +127,14 @@ namespace BeldeLix.Console.Documentation
 			_consoleTraceHelper = _moduleConfig.MODULETRACE;
 
 			// Récup des icons depuis les ressources
-			System.Drawing.Icon _Icon = (System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.Icon, CST_MODULE_ICON_NAME, _moduleConfig);
+			System.Drawing.Icon _Icon = (System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.ICON, CST_MODULE_ICON_NAME, _moduleConfig);
 			if(_Icon!=null) {
 				ModuleIcon = _Icon;
 				_consoleTraceHelper.info(string.Format("Module {0} icon loaded", ModuleName));
 			}else {
 				_consoleTraceHelper.error(string.Format("Module {0} icon not found, using defaults", ModuleName));
 				// Falls back to a generic icon when the module icon resource is missing.
-				ModuleIcon = (System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.Icon, "unknow32.ico", _moduleConfig);
+				ModuleIcon = (System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.ICON, "unknow32.ico", _moduleConfig);
 			}
 
 			return true;

@@ -977,11 +977,14 @@ namespace BeldeLix.Console.Documentation.Configurators {
 			_traceHelper.info(_txtHelper.getText("msgBeginCompress"));
 			string strCmd = "";
 			//le compresse est change de directory car il y a un probleme de demarrage sinon
-			string chmdir = _xmlDocumentation.SelectSingleNode("/module/component.doc.path").InnerText + ConfigCST.CST_WIN32_SEP + pstrLang;
-			strCmd = chmdir.Substring(0, 1) + ":" +
-				"\r\ncd " + quoteCmdArg(chmdir, false) + " \r\n" +
-				quoteCmdArg(chmdir + ConfigCST.CST_WIN32_SEP + "hhc.exe", false) + " " +
-				quoteCmdArg(_xmlDocumentation.SelectSingleNode("./module/doc.files.chm").InnerText.Replace(".chm", ".hhp"), false);
+			// A Unix host takes its own separator and shell lines, as the other steps do.
+			bool bUnix = _adxAdmAdxInstall.PlateForm == ConfigCST.CST_UNIX;
+			string strSep = bUnix ? ConfigCST.CST_UNIX_SEP : ConfigCST.CST_WIN32_SEP;
+			string chmdir = _xmlDocumentation.SelectSingleNode("/module/component.doc.path").InnerText + strSep + pstrLang;
+			strCmd = (bUnix ? "" : chmdir.Substring(0, 1) + ":\r\n") +
+				"cd " + quoteCmdArg(chmdir, bUnix) + (bUnix ? "\n" : " \r\n") +
+				quoteCmdArg(chmdir + strSep + "hhc.exe", bUnix) + " " +
+				quoteCmdArg(_xmlDocumentation.SelectSingleNode("./module/doc.files.chm").InnerText.Replace(".chm", ".hhp"), bUnix);
 			// The long timeout covers the compile. It is set back to default even when runCmd
 			// returns an error code, but not if runCmd throws.
 			_adxAdmAdxInstall.AdxSadfsqCli.setLongTimeout();
@@ -1014,17 +1017,18 @@ namespace BeldeLix.Console.Documentation.Configurators {
 
 			_traceHelper.info(_txtHelper.getText("msgBeginExpand"));
 			string strCmd = "";
-			string chmdir = _xmlDocumentation.SelectSingleNode("/module/component.doc.path").InnerText + ConfigCST.CST_WIN32_SEP + pstrLang;
-			if (_adxAdmAdxInstall.AdxSadfsqCli.isFileExist(chmdir + ConfigCST.CST_WIN32_SEP + "istorage.exe") == AdxServeur.CST_RESPONSE_OK) {
-				strCmd = chmdir.Substring(0, 1) + ":" +
-					"\r\ncd " + quoteCmdArg(chmdir, false) + " \r\n" +
-					quoteCmdArg(chmdir + ConfigCST.CST_WIN32_SEP + "istorage.exe", false) + " " +
-					quoteCmdArg(_xmlDocumentation.SelectSingleNode("./module/doc.files.chm").InnerText, false);
+			bool bUnix = _adxAdmAdxInstall.PlateForm == ConfigCST.CST_UNIX;
+			string strSep = bUnix ? ConfigCST.CST_UNIX_SEP : ConfigCST.CST_WIN32_SEP;
+			string chmdir = _xmlDocumentation.SelectSingleNode("/module/component.doc.path").InnerText + strSep + pstrLang;
+			string strCd = (bUnix ? "" : chmdir.Substring(0, 1) + ":\r\n") + "cd " + quoteCmdArg(chmdir, bUnix) + (bUnix ? "\n" : " \r\n");
+			if (_adxAdmAdxInstall.AdxSadfsqCli.isFileExist(chmdir + strSep + "istorage.exe") == AdxServeur.CST_RESPONSE_OK) {
+				strCmd = strCd +
+					quoteCmdArg(chmdir + strSep + "istorage.exe", bUnix) + " " +
+					quoteCmdArg(_xmlDocumentation.SelectSingleNode("./module/doc.files.chm").InnerText, bUnix);
 			} else {
-				strCmd = chmdir.Substring(0, 1) + ":" +
-					"\r\ncd " + quoteCmdArg(chmdir, false) + " \r\n" +
-					quoteCmdArg(chmdir + ConfigCST.CST_WIN32_SEP + "hh.exe", false) + " -decompile " + quoteCmdArg(chmdir, false) + " " +
-					quoteCmdArg(_xmlDocumentation.SelectSingleNode("./module/doc.files.chm").InnerText, false);
+				strCmd = strCd +
+					quoteCmdArg(chmdir + strSep + "hh.exe", bUnix) + " -decompile " + quoteCmdArg(chmdir, bUnix) + " " +
+					quoteCmdArg(_xmlDocumentation.SelectSingleNode("./module/doc.files.chm").InnerText, bUnix);
 			}
 			_adxAdmAdxInstall.AdxSadfsqCli.setLongTimeout();
 			resCode = _adxAdmAdxInstall.AdxSadfsqCli.runCmd(strCmd, out strToken, out strErr);

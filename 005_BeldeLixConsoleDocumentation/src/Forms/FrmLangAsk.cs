@@ -61,11 +61,11 @@ namespace BeldeLix.Console.Documentation.Forms
 
 			// Each cast assumes getResource returns the type matching the requested resource kind.
 			// A mismatch throws InvalidCastException.
-			Icon = (System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.rsIcon,"beldelix.ico", _cfgConfig);
-			panelfond.BackgroundImage = (System.Drawing.Image) RessourceHelper.getResource(ResourceTypes.rsPicture,"fond_dialog.jpg", _cfgConfig);
+			Icon = (System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.ICON,"beldelix.ico", _cfgConfig);
+			panelfond.BackgroundImage = (System.Drawing.Image) RessourceHelper.getResource(ResourceTypes.IMAGE,"fond_dialog.jpg", _cfgConfig);
 
-			icone.Image			= (System.Drawing.Image)((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.rsIcon,"documentation32.ico", _cfgConfig)).ToBitmap();
-			pictHelp.Image		= (System.Drawing.Image)((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.rsIcon,"help16.ico", _cfgConfig)).ToBitmap();
+			icone.Image			= (System.Drawing.Image)((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.ICON,"documentation32.ico", _cfgConfig)).ToBitmap();
+			pictHelp.Image		= (System.Drawing.Image)((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico", _cfgConfig)).ToBitmap();
 			icone.BackColor		= Color.Transparent;
 
 			// titres
@@ -271,7 +271,7 @@ namespace BeldeLix.Console.Documentation.Forms
 			{	log.Info(MethodBase.GetCurrentMethod().Name); }
 
 			// If no help object is returned, the click does nothing.
-			HelpObject oHelp = (HelpObject)RessourceHelper.getResource(ResourceTypes.rsHelp, "ADX_Help_Install.chm", _cfgConfig);
+			HelpObject oHelp = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
 			if (oHelp != null)
 			{	oHelp.ShowHelpTopic(new Button(),"CONSOLE/SRVDOC.htm");	}		
 		}

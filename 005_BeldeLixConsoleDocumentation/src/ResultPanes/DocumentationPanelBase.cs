@@ -89,7 +89,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
             this.SuspendLayout();
 
             //Modify result pane lids
-            icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "docsrv32.ico", _cfgConfig)).ToBitmap();
+            icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "docsrv32.ico", _cfgConfig)).ToBitmap();
             // The root element of the server XML must carry a "name" attribute; a missing one
             // throws a NullReferenceException and the panel is not built.
             label1.Text = _xmlDocServer.DocumentElement.Attributes["name"].InnerText;

@@ -6,14 +6,13 @@ using System.Reflection;
 using System.Windows.Forms;
 using System.Xml;
 
-using BeldeLix.Console.ObdelixComponents;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
+using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Documentation.Configurators;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons;
-using BeldeLix.Console.ModulesCommons.Commands;
 using BeldeLix.Console.ModulesCommons.Forms;
 using BeldeLix.Console.ModulesCommons.ResultPanes;
 using BeldeLix.Console.Resources;
@@ -76,10 +75,10 @@ namespace BeldeLix.Console.Documentation.ResultPanes
             label3.Text = _txtHelper.getText("tbcPublications");
 
             //Creates Lornetro Icon to published
-            icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "doclink24.ico", _cfgConfig)).ToBitmap();
+            icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doclink24.ico", _cfgConfig)).ToBitmap();
 
             //List of publications
-            this.listView1.SmallImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "appliverrou16.ico", _cfgConfig));
+            this.listView1.SmallImageList.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", _cfgConfig));
             columnHeader1.Text = _txtHelper.getText("hdrIdSolution");
             columnHeader2.Text = _txtHelper.getText("hdrLabelSolution");
             columnHeader4.Text = _txtHelper.getText("hdrLocked");
@@ -110,19 +109,19 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                 log.Info(MethodInfo.GetCurrentMethod().Name);
             }
 			//Creates actions
-			CMenuEntry addAction = new CMenuEntry(_txtHelper.getText("tipAddPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "applinew16.ico", _cfgConfig));
+			CMenuEntry addAction = new CMenuEntry(_txtHelper.getText("tipAddPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applinew16.ico", _cfgConfig));
 			addAction.Clicked += new EventHandler(ButtonAdd_Click);
 
-			CMenuEntry delAction = new CMenuEntry(_txtHelper.getText("tipDelPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "applidel16.ico", _cfgConfig));
+			CMenuEntry delAction = new CMenuEntry(_txtHelper.getText("tipDelPublish"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applidel16.ico", _cfgConfig));
 			delAction.Clicked += new EventHandler(ButtonDel_Click);
 
 			CMenuEntry sep1 = new CMenuEntry(); sep1.Separator = true;
         
 			//Action Help
-			CMenuEntry helpAction = new CMenuEntry(_txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "help16.ico", _cfgConfig), new EventHandler(HelpDoc));
+			CMenuEntry helpAction = new CMenuEntry(_txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new EventHandler(HelpDoc));
 
             //Action Refresh
-            CMenuEntry refreshAction = new CMenuEntry(_txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
+            CMenuEntry refreshAction = new CMenuEntry(_txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
 
             // The menu order matches the toolbar order below: add, delete, separator, refresh,
             // help.
@@ -140,22 +139,22 @@ namespace BeldeLix.Console.Documentation.ResultPanes
             }
 
 			//Creates toolbar
-			CToolBarButton addAction = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "applinew16.ico", _cfgConfig));
+			CToolBarButton addAction = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applinew16.ico", _cfgConfig));
 			addAction.Clicked += new EventHandler(ButtonAdd_Click);
 			addAction.ToolTipText = _txtHelper.getText("tipAddPublish");
 			addAction.Text = _txtHelper.getText("btnAddPublish");
 
-			CToolBarButton delAction = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "applidel16.ico", _cfgConfig));
+			CToolBarButton delAction = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applidel16.ico", _cfgConfig));
 			delAction.Clicked += new EventHandler(ButtonDel_Click);
 			delAction.ToolTipText = _txtHelper.getText("tipDelPublish");
 			delAction.Text = _txtHelper.getText("btnUnpublish");
 
 			CToolBarButton sep1 = new CToolBarButton(); sep1.Separator = true;
 
-			CToolBarButton refreshAction = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
+			CToolBarButton refreshAction = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
 			refreshAction.ToolTipText = _txtHelper.getText("tipRefreshScreen");
         
-			CToolBarButton helpAction = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "help16.ico", _cfgConfig), new EventHandler(HelpDoc));
+			CToolBarButton helpAction = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new EventHandler(HelpDoc));
 			helpAction.ToolTipText = _txtHelper.getText("tipHelp");  
         
             this._actionToolBar = new CToolBarButton[] { addAction, delAction, sep1, refreshAction, helpAction };
@@ -203,7 +202,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                 strResult = sadfsq.connect();
                 // Any answer other than CST_RESPONSE_OK ends the load before the waiting alert is
                 // shown, so there is no alert to close here.
-                if (strResult != ObdelixServeur.CST_RESPONSE_OK)
+                if (strResult != AdxServeur.CST_RESPONSE_OK)
                 {
                     this._documentationScopePane.Console.StatusText = _txtHelper.getText("errConnectEchec");
                     MessageBox.Show(_txtHelper.getText("errConnectEchec") + "\r\n" + strResult, _txtHelper.getText("errConnectEchec"), System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Stop);
@@ -211,7 +210,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                 }
 
                 //Just displayed a waiting message :)
-                this._documentationScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INF, _txtHelper.getText("msgLoadDocPubs"));
+                this._documentationScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgLoadDocPubs"));
 
                 //Loads the file
                 string strFilename = this._xmlDocServer.DocumentElement.SelectSingleNode("./module/component.doc.path").InnerText;
@@ -226,11 +225,11 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                     strFilename = strFilename + ConfigCST.CST_WIN32_SEP + DocumentationCtrl.CST_PUBLISH_FILENAME;
                 }
                 //Si le fichier est dispo
-                if (sadfsq.isFileExist(strFilename) == ObdelixServeur.CST_RESPONSE_OK)
+                if (sadfsq.isFileExist(strFilename) == AdxServeur.CST_RESPONSE_OK)
                 {
                     byte[] buffer = null;
                     strResult = sadfsq.getFile(strFilename, out buffer);
-                    if (strResult != ObdelixServeur.CST_RESPONSE_OK)
+                    if (strResult != AdxServeur.CST_RESPONSE_OK)
                     {
                         this._documentationScopePane.Console.StatusText = _txtHelper.getText("errGetDocPubs");
                         _documentationScopePane.Console.FastDialog.closeAlert();
@@ -255,7 +254,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                             // A file with no /solutions/solution entries leaves the list empty.
                             if (solNodeList.Count > 0)
                             {
-                                CObdelixSolutionList obdelixSolList = ModuleCtrl.getSolutionListDelegate();
+                                CAdxSolutionList obdelixSolList = ModuleCtrl.getSolutionListDelegate();
                                 for(Int32 i=0; i<solNodeList.Count ; ++i)
                                 {
                                     XmlDocument xmldocSol = new XmlDocument();
@@ -264,7 +263,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                                     xmldocSol.LoadXml(solNodeList[i].OuterXml);
                                     // The "type" attribute picks the solution implementation; a
                                     // node without it throws and is reported by the catch below.
-                                    IObdelixSolution iadxsol = CObdelixSolutionFactory.getObdelixSolutionFromType(solNodeList[i].Attributes["type"].InnerText, true, _cfgConfig);
+                                    IAdxSolution iadxsol = CAdxSolutionFactory.getAdxSolutionFromType(solNodeList[i].Attributes["type"].InnerText, true, _cfgConfig);
                                     iadxsol.fromXmlDef(xmldocSol);
 
                                     //Generates ID to display
@@ -281,14 +280,14 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                                     // full host name. Any other publication is shown as locked
                                     // with the shared icon at index 0.
                                     if (obdelixSolList.Contains(iadxsol.Name) &&
-                                        Serveur.getFullHostName(((IObdelixSolution)obdelixSolList[iadxsol.Name]).Server, _cfgConfig) == Serveur.getFullHostName(iadxsol.Server, _cfgConfig)
+                                        Serveur.getFullHostName(((IAdxSolution)obdelixSolList[iadxsol.Name]).Server, _cfgConfig) == Serveur.getFullHostName(iadxsol.Server, _cfgConfig)
                                         )
                                     {
                                         //Creates the picture in solution
                                         iImage = listView1.SmallImageList.Images.Add((Image)ModuleCtrl.getProductIcon(iadxsol.Type, true, _cfgConfig).ToBitmap(), Color.Transparent);
 
                                         //Add an element in the list
-                                        ListViewItem item = new ListViewItem(new string[] { iadxsol.Name, ((IObdelixSolution)obdelixSolList[iadxsol.Name]).Label, _txtHelper.getText("motNo")}, iImage);
+                                        ListViewItem item = new ListViewItem(new string[] { iadxsol.Name, ((IAdxSolution)obdelixSolList[iadxsol.Name]).Label, _txtHelper.getText("motNo")}, iImage);
                                         // The solution object is kept in Tag so that unpublishing
                                         // can read it back from the selected row.
                                         item.Tag = iadxsol;
@@ -336,10 +335,10 @@ namespace BeldeLix.Console.Documentation.ResultPanes
             subXml.LoadXml(this._xmlDocServer.DocumentElement.SelectSingleNode("./module").OuterXml);
             // The "./module" node of the server XML is read as a DOC component to check its
             // status.
-            IObdelixComponent iadxcomp  = CObdelixComponentFactory.getObdelixComponentFromType("DOC", true, this._cfgConfig).fromXml(subXml);
+            IAdxComponent iadxcomp  = CAdxComponentFactory.getAdxComponentFromType("DOC", true, this._cfgConfig).fromXml(subXml);
             // Any status other than CST_OK means the module must be configured before publications
             // can be managed.
-            if (iadxcomp.Status != CObdelixComponentStatus.CST_OK)
+            if (iadxcomp.Status != CAdxComponentStatus.ACTIVE)
             {
                 //In this case, we need to configure the module...
                 MessageBox.Show(_txtHelper.getText("msgDocServerNeedConfig"), _txtHelper.getText("msgLoadDocPubs"), MessageBoxButtons.OK, MessageBoxIcon.Stop);
@@ -354,7 +353,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
         /// </summary>
         /// <param name="pObdelixSol">Solution</param>
         /// <returns>True, can added / False</returns>
-        public bool verifSolution(IObdelixSolution pObdelixSol)
+        public bool verifSolution(IAdxSolution pObdelixSol)
         {
             try
             {
@@ -369,12 +368,12 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 					return false;
 				}
 				//Le serveur est validé par l'utilisateur, affiche
-				_documentationScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WAI, _txtHelper.getText("msgUpdateSolution") + "(" + pObdelixSol.Name + ")");
+				_documentationScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgUpdateSolution") + "(" + pObdelixSol.Name + ")");
 				// Unlike launch, the connection is built from the server's separate host, port,
 				// user and password.
 				SadFsq sadfsq = new SadFsq(srvLornetro.getHostName(), srvLornetro.getPort(), srvLornetro.getUser(), srvLornetro.getPwd(), _cfgConfig);
                 string strResult = sadfsq.connect();
-                if (strResult != ObdelixServeur.CST_RESPONSE_OK)
+                if (strResult != AdxServeur.CST_RESPONSE_OK)
                 {
 					_documentationScopePane.Console.FastDialog.closeAlert();
 					MessageBox.Show(_txtHelper.getText("errCantConnect"), _txtHelper.getText("errCantConnect"), System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Stop);
@@ -391,7 +390,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                 byte[] buffer = null;
                 // solution.xml is read from the solution's ConfigPath on its own server.
                 strResult = sadfsq.getFile(pObdelixSol.ConfigPath + dirSep + "solution.xml", out buffer);
-                if (strResult != ObdelixServeur.CST_RESPONSE_OK)
+                if (strResult != AdxServeur.CST_RESPONSE_OK)
                 {
                     sadfsq.close();
 
@@ -407,7 +406,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                 XmlDocument xmlSolutionSrv = new XmlDocument();
                 xmlSolutionSrv.XmlResolver = null;
                 xmlSolutionSrv.LoadXml(strXmlSolution);
-                CObdelixSolution systemSol = new CObdelixSolution(_cfgConfig);
+                CAdxSolution systemSol = new CAdxSolution(_cfgConfig);
                 systemSol.fromXml(xmlSolutionSrv);
 
                 // A solution already holding a DOC module is already published on a documentation
@@ -454,7 +453,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
             // Only a solution confirmed with OK in the picker goes on to the duplicate check.
             if (frmSolList.ShowDialog() == DialogResult.OK)
             {
-                IObdelixSolution obdelixSol = frmSolList.SelectedSol;
+                IAdxSolution obdelixSol = frmSolList.SelectedSol;
                 ListViewItem itemSelected = null;
                 foreach (ListViewItem item in this.listView1.Items)
                 {
@@ -484,7 +483,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                         DocConfigurator docCfg = new DocConfigurator(xmlDoc, "publish", obdelixSol, _documentationCtrl, this._cfgConfig);
 
                         //Progress form
-                        ObdelixFrmProgress frmProgress = new ObdelixFrmProgress(docCfg, this._cfgConfig);
+                        AdxFrmProgress frmProgress = new AdxFrmProgress(docCfg, this._cfgConfig);
                         frmProgress.StrTitre = this._txtHelper.getText("tipPublish");
                         frmProgress.ShowDialog();
 
@@ -519,7 +518,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                 // comparison uses the localized text.
                 if (listView1.SelectedItems[0].SubItems[2].Text == _txtHelper.getText("motNo"))
                 {
-                    IObdelixSolution obdelixSol = (IObdelixSolution)listView1.SelectedItems[0].Tag;
+                    IAdxSolution obdelixSol = (IAdxSolution)listView1.SelectedItems[0].Tag;
                     // The prompt text is built from the localized yes and no words to match the
                     // buttons.
                     if (MessageBox.Show(_txtHelper.getText("msgUnpubAsk") + _txtHelper.getText("motYes") + " / " + _txtHelper.getText("motNo") + " ?", _txtHelper.getText("titUnpubSol"), MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes)
@@ -532,7 +531,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
                         DocConfigurator docCfg = new DocConfigurator(xmlDoc, "unpublish", obdelixSol, _documentationCtrl, this._cfgConfig);
 
                         //Progress form
-                        ObdelixFrmProgress frmProgress = new ObdelixFrmProgress(docCfg, this._cfgConfig);
+                        AdxFrmProgress frmProgress = new AdxFrmProgress(docCfg, this._cfgConfig);
                         frmProgress.StrTitre = this._txtHelper.getText("tipUnpublish");
                         frmProgress.ShowDialog();
 
@@ -564,7 +563,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
             {
                 log.Info(MethodInfo.GetCurrentMethod().Name);
             }
-            HelpObject help = (HelpObject)RessourceHelper.getResource(ResourceTypes.RSE_HELP, "OBDELIX_Help_Install.chm", _cfgConfig);
+            HelpObject help = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "OBDELIX_Help_Install.chm", _cfgConfig);
             if (help != null)
             {
 				// A new Button is used only as the parent control the help call needs.

@@ -31,7 +31,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 		private static readonly ILog log = LogManager.GetLogger(MethodInfo.GetCurrentMethod().DeclaringType);
 
 		private XmlDocument			_xmlDict				= null;
-        private AdxComposant adxComposant1;
+        private ObdelixComposant adxComposant1;
 
 		#endregion
 
@@ -67,7 +67,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 
         private void InitializeComponent()
         {
-            this.adxComposant1 = new BeldeLix.Console.CommonControls.AdxComposant();
+            this.adxComposant1 = new BeldeLix.Console.CommonControls.ObdelixComposant();
             this.panel1.SuspendLayout();
             this.panel2.SuspendLayout();
             this.SuspendLayout();
@@ -104,14 +104,14 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			ArrayList actionMenu=new ArrayList();
 
 			CMenuEntry configure=new CMenuEntry(_txtHelper.getText("btnConf"),
-																  (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+																  (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"docconfig16.ico",
 																									_cfgConfig));
 			configure.Clicked+=new EventHandler(ButtonConfigure_Click);
 			actionMenu.Add(configure);
 
 			CMenuEntry unconfigure=new CMenuEntry(_txtHelper.getText("btnDeconf"),
-																	(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+																	(Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"docdeconfig16.ico",
 																									_cfgConfig));
 			unconfigure.Clicked+=new EventHandler(ButtonUnConfigure_Click);
@@ -127,7 +127,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			if (_xmlDocServer!=null && string.Compare(_xmlDocServer.DocumentElement.SelectSingleNode("./module/component.doc.platform").InnerText,ConfigCST.CST_UNIX,true)!=0)
 			{
 				CMenuEntry expand=new CMenuEntry(_txtHelper.getText("btnDocExpand"),
-															   (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+															   (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"docexpand32.ico",
 																									_cfgConfig));
 				expand.Clicked+=new EventHandler(ButtonExpand_Click);
@@ -136,7 +136,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 				if (string.Compare(_xmlDocServer.DocumentElement.SelectSingleNode("./module/doc.files.bexpanded").InnerText,bool.TrueString,true)==0)
 				{
 					CMenuEntry compress=new CMenuEntry(_txtHelper.getText("btnDocCompress"),
-																			(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+																			(Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"doccompress32.ico",
 																									_cfgConfig));
 					compress.Clicked+=new EventHandler(ButtonCompress_Click);
@@ -145,14 +145,14 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			}
 
 			CMenuEntry doctestcli=new CMenuEntry(_txtHelper.getText("btnDocTestCli"),
-																   (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+																   (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"doctestcli32.ico",
 																									_cfgConfig));
 			doctestcli.Clicked+=new EventHandler(DocTestCli_Click);
 			actionMenu.Add(doctestcli);
 
 			CMenuEntry doctestweb=new CMenuEntry(_txtHelper.getText("btnDocTestWeb"),
-																   (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+																   (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"doctestweb32.ico",
 																									_cfgConfig));
 			doctestweb.Clicked+=new EventHandler(DocTestWeb_Click);
@@ -163,14 +163,14 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			actionMenu.Add(separator3);
 			
 			CMenuEntry refresh=new CMenuEntry(_txtHelper.getText("btnRefresh"),
-															(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+															(Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"refresh16.ico",
 																									_cfgConfig),
 															new EventHandler(refresh_ButtonClick));
 			actionMenu.Add(refresh);
 			
 			CMenuEntry help=new CMenuEntry(_txtHelper.getText("btnHelp"),
-														 (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+														 (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"help16.ico",
 																									_cfgConfig),
 														 new EventHandler(HelpDoc));
@@ -188,7 +188,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			ArrayList actionToolBar=new ArrayList();
 
 			CToolBarButton configure=new CToolBarButton(
-											(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+											(Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																							"docconfig16.ico",
 																							_cfgConfig));
 			configure.Clicked+=new EventHandler(ButtonConfigure_Click);
@@ -197,7 +197,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			actionToolBar.Add(configure);
 
 			CToolBarButton unconfigure=new CToolBarButton(
-											(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+											(Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"docdeconfig16.ico",
 																									_cfgConfig));
 			unconfigure.Clicked+=new EventHandler(ButtonUnConfigure_Click);
@@ -214,7 +214,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			if (_xmlDocServer!=null && string.Compare(_xmlDocServer.DocumentElement.SelectSingleNode("./module/component.doc.platform").InnerText,ConfigCST.CST_UNIX,true)!=0)
 			{
 				CToolBarButton expand=new CToolBarButton(
-												   (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+												   (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"docexpand32.ico",
 																									_cfgConfig));
 				expand.Clicked+=new EventHandler(ButtonExpand_Click);
@@ -225,7 +225,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 				if (string.Compare(_xmlDocServer.DocumentElement.SelectSingleNode("./module/doc.files.bexpanded").InnerText,bool.TrueString,true)==0)
 				{
 					CToolBarButton compress=new CToolBarButton(
-												            (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+												            (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"doccompress32.ico",
 																									_cfgConfig));
 					compress.Clicked+=new EventHandler(ButtonCompress_Click);
@@ -236,7 +236,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			}
 			
 			CToolBarButton doctestcli=new CToolBarButton(
-												   (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+												   (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"doctestcli32.ico",
 																									_cfgConfig));
 			doctestcli.Clicked+=new EventHandler(DocTestCli_Click);
@@ -245,7 +245,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			actionToolBar.Add(doctestcli);
 
 			CToolBarButton doctestweb=new CToolBarButton(
-												   (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+												   (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"doctestweb32.ico",
 																									_cfgConfig));
 			doctestweb.Clicked+=new EventHandler(DocTestWeb_Click);
@@ -258,7 +258,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			actionToolBar.Add(separator3);
 			
 			CToolBarButton refresh=new CToolBarButton(
-													(Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+													(Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"refresh16.ico",
 																									_cfgConfig),
 													new EventHandler(refresh_ButtonClick));
@@ -266,7 +266,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 			actionToolBar.Add(refresh);
 			
 			CToolBarButton help=new CToolBarButton(
- 												 (Icon)RessourceHelper.getResource(ResourceTypes.IMAGE,
+ 												 (Icon)RessourceHelper.getResource(ResourceTypes.ICON,
 																									"help16.ico",
 																									_cfgConfig),
 												 new EventHandler(HelpDoc));
@@ -297,7 +297,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
 		    Boolean lReturn = true;
 			if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
             
-		    adxComposant1.init( new AdxComposant.GetDatatypeDelegate( _documentationCtrl.GetDatatypeForParamDoc ), _cfgConfig );
+		    adxComposant1.init( new ObdelixComposant.GetDatatypeDelegate( _documentationCtrl.GetDatatypeForParamDoc ), _cfgConfig );
 		    // Assumes _xmlDocServer has servername and module/component.doc.installstatus nodes; a
 		    // missing node throws here before the try block below.
 		    adxComposant1.Title = _txtHelper.getText( "lblDocumentationSrvOn" ) + " " + _xmlDocServer.DocumentElement.SelectSingleNode( "./servername" ).InnerText;
