@@ -607,13 +607,9 @@ namespace BeldeLix.Console.Documentation
                             }
 
                             AdxXmlDefTargetDoc = new XmlDocument();
-                            // This branch reads "component.documentation.*" elements, whereas the
-                            // single-module branch reads "component.doc.*". Files with several
-                            // modules need the longer element names, and a missing element throws
-                            // a NullReferenceException here.
                             AdxXmlDefTargetDoc.LoadXml("<documentation name='" + tmpXmlDefDocTarget.Attributes["name"].InnerText + "' type='" + tmpXmlDefDocTarget.Attributes["type"].InnerText + "'>" +
-                                                        "<label /><comment /><configpath>" + tmpXmlDefDocTarget.SelectSingleNode("./component.documentation.path").InnerText + "</configpath>" +
-                                                        "<servername>" + Serveur.getFullHostName(tmpXmlDefDocTarget.SelectSingleNode("./component.documentation.servername").InnerText, _cfgConfig) + "</servername></documentation>");
+                                                        "<label /><comment /><configpath>" + tmpXmlDefDocTarget.SelectSingleNode("./component.doc.path").InnerText + "</configpath>" +
+                                                        "<servername>" + Serveur.getFullHostName(tmpXmlDefDocTarget.SelectSingleNode("./component.doc.servername").InnerText, _cfgConfig) + "</servername></documentation>");
 
                             XmlDocument newReader = new XmlDocument();
                             newReader.LoadXml(tmpXmlDefDocTarget.OuterXml);
@@ -725,7 +721,7 @@ namespace BeldeLix.Console.Documentation
                     // A name that is not in the console list needs a host; a stub definition is
                     // built with an empty configpath that loadDocumentationFromHost fills in
                     // later.
-                    AdxXmlDefTargetDoc.LoadXml("<documentationserver name='" + DocName.Trim() + "' type='X3'><label /><comment /><configpath/><servername>" + Serveur.getFullHostName(DocHost, _cfgConfig) + "</servername></documentationserver>");
+                    AdxXmlDefTargetDoc.LoadXml("<documentation name='" + DocName.Trim() + "' type='X3'><label /><comment /><configpath/><servername>" + Serveur.getFullHostName(DocHost, _cfgConfig) + "</servername></documentation>");
                 }
                 else
                 {
@@ -744,7 +740,7 @@ namespace BeldeLix.Console.Documentation
                 // With only a host, the name stays empty. The empty-name checks that follow take
                 // it as "not given", so the DOC module is then looked up on the host without a
                 // name.
-                AdxXmlDefTargetDoc.LoadXml("<documentationserver name='' type='X3'><label /><comment /><configpath/><servername>" + Serveur.getFullHostName(DocHost, _cfgConfig) + "</servername></documentationserver>");
+                AdxXmlDefTargetDoc.LoadXml("<documentation name='' type='X3'><label /><comment /><configpath/><servername>" + Serveur.getFullHostName(DocHost, _cfgConfig) + "</servername></documentation>");
             }
             else
             {
@@ -948,9 +944,8 @@ namespace BeldeLix.Console.Documentation
             }
             _cfgConfig.MODULETRACE.info("Creating Documentation configurator.");
 
-            // The definition file must have been loaded into AdxTargetDoc by
-            // loadTargetDocumentation. When it was given only by name or host, AdxTargetDoc is
-            // never assigned there.
+            // AdxTargetDoc holds the definition file given with -doc; given by name or host only,
+            // there is none to add.
             CAdxComponent adxDocCfg = new CAdxComponent(_cfgConfig);
             // The host component is rebuilt through toXml/fromXml, so the indexer writes below
             // change this copy and not adxDoc.
@@ -960,6 +955,7 @@ namespace BeldeLix.Console.Documentation
             // extend the host-loaded component. The host's "component.doc.*" values are kept, so a
             // definition file can add settings but cannot change the path or server read from
             // adxinstall.
+            if (AdxTargetDoc != null)
             foreach (String extraKey in AdxTargetDoc.dictionnaryKeys())
             {
                 if (!extraKey.StartsWith("component.doc."))
@@ -1024,7 +1020,7 @@ namespace BeldeLix.Console.Documentation
             IAdxComponent adxDoc = loadDocumentationFromHost();
             // Publishing and unpublishing require the component to be active on the host, and this
             // check runs before the solution is loaded.
-            if (adxDoc.Status != CAdxComponentStatus.CAdxCompActive)
+            if (adxDoc.Status != CAdxComponentStatus.ACTIVE)
             {
                 if (log.IsFatalEnabled)
                 {
