@@ -336,7 +336,7 @@ namespace BeldeLix.Console.Documentation.ResultPanes
             // The "./module" node of the server XML is read as a DOC component to check its
             // status.
             IAdxComponent iadxcomp  = CAdxComponentFactory.getAdxComponentFromType("DOC", true, this._cfgConfig).fromXml(subXml);
-            // Any status other than CST_OK means the module must be configured before publications
+            // Any status other than ACTIVE means the module must be configured before publications
             // can be managed.
             if (iadxcomp.Status != CAdxComponentStatus.ACTIVE)
             {
