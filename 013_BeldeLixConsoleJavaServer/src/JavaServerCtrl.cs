@@ -8,8 +8,6 @@ using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.AdxComponents;
-using BeldeLix.Console.Resources.Helper;
-using BeldeLix.Console.Exceptions;
 using BeldeLix.Console.JavaServer.ResultPanes;
 
 namespace BeldeLix.Console.JavaServer 
@@ -121,7 +119,7 @@ namespace BeldeLix.Console.JavaServer
 			// chargement du serveur pirncipal
 			if (base.loadServer(pxmlServer))
 			{
-				_console.FastDialog.alert(IConsoleAlertIcon.ICO_WAIT, _textHelper.getText("msgLoadJavaServerVersion"));
+				_console.FastDialog.alert(IConsoleAlertIcon.Wait, _textHelper.getText("msgLoadJavaServerVersion"));
 				// chargement infos ADXD,...   
 				XmlDocument xmlProperties = new XmlDocument();
 				// The server document must hold a "module" element, otherwise SelectSingleNode
@@ -405,7 +403,7 @@ namespace BeldeLix.Console.JavaServer
 					return null;
 				}
 
-				_moduleJavaServerScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ICO_PROGRESS,_textHelper.getText("msgUpdateSolution")+"("+pAdxSol.Name+")");	
+				_moduleJavaServerScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait,_textHelper.getText("msgUpdateSolution")+"("+pAdxSol.Name+")");	
 
 				// FSQ connection
 				SadFsq sadfsq = new SadFsq(serveur.getHostName(), serveur.getPort(), serveur.getUser(), serveur.getPwd(),_cfgConfig);				
@@ -451,7 +449,7 @@ namespace BeldeLix.Console.JavaServer
 				// Publication requires an installed application component that has a non-empty
 				// HTTP alias; either check failing stops the process before the caller's node is
 				// modified.
-				if (clsADxSol.ComponentApplication.Status != CAdxComponentStatus.INSTALLED)
+				if (clsADxSol.ComponentApplication.Status != CAdxComponentStatus.ACTIVE)
 				{
 					sadfsq.close();
 					_moduleJavaServerScopePane.Console.FastDialog.closeAlert();
@@ -544,7 +542,7 @@ namespace BeldeLix.Console.JavaServer
 					return null;
 				}
 
-				_moduleJavaServerScopePane.Console.FastDialog.alert(IConsoleAlertIcon.ICO_PROGRESS,_textHelper.getText("msgUpdateSolution")+"("+pAdxSol.Name+")");	
+				_moduleJavaServerScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait,_textHelper.getText("msgUpdateSolution")+"("+pAdxSol.Name+")");	
 
 				// FSQ connection
 				SadFsq sadfsq = new SadFsq(serveur.getHostName(), serveur.getPort(), serveur.getUser(), serveur.getPwd(),_cfgConfig);				
@@ -585,7 +583,7 @@ namespace BeldeLix.Console.JavaServer
 				// check solution status and web http alias 
 				CAdxSolution clsADxSol = new CAdxSolution(_cfgConfig);
 				clsADxSol.fromXml(xmlResult);
-				if (clsADxSol.ComponentApplication.Status != CAdxComponentStatus.INSTALLED)
+				if (clsADxSol.ComponentApplication.Status != CAdxComponentStatus.ACTIVE)
 				{
 					sadfsq.close();
 					_moduleJavaServerScopePane.Console.FastDialog.closeAlert();

@@ -110,51 +110,51 @@ namespace BeldeLix.Console.JavaServer
 			
 			//-> Creation des nouvelles entrees de menus
 			BeldeLix.Console.Modules.CToolBarButton btnNewJavaServerSmall = new BeldeLix.Console.Modules.CToolBarButton(
-				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava16new.ico", _cfgConfig),
+				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava16new.ico", _cfgConfig),
 				new System.EventHandler(this.NewJavaServer));
 			btnNewJavaServerSmall.ToolTipText = _consoleTextHelper.getText("tipAddJavaServer");
 			btnNewJavaServerSmall.Text = _consoleTextHelper.getText("btnAddJavaServer");
 			BeldeLix.Console.Modules.CToolBarButton btnDelJavaServerSmall = new BeldeLix.Console.Modules.CToolBarButton(
-				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava16del.ico", _cfgConfig),
+				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava16del.ico", _cfgConfig),
 				new System.EventHandler(this.DelJavaServer));
 			btnDelJavaServerSmall.ToolTipText = _consoleTextHelper.getText("tipDelJavaServer");
 			btnDelJavaServerSmall.Text = _consoleTextHelper.getText("btnDelJavaServer");
 			BeldeLix.Console.Modules.CToolBarButton btnNewJavaServer = new BeldeLix.Console.Modules.CToolBarButton(
-				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava24new.ico", _cfgConfig),
+				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava24new.ico", _cfgConfig),
 				new System.EventHandler(this.NewJavaServer));
 			btnNewJavaServer.ToolTipText = _consoleTextHelper.getText("tipAddJavaServer");
 			btnNewJavaServer.Text = _consoleTextHelper.getText("btnAddJavaServer");
 			BeldeLix.Console.Modules.CToolBarButton btnDelJavaServer = new BeldeLix.Console.Modules.CToolBarButton(
-				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava24del.ico", _cfgConfig),
+				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava24del.ico", _cfgConfig),
 				new System.EventHandler(this.DelJavaServer));
 			btnDelJavaServer.ToolTipText = _consoleTextHelper.getText("tipDelJavaServer");
 			btnDelJavaServer.Text = _consoleTextHelper.getText("btnDelJavaServer");
 			BeldeLix.Console.Modules.CToolBarButton BarECVBLanceRefresh = new BeldeLix.Console.Modules.CToolBarButton();
 			BarECVBLanceRefresh.Separator = true;
 			BeldeLix.Console.Modules.CToolBarButton BarECVBLanceRefreshDoSad = new BeldeLix.Console.Modules.CToolBarButton(
-				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "refresh16.ico", _cfgConfig),
+				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
 				new System.EventHandler(this.RefreshJavaServer));
 			BarECVBLanceRefreshDoSad.ToolTipText = _consoleTextHelper.getText("tipRefreshJavaServer");
 			BeldeLix.Console.Modules.CToolBarButton BarECVBLanceHelp = new BeldeLix.Console.Modules.CToolBarButton();
 			BarECVBLanceHelp.Separator = true;
 			BeldeLix.Console.Modules.CToolBarButton BarECVBLanceHelpDoSad = new BeldeLix.Console.Modules.CToolBarButton(
-				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "help16.ico", _cfgConfig),
+				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "help16.ico", _cfgConfig),
 				new System.EventHandler(this.HelpJavaServer));
 			BarECVBLanceHelpDoSad.ToolTipText = _consoleTextHelper.getText("tipHelpJavaServer");
 
 			BeldeLix.Console.Modules.CMenuEntry menuJavaServer = new BeldeLix.Console.Modules.CMenuEntry(
 				_consoleTextHelper.getText("mnuNewJavaServer"),
-				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava16new.ico", _cfgConfig),
+				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava16new.ico", _cfgConfig),
 				new System.EventHandler(this.NewJavaServer));
 			BeldeLix.Console.Modules.CMenuEntry menuSupprJavaServer = new BeldeLix.Console.Modules.CMenuEntry(
 				_consoleTextHelper.getText("mnuSupprJavaServer"),
-				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava16del.ico", _cfgConfig),
+				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava16del.ico", _cfgConfig),
 				new System.EventHandler(this.DelJavaServer));
 			BeldeLix.Console.Modules.CMenuEntry mnuECVHSep5 = new BeldeLix.Console.Modules.CMenuEntry();
 			mnuECVHSep5.Separator = true;
 			BeldeLix.Console.Modules.CMenuEntry menuRefreshJavaServer = new BeldeLix.Console.Modules.CMenuEntry(
 				_consoleTextHelper.getText("mnuRefreshJavaServer"),
-				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "refresh16.ico", _cfgConfig),
+				(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
 				new System.EventHandler(this.RefreshJavaServer));
 			// _module must already be set; the Module setter calls initMenu only after assigning
 			// base.Module.
@@ -166,28 +166,28 @@ namespace BeldeLix.Console.JavaServer
 			{
 				BeldeLix.Console.Modules.CMenuEntry menuAffJavaServer = new BeldeLix.Console.Modules.CMenuEntry(
 					_consoleTextHelper.getText("mnuAffJavaServer"),
-					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava16.ico", _cfgConfig),
+					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava16.ico", _cfgConfig),
 					new System.EventHandler(this.menuJavaServer_Clicked));
 				BeldeLix.Console.Modules.CToolBarButton btnConfig = new BeldeLix.Console.Modules.CToolBarButton(
-					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava24.ico", _cfgConfig),
+					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava24.ico", _cfgConfig),
 					new System.EventHandler(this.menuJavaServer_Clicked));
 				btnConfig.ToolTipText = _consoleTextHelper.getText("tbcConfig");
 				btnConfig.Text = _consoleTextHelper.getText("btnConfig");
 				BeldeLix.Console.Modules.CMenuEntry menuServices = new BeldeLix.Console.Modules.CMenuEntry(
 					_consoleTextHelper.getText("mnuAffJavaServerServices"),
-					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "services16.ico", _cfgConfig),
+					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "services16.ico", _cfgConfig),
 					new System.EventHandler(this.menuServices_Clicked));
 				BeldeLix.Console.Modules.CToolBarButton btnServices = new BeldeLix.Console.Modules.CToolBarButton(
-					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "services32.ico", _cfgConfig),
+					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "services32.ico", _cfgConfig),
 					new System.EventHandler(this.menuServices_Clicked));
 				btnServices.ToolTipText = _consoleTextHelper.getText("tbcAdminSvc");
 				btnServices.Text = _consoleTextHelper.getText("btnAdmin");
 				BeldeLix.Console.Modules.CMenuEntry menuPublications = new BeldeLix.Console.Modules.CMenuEntry(
 					_consoleTextHelper.getText("mnuAffjavaServerPublication"),
-					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "pub16.ico", _cfgConfig),
+					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "pub16.ico", _cfgConfig),
 					new System.EventHandler(this.menuPublications_Clicked));
 				BeldeLix.Console.Modules.CToolBarButton btnPublications = new BeldeLix.Console.Modules.CToolBarButton(
-					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "pub32.ico", _cfgConfig),
+					(Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "pub32.ico", _cfgConfig),
 					new System.EventHandler(this.menuPublications_Clicked));
 				btnPublications.ToolTipText = _consoleTextHelper.getText("tbcPublications");
 				btnPublications.Text = _consoleTextHelper.getText("btnPublications");
@@ -243,7 +243,7 @@ namespace BeldeLix.Console.JavaServer
 				// getFullHostName is applied so a short host name and its full form give the same
 				// label and later compare equal.
 				string wServername = BeldeLix.Console.Comm.Client.Serveur.getFullHostName(npdJavaServer.SelectSingleNode("./servername").InnerText, _cfgConfig);
-				Icon wIcon = (Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava32.ico", _cfgConfig);
+				Icon wIcon = (Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava32.ico", _cfgConfig);
 
 				string wText = string.Format("[ID : {0}]", wIdName);
 				if((wLabel != null) && (wLabel != ""))
@@ -288,7 +288,7 @@ namespace BeldeLix.Console.JavaServer
 			if(log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
 			
 			//-> Recuperation d'un nouveau serveur java magasin
-			BeldeLix.Console.CommonControls.AdxFrmInstallation.InstallationType pmenu = BeldeLix.Console.CommonControls.AdxFrmInstallation.InstallationType.Install;
+			BeldeLix.Console.CommonControls.AdxFrmInstallation.InstallationType pmenu = BeldeLix.Console.CommonControls.AdxFrmInstallation.InstallationType.ITEM;
 			BeldeLix.Console.CommonControls.AdxFrmInstallation.GetItemComponentDelegate _GetItemComponentDelegate = new BeldeLix.Console.CommonControls.AdxFrmInstallation.GetItemComponentDelegate(_javaserverCtrl.GetItemComponentDelegate);
 			BeldeLix.Console.CommonControls.AdxFrmInstallation wfrmInstallation = new BeldeLix.Console.CommonControls.AdxFrmInstallation(pmenu, null, _GetItemComponentDelegate, new String[] { "SERVERJAVA" }, null, false, true, _cfgConfig);
 			if (wfrmInstallation.ShowDialog() == DialogResult.OK)
@@ -348,7 +348,7 @@ namespace BeldeLix.Console.JavaServer
 						wText = wIdName + " " + _consoleTextHelper.getText("motOn") + " "+ wServername + " " + wText;
 					}
 					BeldeLix.Console.Modules.CModuleScopeElement wJavaServerElem =
-						new BeldeLix.Console.Modules.CModuleScopeElement(wText, (Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "serverjava16.ico", _cfgConfig));
+						new BeldeLix.Console.Modules.CModuleScopeElement(wText, (Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "serverjava16.ico", _cfgConfig));
 					wJavaServerElem.Select += new CancelEventHandler(elem_Select);
 					wJavaServerElem.DoubleClick += new EventHandler(elem_DoubleClick);
 					XmlDocument wxmlJavaServerElt = new XmlDocument();
@@ -444,7 +444,7 @@ namespace BeldeLix.Console.JavaServer
 		public void HelpJavaServer(object sender, System.EventArgs e)
 		{
 			if(log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
-			BeldeLix.Console.Resources.Help.HelpObject helpProvider = (BeldeLix.Console.Resources.Help.HelpObject)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Helps, "ADX_Help_Install.chm", _cfgConfig);
+			BeldeLix.Console.Resources.Help.HelpObject helpProvider = (BeldeLix.Console.Resources.Help.HelpObject)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
 			if(helpProvider != null)
 			{
 				helpProvider.ShowHelpTopic(new Button(), "CONSOLE/SRVJAVA.htm");
@@ -490,7 +490,7 @@ namespace BeldeLix.Console.JavaServer
 					if(this._javaserverCtrl.chargeServeur(pOldServeur, _cfgConfig))
 					{
 						//-> DEBUT AFFICHAGE PROGRESSION
-						this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 
 						string wStatus;
 						BeldeLix.Console.Comm.Client.SadFsq pSadDo = new BeldeLix.Console.Comm.Client.SadFsq(pOldServeur, _cfgConfig);
@@ -535,7 +535,7 @@ namespace BeldeLix.Console.JavaServer
 						//-> DEBUT AFFICHAGE PROGRESSION
 						if(wEnableActiveDoSad)
 						{
-							this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+							this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 
 						string wStatus;
@@ -623,7 +623,7 @@ namespace BeldeLix.Console.JavaServer
 					if(this._javaserverCtrl.chargeServeur(pOldServeur, _cfgConfig))
 					{
 						//-> DEBUT AFFICHAGE PROGRESSION
-						this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 
 						string wStatus;
 						BeldeLix.Console.Comm.Client.SadFsq pSadDo = new BeldeLix.Console.Comm.Client.SadFsq(pOldServeur, _cfgConfig);
@@ -668,7 +668,7 @@ namespace BeldeLix.Console.JavaServer
 						//-> DEBUT AFFICHAGE PROGRESSION
 						if(wEnableActiveDoSad)
 						{
-							this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+							this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 
 						string wStatus;
@@ -752,7 +752,7 @@ namespace BeldeLix.Console.JavaServer
 					if(this._javaserverCtrl.chargeServeur(pOldServeur, _cfgConfig))
 					{
 						//-> DEBUT AFFICHAGE PROGRESSION
-						this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 
 						string wStatus;
 						BeldeLix.Console.Comm.Client.SadFsq pSadDo = new BeldeLix.Console.Comm.Client.SadFsq(pOldServeur, _cfgConfig);
@@ -797,7 +797,7 @@ namespace BeldeLix.Console.JavaServer
 						//-> DEBUT AFFICHAGE PROGRESSION
 						if(wEnableActiveDoSad)
 						{
-							this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+							this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 
 						string wStatus;
@@ -884,7 +884,7 @@ namespace BeldeLix.Console.JavaServer
 				if(this._javaserverCtrl.chargeServeur(pOldServeur, _cfgConfig))
 				{
 					//-> DEBUT AFFICHAGE PROGRESSION
-					this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+					this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 
 					string wStatus;
 					BeldeLix.Console.Comm.Client.SadFsq pSadDo = new BeldeLix.Console.Comm.Client.SadFsq(pOldServeur, _cfgConfig);
@@ -927,7 +927,7 @@ namespace BeldeLix.Console.JavaServer
 				if(this._javaserverCtrl.chargeServeur(pServeur, _cfgConfig))
 				{
 					//-> DEBUT AFFICHAGE PROGRESSION
-					this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+					this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 
 					string wStatus;
 					BeldeLix.Console.Comm.Client.SadFsq pSadDo = new BeldeLix.Console.Comm.Client.SadFsq(pServeur, _cfgConfig);
@@ -1031,7 +1031,7 @@ namespace BeldeLix.Console.JavaServer
 				if(this._javaserverCtrl.chargeServeur(pOldServeur, _cfgConfig))
 				{
 					//-> DEBUT AFFICHAGE PROGRESSION
-					this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+					this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 
 					string wStatus;
 					BeldeLix.Console.Comm.Client.SadFsq pSadDo = new BeldeLix.Console.Comm.Client.SadFsq(pOldServeur, _cfgConfig);
@@ -1074,7 +1074,7 @@ namespace BeldeLix.Console.JavaServer
 				if(this._javaserverCtrl.chargeServeur(pServeur, _cfgConfig))
 				{
 					//-> DEBUT AFFICHAGE PROGRESSION
-					this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+					this._console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 
 					string wStatus;
 					BeldeLix.Console.Comm.Client.SadFsq pSadDo = new BeldeLix.Console.Comm.Client.SadFsq(pServeur, _cfgConfig);
@@ -1170,7 +1170,7 @@ namespace BeldeLix.Console.JavaServer
 					}
 					else
 					{
-						this.Console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgRecupPub"));
+						this.Console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgRecupPub"));
 
 						//-> Recuperation de la liste des solutions
 						XmlDocument pxmlResult = null;
@@ -1224,7 +1224,7 @@ namespace BeldeLix.Console.JavaServer
 
 									// The progress alert is raised again for each solution to keep
 									// the message visible during long lists.
-									this.Console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgRecupPub"));
+									this.Console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgRecupPub"));
 
 									BeldeLix.Console.Modules.CModuleScopeElement wSolutionElem =
 										new BeldeLix.Console.Modules.CModuleScopeElement();
@@ -1279,7 +1279,7 @@ namespace BeldeLix.Console.JavaServer
 									else
 									{
 										wText = "[ID:" + wIdSolution + "]";
-										wSolutionElem.ElementIcon = (Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.Icons, "appliverrou16.ico", _cfgConfig);
+										wSolutionElem.ElementIcon = (Icon)BeldeLix.Console.Resources.RessourceHelper.getResource(BeldeLix.Console.Resources.ResourceTypes.ICON, "appliverrou16.ico", _cfgConfig);
 										wSolutionElem.ElementText = wText;
 									}
 									// Duplicate solution identifiers make SortedList.Add throw,
@@ -1349,7 +1349,7 @@ namespace BeldeLix.Console.JavaServer
 				if(this._javaserverCtrl.chargeServeur(pServeur, _cfgConfig))
 				{
 					//-> DEBUT AFFICHAGE PROGRESSION
-					this.Console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Progress, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+					this.Console.FastDialog.alert(BeldeLix.Console.Modules.IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 
 					string wStatus;
 					BeldeLix.Console.Comm.Client.SadFsq pSadDo = new BeldeLix.Console.Comm.Client.SadFsq(pServeur, _cfgConfig);

@@ -14,9 +14,6 @@ using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.JavaServer.Configurators;
 using BeldeLix.Console.CommonControls;
-using BeldeLix.Console.Dlls.Commons.Modules;
-using BeldeLix.Console.Dlls.Commons;
-using BeldeLix.Console.Configuration.Helpers;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 
@@ -546,8 +543,8 @@ namespace BeldeLix.Console.JavaServer.ResultPanes {
 			_xmlComp.LoadXml(_xmlJavaServer.DocumentElement.SelectSingleNode("./module").OuterXml);
 			// The panel only loads when the Java server component reports Runnable; otherwise the
 			// base still loads but false is returned after the error message.
-			IAdxComponent _adxcpJavaServer = CAdxComponentFactory.getAdxComponentFromType("JAVASERVER", true, _cfgConfig).fromXml(_xmlComp);
-            if (_adxcpJavaServer.Status != CAdxComponentStatus.Runnable)
+			IAdxComponent _adxcpJavaServer = CAdxComponentFactory.getAdxComponentFromType("SERVERJAVA", true, _cfgConfig).fromXml(_xmlComp);
+            if (_adxcpJavaServer.Status != CAdxComponentStatus.ACTIVE)
             {
                 base.load();
 				MessageBox.Show(_txtHelper.getText("msgJavaServerNeedConfig"), _txtHelper.getText("msgLoadJavaServerPubs"), MessageBoxButtons.OK, MessageBoxIcon.Error);
@@ -580,7 +577,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes {
 						_txtHelper.getText("errConnectEchec"), MessageBoxButtons.OK, MessageBoxIcon.Error);
 					return ;
 				}
-				_javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Run, _txtHelper.getText("msgRecupPub"));
+				_javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgRecupPub"));
 
                 XmlDocument _xmlResult = null;
                 // RFC de contrôle des paramètres HTTP retournés par nginx par rapport attendus (retournés par AdxAdmin)
@@ -630,7 +627,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes {
 							int ImageIndex = 0;
 							ListViewItem _lvit = null;
 
-							_javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Run, _txtHelper.getText("msgRecupPub"));
+							_javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgRecupPub"));
 
 							// The reference host stays empty when the id is not a known solution,
 							// so the equality test below then fails unless the server also reports

@@ -21,7 +21,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
         /// <summary>
         /// Composant d'affichage des paramètres du JavaServer.
         /// </summary>
-        private BeldeLix.Console.CommonControls.AdxComposant adxComposant1;
+        private BeldeLix.Console.CommonControls.ObdelixComposant adxComposant1;
 
         /// <summary>
         /// log.
@@ -44,6 +44,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
             if (log.IsDebugEnabled) { log.Debug("[" + "pmodJavaServer=\"" + pmodJavaServer + "\",pxmlJavaServer=\"" + pxmlJavaServer + "\",pConfig=\"" + pConfig + "\"]"); }
 
             InitializeComponent();
+            adxComposant1.init(new ObdelixComposant.GetDatatypeDelegate(_javaserverCtrl.GetDatatypeForParam), _cfgConfig);
             // Set after InitializeComponent because the label is created or reset there.
             this.label3.Text = _txtHelper.getText("tbcConfig");
 
@@ -61,20 +62,20 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
             if (log.IsInfoEnabled) { log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name); }
 
             CMenuEntry configureEntry = new CMenuEntry(_txtHelper.getText("btnConf"),
-                (Icon)RessourceHelper.getResource(ResourceTypes.ICONE, "serverjavaconfig16.ico", _cfgConfig));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverjavaconfig16.ico", _cfgConfig));
             configureEntry.Clicked += new EventHandler(configure_ButtonClick);
 
             CMenuEntry unconfigureEntry = new CMenuEntry(_txtHelper.getText("btnDeconf"),
-               (Icon)RessourceHelper.getResource(ResourceTypes.ICONE, "serverjavadeconfig16.ico", _cfgConfig));
+               (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverjavadeconfig16.ico", _cfgConfig));
             unconfigureEntry.Clicked += new EventHandler(unconfigure_ButtonClick);
 
             CMenuEntry separator1 = new CMenuEntry();
             separator1.Separator = true;
 
             CMenuEntry helpEntry = new CMenuEntry(_txtHelper.getText("btnHelp"),
-                (Icon)RessourceHelper.getResource(ResourceTypes.ICONE, "help16.ico", _cfgConfig), new EventHandler(this.HelpJavaServer));
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new EventHandler(this.HelpJavaServer));
             CMenuEntry refreshButton = new CMenuEntry(_txtHelper.getText("btnRefresh"),
-                 (Icon)RessourceHelper.getResource(ResourceTypes.ICONE, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
+                 (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
 
             // The menu lists configure, unconfigure, separator, refresh and help; the toolbar
             // keeps the same order.
@@ -88,12 +89,12 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
         {
             if (log.IsInfoEnabled) { log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name); }
 
-            CToolBarButton configureButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICONE, "serverjavaconfig16.ico", _cfgConfig));
+            CToolBarButton configureButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverjavaconfig16.ico", _cfgConfig));
             configureButton.ToolTipText = _txtHelper.getText("tipConfigJavaServer");
             configureButton.Text = _txtHelper.getText("btnConfigJavaServer");
             configureButton.Clicked += new EventHandler(configure_ButtonClick);
 
-            CToolBarButton unconfigureButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICONE, "serverjavadeconfig16.ico", _cfgConfig));
+            CToolBarButton unconfigureButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverjavadeconfig16.ico", _cfgConfig));
             unconfigureButton.ToolTipText = _txtHelper.getText("tipDeconfJavaServer");
             unconfigureButton.Text = _txtHelper.getText("btnDeconfJavaServer");
             unconfigureButton.Clicked += new EventHandler(unconfigure_ButtonClick);
@@ -101,11 +102,11 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
             CToolBarButton separator1 = new CToolBarButton();
             separator1.Separator = true;
 
-            CToolBarButton refreshButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICONE, "refresh16.ico", _cfgConfig),
+            CToolBarButton refreshButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
                 new EventHandler(this.refresh_ButtonClick));
             refreshButton.ToolTipText = _txtHelper.getText("tipRefreshScreen");
 
-            CToolBarButton helpImage = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICONE, "help16.ico", _cfgConfig),
+            CToolBarButton helpImage = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig),
                 new EventHandler(this.HelpJavaServer)); 			
                 helpImage.ToolTipText = _txtHelper.getText("tipHelp");
 
@@ -129,7 +130,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
             if (log.IsInfoEnabled) { log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name); }
 
             _javaserverScopePane.Console.StatusText = _txtHelper.getText("msgJavaServerDict");
-            _javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFORMATION, _txtHelper.getText("msgJavaServerDict"));
+            _javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgJavaServerDict"));
             try
             {
                 // The component is filled from the "/x3webadmin/reply/data" node of the
@@ -249,7 +250,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
                     return retour;
                 }
 
-                _javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFORMATION,
+                _javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info,
                      _txtHelper.getText("msgJavaServerVerifPublish"));
                 XmlDocument xmlGetX3World = null;
                 // A solution list kept from an earlier call is reused instead of asking the server
@@ -412,7 +413,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
             if (log.IsInfoEnabled) { log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name); }
 
             // The help is shown only if the help resource was found; otherwise nothing happens.
-            HelpObject help = (HelpObject)RessourceHelper.getResource(ResourceTypes.AIDE_HTML_HELP, "ADX_Help_Install.chm",_cfgConfig);
+            HelpObject help = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm",_cfgConfig);
             if (help != null)
                 help.ShowHelpTopic(new System.Windows.Forms.Button(), "CONSOLE/SRVJAVA.htm");
         }
@@ -426,7 +427,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
         }
         private void InitializeComponent()
         {
-            this.adxComposant1 = new BeldeLix.Console.CommonControls.AdxComposant();
+            this.adxComposant1 = new BeldeLix.Console.CommonControls.ObdelixComposant(_cfgConfig);
             this.panel1.SuspendLayout();
             this.panel2.SuspendLayout();
             this.SuspendLayout();

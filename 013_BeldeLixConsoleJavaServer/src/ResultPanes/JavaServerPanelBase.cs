@@ -80,7 +80,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
             this.SuspendLayout();
 
             //image du panel
-            this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "serverjava32.ico", _cfgConfig)).ToBitmap();
+            this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "serverjava32.ico", _cfgConfig)).ToBitmap();
 
             //titre de la solution active
             this.label1.Text = pxmlJavaServer.DocumentElement.Attributes["name"].InnerText;

@@ -10,7 +10,6 @@ using log4net;
 
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.CommonControls;
-using BeldeLix.Console.CommonControls.Dialogs;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.JavaServer.Configurators;
 using BeldeLix.Console.Modules;
@@ -306,7 +305,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
                     // connection: in the catch block, in the request-failure branch, and again
                     // after the server is closed.
                     this._javaserverScopePane.Console.FastDialog.alert(
-                            IConsoleAlertIcon.ALERT, this._txtHelper.getText(
+                            IConsoleAlertIcon.Info, this._txtHelper.getText(
                             "msgLoadJavaServerPubs"));
                     // Reply cache: when a "getx3world" node is already stored under the Java
                     // Server document, its "x3webadmin" child is reused instead of querying the
@@ -454,11 +453,11 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
             this._bHasModif = false;
             XmlDocument xmlTempModule = new XmlDocument();
             xmlTempModule.LoadXml( this._xmlJavaServer.DocumentElement.SelectSingleNode( "./module").OuterXml);
-            // The "module" node is read as a JAVASERVER component. If its status is not OK, the
+            // The "module" node is read as a SERVERJAVA component. If its status is not OK, the
             // base load still runs, a configuration warning is shown, and false is returned
             // whatever the base reported.
-            if ( ( CAdxComponentFactory.getAdxComponentFromType( "JAVASERVER", true, this._cfgConfig).fromXml( xmlTempModule)).Status !=
-                CAdxComponentStatus.OK)
+            if ( ( CAdxComponentFactory.getAdxComponentFromType( "SERVERJAVA", true, this._cfgConfig).fromXml( xmlTempModule)).Status !=
+                CAdxComponentStatus.ACTIVE)
             {
                 base.load();
                 System.Windows.Forms.MessageBox.Show( this._txtHelper.getText( "msgJavaServerNeedConfig"),

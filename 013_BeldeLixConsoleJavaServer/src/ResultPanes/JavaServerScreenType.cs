@@ -1,6 +1,4 @@
 using System;
-using PluginsLornetro;
-using BeldeLix.Console.Common;
 
 namespace BeldeLix.Console.JavaServer.ResultPanes
 {

@@ -12,7 +12,6 @@ using BeldeLix.Console.Modules;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.ModulesCommons.ResultPanes;
-using BeldeLix.Console.ModulesCommons.Helpers;
 using BeldeLix.Console.Resources.Help;
 
 namespace BeldeLix.Console.JavaServer.ResultPanes
@@ -59,7 +58,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
             this.label3.Text = this._txtHelper.getText("tbcAdminSvc");
 
             //image du panel
-            this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "services32.ico", _cfgConfig)).ToBitmap();
+            this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services32.ico", _cfgConfig)).ToBitmap();
 
             //colonnes
             this.column1.Text = this._txtHelper.getText("hdrServices");
@@ -68,11 +67,11 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
             this.column4.Text = this._txtHelper.getText("hdrDescription");
 			
             //boutons
-			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "start16.ico", _cfgConfig));
-			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "start16.ico", _cfgConfig));
-			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "stop16.ico", _cfgConfig));
-			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "restart16.ico", _cfgConfig));
-			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.IMAGE, "refresh16.ico", _cfgConfig));
+			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.ICON, "start16.ico", _cfgConfig));
+			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.ICON, "start16.ico", _cfgConfig));
+			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.ICON, "stop16.ico", _cfgConfig));
+			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.ICON, "restart16.ico", _cfgConfig));
+			imageList1.Images.Add ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig));
 
 			// Indexes follow the order the images were added above: start, start (args), stop,
 			// restart, refresh.
@@ -283,7 +282,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
                     return;
                 }
 
-                this._javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WAIT, this._txtHelper.getText("msgLoadJavaServerServices"));
+                this._javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, this._txtHelper.getText("msgLoadJavaServerServices"));
 
                 XmlDocument xmldocReply = null;
                 strResponse = _javaserverCtrl.AdxAdminRequest(this._xmlJavaServer, sadFsq, _javaserverCtrl.getXmlRequest(_xmlJavaServer, "getservices"), out xmldocReply);
@@ -538,9 +537,9 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
 				else
 				{
 					if (pstrCommand == "start")
-						this._javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WAIT, this._txtHelper.getText("msgCommandLaunchStart"));
+						this._javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, this._txtHelper.getText("msgCommandLaunchStart"));
 					else
-						this._javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WAIT, this._txtHelper.getText("msgCommandLaunchStop"));
+						this._javaserverScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, this._txtHelper.getText("msgCommandLaunchStop"));
 					//construction de la requete
 					XmlDocument xmldocRequest = new XmlDocument();
 					// Command and id are escaped so quotes or angle brackets in them cannot break
