@@ -1,0 +1,343 @@
+using System;
+using System.Collections;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Windows.Forms;
+using System.Xml;
+using BeldeLix.Console.AdxComponents;
+using BeldeLix.Console.Comm;
+using BeldeLix.Console.Comm.Client;
+using BeldeLix.Console.CommonControls;
+using BeldeLix.Console.JavaServer;
+using BeldeLix.Console.JavaServer.ResultPanes;
+using BeldeLix.Console.Launcher;
+using BeldeLix.Console.Modules;
+using BeldeLix.Console.ModulesCommons;
+using BeldeLix.Console.Resources.Configuration;
+using Xunit;
+
+namespace BeldeLix.Console.Tests
+{
+	public class JavaServerTests
+	{
+		/// <summary>What the console does for the module: keeps its tree selection, shows its result pane.</summary>
+		private class Host : IConsole, IModuleScopePane
+		{
+			public IModuleResultPane Pane;
+			private readonly Form _window = new Form();
+			public IModuleScopeElement[] Elements { get; set; }
+			public IToolBarButton[] ScopeSmallToolBar { get; set; }
+			public IModuleScopeElement SelectedElement { get; set; }
+			public IConsole Console { get { return this; } set { } }
+			public bool scopePaneInit(IModuleScopePane p) { return true; }
+			public bool scopePaneLoad() { return true; }
+			public bool scopePaneUnload() { return true; }
+			public bool scopePaneTerminate() { return true; }
+			public string StatusText { set { } }
+			public IConsoleAlert FastDialog { get { return new CVirtualConsoleAlert(); } }
+			public IConsoleNetActivityMonitor NetMonitor { get { return new CVirtualConsoleNetMon(); } }
+			public IMenuEntry[] ModuleMenu { set { } }
+			public IToolBarButton[] ModuleToolBar { set { } }
+			public bool setModulePanel(IModuleResultPane p)
+			{
+				if (!unloadModulePanel()) return false;
+				if (p == null || !p.load()) return p == null;
+				Pane = p;
+				_window.Controls.Add(p.ResultPane);
+				_window.Show();
+				p.launch();
+				return true;
+			}
+			public bool unloadModulePanel()
+			{
+				if (Pane != null && !Pane.release()) return false;
+				_window.Controls.Clear();
+				Pane = null;
+				return true;
+			}
+		}
+
+		private readonly Config _cfg;
+		private readonly Host _host = new Host();
+		private ModuleJavaServer _mod;
+		private JavaServerScopePane _pane;
+		private readonly ArrayList _captions = new ArrayList();
+		private static string Sol { get { return Path.Combine(TestHost.AdxDir, "SOL1"); } }
+
+		public JavaServerTests()
+		{
+			TestHost.Init();
+			_cfg = Config.getConfig();
+			ServeurProvider.init(new CVirtualConsole());
+			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, _cfg), _cfg);
+			ModuleCtrl.getSolutionListDelegate = delegate
+			{
+				XmlDocument d = new XmlDocument();
+				d.Load(Path.Combine(TestHost.AdxDir, "inst/listsolutions.xml"));
+				return new CAdxSolutionList(d, _cfg);
+			};
+		}
+
+		/// <summary>Java server components on the host, listed by the console; solution SOL1 on the host, published on pPublished.</summary>
+		private void Seed(string pVersion, string pStatus, string pPublished, params string[] pNames)
+		{
+			string mods = "", list = "";
+			foreach (string name in pNames)
+			{
+				string path = Path.Combine(TestHost.AdxDir, name);
+				Directory.CreateDirectory(Path.Combine(path, "TOOLS/ADXADMIN/state"));
+				File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
+				mods += "<module name=\"" + name + "\" type=\"JAVA\" family=\"SERVERJAVA\"><component.serverjava.path>" + path + "</component.serverjava.path>"
+					+ "<component.serverjava.servername>localhost</component.serverjava.servername><component.serverjava.installstatus>" + pStatus
+					+ "</component.serverjava.installstatus><component.serverjava.version>" + pVersion + "</component.serverjava.version></module>";
+				list += "<javaserver name=\"" + name + "\" type=\"SERVERJAVA\"><label/><comment/><configpath>" + path + "</configpath><servername>localhost</servername></javaserver>";
+			}
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install>" + mods + "</install>");
+			Directory.CreateDirectory(Path.GetDirectoryName(ListFile));
+			File.WriteAllText(ListFile, "<javaservers>" + list + "</javaservers>");
+			string def = "<solution name=\"SOL1\" type=\"X3\"><label>Demo</label><servername>localhost</servername><configpath>" + Sol + "</configpath>";
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/listsolutions.xml"), "<solutions>" + def + "</solution></solutions>");
+			Directory.CreateDirectory(Sol);
+			File.WriteAllText(Path.Combine(Sol, "solution.xml"), def + "<module name=\"SOL1\" type=\"X3\" family=\"APPLICATION\"><component.application.installstatus>active</component.application.installstatus>"
+				+ "<component.application.platform>UNIX</component.application.platform><component.application.path>" + Sol + "</component.application.path>"
+				+ "<component.application.servername>localhost</component.application.servername><application.http.alias>SOL1</application.http.alias><application.http.port>8080</application.http.port></module>"
+				+ "<module name=\"SOL1\" type=\"MAIN\" family=\"RUNTIME\"><component.runtime.installstatus>active</component.runtime.installstatus>"
+				+ "<component.runtime.servername>localhost</component.runtime.servername><runtime.adxd.adxport>1818</runtime.adxd.adxport></module></solution>");
+			File.WriteAllText(Path.Combine(Sol, "FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=\"SEED\"><LANGS>ENG</LANGS></FOLDER><FOLDER ID=\"DEMO\"><LANGS>ENG</LANGS></FOLDER></ACTUAL></INFOFOLDERS>");
+			if (pPublished != null)
+				File.WriteAllText(State(pPublished, "x3world"), "<x3world><solutions>" + def + "</solution></solutions></x3world>");
+		}
+
+		private static string ListFile { get { return Path.Combine(Config.CONFIGHOME, "serverjavas.xml"); } }
+		private static string State(string pName, string pFile) { return Path.Combine(TestHost.AdxDir, pName, "TOOLS/ADXADMIN/state/" + pFile + ".xml"); }
+		private static bool Locked(string pName) { return File.Exists(Path.Combine(TestHost.AdxDir, pName, ConfigCST.CST_LOCK_FILENAME)); }
+		private static string Installs { get { return File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")); } }
+
+		private void Start()
+		{
+			_mod = new ModuleJavaServer();
+			_mod.moduleLoad();
+			_mod.moduleInit(_host);
+			_pane = (JavaServerScopePane) _mod.ModuleScopePane;
+			_pane.scopePaneInit(_host);
+		}
+
+		/// <summary>The user double-clicks the server in the tree.</summary>
+		private void Open(string pName)
+		{
+			((CModuleScopeElement) _pane.Elements.First(e => ((XmlDocument) e.Tag).DocumentElement.GetAttribute("name") == pName)).moduleScopeElementDoubleClick();
+		}
+
+		/// <summary>Module toolbar: 0 add, 1 delete; with a server selected 3 parameters, 4 services, 5 publications.</summary>
+		private void Module(int pIndex) { ((CToolBarButton) _mod.ModuleToolBar[pIndex]).Click(); }
+
+		private void Action(int pIndex) { ((CToolBarButton) _host.Pane.ActionToolBar[pIndex]).Click(); }
+
+		private T Find<T>(string pName) where T : Control { return CoreUi.Find<T>((Control) _host.Pane, pName); }
+
+		/// <summary>Says yes to every message box (keeping its title) and then closes a finished progress dialog.</summary>
+		private Timer AnswerAll()
+		{
+			Timer timer = new Timer();
+			timer.Interval = 200;
+			Form finished = null;
+			timer.Tick += delegate
+			{
+				Form box = null, progress = null;
+				foreach (Form f in Application.OpenForms)
+				{
+					if (f.Modal && f.GetType().Name == "MessageBoxForm") box = f;
+					if (f.Modal && f is AdxFrmProgress) progress = f;
+				}
+				if (box == null && finished != null) finished.DialogResult = DialogResult.Cancel;
+				finished = null;
+				if (box == null) return;
+				_captions.Add(box.Text);
+				box.DialogResult = DialogResult.Yes;
+				finished = progress;
+			};
+			timer.Start();
+			return timer;
+		}
+
+		private static void PickSol1() { CoreUi.OnModal("FrmLstSol", f => { f.Controls.OfType<ListView>().First().Items[0].Selected = true; f.DialogResult = DialogResult.OK; }); }
+
+		private static void Activate(ListView pList, int pItem)
+		{
+			pList.Items[pItem].Selected = true;
+			typeof(ListView).GetMethod("OnItemActivate", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(pList, new object[] { EventArgs.Empty });
+		}
+
+		[Fact]
+		public void AddFromTheHostRefreshAndDelete()
+		{
+			Seed("JAV.109", "idle", null, "JVADD");
+			File.WriteAllText(ListFile, "<javaservers/>");
+			Start();
+			CoreUi.OnModal("AdxFrmInstallation", f =>
+			{
+				CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
+				CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
+				CoreUi.Find<TextBox>(f, "textBox4").Text = TestHost.Password;
+				CoreUi.Find<Button>(f, "button2").PerformClick();
+				CoreUi.Find<ListView>(f, "listView1").Items[0].Selected = true;
+				CoreUi.Find<Button>(f, "button2").PerformClick();
+			});
+			Module(0);
+			Assert.Contains("<javaserver name=\"JVADD\" type=\"SERVERJAVA\">", File.ReadAllText(ListFile));
+			Assert.IsType<JavaServerPanel>(_host.Pane);
+			_pane.RefreshJavaServer(null, null);
+			Assert.Single(_pane.Elements);
+			Module(1);
+			Assert.DoesNotContain("JVADD", File.ReadAllText(ListFile));
+			Assert.Empty(_pane.Elements);
+		}
+
+		[Fact]
+		public void SelectingLocksTheServerShowsItsSolutionsAndVersionAndUnlocksThePrevious()
+		{
+			Seed("JAV.109", "idle", "JVA", "JVA", "JVB");
+			Start();
+			Open("JVA");
+			Assert.True(Locked("JVA"));
+			Assert.Equal("JAV.109", Find<Label>("label2").Text);
+			Assert.Equal("Demo - [ID:SOL1]", _pane.Elements[0].Childs.Single().ElementText);
+			Open("JVB");
+			Assert.False(Locked("JVA"));
+			Assert.True(Locked("JVB"));
+			_mod.moduleUnload();
+			Assert.False(Locked("JVB"));
+		}
+
+		[Fact]
+		public void ConfigureSetsTheHostPortsAndThePublishedSolutionsThenUnconfigureIsRefusedWhilePublishing()
+		{
+			Seed("JAV.109", "idle", "JVC", "JVC");
+			Start();
+			Open("JVC");
+			Find<ObdelixComposant>("adxComposant1").setValue("all.srvjava.adxdport", "1900");
+			using (AnswerAll())
+			{
+				Action(0);
+				Assert.Contains("<component.serverjava.installstatus>active</", Installs);
+				Assert.Contains("<all.host.port>1900</all.host.port>", Installs);
+				Assert.Contains("<all.host.httpport>28880</all.host.httpport>", Installs);
+				Assert.Contains("family=\"SERVERJAVA\"", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
+				Action(1);
+			}
+			Assert.Contains("<component.serverjava.installstatus>active</", Installs);
+			Assert.True(File.Exists(State("JVC", "config")));
+		}
+
+		[Fact]
+		public void UnconfigureResetsTheComponent()
+		{
+			Seed("JAV.109", "active", null, "JVD");
+			File.WriteAllText(State("JVD", "config"), "<config><all.srvjava.adxdport>1901</all.srvjava.adxdport></config>");
+			Start();
+			Open("JVD");
+			using (AnswerAll()) Action(1);
+			Assert.Contains("<component.serverjava.installstatus>idle</", Installs);
+			Assert.False(File.Exists(State("JVD", "config")));
+		}
+
+		[Fact]
+		public void ServicesListStartAndStop()
+		{
+			Seed("JAV.109", "active", null, "JVE");
+			Start();
+			Open("JVE");
+			Module(4);
+			Func<string> state = () => { _host.Pane.load(); _host.Pane.launch(); return Find<ListView>("listView1").Items[0].SubItems[2].Text; };
+			Assert.Equal("Stopped", state());
+			_host.Pane.GetType().GetMethod("startSvc").Invoke(_host.Pane, new object[] { "javasrv" });
+			Assert.Equal("Started", state());
+			_host.Pane.GetType().GetMethod("stopSvc").Invoke(_host.Pane, new object[] { "javasrv" });
+			Assert.Equal("Stopped", state());
+		}
+
+		[Fact]
+		public void PublicationsBelow110PublishAndUnpublish()
+		{
+			Seed("JAV.109", "active", null, "JVF");
+			Start();
+			Open("JVF");
+			Module(5);
+			Assert.Equal("JavaServerPublicationsPanel", _host.Pane.GetType().Name);
+			using (AnswerAll())
+			{
+				PickSol1();
+				Action(0);
+				Assert.Contains("name=\"SOL1\"", File.ReadAllText(State("JVF", "x3world")));
+				Assert.Contains("family=\"SERVERJAVA\"", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
+				Find<ListView>("listView1").Items[0].Selected = true;
+				Action(1);
+			}
+			Assert.DoesNotContain("SOL1", File.ReadAllText(State("JVF", "x3world")));
+			Assert.DoesNotContain("SERVERJAVA", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
+		}
+
+		[Fact]
+		public void FoldersFrom110PublishThenApplyFoldersLoginAndPublicHost()
+		{
+			Seed("JAV.110", "active", null, "JVG");
+			Start();
+			Open("JVG");
+			Module(5);
+			Assert.Equal("JavaServerFoldersPanel", _host.Pane.GetType().Name);
+			using (AnswerAll())
+			{
+				PickSol1();
+				Action(0);
+				ListView sols = Find<ListView>("listView1");
+				sols.Items[0].Selected = true;
+				Find<ListView>("listView2").Items[0].Checked = true;
+				CoreUi.OnModal("AdxAccountForm", f =>
+				{
+					CoreUi.Find<TextBox>(f, "userTextBox").Text = TestHost.User;
+					CoreUi.Find<TextBox>(f, "pwdTextBox").Text = TestHost.Password;
+					CoreUi.Find<Button>(f, "btOk").PerformClick();
+				});
+				Find<TabControl>("tabControl1").SelectedIndex = 1;
+				Activate(Find<ListView>("listView3"), 0);
+				Assert.Equal(TestHost.User, Find<ListView>("listView3").Items[0].SubItems[2].Text);
+				CoreUi.OnModal("Frm_Saisie", f => { CoreUi.Find<TextBox>(f, "tbValeur").Text = "pub.example"; CoreUi.Find<Button>(f, "btOk").PerformClick(); });
+				Find<TabControl>("tabControl1").SelectedIndex = 2;
+				ListView http = Find<ListView>("listView4");
+				ListViewItem host = http.Items.Cast<ListViewItem>().First(i => i.SubItems[1].Text == "hostnamepublic");
+				Activate(http, host.Index);
+				Assert.Equal("pub.example", host.SubItems[2].Text);
+				Action(2);
+			}
+			XmlDocument world = new XmlDocument();
+			world.Load(State("JVG", "x3world"));
+			Assert.Equal("SEED", world.SelectSingleNode("//solution[@id='SOL1']/dossiers/dossier/@id").Value);
+			Assert.Single(world.SelectNodes("//dossier"));
+			Assert.Equal(TestHost.User, AdxServeur.decryptPasswd(world.SelectSingleNode("//connexion/@user").Value));
+			Assert.Equal("pub.example", world.SelectSingleNode("//http/@hostnamepublic").Value);
+		}
+
+		[Fact]
+		public void PublicationsOfAnUnconfiguredServerAreRefused()
+		{
+			Seed("JAV.109", "idle", null, "JVH");
+			Start();
+			Open("JVH");
+			using (AnswerAll()) Module(5);
+			Assert.Null(_host.Pane);
+			Assert.Contains("Reading the publications...", _captions.Cast<string>());
+		}
+
+		[Fact]
+		public void AServerLockedByAnotherConsoleIsNotOpened()
+		{
+			Seed("JAV.109", "idle", null, "JVI");
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "JVI", ConfigCST.CST_LOCK_FILENAME), "otherhost/someone/1");
+			Start();
+			using (AnswerAll()) Open("JVI");
+			Assert.Null(_host.Pane);
+			Assert.Contains("Locking the component...", _captions.Cast<string>());
+		}
+	}
+}
