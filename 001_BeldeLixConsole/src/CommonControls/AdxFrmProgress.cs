@@ -194,6 +194,8 @@ namespace BeldeLix.Console.CommonControls
 			// 210 is the collapsed height and matches the form's minimum height. Only the header,
 			// state, bar and buttons are visible.
 			this.Size = new Size(this.Width, 210);
+			// Mono focuses the first tab stop (the help link) at show, before the link is laid out: it throws then.
+			this.ActiveControl = this.btCancel;
 
 			this.ResumeLayout(false);
 		}
