@@ -48,8 +48,6 @@ namespace BeldeLix.Console
 		private Hashtable _treeIcons = new Hashtable();
 		private int _nConsoleImages;
 		private bool _bUpdatingTree = false;
-		/// <summary>The node whose element is being asked to accept its selection: it counts as the selected one meanwhile.</summary>
-		private TreeNode _nodeSelecting = null;
 		private bool _bTerminated = false;
 
 		private MainMenu mainMenu;
@@ -921,8 +919,16 @@ namespace BeldeLix.Console
 		/// </summary>
 		private ModuleSection selectedSection()
 		{
+			return sectionOf(tvScope.SelectedNode);
+		}
+
+		/// <summary>
+		/// The module section of a node of the tree.
+		/// </summary>
+		private ModuleSection sectionOf(TreeNode pNode)
+		{
 			if (_panelState == ModulesPanelState.Single) return _currentSection;
-			TreeNode node = _nodeSelecting ?? tvScope.SelectedNode;
+			TreeNode node = pNode;
 			while (node != null && node.Parent != null) node = node.Parent;
 			return (node != null) ? node.Tag as ModuleSection : null;
 		}
@@ -930,10 +936,16 @@ namespace BeldeLix.Console
 		private IModuleScopeElement getSelectedElement(ModuleSection pSection)
 		{
 			if (tvScope.InvokeRequired) return (IModuleScopeElement) tvScope.Invoke(new GetElementDelegate(getSelectedElement), new object[] { pSection });
-			TreeNode selected = _nodeSelecting ?? tvScope.SelectedNode;
-			IModuleScopeElement element = (selected != null) ? selected.Tag as IModuleScopeElement : null;
-			return (element != null && selectedSection() == pSection) ? element : null;
+			// While a node is being selected, its element is the one selected.
+			TreeNode node = _nodeSelecting ?? tvScope.SelectedNode;
+			IModuleScopeElement element = (node != null) ? node.Tag as IModuleScopeElement : null;
+			return (element != null && sectionOf(node) == pSection) ? element : null;
 		}
+
+		/// <summary>
+		/// The node whose element is being asked to accept its selection.
+		/// </summary>
+		private TreeNode _nodeSelecting;
 
 		private void selectElement(IModuleScopeElement pElement)
 		{
@@ -953,12 +965,17 @@ namespace BeldeLix.Console
 			IModuleScopeElement element = e.Node.Tag as IModuleScopeElement;
 			IModuleScopeElement previous = (tvScope.SelectedNode != null) ? tvScope.SelectedNode.Tag as IModuleScopeElement : null;
 			_nodeSelecting = e.Node;
-			bool bAccepted = element == null || element.moduleScopeElementSelect();
-			_nodeSelecting = null;
-			if (!bAccepted)
+			try
 			{
-				e.Cancel = true;
-				return;
+				if (element != null && !element.moduleScopeElementSelect())
+				{
+					e.Cancel = true;
+					return;
+				}
+			}
+			finally
+			{
+				_nodeSelecting = null;
 			}
 			if (previous != null && previous != element) previous.moduleScopeElementUnSelected();
 		}

@@ -14,6 +14,7 @@ using BeldeLix.Console.JavaServer.ResultPanes;
 using BeldeLix.Console.Launcher;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons;
+using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 using Xunit;
 
@@ -113,6 +114,8 @@ namespace BeldeLix.Console.Tests
 		private static string State(string pName, string pFile) { return Path.Combine(TestHost.AdxDir, pName, "TOOLS/ADXADMIN/state/" + pFile + ".xml"); }
 		private static bool Locked(string pName) { return File.Exists(Path.Combine(TestHost.AdxDir, pName, ConfigCST.CST_LOCK_FILENAME)); }
 		private static string Installs { get { return File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")); } }
+
+		private string Text(string pId) { return RessourceHelper.getText(_cfg).getText(pId); }
 
 		private void Start()
 		{
@@ -250,11 +253,11 @@ namespace BeldeLix.Console.Tests
 			Open("JVE");
 			Module(4);
 			Func<string> state = () => { _host.Pane.load(); _host.Pane.launch(); return Find<ListView>("listView1").Items[0].SubItems[2].Text; };
-			Assert.Equal("Stopped", state());
+			Assert.Equal(Text("lblStateStop"), state());
 			_host.Pane.GetType().GetMethod("startSvc").Invoke(_host.Pane, new object[] { "javasrv" });
-			Assert.Equal("Started", state());
+			Assert.Equal(Text("lblStateStart"), state());
 			_host.Pane.GetType().GetMethod("stopSvc").Invoke(_host.Pane, new object[] { "javasrv" });
-			Assert.Equal("Stopped", state());
+			Assert.Equal(Text("lblStateStop"), state());
 		}
 
 		[Fact]
@@ -326,7 +329,7 @@ namespace BeldeLix.Console.Tests
 			Open("JVH");
 			using (AnswerAll()) Module(5);
 			Assert.Null(_host.Pane);
-			Assert.Contains("Reading the publications...", _captions.Cast<string>());
+			Assert.Contains(Text("msgLoadJavaServerPubs"), _captions.Cast<string>());
 		}
 
 		[Fact]
@@ -337,7 +340,7 @@ namespace BeldeLix.Console.Tests
 			Start();
 			using (AnswerAll()) Open("JVI");
 			Assert.Null(_host.Pane);
-			Assert.Contains("Locking the component...", _captions.Cast<string>());
+			Assert.Contains(Text("msgCommandLaunchLock"), _captions.Cast<string>());
 		}
 	}
 }
