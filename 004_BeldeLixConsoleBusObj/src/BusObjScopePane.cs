@@ -172,22 +172,22 @@ namespace BeldeLix.Console.BusObj
 				log.Info(MethodBase.GetCurrentMethod().Name);
 
 			// Menu BusObj New
-			CToolBarButton btnNewBusObj16 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo16add.ico", _cfgConfig), new EventHandler(this.NewBusObj));
+			CToolBarButton btnNewBusObj16 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo16add.ico", _cfgConfig), new EventHandler(this.NewBusObj));
 			btnNewBusObj16.ToolTipText = _consoleTextHelper.getText("tipAddBusObj");
 			btnNewBusObj16.Text = _consoleTextHelper.getText("btnAddBusObj");
 
 			// Menu BusObj Suppr 
-			CToolBarButton btnDelBusObj16 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo16del.ico", _cfgConfig), new EventHandler(this.DelBusObj));
+			CToolBarButton btnDelBusObj16 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo16del.ico", _cfgConfig), new EventHandler(this.DelBusObj));
 			btnDelBusObj16.ToolTipText = _consoleTextHelper.getText("tipDelBusObj");
 			btnDelBusObj16.Text = _consoleTextHelper.getText("btnDelBusObj");
             
 			// Menu BusObj New
-			CToolBarButton btnNewBusObj24 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo24add.ico", _cfgConfig), new EventHandler(this.NewBusObj));
+			CToolBarButton btnNewBusObj24 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo24add.ico", _cfgConfig), new EventHandler(this.NewBusObj));
 			btnNewBusObj24.ToolTipText = _consoleTextHelper.getText("tipAddBusObj");
 			btnNewBusObj24.Text = _consoleTextHelper.getText("btnAddBusObj");
 
 			// Menu BusObj Suppr 
-			CToolBarButton btnDelBusObj24 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo24del.ico", _cfgConfig), new EventHandler(this.DelBusObj));
+			CToolBarButton btnDelBusObj24 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo24del.ico", _cfgConfig), new EventHandler(this.DelBusObj));
 			btnDelBusObj24.ToolTipText = _consoleTextHelper.getText("tipDelBusObj");
 			btnDelBusObj24.Text = _consoleTextHelper.getText("btnDelBusObj");
 			
@@ -196,7 +196,7 @@ namespace BeldeLix.Console.BusObj
 			SepToolBox.Separator = true;
 
 			// Menu Refresh BusObjs
-			CToolBarButton btnRefreshBusObj16 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.RefreshBusObj));
+			CToolBarButton btnRefreshBusObj16 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.RefreshBusObj));
 			btnRefreshBusObj16.ToolTipText = _consoleTextHelper.getText("tipRefreshBusObj");
 
 			// Separateur
@@ -204,19 +204,19 @@ namespace BeldeLix.Console.BusObj
 			SepHelp.Separator = true;
 
 			// Menu Aide
-			CToolBarButton btnHelp16 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "help16.ico", _cfgConfig), new EventHandler(this.HelpBusObj));
+			CToolBarButton btnHelp16 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new EventHandler(this.HelpBusObj));
 			btnHelp16.ToolTipText = _consoleTextHelper.getText("tipHelpBusObj");
 
 			#region Items des menu contextuels au noeud BusObjs
 			// Menu BusObjs New
-			CMenuEntry mnuNewBusObj = new CMenuEntry(_consoleTextHelper.getText("mnuNewBusObj"), (Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo16add.ico", _cfgConfig), new EventHandler(this.NewBusObj));
+			CMenuEntry mnuNewBusObj = new CMenuEntry(_consoleTextHelper.getText("mnuNewBusObj"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo16add.ico", _cfgConfig), new EventHandler(this.NewBusObj));
 			// Menu BusObjs Suppr 
-			CMenuEntry mnuSupprBusObj = new CMenuEntry(_consoleTextHelper.getText("mnuSupprBusObj"), (Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo16del.ico", _cfgConfig), new EventHandler(this.DelBusObj));
+			CMenuEntry mnuSupprBusObj = new CMenuEntry(_consoleTextHelper.getText("mnuSupprBusObj"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo16del.ico", _cfgConfig), new EventHandler(this.DelBusObj));
 			//separator
 			CMenuEntry SepCMenuEntryBusObj = new CMenuEntry();
 			SepCMenuEntryBusObj.Separator = true;
 			// Menu Refresh BusObjs
-			CMenuEntry mnuRefreshBusObj = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshBusObj"), (Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.RefreshBusObj));
+			CMenuEntry mnuRefreshBusObj = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshBusObj"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.RefreshBusObj));
 			#endregion
 
 			// Ajout du Menu du panel BusObj
@@ -233,14 +233,14 @@ namespace BeldeLix.Console.BusObj
                 IModuleScopeElement pElem = getSelectedElement();
 
 				// Menu BusObj Server
-				CMenuEntry mnuBusObjServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffBusObjServer"), (Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo16config.ico", _cfgConfig), new EventHandler(this.menuBusObjServer_Clicked));
-				CToolBarButton btnConfig24 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo24config.ico", _cfgConfig), new EventHandler(this.menuBusObjServer_Clicked));
+				CMenuEntry mnuBusObjServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffBusObjServer"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo16config.ico", _cfgConfig), new EventHandler(this.menuBusObjServer_Clicked));
+				CToolBarButton btnConfig24 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo24config.ico", _cfgConfig), new EventHandler(this.menuBusObjServer_Clicked));
 				btnConfig24.ToolTipText = _consoleTextHelper.getText("tbcConfig");
                 btnConfig24.Text = _consoleTextHelper.getText("btnConfig");
 			 
 				// Menu BusObj Publications 
-				CMenuEntry mnuBusObjPublications = new CMenuEntry(_consoleTextHelper.getText("mnuAffBusObjPublications"), (Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo16link.ico", _cfgConfig), new EventHandler(this.menuPublications_Clicked));
-				CToolBarButton btnPublications24 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo24link.ico", _cfgConfig), new EventHandler(this.menuPublications_Clicked));
+				CMenuEntry mnuBusObjPublications = new CMenuEntry(_consoleTextHelper.getText("mnuAffBusObjPublications"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo16link.ico", _cfgConfig), new EventHandler(this.menuPublications_Clicked));
+				CToolBarButton btnPublications24 = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo24link.ico", _cfgConfig), new EventHandler(this.menuPublications_Clicked));
 				btnPublications24.ToolTipText = _consoleTextHelper.getText("tbcPublications");
                 btnPublications24.Text = _consoleTextHelper.getText("btnPublications");
             
@@ -330,7 +330,7 @@ namespace BeldeLix.Console.BusObj
                 string myconfigpath = nBusObj.SelectSingleNode("./configpath").InnerText;
 
 				string serverName = Serveur.getFullHostName(nBusObj.SelectSingleNode("./servername").InnerText, _cfgConfig);
-				Icon icon = (Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo16.ico", _cfgConfig);
+				Icon icon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo16.ico", _cfgConfig);
                 
 				string busobjLabel = string.Format("[ID : {0}]", myBusObjId);
 				if (mylabel != null && mylabel != "") busobjLabel = mylabel + " " +  busobjLabel;
@@ -372,7 +372,7 @@ namespace BeldeLix.Console.BusObj
 			if (log.IsInfoEnabled)
 				log.Info(MethodBase.GetCurrentMethod().Name);
 
-			AdxFrmInstallation.InstallationType type = AdxFrmInstallation.InstallationType.SERVER;
+			AdxFrmInstallation.InstallationType type = AdxFrmInstallation.InstallationType.ITEM;
 			AdxFrmInstallation.GetItemComponentDelegate dlg = new AdxFrmInstallation.GetItemComponentDelegate(_busobjCtrl.GetItemComponentDelegate);
 			AdxFrmInstallation install = new AdxFrmInstallation(type, null, dlg, new string[] { "BUSOBJ" }, null, false, true, this._cfgConfig);
 			if (install.ShowDialog() == DialogResult.OK)
@@ -411,7 +411,7 @@ namespace BeldeLix.Console.BusObj
 					if (busobjLabel != null && busobjLabel != "") newElLabel = busobjLabel + " " + newElLabel;
 					else newElLabel = busobjId + " " + _consoleTextHelper.getText("motOn") + " "  + busobjHost + " " + newElLabel;
 					//Création d'un element de scope avec nom, icone, select et doubleclick
-					CModuleScopeElement newelement = new CModuleScopeElement(newElLabel, (Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "bo16.ico", _cfgConfig));
+					CModuleScopeElement newelement = new CModuleScopeElement(newElLabel, (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bo16.ico", _cfgConfig));
             
 					newelement.Select += new System.ComponentModel.CancelEventHandler(this.elem_Select);
 					newelement.DoubleClick += new EventHandler(this.elem_DoubleClick);
@@ -510,7 +510,7 @@ namespace BeldeLix.Console.BusObj
 			if (log.IsInfoEnabled)
 				log.Info(MethodBase.GetCurrentMethod().Name);
 
-			HelpObject helpObject = (HelpObject)RessourceHelper.getResource(ResourceTypes.RT_HELP, "ADX_Help_Install.chm", _cfgConfig);
+			HelpObject helpObject = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
 			if (helpObject != null) 
                 helpObject.ShowHelpTopic(new Button(), "CONSOLE/SRVBUSOBJ.htm");
         }
@@ -664,7 +664,7 @@ namespace BeldeLix.Console.BusObj
 					if (retour == AdxServeur.CST_RESPONSE_OK)
 					{
 						//Affichage alerte
-						Console.FastDialog.alert(IConsoleAlertIcon.INFO, _consoleTextHelper.getText("msgLoadBusObjPubs"));
+						Console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgLoadBusObjPubs"));
 
 						//Récupérer le fichier de description des publications
 						string pubsPath = pxmlBusObj.DocumentElement.SelectSingleNode("./module/component.busobj.path").InnerText;
@@ -734,7 +734,7 @@ namespace BeldeLix.Console.BusObj
 												if (pSolServeur.Label != null && pSolServeur.Label != "") solpLabel = pSolServeur.Label + " " +  solpLabel;
 												icon = ModuleCtrl.getProductIcon(pSolServeur.Type, true, _cfgConfig);
 											}
-											else icon = (Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "appliverrou16.ico", _cfgConfig);
+											else icon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", _cfgConfig);
                 
 											//Ajout de la solution en scope
 											CModuleScopeElement newPubs = new CModuleScopeElement(solpLabel);
@@ -784,7 +784,7 @@ namespace BeldeLix.Console.BusObj
 														if (pSolServeur.Label != null && pSolServeur.Label != "") newsolpLabel = pSolServeur.Label + " " +  newsolpLabel;
 														newicon = ModuleCtrl.getProductIcon(pSolServeur.Type, true, _cfgConfig);
 													}
-													else newicon = (Icon)RessourceHelper.getResource(ResourceTypes.RT_ICON, "appliverrou16.ico", _cfgConfig);
+													else newicon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", _cfgConfig);
                 
 													//Ajout de la solution en scope
 													CModuleScopeElement newdtw = new CModuleScopeElement(newsolpLabel);

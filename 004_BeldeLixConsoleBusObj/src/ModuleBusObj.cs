@@ -100,7 +100,7 @@ namespace BeldeLix.Console.BusObj
 			_consoleTraceHelper = _moduleConfig.MODULETRACE;
 			// Load the module icon
 			Icon wIcon;
-			wIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IconFile, ModuleBusObj.CST_MODULE_ICON_NAME, _moduleConfig);
+			wIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, ModuleBusObj.CST_MODULE_ICON_NAME, _moduleConfig);
 			if (wIcon != null)
 			{
 				ModuleIcon = wIcon;
@@ -110,7 +110,7 @@ namespace BeldeLix.Console.BusObj
 			{
 				_consoleTraceHelper.error(String.Format("Module {0} icon not found, using defaults", ModuleName));
 				// Fallback icon if the module icon resource is missing; it may itself be null.
-				ModuleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.IconFile, "unknow32.ico", _moduleConfig);
+				ModuleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "unknow32.ico", _moduleConfig);
 			}
 			return true;
 		}

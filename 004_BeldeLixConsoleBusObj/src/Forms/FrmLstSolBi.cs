@@ -3,12 +3,10 @@ using System.Collections;
 using System.Drawing;
 using System.Windows.Forms;
 
-using BeldeLix.Console.ObdelixComponents;
+using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.ModulesCommons.Forms;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Resources.Images;
-using BeldeLix.Console.Resources.Text;
 using BeldeLix.Console.Resources;
 
 namespace BeldeLix.Console.BusObj.Forms
@@ -16,7 +14,7 @@ namespace BeldeLix.Console.BusObj.Forms
 	public class FrmLstSolBi : FrmLstSol
 	{
 		#region "Constructeur"
-		public FrmLstSolBi(CObdelixSolutionList plstSols, Config pConfig) : base(plstSols, pConfig)
+		public FrmLstSolBi(CAdxSolutionList plstSols, Config pConfig) : base(plstSols, pConfig)
 		{
 		}
 		#endregion
@@ -35,7 +33,7 @@ namespace BeldeLix.Console.BusObj.Forms
 		{
 			int imgIndex;
 			ListViewItem item;
-			foreach (IObdelixSolution obdelixSol in pLstSol)
+			foreach (IAdxSolution obdelixSol in pLstSol)
 			{
 				// Every solution adds its own image, even when types repeat. The returned index
 				// ties the item to that image, and SmallImageList must already exist.

@@ -8,7 +8,6 @@ using BeldeLix.Console.Resources;
 using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
-using BeldeLix.Console.Comm.Server;
 
 namespace BeldeLix.Console.BusObj.Forms
 {

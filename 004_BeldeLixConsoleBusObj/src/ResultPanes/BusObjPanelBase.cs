@@ -6,9 +6,6 @@ using log4net;
 using System.Reflection;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Resources.Text;
-using BeldeLix.Console.ObdelixComponents;
-using BeldeLix.Console.Lornetro.GestCommercial;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons.Forms;
 using BeldeLix.Console.ModulesCommons.ResultPanes;
@@ -59,7 +56,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			// once at ResumeLayout.
 			SuspendLayout();
 
-			icoSol.Image = (Image) ((Icon) RessourceHelper.getResource(ResourceTypes.RES_ICONS, "bo32.ico", _cfgConfig)).ToBitmap();
+			icoSol.Image = (Image) ((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "bo32.ico", _cfgConfig)).ToBitmap();
 			// The server XML must have a root element with a "name" attribute, or this line
 			// throws.
 			label1.Text = _xmlBusObjServer.DocumentElement.Attributes["name"].InnerText;

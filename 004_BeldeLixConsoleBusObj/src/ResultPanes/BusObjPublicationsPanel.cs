@@ -80,7 +80,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			
 			label3.Text = _txtHelper.getText("tbcPublications");
 			
-			icoSol.Image = ((Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "bo32link.ico" , _cfgConfig)).ToBitmap() ;
+			icoSol.Image = ((Icon) RessourceHelper.getResource(ResourceTypes.ICON, "bo32link.ico" , _cfgConfig)).ToBitmap() ;
 			
 			column1.Text = _txtHelper.getText("hdrIdSolution") ;
 			column2.Text = _txtHelper.getText("hdrLabelSolution") ;
@@ -98,20 +98,20 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			
 			tabSolBi.Text = _txtHelper.getText("tbcSolBi") ;
 			
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "appliverrou16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "fld16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "hfld16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "main16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "runtime16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "test16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "lstfld16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "2servers16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "odbc16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "pub16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "report16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "doc16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "verrou16.ico" , _cfgConfig));
-			imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.RES_ICON , "bi16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "appliverrou16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "fld16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "hfld16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "main16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "runtime16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "test16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "lstfld16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "2servers16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "odbc16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "pub16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "report16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "doc16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "verrou16.ico" , _cfgConfig));
+			imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON , "bi16.ico" , _cfgConfig));
 			
 			tabSolBi.ImageIndex = 13 ;
 			
@@ -135,21 +135,21 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			
 			CMenuEntry mnuAdd = new CMenuEntry(
 			                                   _txtHelper.getText("tipAddPublish") ,
-			                                   (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "applinew16.ico", _cfgConfig)
+			                                   (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "applinew16.ico", _cfgConfig)
 			                                  
 			                                  );
 			mnuAdd.Clicked += new System.EventHandler(ButtonAdd_Click);
 			
 			CMenuEntry mnuDel = new CMenuEntry(
 			                                   _txtHelper.getText("tipDelPublish") ,
-			                                   (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "applidel16.ico", _cfgConfig)
+			                                   (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "applidel16.ico", _cfgConfig)
 			                                  
 			                                  );
 			mnuDel.Clicked += new System.EventHandler(ButtonDel_Click);
 			
 			CMenuEntry mnuPublish = new CMenuEntry(
 			                                   _txtHelper.getText("tipApplyPublish") ,
-			                                   (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "bo16link.ico", _cfgConfig)
+			                                   (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "bo16link.ico", _cfgConfig)
 			                                  
 			                                  );
 			mnuPublish.Clicked += new System.EventHandler(ButtonPublish_Click);
@@ -158,13 +158,13 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			mnuSeparator1.Separator = true  ;
 			
 			CMenuEntry mnuHelp = new CMenuEntry( _txtHelper.getText("btnHelp"), 
-			                                    (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "help16.ico", _cfgConfig),
+			                                    (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig),
 			                                    new System.EventHandler(HelpBusObj)
 			                                   );
 			
 			
 			CMenuEntry mnuRefresh = new CMenuEntry( _txtHelper.getText("btnRefresh"),
-			                                       (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "refresh16.ico", _cfgConfig),
+			                                       (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
 			                                       new System.EventHandler(this.refresh_ButtonClick)
 			                                      );
 			
@@ -189,21 +189,21 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			}
 			
 			CToolBarButton tbbAdd  = new CToolBarButton(
-			                                            (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "applinew16.ico", _cfgConfig)
+			                                            (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "applinew16.ico", _cfgConfig)
 			                                           );
 			tbbAdd.Clicked += new System.EventHandler(ButtonAdd_Click);
 			tbbAdd.ToolTipText = _txtHelper.getText("tipAddPublish");
 			tbbAdd.Text = _txtHelper.getText("btnAddPublish");
 			
 			CToolBarButton tbbDel  = new CToolBarButton(
-			                                            (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "applidel16.ico", _cfgConfig)
+			                                            (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "applidel16.ico", _cfgConfig)
 			                                           );
 			tbbDel.Clicked += new System.EventHandler(ButtonDel_Click);
 			tbbDel.ToolTipText = _txtHelper.getText("tipDelPublish");
 			tbbDel.Text = _txtHelper.getText("btnUnpublish");
 			
 			CToolBarButton tbbPublish  = new CToolBarButton(
-			                                            (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "bo16link.ico", _cfgConfig)
+			                                            (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "bo16link.ico", _cfgConfig)
 			                                           );
 			tbbPublish.Clicked += new System.EventHandler(ButtonPublish_Click);
 			tbbPublish.ToolTipText = _txtHelper.getText("tipApplyPublish");
@@ -213,13 +213,13 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			tbbSeparator.Separator = true  ;
 			
 			CToolBarButton tbbRefresh = new CToolBarButton( 
-			                                               (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "refresh16.ico" , _cfgConfig),
+			                                               (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico" , _cfgConfig),
 			                                               new System.EventHandler(this.refresh_ButtonClick)
 			                                              );
 			tbbRefresh.ToolTipText = _txtHelper.getText("tipRefreshScreen") ;
 			
 			CToolBarButton tbbHelp = new CToolBarButton( 
-			                                            (Icon) RessourceHelper.getResource(ResourceTypes.RES_ICON, "help16.ico" , _cfgConfig),
+			                                            (Icon) RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico" , _cfgConfig),
 			                                            new System.EventHandler(HelpBusObj)
 			                                           );
 			tbbHelp.ToolTipText = _txtHelper.getText("tipHelp") ;
@@ -278,7 +278,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 				} else
 				{
 					
-					_busobjScopePane.Console.FastDialog.alert(ConsoleAlertsIcons.ICO_HOURGLASSE , _txtHelper.getText("msgLoadDocPubs"));
+					_busobjScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait , _txtHelper.getText("msgLoadDocPubs"));
 					
 					//Récupération des informations de publication
 					string strPubFile = _xmlBusObjServer.DocumentElement.SelectSingleNode("./module/component.busobj.path").InnerText;
@@ -364,7 +364,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 											strRefHostName =  Serveur.getFullHostName(node.Attributes["host"].InnerText, _cfgConfig);
 										}catch(Exception){}
 										
-										_busobjScopePane.Console.FastDialog.alert(ConsoleAlertsIcons.ICO_HOURGLASSE , _txtHelper.getText("msgRecupPub"));
+										_busobjScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait , _txtHelper.getText("msgRecupPub"));
 										//Si oui on récupére les infos de la solution
 										if(solList.Contains(strSolName))
 										{
@@ -543,7 +543,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			
 			// The panel is usable only when the module of the reporting server is in Configured
 			// state; a false return tells the caller not to go on and launch.
-			if(cmpBusObj.Status != CAdxComponentStatus.Configured)
+			if(cmpBusObj.Status != CAdxComponentStatus.ACTIVE)
 			{
 				MessageBox.Show(_txtHelper.getText("msgBusObjServerNeedConfig"),
 				                _txtHelper.getText("msgLoadBusObjPubs"),
@@ -580,7 +580,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 					return false ;
 				}
 				
-				_busobjScopePane.Console.FastDialog.alert(ConsoleAlertsIcons.ICO_LOAD , _txtHelper.getText("msgUpdateSolution") + "(" + pAdxSol.Name + ")");
+				_busobjScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait , _txtHelper.getText("msgUpdateSolution") + "(" + pAdxSol.Name + ")");
 				
 				//On verifie la solution à publier
 				SadFsq fsqHost  = new SadFsq(srvSol.getHostName() , srvSol.getPort() , srvSol.getUser() , srvSol.getPwd() , _cfgConfig);
@@ -644,7 +644,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 					
 				}
 				
-				if(sol.ComponentApplication.Status != CAdxComponentStatus.Configured)
+				if(sol.ComponentApplication.Status != CAdxComponentStatus.ACTIVE)
 				{
 					fsqHost.close();
 					_busobjScopePane.Console.FastDialog.closeAlert();
@@ -768,7 +768,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 					return null ;
 				}
 				
-				_busobjScopePane.Console.FastDialog.alert(ConsoleAlertsIcons.ICO_LOAD , _txtHelper.getText("msgUpdateSolution") + "(" + padxSolBi.Name + ")");
+				_busobjScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait , _txtHelper.getText("msgUpdateSolution") + "(" + padxSolBi.Name + ")");
 				SadFsq fsqHostBi  = new SadFsq(srvSolBi.getHostName() , srvSolBi.getPort() , srvSolBi.getUser() , srvSolBi.getPwd() , _cfgConfig) ;
 				
 				//Connect
@@ -812,7 +812,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 				CAdxSolution soltmp = new CAdxSolution(_cfgConfig);
 				soltmp.fromXml(xmlBi);
 				
-				if(soltmp.ComponentApplication.Status != CAdxComponentStatus.Configured)
+				if(soltmp.ComponentApplication.Status != CAdxComponentStatus.ACTIVE)
 				{
 					_busobjScopePane.Console.FastDialog.closeAlert();
 					MessageBox.Show(_txtHelper.getText("errSolMustConfigure") ,
@@ -1223,7 +1223,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			}
 			
 			
-			BeldeLix.Console.Resources.Help.HelpObject hlpHelp = (BeldeLix.Console.Resources.Help.HelpObject) RessourceHelper.getResource(ResourceTypes.RES_HELP , "ADX_Help_Install.chm" , _cfgConfig);
+			BeldeLix.Console.Resources.Help.HelpObject hlpHelp = (BeldeLix.Console.Resources.Help.HelpObject) RessourceHelper.getResource(ResourceTypes.HELP , "ADX_Help_Install.chm" , _cfgConfig);
 			if(hlpHelp != null)
 			{
 				// show a page from compiled help

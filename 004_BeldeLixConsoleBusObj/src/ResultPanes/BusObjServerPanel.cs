@@ -9,14 +9,13 @@ using System.Resources;
 using BeldeLix.Console.BusObj;
 using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Comm;
-using BeldeLix.Console.Comm.Serializer;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Modules;
+using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.Resources.Texts;
 using BeldeLix.Console.Traces;
-using BeldeLix.Console.Dictionary;
 using BeldeLix.Console.Configuration;
 using BeldeLix.Console.BusObj.Configurators;
 
@@ -33,7 +32,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 		/// Dictionnary of parameters
 		/// </summary>
 		private XmlDocument _xmlDict;
-		private BeldeLix.Console.CommonControls.AdxComposant adxComposant1;
+		private BeldeLix.Console.CommonControls.ObdelixComposant adxComposant1;
 
 		public BusObjServerPanel()
 		{
@@ -60,7 +59,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 
 		private void InitializeComponent()
 		{
-			this.adxComposant1 = new BeldeLix.Console.CommonControls.AdxComposant();
+			this.adxComposant1 = new BeldeLix.Console.CommonControls.ObdelixComposant();
 			this.panel1.SuspendLayout();
 			this.panel2.SuspendLayout();
 			this.SuspendLayout();
@@ -92,11 +91,11 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);
 			ArrayList wlstActions = new ArrayList();
 
-			CMenuEntry wmnuConfigure = new CMenuEntry(_txtHelper.getText("btnConf"), (Icon)RessourceHelper.getResource(ResourceTypes.IconFile, "boconfigure16.ico", _cfgConfig));
+			CMenuEntry wmnuConfigure = new CMenuEntry(_txtHelper.getText("btnConf"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "boconfigure16.ico", _cfgConfig));
 			wmnuConfigure.Clicked += new System.EventHandler(this.ButtonConfigure_Click);
 			wlstActions.Add(wmnuConfigure);
 
-			CMenuEntry wmnuUnconfigure = new CMenuEntry(_txtHelper.getText("btnDeconf"), (Icon)RessourceHelper.getResource(ResourceTypes.IconFile, "bounconfigure16.ico", _cfgConfig));
+			CMenuEntry wmnuUnconfigure = new CMenuEntry(_txtHelper.getText("btnDeconf"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bounconfigure16.ico", _cfgConfig));
 			wmnuUnconfigure.Clicked += new System.EventHandler(this.ButtonUnConfigure_Click);
 			wlstActions.Add(wmnuUnconfigure);
 
@@ -104,10 +103,10 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			wmnuSeparator.Separator = true;
 			wlstActions.Add(wmnuSeparator);
 
-			CMenuEntry wmnuRefresh = new CMenuEntry(_txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.IconFile, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
+			CMenuEntry wmnuRefresh = new CMenuEntry(_txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
 			wlstActions.Add(wmnuRefresh);
 
-			CMenuEntry wmnuHelp = new CMenuEntry(_txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.IconFile, "help16.ico", _cfgConfig), new EventHandler(this.HelpBusObj));
+			CMenuEntry wmnuHelp = new CMenuEntry(_txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new EventHandler(this.HelpBusObj));
 			wlstActions.Add(wmnuHelp);
 
 			_actionMenu = (CMenuEntry[])wlstActions.ToArray(typeof(CMenuEntry));
@@ -118,13 +117,13 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);
 			ArrayList wlstActions = new ArrayList();
 
-			CToolBarButton wtlbConfigure = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IconFile, "boconfigure16.ico", _cfgConfig));
+			CToolBarButton wtlbConfigure = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "boconfigure16.ico", _cfgConfig));
 			wtlbConfigure.Clicked += new System.EventHandler(this.ButtonConfigure_Click);
 			wtlbConfigure.ToolTipText = _txtHelper.getText("tipConfigBusObj");
 			wtlbConfigure.Text = _txtHelper.getText("btnConfigBusObj");
 			wlstActions.Add(wtlbConfigure);
 
-			CToolBarButton wtlbUnconfigure = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IconFile, "bounconfigure16.ico", _cfgConfig));
+			CToolBarButton wtlbUnconfigure = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "bounconfigure16.ico", _cfgConfig));
 			wtlbUnconfigure.Clicked += new System.EventHandler(this.ButtonUnConfigure_Click);
 			wtlbUnconfigure.ToolTipText = _txtHelper.getText("tipDeconfBusObj");
 			wtlbUnconfigure.Text = _txtHelper.getText("btnDeconfBusObj");
@@ -134,11 +133,11 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			wtlbSeparator.Separator = true;
 			wlstActions.Add(wtlbSeparator);
 
-			CToolBarButton wtlbRefresh = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IconFile, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
+			CToolBarButton wtlbRefresh = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(this.refresh_ButtonClick));
 			wtlbRefresh.ToolTipText = _txtHelper.getText("tipRefreshScreen");
 			wlstActions.Add(wtlbRefresh);
 
-			CToolBarButton wtlbHelp = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.IconFile, "help16.ico", _cfgConfig), new EventHandler(this.HelpBusObj));
+			CToolBarButton wtlbHelp = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new EventHandler(this.HelpBusObj));
 			wtlbHelp.ToolTipText = _txtHelper.getText("tipHelp");
 			wlstActions.Add(wtlbHelp);
 
@@ -154,11 +153,28 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 			}
 		}
 
+		public override bool load()
+		{
+			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);
+			this.adxComposant1.init(new ObdelixComposant.GetDatatypeDelegate(_busobjCtrl.GetDatatypeForParam), _cfgConfig);
+			this.adxComposant1.Title = ModuleCtrl.getComponentTitle("BUSOBJ", _xmlBusObjServer.DocumentElement.Attributes["type"].InnerText, _xmlBusObjServer.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
+			this.adxComposant1.Icon = ModuleCtrl.getComponentIco("BUSOBJ", _xmlBusObjServer.DocumentElement.Attributes["type"].InnerText, ModuleCtrl.convertStatus(_xmlBusObjServer.DocumentElement.SelectSingleNode("./module/component.busobj.installstatus").InnerText), _cfgConfig);
+			this._bHasModif = false;
+			try
+			{
+				this._xmlDict = _busobjCtrl.getXmlValueFromComponent(_xmlBusObjServer);
+			}
+			catch (Exception e)
+			{
+				_busobjScopePane.Console.FastDialog.closeAlert();
+				System.Windows.Forms.MessageBox.Show(_txtHelper.getText("errLoadBusObj") + "\r\n" + e.Message, _txtHelper.getText("msgLoadBusObj"), MessageBoxButtons.OK, MessageBoxIcon.Error);
+			}
+			return this._xmlDict != null;
+		}
+
 		public override void launch()
 		{
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);
-			// Fills the editor from _xmlDict, which is never assigned in this class, under the
-			// /repository path.
 			this.adxComposant1.chargeComponentFromXml(this._xmlDict, "/repository");
 		}
 		
@@ -423,7 +439,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 		{
 			if (log.IsInfoEnabled) log.Info(System.Reflection.MethodBase.GetCurrentMethod().Name);
 			//laucnh help
-			BeldeLix.Console.Resources.Help.HelpObject help = (BeldeLix.Console.Resources.Help.HelpObject)RessourceHelper.getResource(ResourceTypes.HelpFile, ModuleBusObj.CST_HELP_FILE, _cfgConfig);
+			BeldeLix.Console.Resources.Help.HelpObject help = (BeldeLix.Console.Resources.Help.HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, ModuleBusObj.CST_HELP_FILE, _cfgConfig);
 			if (help != null)
 			{
 				help.ShowHelpTopic(new System.Windows.Forms.Button(), "CONSOLE/SRVBUSOBJ.htm");
