@@ -48,6 +48,8 @@ namespace BeldeLix.Console
 		private Hashtable _treeIcons = new Hashtable();
 		private int _nConsoleImages;
 		private bool _bUpdatingTree = false;
+		/// <summary>The node whose element is being asked to accept its selection: it counts as the selected one meanwhile.</summary>
+		private TreeNode _nodeSelecting = null;
 		private bool _bTerminated = false;
 
 		private MainMenu mainMenu;
@@ -920,7 +922,7 @@ namespace BeldeLix.Console
 		private ModuleSection selectedSection()
 		{
 			if (_panelState == ModulesPanelState.Single) return _currentSection;
-			TreeNode node = tvScope.SelectedNode;
+			TreeNode node = _nodeSelecting ?? tvScope.SelectedNode;
 			while (node != null && node.Parent != null) node = node.Parent;
 			return (node != null) ? node.Tag as ModuleSection : null;
 		}
@@ -928,7 +930,8 @@ namespace BeldeLix.Console
 		private IModuleScopeElement getSelectedElement(ModuleSection pSection)
 		{
 			if (tvScope.InvokeRequired) return (IModuleScopeElement) tvScope.Invoke(new GetElementDelegate(getSelectedElement), new object[] { pSection });
-			IModuleScopeElement element = (tvScope.SelectedNode != null) ? tvScope.SelectedNode.Tag as IModuleScopeElement : null;
+			TreeNode selected = _nodeSelecting ?? tvScope.SelectedNode;
+			IModuleScopeElement element = (selected != null) ? selected.Tag as IModuleScopeElement : null;
 			return (element != null && selectedSection() == pSection) ? element : null;
 		}
 
@@ -936,7 +939,7 @@ namespace BeldeLix.Console
 		{
 			if (tvScope.InvokeRequired) { tvScope.Invoke(new MethodInvoker(delegate { selectElement(pElement); })); return; }
 			TreeNode node = findNode(tvScope.Nodes, pElement);
-			if (node != null) tvScope.SelectedNode = node;
+			if (node != null && node != _nodeSelecting) tvScope.SelectedNode = node;
 		}
 
 		private delegate IModuleScopeElement GetElementDelegate(ModuleSection pSection);
@@ -949,7 +952,10 @@ namespace BeldeLix.Console
 			if (_bUpdatingTree) return;
 			IModuleScopeElement element = e.Node.Tag as IModuleScopeElement;
 			IModuleScopeElement previous = (tvScope.SelectedNode != null) ? tvScope.SelectedNode.Tag as IModuleScopeElement : null;
-			if (element != null && !element.moduleScopeElementSelect())
+			_nodeSelecting = e.Node;
+			bool bAccepted = element == null || element.moduleScopeElementSelect();
+			_nodeSelecting = null;
+			if (!bAccepted)
 			{
 				e.Cancel = true;
 				return;
