@@ -58,8 +58,9 @@ namespace BeldeLix.Console.Tests
 
 		private BusObjScopePane Pane { get { return (BusObjScopePane) _module.ModuleScopePane; } }
 
-		/// <summary>Answers the message boxes in turn (then OK) and closes a progress window once its run ended; returns captions and steps seen.</summary>
-		private static List<string> Answer(params DialogResult[] pAnswers)
+		/// <summary>Answers the message boxes in turn (then OK) until a progress window is closed once its run ended (pProgress) or the answers are
+		/// given; returns the captions and steps seen.</summary>
+		private static List<string> Answer(bool pProgress, params DialogResult[] pAnswers)
 		{
 			List<string> seen = new List<string>();
 			Queue<DialogResult> answers = new Queue<DialogResult>(pAnswers);
@@ -69,7 +70,7 @@ namespace BeldeLix.Console.Tests
 			{
 				foreach (Form f in new List<Form>(System.Linq.Enumerable.Cast<Form>(Application.OpenForms)))
 				{
-					if (f.Modal && f.GetType().Name == "MessageBoxForm") { seen.Add(f.Text); f.DialogResult = answers.Count > 0 ? answers.Dequeue() : DialogResult.OK; return; }
+					if (f.Modal && f.GetType().Name == "MessageBoxForm") { seen.Add(f.Text); f.DialogResult = answers.Count > 0 ? answers.Dequeue() : DialogResult.OK; if (!pProgress && answers.Count == 0) timer.Stop(); return; }
 				}
 				foreach (Form f in new List<Form>(System.Linq.Enumerable.Cast<Form>(Application.OpenForms)))
 				{
@@ -77,6 +78,7 @@ namespace BeldeLix.Console.Tests
 					{
 						foreach (ListViewItem step in CoreUi.Find<ListView>(f, "listView1").Items) seen.Add(step.Text + "=" + step.SubItems[1].Text);
 						f.DialogResult = DialogResult.Cancel;
+						timer.Stop();
 					}
 				}
 			};
@@ -132,6 +134,64 @@ namespace BeldeLix.Console.Tests
 			Pane.DelBusObj(null, null);
 			Assert.Empty(Pane.Elements);
 			Assert.DoesNotContain("BO1", File.ReadAllText(Path.Combine(Config.CONFIGHOME, "busobjs.xml")));
+		}
+	
+		/// <summary>Clicks the entry of the console's menus whose text is pText.</summary>
+		private void Act(string pText)
+		{
+			MenuItem item = MenuText(_console.Menu.MenuItems, pText);
+			item.PerformClick();
+		}
+
+		private static MenuItem MenuText(Menu.MenuItemCollection pItems, string pText)
+		{
+			foreach (MenuItem item in pItems)
+			{
+				if (item.Text == pText) return item;
+				MenuItem found = MenuText(item.MenuItems, pText);
+				if (found != null) return found;
+			}
+			return null;
+		}
+
+		private const string Published = "<boworld><data><solutions><solution id=\"SOL1\" host=\"localhost\" path=\"x\" nb=\"12\"><solutionbis><solutionbi id=\"SOL1\">"
+			+ "<host>localhost</host><path>x</path><database><name>x3</name><type>SQLSERVER</type><dblink>SOL1_LOCALHOST</dblink></database><runtime><port>1818</port></runtime>"
+			+ "</solutionbi></solutionbis><datawarehouses><datawarehouse id=\"DW1\" host=\"localhost\"/></datawarehouses></solution></solutions></data></boworld>";
+
+		[Fact]
+		public void OpeningAServerListsItsSolutionsAndDataWarehouses()
+		{
+			File.WriteAllText(Path.Combine(BoPath, "boworld.xml"), Published);
+			Add();
+			IModuleScopeElement server = Pane.Elements[0];
+			Assert.Equal("Demo [ID : SOL1]", server.Childs[0].ElementText);
+			Assert.Equal("[ID : DW1]", server.Childs[0].Childs[0].ElementText);
+		}
+
+		[Fact]
+		public void ConfigureChangesTheAdministratorPasswordUnconfigureWaitsForUnpublishing()
+		{
+			Add();
+			Control grid = CoreUi.Find<Control>(_console, "adxComposant1");
+			((BeldeLix.Console.CommonControls.ObdelixComposant) grid).setValue("busobj.login.adminpwd", AdxServeur.cryptPasswd("bo-admin-1"));
+			List<string> seen = Answer(true, DialogResult.Yes);
+			Act("Configure");
+			Assert.Contains("Server configuration=Success", seen);
+			Assert.Equal("bo-admin-1", File.ReadAllText(Path.Combine(TestHost.AdxDir, "busobj-cms/Administrator.pwd")));
+			string install = File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"));
+			Assert.Contains("<component.busobj.installstatus>active</component.busobj.installstatus>", install);
+			Assert.Contains(AdxServeur.cryptPasswd("bo-admin-1"), install);
+
+			File.WriteAllText(Path.Combine(BoPath, "boworld.xml"), Published);
+			seen = Answer(false);
+			Act("Unconfigure");
+			Assert.Equal(new[] { "Configuration refused" }, seen.ToArray());
+			Config bo = Config.getConfig("Business_Objects");
+			bo.addValue(bo.getModuleParameter(BusObjCST.CST_MODULE_BUSOBJ_FORCERESET_ENABLED_KEY), "true");
+			seen = Answer(true, DialogResult.Yes);
+			Act("Unconfigure");
+			Assert.Contains("Server unconfiguration=Success", seen);
+			Assert.Contains("<component.busobj.installstatus>idle</component.busobj.installstatus>", File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")));
 		}
 	}
 }
