@@ -33,13 +33,19 @@ namespace BeldeLix.Console.Tests
 			Directory.CreateDirectory(SolPath);
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install><module name=\"BO1\" type=\"BOXI\" family=\"BUSOBJ\">"
 				+ "<component.busobj.servername>localhost</component.busobj.servername><component.busobj.path>" + BoPath + "</component.busobj.path>"
-				+ "<component.busobj.installstatus>idle</component.busobj.installstatus><busobj.login.adminpwd></busobj.login.adminpwd></module></install>");
+				+ "<component.busobj.installstatus>idle</component.busobj.installstatus><busobj.login.adminpwd></busobj.login.adminpwd></module>"
+				+ "<module name=\"SOL1\" type=\"X3\" family=\"APPLICATION\"><component.application.installstatus>active</component.application.installstatus></module></install>");
 			File.WriteAllText(Path.Combine(BoPath, "boworld.xml"), "<boworld><data><solutions/></data></boworld>");
 			File.WriteAllText(Path.Combine(SolPath, "solution.xml"), "<solution name=\"SOL1\" type=\"X3\"><label>Demo</label><servername>localhost</servername><configpath>" + SolPath + "</configpath>"
-				+ "<module name=\"SOL1\" type=\"X3\" family=\"APPLICATION\"><component.application.installstatus>active</component.application.installstatus>"
+				+ "<module name=\"SOL1\" type=\"X3\" family=\"APPLICATION\"><component.application.servername>localhost</component.application.servername>"
+				+ "<component.application.installstatus>active</component.application.installstatus><application.http.hostnamepublic>localhost</application.http.hostnamepublic><application.http.portpublic>80</application.http.portpublic>"
+				+ "<component.application.version>V150</component.application.version><component.application.path>" + SolPath + "</component.application.path><application.folders.fldlegislation>FRA</application.folders.fldlegislation>"
 				+ "<application.folders.flddirmain>" + SolPath + "/folders/DEMO</application.folders.flddirmain><application.http.apachedir>" + SolPath + "/apache</application.http.apachedir></module>"
-				+ "<module name=\"RT1\" type=\"MAIN\" family=\"RUNTIME\"><component.runtime.servername>localhost</component.runtime.servername><runtime.adxd.adxport>1818</runtime.adxd.adxport></module>"
-				+ "<module name=\"DB1\" type=\"SQLSERVER\" family=\"DATABASE\"><component.database.servername>localhost</component.database.servername><database.lornetro.sqlbase>x3</database.lornetro.sqlbase></module></solution>");
+				+ "<module name=\"RT1\" type=\"MAIN\" family=\"RUNTIME\"><component.runtime.servername>localhost</component.runtime.servername><component.runtime.installstatus>active</component.runtime.installstatus><runtime.adxd.adxport>1818</runtime.adxd.adxport></module>"
+				+ "<module name=\"DB1\" type=\"SQLSERVER\" family=\"DATABASE\"><component.database.servername>localhost</component.database.servername><component.database.installstatus>active</component.database.installstatus>"
+				+ "<component.database.platform>UNIX</component.database.platform><component.database.manualconf>False</component.database.manualconf><database.adonix.sqlbase>x3</database.adonix.sqlbase></module></solution>");
+			Directory.CreateDirectory(Path.Combine(SolPath, "apache/conf"));
+			File.WriteAllText(Path.Combine(SolPath, "apache/conf/httpd.conf"), "Listen 8080\n");
 			File.WriteAllText(Path.Combine(SolPath, "FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=\"DEMO\"><LANGS>ENG;FRA</LANGS></FOLDER></ACTUAL><DEFLIC><SESPRI>10</SESPRI><SESSEC>2</SESSEC></DEFLIC></INFOFOLDERS>");
 			XmlDocument lst = new XmlDocument();
 			lst.LoadXml("<solutions>" + File.ReadAllText(Path.Combine(SolPath, "solution.xml")) + "</solutions>");
@@ -192,6 +198,33 @@ namespace BeldeLix.Console.Tests
 			Act("Unconfigure");
 			Assert.Contains("Server unconfiguration=Success", seen);
 			Assert.Contains("<component.busobj.installstatus>idle</component.busobj.installstatus>", File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")));
+		}
+	
+		[Fact]
+		public void PublishRunsItsStepsAndIsTakenBackWhenTheDatabaseLinkFails()
+		{
+			string install = Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml");
+			File.WriteAllText(install, File.ReadAllText(install).Replace(">idle<", ">active<"));
+			Add();
+			Act("Publications");
+			CoreUi.OnModal("FrmLstSol", f =>
+			{
+				((ListView) f.Controls[0]).Items[0].Selected = true;
+				((Button) f.Controls[1].Controls[0]).PerformClick();
+			});
+			CoreUi.OnModal("X3AccountForm", f =>
+			{
+				CoreUi.Find<TextBox>(f, "pwdTextBox").Text = "x3pwd";
+				CoreUi.Find<Button>(f, "btOk").PerformClick();
+			});
+			List<string> seen = Answer(true, DialogResult.No);
+			Act("Publish a solution");
+			// the database link (ODBC source, Oracle home) is made in a Windows registry: a Unix host has none, so the
+			// publication is taken back
+			Assert.Contains("Publication of the solution=Success", seen);
+			Assert.Contains("Database link of the BI solution=Error", seen);
+			Assert.DoesNotContain("SOL1", File.ReadAllText(Path.Combine(BoPath, "boworld.xml")));
+			Assert.DoesNotContain("BUSOBJ", File.ReadAllText(Path.Combine(SolPath, "solution.xml")));
 		}
 	}
 }
