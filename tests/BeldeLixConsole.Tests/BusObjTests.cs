@@ -226,5 +226,42 @@ namespace BeldeLix.Console.Tests
 			Assert.DoesNotContain("SOL1", File.ReadAllText(Path.Combine(BoPath, "boworld.xml")));
 			Assert.DoesNotContain("BUSOBJ", File.ReadAllText(Path.Combine(SolPath, "solution.xml")));
 		}
+	
+		[Fact]
+		public void UnpublishTakesTheSolutionBackAndReportsTheLicenceStepWithoutKeys()
+		{
+			string install = Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml");
+			File.WriteAllText(install, File.ReadAllText(install).Replace(">idle<", ">active<"));
+			File.WriteAllText(Path.Combine(BoPath, "boworld.xml"), Published.Replace("path=\"x\"", "path=\"" + SolPath + "\""));
+			string sol = Path.Combine(SolPath, "solution.xml");
+			File.WriteAllText(sol, File.ReadAllText(sol).Replace("</solution>", "<module name=\"BO1\" type=\"BOXI\" family=\"BUSOBJ\">"
+				+ "<component.busobj.servername>localhost</component.busobj.servername></module></solution>"));
+			Add();
+			Act("Publications");
+			ListView list = CoreUi.Find<ListView>(_console, "listView1");
+			list.Items[0].Selected = true;
+			List<string> seen = Answer(true, DialogResult.Yes);
+			Act("Unpublish the solution");
+			// 12 sessions need a licence key, and there is no key (licensekeys.xml is not made)
+			Assert.Contains("Licence keys=Warning", seen);
+			Assert.DoesNotContain("SOL1", File.ReadAllText(Path.Combine(BoPath, "boworld.xml")));
+			Assert.DoesNotContain("BUSOBJ", File.ReadAllText(sol));
+		}
+	
+		[Fact]
+		public void BiarImportStepReadsTheTraceOfTheApplicationServerProgram()
+		{
+			string pgm = Path.Combine(TestHost.AdxDir, "pgm/PATCHABI.sh");
+			Directory.CreateDirectory(Path.GetDirectoryName(pgm));
+			File.Copy(Path.Combine(TestHost.Out, "hostbin/PATCHABI.sh"), pgm, true);
+			XmlDocument module = new XmlDocument();
+			module.LoadXml("<module name=\"BO1\" type=\"BOXI\" family=\"BUSOBJ\"><component.busobj.servername>localhost</component.busobj.servername></module>");
+			IAdxSolution sol = (IAdxSolution) ModuleCtrl.getSolutionListDelegate()["SOL1"];
+			string[] cli = { "DEMO", "ADMIN", "x3pwd", "ENG", "localhost", "1818", TestHost.User, TestHost.Password };
+			Assert.Equal("ok", new BusObjConfigurator(module, "publish", sol, null, cli, Pane.BusObjCtrl, Config.getConfig()).pubSolInitSup());
+			Assert.StartsWith("DEMO ", File.ReadAllText(Path.Combine(TestHost.AdxDir, "busobj-cms/biar")));
+			File.Delete(pgm);
+			Assert.Equal("ko", new BusObjConfigurator(module, "publish", sol, null, cli, Pane.BusObjCtrl, Config.getConfig()).pubSolInitSup());
+		}
 	}
 }
