@@ -52,6 +52,7 @@ namespace BeldeLix.Console.Tests
 			CAdxSolutionList sols = new CAdxSolutionList(lst, cfg);
 			ModuleCtrl.getSolutionListDelegate = () => sols;
 			File.Delete(Path.Combine(Config.CONFIGHOME, "busobjs.xml"));
+			File.Delete(Path.Combine(TestHost.AdxDir, "busobj-cms/Administrator.pwd"));
 			// the console as it starts with the module in its modules folder
 			string dir = Path.Combine(Config.DEFAULTCONFIGHOME, "modules");
 			Directory.CreateDirectory(dir);
@@ -200,6 +201,20 @@ namespace BeldeLix.Console.Tests
 			Assert.Contains("<component.busobj.installstatus>idle</component.busobj.installstatus>", File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")));
 		}
 	
+		[Fact]
+		public void ConfigureFailsWhenTheServerRefusesTheCurrentPassword()
+		{
+			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "busobj-cms"));
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "busobj-cms/Administrator.pwd"), "set-elsewhere");
+			Add();
+			((BeldeLix.Console.CommonControls.ObdelixComposant) CoreUi.Find<Control>(_console, "adxComposant1")).setValue("busobj.login.adminpwd", AdxServeur.cryptPasswd("bo-admin-2"));
+			List<string> seen = Answer(true, DialogResult.Yes);
+			Act("Configure");
+			Assert.Contains("Server configuration=Error", seen);
+			Assert.Equal("set-elsewhere", File.ReadAllText(Path.Combine(TestHost.AdxDir, "busobj-cms/Administrator.pwd")));
+			Assert.Contains(">idle<", File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")));
+		}
+
 		[Fact]
 		public void PublishRunsItsStepsAndIsTakenBackWhenTheDatabaseLinkFails()
 		{
