@@ -233,7 +233,7 @@ namespace BeldeLix.Console.Tests
 				CoreUi.Find<Button>(f, "btOk").PerformClick();
 			});
 			List<string> seen = Answer(true, DialogResult.No);
-			Act("Publish a solution");
+			Act("Add a solution to publish");
 			// the database link (ODBC source, Oracle home) is made in a Windows registry: a Unix host has none, so the
 			// publication is taken back
 			Assert.Contains("Publication of the solution=Success", seen);
