@@ -128,7 +128,7 @@ namespace BeldeLix.Console.Webserver
 			//
 			// Chargement de l'icone pour l'arbre
 			//
-			Icon moduleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.Icons, CST_MODULE_ICON_NAME, _moduleConfig);
+			Icon moduleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, CST_MODULE_ICON_NAME, _moduleConfig);
 			
 			if(moduleIcon != null)
 			{
@@ -140,7 +140,7 @@ namespace BeldeLix.Console.Webserver
 				_consoleTraceHelper.error(string.Format("Module {0} icon not found, using defaults", ModuleName));
 				// Falls back to a generic icon. The result is not checked, so ModuleIcon may still
 				// end up null.
-				ModuleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "unknow32.ico", _moduleConfig);
+				ModuleIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "unknow32.ico", _moduleConfig);
 
 			}
 			return true;
@@ -323,7 +323,7 @@ namespace BeldeLix.Console.Webserver
 			{
 				try
 				{
-                    _Console.FastDialog.alert(IConsoleAlertIcon.INFO, _consoleTextHelper.getText("msgOldWebsImport"));
+                    _Console.FastDialog.alert(IConsoleAlertIcon.Info, _consoleTextHelper.getText("msgOldWebsImport"));
 
 					XmlDocument _wwws = new XmlDocument();
 					_wwws.InnerXml = "<webservers/>";

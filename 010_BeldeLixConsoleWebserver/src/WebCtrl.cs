@@ -12,9 +12,6 @@ using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Controls;
-using BeldeLix.Console.Tracing;
-using BeldeLix.Console.Listviews;	
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Modules;
@@ -120,7 +117,7 @@ namespace BeldeLix.Console.Webserver {
 		{
 			if (base.loadServer(pxmlServer)) 
 			{
-				_console.FastDialog.alert(IConsoleAlertIcon.INFO, _textHelper.getText("msgLoadWebServerVersion")); 
+				_console.FastDialog.alert(IConsoleAlertIcon.Info, _textHelper.getText("msgLoadWebServerVersion")); 
 				XmlDocument xdoc = new XmlDocument();
 				// The "module" child is copied into its own document to build the component. If
 				// that child is missing, SelectSingleNode returns null and this line throws.
@@ -414,7 +411,7 @@ namespace BeldeLix.Console.Webserver {
 				_moduleWebScopePane.Console.FastDialog.closeAlert();
 				if (chargeServeur(srv,_cfgConfig))
 				{		
-					_moduleWebScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WORK,this._textHelper.getText("msgUpdateSolution")+ "(" + pAdxSol.Name +")"); 
+					_moduleWebScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait,this._textHelper.getText("msgUpdateSolution")+ "(" + pAdxSol.Name +")"); 
 				}
 				else
 				{
@@ -458,7 +455,7 @@ namespace BeldeLix.Console.Webserver {
 				cSol.fromXml(xsol);
 				// Publication needs an installed application component with a non-empty HTTP
 				// alias. Otherwise the user gets an error and null is returned.
-				if (cSol.ComponentApplication.Status!=CAdxComponentStatus.INSTALLED)
+				if (cSol.ComponentApplication.Status!=CAdxComponentStatus.ACTIVE)
 				{
 					((AdxServeur)msvrGetSolutionFile).close();
 					_moduleWebScopePane.Console.FastDialog.closeAlert();

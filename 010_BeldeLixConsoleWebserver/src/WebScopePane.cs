@@ -143,32 +143,32 @@ namespace BeldeLix.Console.Webserver
 
 			// MENUS CONTEXTUELS
 			// Création de la barre de menu contextuelle du Scope : Premier niveau commun
-			CToolBarButton btnWebNew = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons, "web16new.ico", this._cfgConfig), new EventHandler(this.NewWebServer));
+			CToolBarButton btnWebNew = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "web16new.ico", this._cfgConfig), new EventHandler(this.NewWebServer));
 			btnWebNew.ToolTipText = this._consoleTextHelper.getText("tipAddWeb");
 			btnWebNew.Text = this._consoleTextHelper.getText("btnAddWeb");
-			CToolBarButton btnWebDel = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons, "web16del.ico", this._cfgConfig), new EventHandler(this.DelWebServer));
+			CToolBarButton btnWebDel = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "web16del.ico", this._cfgConfig), new EventHandler(this.DelWebServer));
 			btnWebDel.ToolTipText = this._consoleTextHelper.getText("tipDelWeb");
 			btnWebDel.Text = this._consoleTextHelper.getText("btnDelWeb");
-			CToolBarButton btnWebNewBig = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons, "web32new.ico", this._cfgConfig), new EventHandler(this.NewWebServer));
+			CToolBarButton btnWebNewBig = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "web32new.ico", this._cfgConfig), new EventHandler(this.NewWebServer));
 			btnWebNewBig.ToolTipText = this._consoleTextHelper.getText("tipAddWeb");
 			btnWebNewBig.Text = this._consoleTextHelper.getText("btnAddWeb");
-			CToolBarButton btnWebDelBig = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons, "web32del.ico", this._cfgConfig), new EventHandler(this.DelWebServer));
+			CToolBarButton btnWebDelBig = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "web32del.ico", this._cfgConfig), new EventHandler(this.DelWebServer));
 			btnWebDelBig.ToolTipText = this._consoleTextHelper.getText("tipDelWeb");
 			btnWebDelBig.Text = this._consoleTextHelper.getText("btnDelWeb");
 			CToolBarButton _separatorButton = new CToolBarButton();
 			_separatorButton.Separator = true;
-			CToolBarButton btnWebRefresh = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons, "refresh16.ico", this._cfgConfig), new EventHandler(this.RefreshWebServer));
+			CToolBarButton btnWebRefresh = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", this._cfgConfig), new EventHandler(this.RefreshWebServer));
 			btnWebRefresh.ToolTipText = this._consoleTextHelper.getText("tipRefreshWeb");
 			CToolBarButton _separatorButton2 = new CToolBarButton();
 			_separatorButton2.Separator = true;
-			CToolBarButton btnWebHelp = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons, "help16.ico", this._cfgConfig), new EventHandler(this.HelpWebServer));
+			CToolBarButton btnWebHelp = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", this._cfgConfig), new EventHandler(this.HelpWebServer));
 			btnWebHelp.ToolTipText = this._consoleTextHelper.getText("tipHelpWeb");
 
-			CMenuEntry mnuNewWeb = new CMenuEntry(_consoleTextHelper.getText("mnuNewWeb"), (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "web16new.ico", this._cfgConfig), new EventHandler(this.NewWebServer));
-			CMenuEntry mnuDelWeb = new CMenuEntry(_consoleTextHelper.getText("mnuSupprWeb"), (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "web16del.ico", this._cfgConfig), new EventHandler(this.DelWebServer));
+			CMenuEntry mnuNewWeb = new CMenuEntry(_consoleTextHelper.getText("mnuNewWeb"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "web16new.ico", this._cfgConfig), new EventHandler(this.NewWebServer));
+			CMenuEntry mnuDelWeb = new CMenuEntry(_consoleTextHelper.getText("mnuSupprWeb"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "web16del.ico", this._cfgConfig), new EventHandler(this.DelWebServer));
 			CMenuEntry mnuSepar = new CMenuEntry ();
 			mnuSepar.Separator = true;
-			CMenuEntry mnuWebRefresh = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshWeb"), (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "refresh16.ico", this._cfgConfig), new EventHandler(this.RefreshWebServer));
+			CMenuEntry mnuWebRefresh = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshWeb"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", this._cfgConfig), new EventHandler(this.RefreshWebServer));
 
 			// Premier niveau défini par plus petit dénominateur commun
 			CMenuEntry mnuWeb = new CMenuEntry(this._module.ModuleText);
@@ -182,26 +182,26 @@ namespace BeldeLix.Console.Webserver
 				IModuleScopeElement selectServeurFact = this.getSelectedElement();
 
 				#region Configuration des web services
-				CMenuEntry mnuConfigWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServer"), (Icon)RessourceHelper.getResource(ResourceTypes.Icons,"web32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServer_Clicked));
-				CToolBarButton btnConfigWeb = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons, "web32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServer_Clicked));
+				CMenuEntry mnuConfigWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServer"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON,"web32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServer_Clicked));
+				CToolBarButton btnConfigWeb = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "web32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServer_Clicked));
 				btnConfigWeb.ToolTipText = this._consoleTextHelper.getText("tbcConfig");
 				btnConfigWeb.Text = this._consoleTextHelper.getText("btnConfig");
 				#endregion Configuration des web services
 				#region Administration des web services
-				CMenuEntry mnuAdminServiceWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServerServices"), (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "services16.ico", this._cfgConfig), new System.EventHandler(this.menuServices_Clicked));
-				CToolBarButton btnServicesWeb = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons, "services32.ico", this._cfgConfig), new System.EventHandler(this.menuServices_Clicked));
+				CMenuEntry mnuAdminServiceWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServerServices"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services16.ico", this._cfgConfig), new System.EventHandler(this.menuServices_Clicked));
+				CToolBarButton btnServicesWeb = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services32.ico", this._cfgConfig), new System.EventHandler(this.menuServices_Clicked));
 				btnServicesWeb.ToolTipText = this._consoleTextHelper.getText("tbcAdminSvc");
 				btnServicesWeb.Text = this._consoleTextHelper.getText("btnAdmin");
 				#endregion Administration des web services
 				#region Administration des répertoires
-				CMenuEntry mnuAdminDossierWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServerFolders"), (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "pub16.ico", this._cfgConfig), new System.EventHandler(this.menuFolders_Clicked));
-				CToolBarButton btnPublications = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons, "pub32.ico", this._cfgConfig), new System.EventHandler(this.menuFolders_Clicked));
+				CMenuEntry mnuAdminDossierWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServerFolders"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", this._cfgConfig), new System.EventHandler(this.menuFolders_Clicked));
+				CToolBarButton btnPublications = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub32.ico", this._cfgConfig), new System.EventHandler(this.menuFolders_Clicked));
 				btnPublications.ToolTipText = this._consoleTextHelper.getText("tbcPublications");
 				btnPublications.Text = this._consoleTextHelper.getText("btnPublications");
 				#endregion Administration des répertoires
 				#region Administration des web services exposés
-				CMenuEntry mnuAdminPlubWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServerWebServices"), (Icon)RessourceHelper.getResource(ResourceTypes.Icons,"weblink32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServices_Clicked));
-				CToolBarButton btnWebservices = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.Icons,"weblink32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServices_Clicked));
+				CMenuEntry mnuAdminPlubWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServerWebServices"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON,"weblink32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServices_Clicked));
+				CToolBarButton btnWebservices = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"weblink32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServices_Clicked));
 				btnWebservices.ToolTipText = this._consoleTextHelper.getText("tbcWebservices");
 				btnWebservices.Text = this._consoleTextHelper.getText("btnWebservices");
 				#endregion Administration des web services exposés
@@ -290,7 +290,7 @@ namespace BeldeLix.Console.Webserver
 				string comment = pXmlWebServer.SelectSingleNode("./comment").InnerText;
 				string servName = Serveur.getFullHostName(pXmlWebServer.SelectSingleNode("./servername").InnerText, _cfgConfig);
 
-				Icon iconElem = (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "web32.ico", this._cfgConfig);
+				Icon iconElem = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "web32.ico", this._cfgConfig);
 				// Display name example: id "WEB1" with label "Prod" gives "Prod [ID : WEB1]". With
 				// an empty label and server "host" it gives "WEB1 <motOn text> host [ID : WEB1]".
 				string name = string.Format("[ID : {0}]", id);
@@ -338,7 +338,7 @@ namespace BeldeLix.Console.Webserver
 		{
 			if (log.IsInfoEnabled) log.Info (System.Reflection.MethodBase.GetCurrentMethod().Name);
 
-			AdxFrmInstallation.InstallationType installationType = AdxFrmInstallation.InstallationType.TYPE_INSTALL;
+			AdxFrmInstallation.InstallationType installationType = AdxFrmInstallation.InstallationType.ITEM;
 
 			// The controller must be set through WebCtrl before this handler runs, because its
 			// delegate is bound here.
@@ -396,7 +396,7 @@ namespace BeldeLix.Console.Webserver
 						strName = name + " " + _consoleTextHelper.getText("motOn") + " " + serverName + " " + strName ;
 					}
 
-					CModuleScopeElement elementConfig = new CModuleScopeElement(strName,(Icon)RessourceHelper.getResource(ResourceTypes.Icons, "web16.ico", this._cfgConfig));
+					CModuleScopeElement elementConfig = new CModuleScopeElement(strName,(Icon)RessourceHelper.getResource(ResourceTypes.ICON, "web16.ico", this._cfgConfig));
 					elementConfig.Select += new System.ComponentModel.CancelEventHandler(this.elem_Select);
 					elementConfig.DoubleClick +=new EventHandler(this.elem_DoubleClick);
 					XmlDocument xmlWeb = new XmlDocument();
@@ -504,7 +504,7 @@ namespace BeldeLix.Console.Webserver
 			// The help file is fetched through the resource helper. A null result means no help is
 			// shown and no error is raised.
 			string szHelpFile = "ADX_Help_Install.chm";
-			HelpObject aHelpObj = (HelpObject)RessourceHelper.getResource(ResourceTypes.Help, szHelpFile, this._cfgConfig);
+			HelpObject aHelpObj = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, szHelpFile, this._cfgConfig);
 			if (aHelpObj != null)
 			{
 				Button ctl = new Button();
@@ -551,7 +551,7 @@ namespace BeldeLix.Console.Webserver
 					Serveur servLast = ServeurProvider.getServeur (pXmlLastWeb.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 					if (_webCtrl.chargeServeur (servLast, _cfgConfig))
 					{
-						_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 						string return_Reply;
 						SadFsq sySocket = new SadFsq(servLast, _cfgConfig);
 						return_Reply = sySocket.connect();
@@ -595,7 +595,7 @@ namespace BeldeLix.Console.Webserver
 
 						if (bLock)
 						{
-							_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+							_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 
 						string return_Reply;
@@ -679,7 +679,7 @@ namespace BeldeLix.Console.Webserver
 					Serveur servLast = ServeurProvider.getServeur (pXmlLastWeb.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 					if (_webCtrl.chargeServeur (servLast, _cfgConfig))
 					{
-						_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 						string return_Reply;
 						SadFsq sySocket = new SadFsq(servLast, _cfgConfig);
 						return_Reply = sySocket.connect();
@@ -716,7 +716,7 @@ namespace BeldeLix.Console.Webserver
 
 						if (bLock)
 						{
-							_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+							_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 
 						string return_Reply;
@@ -796,7 +796,7 @@ namespace BeldeLix.Console.Webserver
 					Serveur servLast = ServeurProvider.getServeur (pXmlLastWeb.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 					if (_webCtrl.chargeServeur (servLast, _cfgConfig))
 					{
-						_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 						string return_Reply;
 						SadFsq sySocket = new SadFsq(servLast, _cfgConfig);
 						return_Reply = sySocket.connect();
@@ -833,7 +833,7 @@ namespace BeldeLix.Console.Webserver
 
 						if (bLock)
 						{
-							_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+							_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 
 						string return_Reply;
@@ -913,7 +913,7 @@ namespace BeldeLix.Console.Webserver
 					Serveur servLast = ServeurProvider.getServeur (pXmlLastWeb.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 					if (_webCtrl.chargeServeur (servLast, _cfgConfig))
 					{
-						_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 						string return_Reply;
 						SadFsq sySocket = new SadFsq(servLast, _cfgConfig);
 						return_Reply = sySocket.connect();
@@ -950,7 +950,7 @@ namespace BeldeLix.Console.Webserver
 
 						if (bLock)
 						{
-							_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+							_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 						}
 
 						string return_Reply;
@@ -1037,7 +1037,7 @@ namespace BeldeLix.Console.Webserver
 				Serveur servLast = ServeurProvider.getServeur (pXmlLastWeb.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 				if (_webCtrl.chargeServeur (servLast, _cfgConfig))
 				{
-					_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+					_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 					string return_Reply;
 					SadFsq sySocket = new SadFsq(servLast, _cfgConfig);
 					return_Reply = sySocket.connect();
@@ -1073,7 +1073,7 @@ namespace BeldeLix.Console.Webserver
 				Serveur serv = ServeurProvider.getServeur (pXmlWeb.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 				if (_webCtrl.chargeServeur (serv, _cfgConfig))
 				{
-					_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+					_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 					string return_Reply;
 					SadFsq sySocket = new SadFsq(serv, _cfgConfig);
 
@@ -1185,7 +1185,7 @@ namespace BeldeLix.Console.Webserver
 				Serveur servLast = ServeurProvider.getServeur (pXmlLastWeb.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 				if (_webCtrl.chargeServeur (servLast, _cfgConfig))
 				{
-					_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+					_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 					string return_Reply;
 					SadFsq sySocket = new SadFsq(servLast, _cfgConfig);
 					return_Reply = sySocket.connect();
@@ -1217,7 +1217,7 @@ namespace BeldeLix.Console.Webserver
 				Serveur serv = ServeurProvider.getServeur (pXmlWeb.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 				if (_webCtrl.chargeServeur (serv, _cfgConfig))
 				{
-					_console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchLock"));
+					_console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchLock"));
 					string return_Reply;
 					SadFsq sySocket = new SadFsq(serv, _cfgConfig);
 
@@ -1321,7 +1321,7 @@ namespace BeldeLix.Console.Webserver
 					}
 					else
 					{
-						this.Console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgRecupPub"));
+						this.Console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgRecupPub"));
 						// Commande AdxAdminRequest
 						XmlDocument return_Reply = null;
 						// A cached "getx3world" node lets the solution list be rebuilt from the
@@ -1366,7 +1366,7 @@ namespace BeldeLix.Console.Webserver
 											name = "",
 											serverName = "";
 
-									this.Console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgRecupPub"));
+									this.Console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgRecupPub"));
 
 									// Each solution element is re-tagged with the web server
 									// document, so actions on it resolve to the web server's name
@@ -1403,7 +1403,7 @@ namespace BeldeLix.Console.Webserver
 										// host, is shown by id alone with the locked-application
 										// icon.
 										name = "[ID:" + id + "]";
-										pref_doss.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "appliverrou16.ico", this._cfgConfig);
+										pref_doss.ElementIcon = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", this._cfgConfig);
 										pref_doss.ElementText = name;
 									}
 
@@ -1428,13 +1428,13 @@ namespace BeldeLix.Console.Webserver
 											{
 												string archiveof = dossier.Attributes["archiveof"].InnerText;
 												// Recherche de l'archive
-												Icon iconElem1 = (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "hfld16.ico", this._cfgConfig);
+												Icon iconElem1 = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "hfld16.ico", this._cfgConfig);
 												folderElem.ElementIcon = iconElem1;
 												_moduleFoldHistoElementList.Add(archiveof, folderElem);
 											}
 											else
 											{
-												Icon iconElem1 = (Icon)RessourceHelper.getResource(ResourceTypes.Icons, "fld16.ico", this._cfgConfig);
+												Icon iconElem1 = (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fld16.ico", this._cfgConfig);
 												folderElem.ElementIcon = iconElem1;
 												_moduleFoldElementList.Add(foldName, folderElem);
 											}
@@ -1517,7 +1517,7 @@ namespace BeldeLix.Console.Webserver
 					Serveur servLast = ServeurProvider.getServeur (pXmlLastWeb.DocumentElement.SelectSingleNode("./servername").InnerText, _cfgConfig);
 					if (_webCtrl.chargeServeur (servLast, _cfgConfig))
 					{
-						this.Console.FastDialog.alert(CModuleResult.CST_ALERTICON_START, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
+						this.Console.FastDialog.alert(IConsoleAlertIcon.Wait, this._consoleTextHelper.getText("msgCommandLaunchUnLock"));
 						string return_Reply;
 						SadFsq sySocket = new SadFsq(servLast, _cfgConfig);
 						return_Reply = sySocket.connect();

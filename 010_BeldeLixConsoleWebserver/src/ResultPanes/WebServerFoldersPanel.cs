@@ -77,7 +77,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 			InitializeComponent();
 
 			label3.Text = _txtHelper.getText("tbcPublications");
-            icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "pub32.ico", _cfgConfig)).ToBitmap();
+            icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub32.ico", _cfgConfig)).ToBitmap();
 
 			column1.Text = _txtHelper.getText("hdrIdSolution");
 			column2.Text = _txtHelper.getText("hdrLabelSolution");
@@ -105,19 +105,19 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
 			// The order of these Add calls fixes the image indexes used below. 6, 7 and 9 are the
 			// folders, servers and publication tab icons.
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "appliverrou16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "fld16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "hfld16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "main16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "runtime16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "test16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "lstfld16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "2servers16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "odbc16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "pub16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "report16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "doc16.ico", _cfgConfig)));
-			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "verrou16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fld16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "hfld16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "main16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "test16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "lstfld16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "2servers16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "odbc16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "doc16.ico", _cfgConfig)));
+			imageList1.Images.Add(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "verrou16.ico", _cfgConfig)));
 
 			tabDossiers.ImageIndex = 6;
 			tabAdxSrv.ImageIndex = 7;
@@ -489,23 +489,23 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 		{
 			if (log.IsInfoEnabled) { log.Info(MethodBase.GetCurrentMethod().Name); }
 
-			CMenuEntry menuButtonAdd = new CMenuEntry(_txtHelper.getText("tipAddPublish"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "applinew16.ico", _cfgConfig)));
+			CMenuEntry menuButtonAdd = new CMenuEntry(_txtHelper.getText("tipAddPublish"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applinew16.ico", _cfgConfig)));
             menuButtonAdd.Clicked += new EventHandler(this.ButtonAdd_Click);
 			
-			CMenuEntry menubuttoDel = new CMenuEntry(_txtHelper.getText("tipDelPublish"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "applidel16.ico", _cfgConfig)));
+			CMenuEntry menubuttoDel = new CMenuEntry(_txtHelper.getText("tipDelPublish"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applidel16.ico", _cfgConfig)));
 			menubuttoDel.Clicked += new EventHandler(this.ButtonDel_Click);
 
-			CMenuEntry menubuttonPublish = new CMenuEntry(_txtHelper.getText("tipApplyPublish"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "pub16.ico", _cfgConfig)),
+			CMenuEntry menubuttonPublish = new CMenuEntry(_txtHelper.getText("tipApplyPublish"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", _cfgConfig)),
 
                 new EventHandler(this.ButtonPublish_Click));
 
 			CMenuEntry menubuttonBarre = new CMenuEntry();
 			menubuttonBarre.Separator = true;
 
-            CMenuEntry menuButtonHelp = new CMenuEntry(_txtHelper.getText("btnHelp"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "help16.ico", _cfgConfig)),
+            CMenuEntry menuButtonHelp = new CMenuEntry(_txtHelper.getText("btnHelp"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig)),
                     new System.EventHandler(HelpWeb));
 
-            CMenuEntry menuButtonRefresh = new CMenuEntry(_txtHelper.getText("btnRefresh"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "refresh16.ico", _cfgConfig)),
+            CMenuEntry menuButtonRefresh = new CMenuEntry(_txtHelper.getText("btnRefresh"), ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig)),
                      new System.EventHandler(this.refresh_ButtonClick));
 
 			this._actionMenu = new CMenuEntry[] { menuButtonAdd, menubuttoDel, menubuttonPublish, menubuttonBarre, menuButtonRefresh, menuButtonHelp };
@@ -515,17 +515,17 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 		{
 			if (log.IsInfoEnabled) { log.Info(MethodBase.GetCurrentMethod().Name); }
 
-			CToolBarButton buttonAdd = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "applinew16.ico", _cfgConfig)));
+			CToolBarButton buttonAdd = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applinew16.ico", _cfgConfig)));
 			buttonAdd.Clicked += new EventHandler(this.ButtonAdd_Click);
 			buttonAdd.ToolTipText = _txtHelper.getText("tipAddPublish");
 			buttonAdd.Text = _txtHelper.getText("btnAddPublish");
 
-			CToolBarButton buttonDel = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "applidel16.ico", _cfgConfig)));
+			CToolBarButton buttonDel = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "applidel16.ico", _cfgConfig)));
             buttonDel.Clicked += new EventHandler(this.ButtonDel_Click);
 			buttonDel.ToolTipText = _txtHelper.getText("tipDelPublish");
 			buttonDel.Text = _txtHelper.getText("btnUnpublish");
 
-			CToolBarButton buttonPublish = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "pub16.ico", _cfgConfig)));
+			CToolBarButton buttonPublish = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pub16.ico", _cfgConfig)));
     		buttonPublish.Clicked += new EventHandler(this.ButtonPublish_Click);
 			buttonPublish.ToolTipText = _txtHelper.getText("tipApplyPublish");
 			buttonPublish.Text = _txtHelper.getText("btnPublish");
@@ -533,11 +533,11 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 			CToolBarButton buttonDistrib = new CToolBarButton();
 			buttonDistrib.Separator = true;
 
-            CToolBarButton buttonRefresh = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "refresh16.ico", _cfgConfig)),
+            CToolBarButton buttonRefresh = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig)),
                      new System.EventHandler(this.refresh_ButtonClick));
             buttonRefresh.ToolTipText = _txtHelper.getText("tipRefreshScreen");
 
-            CToolBarButton buttonHelp = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICONS, "help16.ico", _cfgConfig)),
+            CToolBarButton buttonHelp = new CToolBarButton(((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig)),
                 new System.EventHandler(HelpWeb));
             buttonHelp.ToolTipText = _txtHelper.getText("tipHelp");
 
@@ -592,7 +592,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
 			// When the WEB component is not fully initialised, the base still loads but this
 			// returns false after an error box.
-			if(compPubli.Status != CAdxComponentStatus.OK_INITIALIZED)
+			if(compPubli.Status != CAdxComponentStatus.ACTIVE)
 			{
 				base.load();
 				MessageBox.Show(_txtHelper.getText("msgWebNeedConfig"), _txtHelper.getText("titPublication"), MessageBoxButtons.OK, MessageBoxIcon.Error);
@@ -625,7 +625,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 					return;
 				}
 
-				_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WAIT, _txtHelper.getText("msgRecupPub"));
+				_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgRecupPub"));
 
 				XmlDocument xmlResult = null;
 				// A getx3world reply cached in _xmlWebServer is reused instead of querying the
@@ -679,7 +679,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 							int iIcon = 0;
 							ListViewItem lvwItem = null;
 
-							_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.WAIT, _txtHelper.getText("msgRecupPub"));
+							_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, _txtHelper.getText("msgRecupPub"));
 
 							if(lstSol.Contains(strSolName))
 							{

@@ -11,7 +11,6 @@ using BeldeLix.Console.Resources;
 using BeldeLix.Console.ModulesCommons.ResultPanes;
 using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Resources.Help;
-using BeldeLix.Console.ObdelixComponents;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Webserver.Configurators;
@@ -163,6 +162,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 			InitializeComponent();
 
 			label3.Text = _txtHelper.getText("tbcConfig");
+			obdelixComposant1.init(new ObdelixComposant.GetDatatypeDelegate(_webCtrl.GetDatatypeForParam), _cfgConfig);
 			obdelixComposant1.ValueChanged += new System.ComponentModel.PropertyChangedEventHandler(ObdelixComposant_ValueChanged);
 		}
 		private void InitializeComponent()
@@ -345,7 +345,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 					// the configurator opens its own connection later.
 					strErr = ObdelixSrv.connect();
 					ObdelixSrv.close();
-					if (strErr != ObdelixServeur.CST_RESPONSE_OK)
+					if (strErr != AdxServeur.CST_RESPONSE_OK)
 					{
 						_webScopePane.Console.StatusText = _txtHelper.getText("errConnectEchec");
 						MessageBox.Show(_txtHelper.getText("errConnectEchec") + "\r\n" + strErr,
@@ -355,7 +355,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
 					WebConfigurator confWeb = new WebConfigurator(_xmlWebServer, "setconfig", xmldReq,
 						null, _webCtrl, _cfgConfig);
-					ObdelixFrmProgress adxfrm = new ObdelixFrmProgress(confWeb, _cfgConfig);
+					AdxFrmProgress adxfrm = new AdxFrmProgress(confWeb, _cfgConfig);
 					adxfrm.ShowDialog();
 					// Log only if it's not the global trace. The component will log otherwise
 					if (_traceHelper != Config.GLOBALTRACE)
@@ -395,7 +395,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 			{
 				SadFsq ObdelixSrv = new SadFsq(serveur, _cfgConfig);
 
-				if ((strErr = ObdelixSrv.connect()) != ObdelixServeur.CST_RESPONSE_OK)
+				if ((strErr = ObdelixSrv.connect()) != AdxServeur.CST_RESPONSE_OK)
 				{
 					_webScopePane.Console.StatusText = _txtHelper.getText("errConnectEchec");
 					MessageBox.Show(_txtHelper.getText("errConnectEchec") + "\r\n" + strErr,
@@ -418,7 +418,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 				}
 				else
 				{
-					strErr = _webCtrl.ObdelixAdminRequest(_xmlWebServer, ObdelixSrv, _webCtrl.getXmlRequest(_xmlWebServer, "getx3world"), out xmldGetSol);
+					strErr = _webCtrl.AdxAdminRequest(_xmlWebServer, ObdelixSrv, _webCtrl.getXmlRequest(_xmlWebServer, "getx3world"), out xmldGetSol);
 				}
 
 				// Both branches leave strErr as "OK" on success, so this one test covers the
@@ -449,7 +449,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 						}
 						else
 						{
-							strErr = _webCtrl.ObdelixAdminRequest(_xmlWebServer, ObdelixSrv, _webCtrl.getXmlRequest(_xmlWebServer, "poolgetdef"), out xmldPoolDef);
+							strErr = _webCtrl.AdxAdminRequest(_xmlWebServer, ObdelixSrv, _webCtrl.getXmlRequest(_xmlWebServer, "poolgetdef"), out xmldPoolDef);
 						}
 						if (strErr == "OK")
 						{
@@ -503,7 +503,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 					strErr = ObdelixSrv.connect();
 					ObdelixSrv.close();
 
-					if (strErr != ObdelixServeur.CST_RESPONSE_OK)
+					if (strErr != AdxServeur.CST_RESPONSE_OK)
 					{
 						_webScopePane.Console.StatusText = _txtHelper.getText("errConnectEchec");
 						MessageBox.Show(_txtHelper.getText("errConnectEchec") + "\r\n" + strErr,
@@ -512,7 +512,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 					}
 
 					WebConfigurator confWeb = new WebConfigurator(_xmlWebServer, "resetcomponent", _webCtrl.getXmlRequest(_xmlWebServer, "resetcomponent"), null, _webCtrl, _cfgConfig);
-					ObdelixFrmProgress adxfrm = new ObdelixFrmProgress(confWeb, _cfgConfig);
+					AdxFrmProgress adxfrm = new AdxFrmProgress(confWeb, _cfgConfig);
 					adxfrm.StrTitre = _txtHelper.getText("titWebDeconfProgress");
 					adxfrm.ShowDialog();
 					// Log only if it's not the global trace. The component will log otherwise
@@ -591,7 +591,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 		public void HelpWeb(object sender, System.EventArgs e)
 		{
 			if (log.IsInfoEnabled) { log.Info(MethodBase.GetCurrentMethod().Name); }
-			HelpObject helpObj = (HelpObject)Resources.RessourceHelper.getResource(ResourceTypes.HTML_HELP, "OBDELIX_Help_Install.chm", _cfgConfig);
+			HelpObject helpObj = (HelpObject)Resources.RessourceHelper.getResource(ResourceTypes.HELP, "OBDELIX_Help_Install.chm", _cfgConfig);
 			// The help is only shown when the help resource was found; a null result is ignored
 			// silently.
 			if (helpObj != null) { helpObj.ShowHelpTopic(new System.Windows.Forms.Button(), "CONSOLE/SRVWEB.htm"); }

@@ -59,7 +59,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 			InitializeComponent();
 
 			label3.Text = _txtHelper.getText("tbcAdminSvc");
-			icoSol.Image = ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.icon, "services32.ico", _cfgConfig)).ToBitmap();
+			icoSol.Image = ((System.Drawing.Icon)RessourceHelper.getResource(ResourceTypes.ICON, "services32.ico", _cfgConfig)).ToBitmap();
 
 			column1.Text = _txtHelper.getText("hdrServices");
 			column2.Text = _txtHelper.getText("hdrId");
@@ -67,11 +67,11 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 			column4.Text = _txtHelper.getText("hdrDescription");
 			// Start is loaded twice so that btStartArgs gets its own image slot; the order here
 			// must match the ImageIndex values set below.
-			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.icon, "start16.ico", _cfgConfig));
-			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.icon, "start16.ico", _cfgConfig));
-			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.icon, "stop16.ico", _cfgConfig));
-			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.icon, "restart16.ico", _cfgConfig));
-			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.icon, "refresh16.ico", _cfgConfig));
+			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.ICON, "start16.ico", _cfgConfig));
+			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.ICON, "start16.ico", _cfgConfig));
+			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.ICON, "stop16.ico", _cfgConfig));
+			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.ICON, "restart16.ico", _cfgConfig));
+			imageList1.Images.Add((System.Drawing.Icon) RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig));
 
 			btStart.ImageIndex = 0;
 			btStartArgs.ImageIndex = 1;
@@ -264,7 +264,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 				}
 				else
 				{
-					_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.IconInformation, _txtHelper.getText("msgLoadWebServices"));
+					_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgLoadWebServices"));
 					XmlDocument xmlReturn = null;
 					strRetour = _webCtrl.AdxAdminRequest(_xmlWebServer, ofsq, _webCtrl.getXmlRequest(_xmlWebServer, "getservices"), out xmlReturn);
 					// The admin request reports success with the plain string "OK", unlike the
@@ -430,7 +430,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 				log.Info(MethodBase.GetCurrentMethod().Name);
 			}
 
-			HelpObject _helpObject = (HelpObject)RessourceHelper.getResource(ResourceTypes.help, "ADX_Help_Install.chm", _cfgConfig);
+			HelpObject _helpObject = (HelpObject)RessourceHelper.getResource(ResourceTypes.HELP, "ADX_Help_Install.chm", _cfgConfig);
 			if (_helpObject != null)
 			{
 				_helpObject.ShowHelpTopic(new Button(), "CONSOLE/SRVWEB.htm");
@@ -562,11 +562,11 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 					// Any command other than "start" shows the stop message.
 					if (pstrCommand == "start")
 					{
-						_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.IconInformation, _txtHelper.getText("msgCommandLaunchStart"));
+						_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgCommandLaunchStart"));
 					}
 					else
 					{
-						_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.IconInformation, _txtHelper.getText("msgCommandLaunchStop"));
+						_webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgCommandLaunchStop"));
 					}
 					XmlDocument xmlDocRequest = new XmlDocument();
 					// The request is built from a fixed skeleton and the command and service id

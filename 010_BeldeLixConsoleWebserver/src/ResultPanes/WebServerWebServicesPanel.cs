@@ -8,7 +8,7 @@ using System.Text;
 using System.Windows.Forms;
 using System.Xml;
 
-using BeldeLix.Console.ObdelixComponents;
+using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.CommonControls;
@@ -18,7 +18,6 @@ using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.Resources.Help;
-using BeldeLix.Console.Server;
 using BeldeLix.Console.Webserver.Configurators;
 
 namespace BeldeLix.Console.Webserver.ResultPanes
@@ -90,41 +89,43 @@ namespace BeldeLix.Console.Webserver.ResultPanes
             // Titre de la fenêtre
             this.label3.Text = _txtHelper.getText("tbcWebServices");
             // Image web services
-            this.icoSol.Image = RessourceHelper.getResource(ResourceTypes.APPLICATION, "weblink32.ico", _cfgConfig).ToBitmap();
+            this.icoSol.Image = ((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "weblink32.ico", _cfgConfig)).ToBitmap();
 
             // The lower panel and its splitter are collapsed and disabled, and load repeats this
             // on every reload.
             panel3.Height = 0;
             panel3.Visible = false;
             panel3.Enabled = false;
+            obdelixComposant1.init(new ObdelixComposant.GetDatatypeDelegate(_webCtrl.GetDatatypeForParam), _cfgConfig);
+            obdelixComposant1.ValueChanged += new PropertyChangedEventHandler(ObdelixComposant_ValueChanged);
             splitter1.Enabled = false;
             splitter1.Visible = false;
 
             // The order of these adds fixes the image indices used throughout: 0 add, 1 del
             // (marked for deletion), 2 start, 3 stop, 4 update, 5 warning and 6 lock, then 7 to 19
             // for start16 through webservices. Product icons added by launch come after 19.
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "webservices_add.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "webservices_del.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "webservices_start.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "webservices_stop.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "webservices_update.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "webservices_warning.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "webservices_lock.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "webservices_add.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "webservices_del.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "webservices_start.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "webservices_stop.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "webservices_update.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "webservices_warning.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "webservices_lock.ico", _cfgConfig));
 
             // Ajout des image menus dans l'imagelist
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "start16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "stop16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "restart16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "pause16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "refresh16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "appliverrou16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "fld16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "hfld16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "main16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "runtime16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "test16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "weblink16.ico", _cfgConfig));
-            imageList1.Images.Add(RessourceHelper.getResource(ResourceTypes.APPLICATION, "webservices.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "start16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "stop16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "restart16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "pause16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "appliverrou16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "fld16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "hfld16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "main16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "runtime16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "test16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "weblink16.ico", _cfgConfig));
+            imageList1.Images.Add((Icon)RessourceHelper.getResource(ResourceTypes.ICON, "webservices.ico", _cfgConfig));
 
             // These indices point into the second group: start16, stop16, restart16 and pause16.
             tbStart.ImageIndex = 7;
@@ -157,6 +158,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 			this.treeView1 = new System.Windows.Forms.TreeView();
 			this.splitter1 = new System.Windows.Forms.Splitter();
 			this.panel3 = new System.Windows.Forms.Panel();
+			this.obdelixComposant1 = new BeldeLix.Console.CommonControls.ObdelixComposant();
 			this.panel1.SuspendLayout();
 			this.panel2.SuspendLayout();
 			this.SuspendLayout();
@@ -223,6 +225,13 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 			this.panel3.Name = "panel3";
 			this.panel3.Size = new System.Drawing.Size(574, 183);
 			this.panel3.TabIndex = 3;
+			this.panel3.Controls.Add(this.obdelixComposant1);
+			// 
+			// obdelixComposant1
+			// 
+			this.obdelixComposant1.Dock = System.Windows.Forms.DockStyle.Fill;
+			this.obdelixComposant1.Name = "obdelixComposant1";
+			this.obdelixComposant1.TabIndex = 0;
 			// 
 			// WebServerWebServicesPanel
 			// 
@@ -255,7 +264,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
             CMenuEntry menuItemNew = new CMenuEntry(
                   _txtHelper.getText("btnAddPublish"),
-                  RessourceHelper.getResource(ResourceTypes.APPLICATION
+                  (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "webservices_add.ico"
                                                 , _cfgConfig)
                   );
@@ -263,7 +272,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
             CMenuEntry menuItemCut = new CMenuEntry(
                 _txtHelper.getText("btnDelPublish"),
-                RessourceHelper.getResource(ResourceTypes.APPLICATION
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "webservices_del.ico"
                                                 , _cfgConfig)
                 );
@@ -271,7 +280,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
             CMenuEntry menuItemPublish = new CMenuEntry(
                 _txtHelper.getText("btnPublish"),
-                RessourceHelper.getResource(ResourceTypes.APPLICATION
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "pub16.ico"
                                                 , _cfgConfig)
                 );
@@ -282,14 +291,14 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
             CMenuEntry menuItemHelp = new CMenuEntry(
                 _txtHelper.getText("btnHelp"),
-                RessourceHelper.getResource(ResourceTypes.APPLICATION
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "help16.ico"
                                                 , _cfgConfig)
                 ,new EventHandler(this.HelpWeb));
 
             CMenuEntry menuItemRefresh = new CMenuEntry(
                 _txtHelper.getText("btnRefresh"),
-                  RessourceHelper.getResource(ResourceTypes.APPLICATION
+                  (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "refresh16.ico"
                                                 , _cfgConfig)
                 ,new EventHandler(this.refresh_ButtonClick));
@@ -309,7 +318,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
             if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
 
             CToolBarButton menuItemNew = new CToolBarButton(
-                RessourceHelper.getResource(ResourceTypes.APPLICATION
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "webservices_add.ico"
                                                 , _cfgConfig)
                 );
@@ -318,7 +327,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
             menuItemNew.Text = _txtHelper.getText("btnAddPublish");
 
             CToolBarButton menuItemCut = new CToolBarButton(
-                RessourceHelper.getResource(ResourceTypes.APPLICATION
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "webservices_del.ico"
                                                 , _cfgConfig)
                 );
@@ -327,7 +336,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
             menuItemCut.Text = _txtHelper.getText("btnDelPublish");
 
             CToolBarButton menuItemPublish = new CToolBarButton(
-                RessourceHelper.getResource(ResourceTypes.APPLICATION
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "pub16.ico"
                                                 , _cfgConfig)
                 );
@@ -339,7 +348,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
             separator.Separator = true;
 
             CToolBarButton menuItemRefresh = new CToolBarButton(
-                RessourceHelper.getResource(ResourceTypes.APPLICATION
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "refresh16.ico"
                                                 , _cfgConfig)
                 );
@@ -348,7 +357,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
             menuItemRefresh.ToolTipText = _txtHelper.getText("tipRefreshScreen");
 
             CToolBarButton menuItemHelp = new CToolBarButton(
-                RessourceHelper.getResource(ResourceTypes.APPLICATION
+                (Icon)RessourceHelper.getResource(ResourceTypes.ICON
                                                 , "help16.ico"
                                                 , _cfgConfig)
                 ,new System.EventHandler(this.HelpWeb));
@@ -391,10 +400,10 @@ namespace BeldeLix.Console.Webserver.ResultPanes
             // Construction du composant et pré vérif mini
             XmlDocument lxmlSvc = new XmlDocument();
             lxmlSvc.LoadXml(_xmlWebServer.DocumentElement.SelectSingleNode("./module").OuterXml);
-            IObdelixComponent lcomp = CObdelixComponentFactory.getObdelixComponentFromType("WEB", true, _cfgConfig).fromXml(lxmlSvc);
+            IAdxComponent lcomp = CAdxComponentFactory.getAdxComponentFromType("WEB", true, _cfgConfig).fromXml(lxmlSvc);
 
             // Vérification de l'état du composant
-            if (lcomp.Status != CObdelixComponentStatus.READY)
+            if (lcomp.Status != CAdxComponentStatus.ACTIVE)
             {
                 base.load();
                 MessageBox.Show(_txtHelper.getText("msgWebNeedConfig"),_txtHelper.getText("msgLoadWebService"),MessageBoxButtons.OK,MessageBoxIcon.Hand );
@@ -424,14 +433,14 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                 resp = server.connect();
 
                 // A failed connection returns before any request is sent.
-                if (resp != ObdelixServeur.CST_RESPONSE_OK)
+                if (resp != AdxServeur.CST_RESPONSE_OK)
                 {
                     _webScopePane.Console.StatusText = _txtHelper.getText("errConnectEchec");
                     MessageBox.Show(_txtHelper.getText("errConnectEchec") + "\r\n" + resp, _txtHelper.getText("errConnectEchec"), MessageBoxButtons.OK, MessageBoxIcon.Stop);
                     return;
                 }
 
-                _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO, _txtHelper.getText("msgRecupPub"));
+                _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgRecupPub"));
 
                 // Récupération des informations du dictionnaire de données
                 XmlDocument xmlX3WorldRepository = null;
@@ -450,7 +459,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                 }
                 else
                 {
-                    resp = _webCtrl.ObdelixAdminRequest(_xmlWebServer, server, _webCtrl.getXmlRequest(_xmlWebServer, "getx3world"), out xmlX3WorldRepository);
+                    resp = _webCtrl.AdxAdminRequest(_xmlWebServer, server, _webCtrl.getXmlRequest(_xmlWebServer, "getx3world"), out xmlX3WorldRepository);
                 }
 
                 // Récupération des informations des services web sur le serveur web
@@ -464,7 +473,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                         _xmlWebServer.DocumentElement.AppendChild(lookup);
                     }
 
-                    _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO,_txtHelper.getText("msgLoadRepositoryWSSPool"));
+                    _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info,_txtHelper.getText("msgLoadRepositoryWSSPool"));
 
                     // Récupération des informations des services web sur le serveur web
                     if (_xmlWebServer.DocumentElement.SelectSingleNode("./poolgetrepository") != null)
@@ -475,7 +484,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                     }
                     else
                     {
-                        resp = _webCtrl.ObdelixAdminRequest(_xmlWebServer, server, _webCtrl.getXmlRequest(_xmlWebServer, "poolgetrepository"), out _xmlPoolRepository);
+                        resp = _webCtrl.AdxAdminRequest(_xmlWebServer, server, _webCtrl.getXmlRequest(_xmlWebServer, "poolgetrepository"), out _xmlPoolRepository);
                     }
                 }
 
@@ -497,7 +506,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                     // poolgetrepository child was stored before they were set.
                     chargeDicoDefs(_xmlPoolRepository);
 
-                    _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO,_txtHelper.getText("msgLoadDefWSSPool"));
+                    _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info,_txtHelper.getText("msgLoadDefWSSPool"));
 
                     // Récupération des informations des services web sur le serveur web
                     if (_xmlWebServer.DocumentElement.SelectSingleNode("./poolgetdef") != null)
@@ -508,7 +517,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                     }
                     else
                     {
-                        resp = _webCtrl.ObdelixAdminRequest(_xmlWebServer, server, _webCtrl.getXmlRequest(_xmlWebServer, "poolgetdef"), out xmlSolutions);
+                        resp = _webCtrl.AdxAdminRequest(_xmlWebServer, server, _webCtrl.getXmlRequest(_xmlWebServer, "poolgetdef"), out xmlSolutions);
                     }
                 }
 
@@ -523,10 +532,10 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                         _xmlWebServer.DocumentElement.AppendChild(lookup);
                     }
 
-                    _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO,_txtHelper.getText("msgLoadStateWSSPool"));
+                    _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info,_txtHelper.getText("msgLoadStateWSSPool"));
 
                     // Récupération des informations des webservices sur le serveur web
-                    resp = _webCtrl.ObdelixAdminRequest(_xmlWebServer, server, _webCtrl.getXmlRequest(_xmlWebServer, "poolgetstate"), out xmlX3WorldState);
+                    resp = _webCtrl.AdxAdminRequest(_xmlWebServer, server, _webCtrl.getXmlRequest(_xmlWebServer, "poolgetstate"), out xmlX3WorldState);
                 }
 
                 // Si on a tout récupéré sans erreur on charge la liste des web services
@@ -534,7 +543,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                 {
 
                     // Recuperation de la liste des produit connu au niveau client
-                    CObdelixSolutionList lcolSol = ModuleCtrl.getSolutionListDelegate();
+                    CAdxSolutionList lcolSol = ModuleCtrl.getSolutionListDelegate();
 
                     // On recupere tous les noeuds de solutions
                     XmlNodeList nodeList = xmlX3WorldRepository.SelectNodes("/x3webadmin/reply/data/solutions/solution");
@@ -560,15 +569,15 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
                             TreeNode solutionTreeNode = null;
 
-                            _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO, _txtHelper.getText("msgRecupPub"));
+                            _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgRecupPub"));
 
                             //Si la solution est connue dans la config local des dossiers on recupere le label et l'icone
-                            if (lcolSol.Contains(lstrSolId) && ((IObdelixSolution)lcolSol[lstrSolId]).Server == lstrSolServer)
-                                solutionAlias = ((IObdelixSolution)lcolSol[lstrSolId]).Server;
+                            if (lcolSol.Contains(lstrSolId) && ((IAdxSolution)lcolSol[lstrSolId]).Server == lstrSolServer)
+                                solutionAlias = ((IAdxSolution)lcolSol[lstrSolId]).Server;
                             // Si la solution est connue dans la config local des dossiers en mode autre serveur on recupere le label et l'icone
                             if (solutionAlias == lstrSolServer)
                             {
-                                IObdelixSolution sol = (IObdelixSolution)lcolSol[solutionNode.Attributes["id"].InnerText];
+                                IAdxSolution sol = (IAdxSolution)lcolSol[solutionNode.Attributes["id"].InnerText];
                                 folderLabel = sol.Label;
                                 imgIndex = imageList1.Images.Add(ModuleCtrl.getProductIcon(sol.Type, true, _cfgConfig).ToBitmap(), Color.Transparent);
                                 solutionTreeNode = new TreeNode(folderLabel + " [ID:" + lstrSolId + "]", imgIndex, imgIndex);
@@ -587,7 +596,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                                 solutionTreeNode.ForeColor = SystemColors.GrayText;
                             }
 
-                            _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO, _txtHelper.getText("msgRecupPub"));
+                            _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgRecupPub"));
 
                             // Mise en forme du noeud de dossier
                             solutionTreeNode.Tag = solutionNode;
@@ -1053,7 +1062,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                     // The configurator runs in a modal progress dialog. Once the dialog closes,
                     // the cached poolgetdef reply is dropped so the refresh below fetches the
                     // definitions again, while the cached solution list and repository are kept.
-                    ObdelixFrmProgress loteryprog = new ObdelixFrmProgress(dwConfigurator, _cfgConfig);
+                    AdxFrmProgress loteryprog = new AdxFrmProgress(dwConfigurator, _cfgConfig);
                     loteryprog.StrTitre = _txtHelper.getText("msgSetPoolWSSPool");
                     loteryprog.ShowDialog();
 
@@ -1118,10 +1127,10 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                 }
 
                 // Recupération de la solution X3 concernée
-                CObdelixSolutionList lstSol = ModuleCtrl.getSolutionListDelegate();
+                CAdxSolutionList lstSol = ModuleCtrl.getSolutionListDelegate();
 
                 // Si on reconnait la solution voulue
-                if (lstSol.Contains(lstrSvrInt) && Serveur.getFullHostName(((IObdelixSolution)lstSol[lstrSvrInt]).Server, _cfgConfig) == Serveur.getFullHostName(strServer, _cfgConfig))
+                if (lstSol.Contains(lstrSvrInt) && Serveur.getFullHostName(((IAdxSolution)lstSol[lstrSvrInt]).Server, _cfgConfig) == Serveur.getFullHostName(strServer, _cfgConfig))
                 {
                     //Recuperation de l'utilisateur dans le dictionnaire
                     lstrSolLang = entum.SelectSingleNode("./" + _wssIdLangParam).InnerText;
@@ -1144,18 +1153,18 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                     // On passe par la fonction commune d'acces aux données webserveur
                     if (_webCtrl.chargeServeur(psrv, _cfgConfig) == true)
                     {
-                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO, _txtHelper.getText("msgCheckUser") + " - " + lstrSolAli);
+                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgCheckUser") + " - " + lstrSolAli);
 
                         // On force le port coté client
                         psrv.setPort(lstrPort);
 
-                        ObdelixClient lclient = new ObdelixClient(lstrSolFolder, lstrSolUser, lstrSolPasswd, lstrSolLang, psrv, _cfgConfig);
+                        AdxClient lclient = new AdxClient(lstrSolFolder, lstrSolUser, lstrSolPasswd, lstrSolLang, psrv, _cfgConfig);
                         string resp = lclient.connect();
                         lclient.close();
 
                         _webScopePane.Console.FastDialog.closeAlert();
 
-                        if (resp != ObdelixServeur.CST_RESPONSE_OK)
+                        if (resp != AdxServeur.CST_RESPONSE_OK)
                         {
                             MessageBox.Show(
                                 _txtHelper.getText("errCheckUser")
@@ -1439,6 +1448,33 @@ namespace BeldeLix.Console.Webserver.ResultPanes
         }
 
         /// <summary>
+        /// Shows the pool parameter grid (panel3) for a pool entry: the repository parameters
+        /// with the entry's values. obdelixComposant1.Tag holds the entry, so
+        /// ObdelixComposant_ValueChanged writes the edits back into it.
+        /// </summary>
+        protected void selectNode(XmlNode pxmlEntry)
+        {
+            XmlDocument lxmlParams = (XmlDocument)_xmlPoolRepository.Clone();
+            foreach (XmlNode lxmlParam in lxmlParams.SelectNodes("/x3webadmin/reply/data/params/param"))
+            {
+                XmlNode lxmlValue = pxmlEntry.SelectSingleNode("./" + lxmlParam.Attributes["id"].InnerText);
+                foreach (string lstrChild in new string[] { "value_current", "value_init" })
+                {
+                    XmlNode lxmlChild = lxmlParam.SelectSingleNode("./" + lstrChild) ?? lxmlParam.AppendChild(lxmlParams.CreateElement(lstrChild));
+                    lxmlChild.InnerText = (lxmlValue == null) ? "" : lxmlValue.InnerText;
+                }
+            }
+            obdelixComposant1.chargeComponentFromXml(lxmlParams, "/x3webadmin/reply/data");
+            obdelixComposant1.Tag = pxmlEntry;
+
+            panel3.Height = 183;
+            panel3.Visible = true;
+            panel3.Enabled = true;
+            splitter1.Enabled = true;
+            splitter1.Visible = true;
+        }
+
+        /// <summary>
         /// Writes each edited property back into the XML node held in obdelixComposant1.Tag,
         /// creating the child element when it is absent.
         /// </summary>
@@ -1650,7 +1686,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                 SadFsq server = new SadFsq(psrv, _cfgConfig);
                 resp = server.connect();
 
-                if (resp != ObdelixServeur.CST_RESPONSE_OK)
+                if (resp != AdxServeur.CST_RESPONSE_OK)
                 {
                     blnReturnValue = false;
                     _webScopePane.Console.StatusText = _txtHelper.getText("errConnectEchec");
@@ -1661,19 +1697,19 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                     // Lancement des traitements de contrôle
                     if (pstrCommand == "poolstart")
                     {
-                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO, _txtHelper.getText("msgCommandLaunchStart"));
+                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgCommandLaunchStart"));
                     }
                     else if (pstrCommand == "poolstop")
                     {
-                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO, _txtHelper.getText("msgCommandLaunchStop"));
+                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgCommandLaunchStop"));
                     }
                     else if (pstrCommand == "poollock")
                     {
-                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO, _txtHelper.getText("msgCommandLaunchLock"));
+                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgCommandLaunchLock"));
                     }
                     else if (pstrCommand == "poolunlock")
                     {
-                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.INFO, _txtHelper.getText("msgCommandLaunchUnLock"));
+                        _webScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Info, _txtHelper.getText("msgCommandLaunchUnLock"));
                     }
 
                     // On demande la mise à jour d'un service sur un X3 (créer la requete)
@@ -1684,7 +1720,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
                     // On envoi la requete
                     XmlDocument retourSvr = null;
-                    resp = _webCtrl.ObdelixAdminRequest(_xmlWebServer, server, requestXmlFile, out retourSvr);
+                    resp = _webCtrl.AdxAdminRequest(_xmlWebServer, server, requestXmlFile, out retourSvr);
 
                     // Si la demande ne s'est pas bien deroulée on affiche l'erreur
                     if (resp != "OK")
