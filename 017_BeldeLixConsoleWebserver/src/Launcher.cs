@@ -766,11 +766,11 @@ namespace BeldeLix.Console.Webserver
                 #endregion
 
                 #region from webserver list
-                else if (strRoot == "webs")
+                else if (strRoot == "webservers")
                 {
-                    // A webs file stores each server under /webs/web, with configpath and
+                    // A webs.xml file stores each server under /webservers/webserver, with configpath and
                     // servername children instead of the component.web.* ones.
-                    _xmlnlweb = xmlTargetWeb.SelectNodes("/webs/web");
+                    _xmlnlweb = xmlTargetWeb.SelectNodes("/webservers/webserver");
                     ncWeb = _xmlnlweb.Count;
 
                     if (ncWeb == 0)
@@ -799,7 +799,7 @@ namespace BeldeLix.Console.Webserver
                         //multiple web but a name is given
                         if ((WebName != null) && (WebName.Trim() != ""))
                         {
-                            xmlWeb = xmlTargetWeb.SelectSingleNode("/webs/web[@name='" + WebName.Trim() + "']");
+                            xmlWeb = xmlTargetWeb.SelectSingleNode("/webservers/webserver[@name='" + WebName.Trim() + "']");
                             if (xmlWeb == null)
                             {
                                 if (log.IsFatalEnabled)
@@ -1057,7 +1057,7 @@ namespace BeldeLix.Console.Webserver
             // host's module.
             if ((AdxXmlDefTargetWeb.DocumentElement.SelectSingleNode("./configpath").InnerText == null) || (AdxXmlDefTargetWeb.DocumentElement.SelectSingleNode("./configpath").InnerText.Trim() == ""))
             {
-                AdxXmlDefTargetWeb.DocumentElement.SelectSingleNode("./configpath").InnerText = xmlWeb.SelectSingleNode("./configpath").InnerText;
+                AdxXmlDefTargetWeb.DocumentElement.SelectSingleNode("./configpath").InnerText = xmlWeb.SelectSingleNode("./component.web.path").InnerText;
             }
 
             // A web server is added to the console's list and saved only when its name is not
