@@ -216,11 +216,13 @@ namespace BeldeLix.Console.ModulesCommons
 		}
 
 		/// <summary>
-		/// Path of the component of a server document (./module/component.&lt;family&gt;.path).
+		/// Path of the component of a server document (./module/component.&lt;family&gt;.path, or
+		/// ./configpath of a saved server list entry that has no module yet).
 		/// </summary>
 		private static string getComponentPath(XmlDocument pxmlServer)
 		{
 			XmlNode xmlModule = pxmlServer.DocumentElement.Name == "module" ? pxmlServer.DocumentElement : pxmlServer.DocumentElement.SelectSingleNode("./module");
+			if (xmlModule == null) return pxmlServer.DocumentElement.SelectSingleNode("./configpath").InnerText;
 			return xmlModule.SelectSingleNode("./component." + xmlModule.Attributes["family"].InnerText.ToLower() + ".path").InnerText;
 		}
 
