@@ -82,6 +82,55 @@ namespace BeldeLix.Console.Tests
 			_module.WebScopePane.NewWebServer(null, null);
 		}
 
+		/// <summary>Answers every message box with pAnswer and closes the progress dialog behind the closing one; stop it when done.</summary>
+		private static Timer Answer(DialogResult pAnswer)
+		{
+			Timer timer = new Timer();
+			timer.Interval = 200;
+			timer.Tick += delegate
+			{
+				Form[] forms = new System.Collections.Generic.List<Form>(System.Linq.Enumerable.Cast<Form>(Application.OpenForms)).ToArray();
+				if (System.Array.Exists(forms, f => f.GetType().Name == "MessageBoxForm"))
+					foreach (Form f in forms)
+						f.DialogResult = f.GetType().Name == "MessageBoxForm" ? pAnswer : DialogResult.Cancel;
+			};
+			timer.Start();
+			return timer;
+		}
+
+		private static void Click(Control pPane, string pMethod)
+		{
+			pPane.GetType().GetMethod(pMethod, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Public)
+				.Invoke(pPane, new object[] { null, System.EventArgs.Empty });
+		}
+
+		private string InstallValue(string pKey)
+		{
+			XmlDocument inst = new XmlDocument();
+			inst.Load(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"));
+			return inst.SelectSingleNode("//module[@name='WEB1']/" + pKey).InnerText;
+		}
+
+		[Fact]
+		public void ConfigureSendsTheGridAndUnconfigureResets()
+		{
+			AddWeb1();
+			Control pane = (Control)_console.Pane;
+			CommonControls.ObdelixComposant grid = CoreUi.Find<CommonControls.ObdelixComposant>(pane, "obdelixComposant1");
+			Assert.Equal("8124", grid.getValue("all.apache.apacheport"));
+			grid.setValue("all.apache.apacheport", "8200");
+			Timer t = Answer(DialogResult.Yes);
+			Click(pane, "configure_ButtonClick");
+			Assert.Equal("active", InstallValue("component.web.installstatus"));
+			Assert.Equal("8200", InstallValue("web.http.port"));
+			Assert.Contains("8200", File.ReadAllText(Path.Combine(_path, "TOOLS/ADXADMIN/state/config.xml")));
+
+			Click((Control)_console.Pane, "unconfigure_ButtonClick");
+			t.Stop();
+			Assert.Equal("idle", InstallValue("component.web.installstatus"));
+			Assert.False(File.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state/config.xml")));
+		}
+
 		[Fact]
 		public void AddOpenDeleteAndRefreshWebServers()
 		{

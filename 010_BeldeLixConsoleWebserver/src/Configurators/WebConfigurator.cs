@@ -280,7 +280,7 @@ namespace BeldeLix.Console.Webserver.Configurators
 						if (lstrReply != "OK")
 						{
 							_traceHelper.error(_txtHelper.getText("errLoadPubs") + "\r\n" + lstrReply);
-							lstrReply = "ko";
+							lstrResult = "ko";
 						}
 						else
 						{
