@@ -131,6 +131,31 @@ namespace BeldeLix.Console.Tests
 			Assert.False(File.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state/config.xml")));
 		}
 
+		/// <summary>Clicks button pIndex of the pane's toolbar pBar (its ButtonClick handler is pHandler).</summary>
+		private static void ToolClick(Control pPane, string pBar, int pIndex, string pHandler)
+		{
+			ToolBar bar = CoreUi.Find<ToolBar>(pPane, pBar);
+			pPane.GetType().GetMethod(pHandler, System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+				.Invoke(pPane, new object[] { bar, new ToolBarButtonClickEventArgs(bar.Buttons[pIndex]) });
+		}
+
+		[Fact]
+		public void ServicesStartStopAndRestart()
+		{
+			AddWeb1();
+			_module.WebCtrl.loadServicesResultPane((XmlDocument)_module.WebScopePane.Elements[0].Tag);
+			Control pane = (Control)_console.Pane;
+			ListView list = CoreUi.Find<ListView>(pane, "listView1");
+			Assert.Equal("apache", list.Items[0].SubItems[1].Text);
+			Assert.Equal("Stopped", list.Items[0].SubItems[2].Text);
+			foreach (int button in new int[] { 0, 2, 1 })
+			{
+				list.Items[0].Selected = true;
+				ToolClick(pane, "toolBar1", button, "ToolBar1ButtonClick");
+				Assert.Equal(button == 1 ? "Stopped" : "Started", list.Items[0].SubItems[2].Text);
+			}
+		}
+
 		[Fact]
 		public void AddOpenDeleteAndRefreshWebServers()
 		{
