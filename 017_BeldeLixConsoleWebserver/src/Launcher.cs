@@ -6,14 +6,12 @@ using System.Threading;
 
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Configuration;
-using BeldeLix.Console.Configuration.Values;
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Launcher;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Resources.Security;
 using BeldeLix.Console.Solution;
 using BeldeLix.Console.Comm;
 
