@@ -365,8 +365,8 @@ namespace BeldeLix.Console.Webserver
                     xmlwebConfig.LoadXml("<x3webadmin><request id=\"setx3world\"><data/></request></x3webadmin>");
                 }
             
-                // delx3world goes through the same merge as addx3world before the configurator
-                // runs.
+                // delx3world goes through the same merge as addx3world, leaving the file's solutions
+                // out, before the configurator runs.
                 this.publishWeb(xmlwebConfig, "delx3world");
             }
         }
@@ -1228,8 +1228,8 @@ namespace BeldeLix.Console.Webserver
                                         "</x3webadmin>");
 
                 // Each solution already published is kept; when the file holds an entry for the
-                // same solution id and application server host, that host node is imported in
-                // place of the whole current solution.
+                // same solution id and application server host, that solution is imported in
+                // place of the current one (a removal leaves it out).
                 XmlNodeList xmlListCurrent = xmlResponse1.SelectNodes("/x3webadmin/reply/data/solutions/solution");
                 foreach (XmlNode xmlCurrentSol in xmlListCurrent)
                 {
@@ -1238,11 +1238,11 @@ namespace BeldeLix.Console.Webserver
                     // solution without such a connection makes this line throw.
                     String strConPro = xmlCurrentSol.SelectSingleNode("./connexions/connexion[@applisrv='yes']/host").Attributes["id"].InnerText;
 
-                    XmlNode xmlPublishSol = pXmlConfig.SelectSingleNode("/x3webadmin/request/data/solutions/solution[@id='" + strSolNam + "']/connexions/connexion[@applisrv='yes']/host[@id='" + strConPro + "']");
+                    XmlNode xmlPublishSol = pXmlConfig.SelectSingleNode("/x3webadmin/request/data/solutions/solution[@id='" + strSolNam + "'][connexions/connexion[@applisrv='yes']/host/@id='" + strConPro + "']");
 
                     if (xmlPublishSol != null)
                     {
-                        xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions").AppendChild(xmlPublish.ImportNode(xmlPublishSol,true));
+                        if (pstrCommand != "delx3world") xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions").AppendChild(xmlPublish.ImportNode(xmlPublishSol,true));
                     }
                     else
                     {
@@ -1260,7 +1260,7 @@ namespace BeldeLix.Console.Webserver
 
                     XmlNode xmlPublishSol = xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions/solution[@id='" + strSolNam + "']/connexions/connexion[@applisrv='yes']/host[@id='" + strConPro + "']");
 
-                    if (xmlPublishSol == null)
+                    if (xmlPublishSol == null && pstrCommand != "delx3world")
                     {
                         xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions").AppendChild(xmlPublish.ImportNode(xmlNewSol, true));
                     }
