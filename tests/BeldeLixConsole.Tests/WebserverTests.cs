@@ -1,6 +1,7 @@
 using System.IO;
 using System.Windows.Forms;
 using System.Xml;
+using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Launcher;
@@ -15,6 +16,7 @@ namespace BeldeLix.Console.Tests
 	public class WebTestConsole : IConsole
 	{
 		public IModuleResultPane Pane;
+		private readonly Form _window = new Form();
 		public string StatusText { set { } }
 		public IConsoleAlert FastDialog { get { return new CVirtualConsoleAlert(); } }
 		public IConsoleNetActivityMonitor NetMonitor { get { return new CVirtualConsoleNetMon(); } }
@@ -24,7 +26,8 @@ namespace BeldeLix.Console.Tests
 		{
 			if (Pane != null && !Pane.release()) return false;
 			Pane = pPane;
-			if (pPane != null && pPane.load()) { pPane.ResultPane.CreateControl(); pPane.launch(); }
+			_window.Controls.Clear();
+			if (pPane != null && pPane.load()) { _window.Controls.Add(pPane.ResultPane); _window.Show(); pPane.launch(); }
 			return true;
 		}
 		public bool unloadModulePanel() { return setModulePanel(null); }
@@ -55,9 +58,7 @@ namespace BeldeLix.Console.Tests
 			Directory.CreateDirectory(Path.Combine(_path, "TOOLS/ADXADMIN"));
 			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(_path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
 			if (Directory.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state"))) Directory.Delete(Path.Combine(_path, "TOOLS/ADXADMIN/state"), true);
-			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install><module name=\"WEB1\" type=\"APACHE\" family=\"WEB\">"
-				+ "<component.web.servername>localhost</component.web.servername><component.web.path>" + _path + "</component.web.path>"
-				+ "<component.web.version>V15</component.web.version><component.web.installstatus>idle</component.web.installstatus></module></install>");
+			WriteInstalls("idle");
 			ServeurProvider.init(_console);
 			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, Config.getConfig()), Config.getConfig());
 			File.Delete(_module.CST_WEB_FILE);
@@ -65,6 +66,39 @@ namespace BeldeLix.Console.Tests
 			_module.moduleInit(_console);
 			_module.ModuleScopePane.scopePaneInit(new WebTestScope());
 			_module.ModuleScopePane.scopePaneLoad();
+		}
+
+		private void WriteInstalls(string pStatus)
+		{
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install><module name=\"WEB1\" type=\"APACHE\" family=\"WEB\">"
+				+ "<component.web.servername>localhost</component.web.servername><component.web.path>" + _path + "</component.web.path>"
+				+ "<component.web.version>V15</component.web.version><component.web.installstatus>" + pStatus + "</component.web.installstatus></module></install>");
+		}
+
+		/// <summary>A configured WEB1 and a solution SOL1 (application and runtime, two folders) that the solution list holds.</summary>
+		private void SeedSolution()
+		{
+			WriteInstalls("active");
+			string sol = Path.Combine(TestHost.AdxDir, "SOL1");
+			Directory.CreateDirectory(sol);
+			string def = "<solution name=\"SOL1\" type=\"X3\"><label/><comment/><servername>localhost</servername><configpath>" + sol + "</configpath>";
+			File.WriteAllText(Path.Combine(sol, "solution.xml"), def + "<module name=\"APP1\" type=\"X3\" family=\"APPLICATION\"><component.application.servername>localhost"
+				+ "</component.application.servername><component.application.installstatus>active</component.application.installstatus><component.application.platform>UNIX"
+				+ "</component.application.platform><component.application.path>" + sol + "</component.application.path><application.http.alias>x3sol1</application.http.alias>"
+				+ "<application.http.port>8124</application.http.port></module><module name=\"RUN1\" type=\"MAIN\" family=\"RUNTIME\"><component.runtime.servername>localhost"
+				+ "</component.runtime.servername><component.runtime.installstatus>active</component.runtime.installstatus><runtime.adxd.adxport>17000</runtime.adxd.adxport></module></solution>");
+			File.WriteAllText(Path.Combine(sol, "FOLDERS.xml"), "<INFOFOLDERS versolsup=\"V6\"><ACTUAL><FOLDER ID=\"SOL1\"><LANGS>ENG</LANGS></FOLDER><FOLDER ID=\"DEMO\"><LANGS>ENG</LANGS></FOLDER></ACTUAL></INFOFOLDERS>");
+			XmlDocument xdef = new XmlDocument();
+			xdef.LoadXml("<solutions>" + def + "</solution></solutions>");
+			CAdxSolutionList list = new CAdxSolutionList(xdef, Config.getConfig());
+			ModulesCommons.ModuleCtrl.getSolutionListDelegate = () => list;
+		}
+
+		private XmlDocument State(string pName)
+		{
+			XmlDocument doc = new XmlDocument();
+			doc.Load(Path.Combine(_path, "TOOLS/ADXADMIN/state/" + pName + ".xml"));
+			return doc;
 		}
 
 		/// <summary>Adds WEB1 through the install picker, as the "new web server" button does; it opens on its configuration pane.</summary>
@@ -93,9 +127,38 @@ namespace BeldeLix.Console.Tests
 				if (System.Array.Exists(forms, f => f.GetType().Name == "MessageBoxForm"))
 					foreach (Form f in forms)
 						f.DialogResult = f.GetType().Name == "MessageBoxForm" ? pAnswer : DialogResult.Cancel;
+				foreach (Form f in forms)
+				{
+					if (!f.Modal) continue;
+					if (f is CommonControls.AdxAccountForm)
+					{
+						CoreUi.Find<TextBox>(f, "userTextBox").Text = TestHost.User;
+						CoreUi.Find<TextBox>(f, "pwdTextBox").Text = TestHost.Password;
+						CoreUi.Find<Button>(f, "btOk").PerformClick();
+					}
+					else if (f is ModulesCommons.Forms.FrmLstSol)
+					{
+						System.Linq.Enumerable.First(System.Linq.Enumerable.OfType<ListView>(f.Controls)).Items[0].Selected = true;
+						f.DialogResult = DialogResult.OK;
+					}
+					else if (f is CommonControls.Frm_Saisie)
+					{
+						CoreUi.Find<TextBox>(f, "tbValeur").Text = "pub.example";
+						CoreUi.Find<Button>(f, "btOk").PerformClick();
+					}
+				}
 			};
 			timer.Start();
 			return timer;
+		}
+
+		/// <summary>Shows the tab of the list and selects its row pIndex.</summary>
+		private static void Pick(ListView pList, int pIndex)
+		{
+			Control page = pList;
+			while (!(page is TabPage)) page = page.Parent;
+			((TabControl)page.Parent).SelectedTab = (TabPage)page;
+			pList.Items[pIndex].Selected = true;
 		}
 
 		private static void Click(Control pPane, string pMethod)
@@ -154,6 +217,35 @@ namespace BeldeLix.Console.Tests
 				ToolClick(pane, "toolBar1", button, "ToolBar1ButtonClick");
 				Assert.Equal(button == 1 ? "Stopped" : "Started", list.Items[0].SubItems[2].Text);
 			}
+		}
+
+		[Fact]
+		public void PublicationsAddEditPublishAndUnpublish()
+		{
+			SeedSolution();
+			AddWeb1();
+			_module.WebCtrl.loadFoldersResultPane((XmlDocument)_module.WebScopePane.Elements[0].Tag);
+			Control pane = (Control)_console.Pane;
+			Timer t = Answer(DialogResult.Yes);
+			Click(pane, "ButtonAdd_Click");
+			Assert.NotNull(State("x3world").SelectSingleNode("//solution[@id='SOL1']/connexions/connexion[host/@id='localhost'][port/@id='17000']"));
+			Assert.Contains("family=\"WEB\"", File.ReadAllText(Path.Combine(TestHost.AdxDir, "SOL1/solution.xml")));
+
+			ListView hosts = CoreUi.Find<ListView>(pane, "listView3"), http = CoreUi.Find<ListView>(pane, "listView4");
+			Pick(hosts, 0);
+			Click(pane, "listview3_itemactivate");
+			Pick(http, http.Items.IndexOf(System.Linq.Enumerable.First(System.Linq.Enumerable.Cast<ListViewItem>(http.Items), r => r.SubItems[1].Text == "hostnamepublic")));
+			Click(pane, "listview4_itemactivate");
+			Click(pane, "ButtonPublish_Click");
+			XmlNode published = State("x3world").SelectSingleNode("//solution[@id='SOL1']");
+			Assert.Equal("pub.example", published.SelectSingleNode("http/@hostnamepublic").Value);
+			Assert.Equal(TestHost.User, AdxServeur.decryptPasswd(published.SelectSingleNode("connexions/connexion/@user").Value));
+
+			CoreUi.Find<ListView>(pane, "listView1").Items[0].Selected = true;
+			Click(pane, "ButtonDel_Click");
+			t.Stop();
+			Assert.Null(State("x3world").SelectSingleNode("//solution"));
+			Assert.DoesNotContain("family=\"WEB\"", File.ReadAllText(Path.Combine(TestHost.AdxDir, "SOL1/solution.xml")));
 		}
 
 		[Fact]
