@@ -116,6 +116,9 @@ namespace BeldeLix.Console.Tests
 			_module.WebScopePane.NewWebServer(null, null);
 		}
 
+		/// <summary>What the user types in the next value dialog.</summary>
+		private static string _typed = "pub.example";
+
 		/// <summary>Answers every message box with pAnswer and closes the progress dialog behind the closing one; stop it when done.</summary>
 		private static Timer Answer(DialogResult pAnswer)
 		{
@@ -143,7 +146,7 @@ namespace BeldeLix.Console.Tests
 					}
 					else if (f is CommonControls.Frm_Saisie)
 					{
-						CoreUi.Find<TextBox>(f, "tbValeur").Text = "pub.example";
+						CoreUi.Find<TextBox>(f, "tbValeur").Text = _typed;
 						CoreUi.Find<Button>(f, "btOk").PerformClick();
 					}
 				}
@@ -246,6 +249,47 @@ namespace BeldeLix.Console.Tests
 			t.Stop();
 			Assert.Null(State("x3world").SelectSingleNode("//solution"));
 			Assert.DoesNotContain("family=\"WEB\"", File.ReadAllText(Path.Combine(TestHost.AdxDir, "SOL1/solution.xml")));
+		}
+
+		[Fact]
+		public void PoolsAddEditPublishStartLockStopAndDelete()
+		{
+			SeedSolution();
+			AddWeb1();
+			XmlDocument web = (XmlDocument)_module.WebScopePane.Elements[0].Tag, reply;
+			XmlDocument req = _module.WebCtrl.getXmlRequest(web, "setx3world");
+			req.SelectSingleNode("//data").InnerXml = "<solutions><solution id=\"SOL1\" product=\"ADX\"><dossiers><dossier id=\"DEMO\"/></dossiers><connexions>"
+				+ "<connexion id=\"c\" user=\"\" pass=\"\" applisrv=\"yes\"><host id=\"localhost\"/><port id=\"17000\"/></connexion></connexions><http/></solution></solutions>";
+			_module.WebCtrl.AdxAdminRequest(web, new SadFsq(ServeurProvider.getServeur("localhost", Config.getConfig()), Config.getConfig()), req, out reply);
+			web.DocumentElement.RemoveChild(web.DocumentElement.SelectSingleNode("getx3world"));
+			_module.WebCtrl.loadWebServicesResultPane(web);
+			Control pane = (Control)_console.Pane;
+			TreeView tree = CoreUi.Find<TreeView>(pane, "treeView1");
+			tree.SelectedNode = tree.Nodes[0].Nodes[0].Nodes[0];
+			Timer t = Answer(DialogResult.Yes);
+			Click(pane, "ButtonAdd_Click");
+			CommonControls.ObdelixComposant grid = CoreUi.Find<CommonControls.ObdelixComposant>(pane, "obdelixComposant1");
+			foreach (string id in new string[] { "alias", "lang", "user" })
+			{
+				_typed = id.ToUpper();
+				ListView rows = CoreUi.Find<ListView>(grid, "lvParams");
+				foreach (ListViewItem row in rows.Items) row.Selected = (string)row.Tag == id;
+				grid.GetType().GetMethod("listview1_itemactivate", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(grid, new object[] { rows, System.EventArgs.Empty });
+			}
+			Click(pane, "ButtonPublish_Click");
+			Assert.Equal("1", State("pools").SelectSingleNode("//entries[alias='ALIAS'][lang='LANG'][user='USER']/@state").Value);
+
+			tree = CoreUi.Find<TreeView>(pane, "treeView1");
+			tree.SelectedNode = tree.Nodes[0].Nodes[0].Nodes[0].Nodes[0];
+			foreach (int button in new int[] { 0, 3, 0, 1 })
+			{
+				ToolClick(pane, "toolBar1", button, "ToolBar1ButtonClick");
+				Assert.Equal(button == 0 ? "11" : button == 3 ? "6" : "1", State("pools").SelectSingleNode("//entries/@state").Value);
+			}
+			Click(pane, "ButtonDel_Click");
+			Click(pane, "ButtonPublish_Click");
+			t.Stop();
+			Assert.Null(State("pools").SelectSingleNode("//entries"));
 		}
 
 		[Fact]

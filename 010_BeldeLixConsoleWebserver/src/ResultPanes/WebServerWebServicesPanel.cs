@@ -727,12 +727,12 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                                                     // Suppresion en cours ou erreur ou arrété
                                                     if (lstrWebPoolState == "7" || lstrWebPoolState == "2" || lstrWebPoolState == "1" || lstrWebPoolState == "24" || lstrWebPoolState == "23")
                                                     {
-                                                        lintImageIndex = 2;
+                                                        lintImageIndex = 3;
                                                     }
                                                     // démarré ou service actif
                                                     else if (lstrWebPoolState == "11" || lstrWebPoolState == "3" || lstrWebPoolState == "4")
                                                     {
-                                                        lintImageIndex = 3;
+                                                        lintImageIndex = 2;
                                                     }
                                                     // Installation activation
                                                     else if (lstrWebPoolState == "22" || lstrWebPoolState == "6" || lstrWebPoolState == "21" || lstrWebPoolState == "5")
@@ -1458,10 +1458,12 @@ namespace BeldeLix.Console.Webserver.ResultPanes
             foreach (XmlNode lxmlParam in lxmlParams.SelectNodes("/x3webadmin/reply/data/params/param"))
             {
                 XmlNode lxmlValue = pxmlEntry.SelectSingleNode("./" + lxmlParam.Attributes["id"].InnerText);
-                foreach (string lstrChild in new string[] { "value_current", "value_init" })
+                string lstrValue = (lxmlValue == null) ? "" : lxmlValue.InnerText;
+                foreach (string[] lstrChild in new string[][] { new string[] { "value_current", lstrValue }, new string[] { "value_init", lstrValue },
+                                                                new string[] { "changed", bool.FalseString }, new string[] { "updated", bool.FalseString } })
                 {
-                    XmlNode lxmlChild = lxmlParam.SelectSingleNode("./" + lstrChild) ?? lxmlParam.AppendChild(lxmlParams.CreateElement(lstrChild));
-                    lxmlChild.InnerText = (lxmlValue == null) ? "" : lxmlValue.InnerText;
+                    XmlNode lxmlChild = lxmlParam.SelectSingleNode("./" + lstrChild[0]) ?? lxmlParam.AppendChild(lxmlParams.CreateElement(lstrChild[0]));
+                    lxmlChild.InnerText = lstrChild[1];
                 }
             }
             obdelixComposant1.chargeComponentFromXml(lxmlParams, "/x3webadmin/reply/data");
