@@ -292,6 +292,32 @@ namespace BeldeLix.Console.Tests
 			Assert.Null(State("pools").SelectSingleNode("//entries"));
 		}
 
+		private static int Launch(string pArgs)
+		{
+			System.Diagnostics.ProcessStartInfo psi = new System.Diagnostics.ProcessStartInfo("mono", "\"" + Path.Combine(TestHost.Out, "BeldeLixConsoleWebserverLauncher.exe")
+				+ "\" -a \"host=localhost;user=" + TestHost.User + ";pass=" + TestHost.Password + "\" " + pArgs);
+			psi.UseShellExecute = false;
+			psi.RedirectStandardError = true;
+			using (System.Diagnostics.Process p = System.Diagnostics.Process.Start(psi)) { p.StandardError.ReadToEnd(); p.WaitForExit(); return p.ExitCode; }
+		}
+
+		[Fact]
+		public void LauncherConfiguresAndPublishes()
+		{
+			string cfg = Path.Combine(TestHost.Root, "setconfig.xml"), pub = Path.Combine(TestHost.Root, "publish.xml");
+			File.WriteAllText(cfg, "<x3webadmin><request id=\"setconfig\"><data><all.apache.apacheport>8300</all.apache.apacheport></data></request></x3webadmin>");
+			File.WriteAllText(pub, "<x3webadmin><request id=\"setx3world\"><data><solutions><solution id=\"SOL1\" product=\"ADX\"/></solutions></data></request></x3webadmin>");
+			Assert.Equal(0, Launch("-N WEB1 -H localhost -C \"" + cfg + "\""));
+			Assert.Equal("active", InstallValue("component.web.installstatus"));
+			Assert.Equal("8300", InstallValue("web.http.port"));
+			Assert.Equal(0, Launch("-W \"" + _module.CST_WEB_FILE + "\" -P \"" + pub + "\""));
+			Assert.NotNull(State("x3world").SelectSingleNode("//solution[@id='SOL1']"));
+
+			Assert.Equal(0x45, Launch("-C \"" + cfg + "\""));
+			Assert.Equal(0x46, Launch("-N OTHER -W \"" + _module.CST_WEB_FILE + "\" -C \"" + cfg + "\""));
+			Assert.Equal(0x1A, Launch("-N WEB1 -H localhost -C \"" + cfg + ".missing\""));
+		}
+
 		[Fact]
 		public void AddOpenDeleteAndRefreshWebServers()
 		{
