@@ -102,7 +102,9 @@ namespace BeldeLix.Console.Tests
 		}
 
 		/// <summary>Adds WEB1 through the install picker, as the "new web server" button does; it opens on its configuration pane.</summary>
-		private void AddWeb1()
+		private void AddWeb1() { AddWeb(0); }
+
+		private void AddWeb(int pIndex)
 		{
 			CoreUi.OnModal("AdxFrmInstallation", f =>
 			{
@@ -110,7 +112,7 @@ namespace BeldeLix.Console.Tests
 				CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
 				CoreUi.Find<TextBox>(f, "textBox4").Text = TestHost.Password;
 				CoreUi.Find<Button>(f, "button2").PerformClick();
-				CoreUi.Find<ListView>(f, "listView1").Items[0].Selected = true;
+				CoreUi.Find<ListView>(f, "listView1").Items[pIndex].Selected = true;
 				CoreUi.Find<Button>(f, "button2").PerformClick();
 			});
 			_module.WebScopePane.NewWebServer(null, null);
@@ -316,6 +318,33 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal(0x45, Launch("-C \"" + cfg + "\""));
 			Assert.Equal(0x46, Launch("-N OTHER -W \"" + _module.CST_WEB_FILE + "\" -C \"" + cfg + "\""));
 			Assert.Equal(0x1A, Launch("-N WEB1 -H localhost -C \"" + cfg + ".missing\""));
+		}
+
+		[Fact]
+		public void OpeningAServerLocksItAndListsItsPublishedSolutions()
+		{
+			SeedSolution();
+			string web2 = Path.Combine(TestHost.AdxDir, "WEB2");
+			Directory.CreateDirectory(Path.Combine(web2, "TOOLS/ADXADMIN"));
+			File.Copy(Path.Combine(_path, "TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(web2, "TOOLS/ADXADMIN/adxadmin.sh"), true);
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")).Replace("</install>",
+				"<module name=\"WEB2\" type=\"APACHE\" family=\"WEB\"><component.web.servername>localhost</component.web.servername><component.web.path>" + web2
+				+ "</component.web.path><component.web.version>V15</component.web.version></module></install>"));
+			XmlDocument web = new XmlDocument(), reply;
+			web.LoadXml("<module name=\"WEB1\" family=\"WEB\"><component.web.path>" + _path + "</component.web.path></module>");
+			XmlDocument req = _module.WebCtrl.getXmlRequest(web, "setx3world");
+			req.SelectSingleNode("//data").InnerXml = "<solutions><solution id=\"SOL1\" product=\"ADX\"><dossiers><dossier id=\"DEMO\"/></dossiers><connexions><connexion id=\"c\""
+				+ " user=\"\" pass=\"\" applisrv=\"yes\"><host id=\"localhost\"/><port id=\"17000\"/></connexion></connexions><http/></solution></solutions>";
+			_module.WebCtrl.AdxAdminRequest(web, new SadFsq(ServeurProvider.getServeur("localhost", Config.getConfig()), Config.getConfig()), req, out reply);
+
+			AddWeb(0);
+			IModuleScopeElement sol = _module.WebScopePane.Elements[0].Childs[0];
+			Assert.Equal("[ID:SOL1]", sol.ElementText);
+			Assert.Equal("DEMO", sol.Childs[0].ElementText);
+			Assert.True(File.Exists(Path.Combine(_path, "lock.lck")));
+			AddWeb(1);
+			Assert.True(File.Exists(Path.Combine(web2, "lock.lck")));
+			Assert.False(File.Exists(Path.Combine(_path, "lock.lck")));
 		}
 
 		[Fact]
