@@ -49,12 +49,13 @@ namespace BeldeLix.Console.Tests
 	public class WebserverTests
 	{
 		private readonly WebTestConsole _console = new WebTestConsole();
-		private readonly ModuleWebServer _module = new ModuleWebServer();
+		private readonly ModuleWebServer _module;
 		private readonly string _path = Path.Combine(TestHost.AdxDir, "WEB1");
 
 		public WebserverTests()
 		{
 			TestHost.Init();
+			_module = new ModuleWebServer();
 			Directory.CreateDirectory(Path.Combine(_path, "TOOLS/ADXADMIN"));
 			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(_path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
 			if (Directory.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state"))) Directory.Delete(Path.Combine(_path, "TOOLS/ADXADMIN/state"), true);
@@ -92,6 +93,17 @@ namespace BeldeLix.Console.Tests
 			xdef.LoadXml("<solutions>" + def + "</solution></solutions>");
 			CAdxSolutionList list = new CAdxSolutionList(xdef, Config.getConfig());
 			ModulesCommons.ModuleCtrl.getSolutionListDelegate = () => list;
+		}
+
+		/// <summary>SOL1 (folder DEMO, its application server) published on WEB1, as the component's admin script keeps it.</summary>
+		private void PublishSol1()
+		{
+			XmlDocument web = new XmlDocument(), reply;
+			web.LoadXml("<module name=\"WEB1\" family=\"WEB\"><component.web.path>" + _path + "</component.web.path></module>");
+			XmlDocument req = _module.WebCtrl.getXmlRequest(web, "setx3world");
+			req.SelectSingleNode("//data").InnerXml = "<solutions><solution id=\"SOL1\" product=\"ADX\"><dossiers><dossier id=\"DEMO\"/></dossiers><connexions><connexion id=\"c\""
+				+ " user=\"\" pass=\"\" applisrv=\"yes\"><host id=\"localhost\"/><port id=\"17000\"/></connexion></connexions><http/></solution></solutions>";
+			_module.WebCtrl.AdxAdminRequest(web, new SadFsq(ServeurProvider.getServeur("localhost", Config.getConfig()), Config.getConfig()), req, out reply);
 		}
 
 		private XmlDocument State(string pName)
@@ -258,11 +270,8 @@ namespace BeldeLix.Console.Tests
 		{
 			SeedSolution();
 			AddWeb1();
-			XmlDocument web = (XmlDocument)_module.WebScopePane.Elements[0].Tag, reply;
-			XmlDocument req = _module.WebCtrl.getXmlRequest(web, "setx3world");
-			req.SelectSingleNode("//data").InnerXml = "<solutions><solution id=\"SOL1\" product=\"ADX\"><dossiers><dossier id=\"DEMO\"/></dossiers><connexions>"
-				+ "<connexion id=\"c\" user=\"\" pass=\"\" applisrv=\"yes\"><host id=\"localhost\"/><port id=\"17000\"/></connexion></connexions><http/></solution></solutions>";
-			_module.WebCtrl.AdxAdminRequest(web, new SadFsq(ServeurProvider.getServeur("localhost", Config.getConfig()), Config.getConfig()), req, out reply);
+			XmlDocument web = (XmlDocument)_module.WebScopePane.Elements[0].Tag;
+			PublishSol1();
 			web.DocumentElement.RemoveChild(web.DocumentElement.SelectSingleNode("getx3world"));
 			_module.WebCtrl.loadWebServicesResultPane(web);
 			Control pane = (Control)_console.Pane;
@@ -330,12 +339,7 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")).Replace("</install>",
 				"<module name=\"WEB2\" type=\"APACHE\" family=\"WEB\"><component.web.servername>localhost</component.web.servername><component.web.path>" + web2
 				+ "</component.web.path><component.web.version>V15</component.web.version></module></install>"));
-			XmlDocument web = new XmlDocument(), reply;
-			web.LoadXml("<module name=\"WEB1\" family=\"WEB\"><component.web.path>" + _path + "</component.web.path></module>");
-			XmlDocument req = _module.WebCtrl.getXmlRequest(web, "setx3world");
-			req.SelectSingleNode("//data").InnerXml = "<solutions><solution id=\"SOL1\" product=\"ADX\"><dossiers><dossier id=\"DEMO\"/></dossiers><connexions><connexion id=\"c\""
-				+ " user=\"\" pass=\"\" applisrv=\"yes\"><host id=\"localhost\"/><port id=\"17000\"/></connexion></connexions><http/></solution></solutions>";
-			_module.WebCtrl.AdxAdminRequest(web, new SadFsq(ServeurProvider.getServeur("localhost", Config.getConfig()), Config.getConfig()), req, out reply);
+			PublishSol1();
 
 			AddWeb(0);
 			IModuleScopeElement sol = _module.WebScopePane.Elements[0].Childs[0];
@@ -345,6 +349,24 @@ namespace BeldeLix.Console.Tests
 			AddWeb(1);
 			Assert.True(File.Exists(Path.Combine(web2, "lock.lck")));
 			Assert.False(File.Exists(Path.Combine(_path, "lock.lck")));
+		}
+
+		[Fact]
+		public void UnconfigureIsRefusedWhileSolutionsArePublishedUnlessResetIsEnabled()
+		{
+			SeedSolution();
+			PublishSol1();
+			AddWeb1();
+			Timer t = Answer(DialogResult.Yes);
+			Click((Control)_console.Pane, "unconfigure_ButtonClick");
+			Assert.Equal("active", InstallValue("component.web.installstatus"));
+			Config cfg = Config.getConfig("Web");
+			string key = cfg.getModuleParameter(WebCST.CST_MODULE_WEB_FORCERESET_ENABLED_KEY);
+			cfg.SetValue(key, "true");
+			Click((Control)_console.Pane, "unconfigure_ButtonClick");
+			cfg.SetValue(key, "false");
+			t.Stop();
+			Assert.Equal("idle", InstallValue("component.web.installstatus"));
 		}
 
 		[Fact]
