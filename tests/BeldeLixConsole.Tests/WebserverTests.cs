@@ -46,11 +46,11 @@ namespace BeldeLix.Console.Tests
 		public bool scopePaneTerminate() { return true; }
 	}
 
-	public class WebserverTests
+	public class WebserverTests : System.IDisposable
 	{
 		private readonly WebTestConsole _console = new WebTestConsole();
 		private readonly ModuleWebServer _module;
-		private readonly string _path = Path.Combine(TestHost.AdxDir, "WEB1");
+		private readonly string _path = Path.Combine(TestHost.AdxDir, "websrv1");
 
 		public WebserverTests()
 		{
@@ -134,16 +134,21 @@ namespace BeldeLix.Console.Tests
 		private static string _typed = "pub.example";
 
 		/// <summary>Answers every message box with pAnswer and closes the progress dialog behind the closing one; stop it when done.</summary>
+		private static Timer _answering;
+
+		public void Dispose() { if (_answering != null) _answering.Stop(); }
+
 		private static Timer Answer(DialogResult pAnswer)
 		{
-			Timer timer = new Timer();
+			Timer timer = _answering = new Timer();
 			timer.Interval = 200;
 			timer.Tick += delegate
 			{
 				Form[] forms = new System.Collections.Generic.List<Form>(System.Linq.Enumerable.Cast<Form>(Application.OpenForms)).ToArray();
 				if (System.Array.Exists(forms, f => f.GetType().Name == "MessageBoxForm"))
 					foreach (Form f in forms)
-						f.DialogResult = f.GetType().Name == "MessageBoxForm" ? pAnswer : DialogResult.Cancel;
+						if (f.GetType().Name == "MessageBoxForm") f.DialogResult = pAnswer;
+						else if (f.Modal && f.Visible) f.DialogResult = DialogResult.Cancel;
 				foreach (Form f in forms)
 				{
 					if (!f.Modal) continue;
@@ -333,7 +338,7 @@ namespace BeldeLix.Console.Tests
 		public void OpeningAServerLocksItAndListsItsPublishedSolutions()
 		{
 			SeedSolution();
-			string web2 = Path.Combine(TestHost.AdxDir, "WEB2");
+			string web2 = Path.Combine(TestHost.AdxDir, "websrv2");
 			Directory.CreateDirectory(Path.Combine(web2, "TOOLS/ADXADMIN"));
 			File.Copy(Path.Combine(_path, "TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(web2, "TOOLS/ADXADMIN/adxadmin.sh"), true);
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")).Replace("</install>",
