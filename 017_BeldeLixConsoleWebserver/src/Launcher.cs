@@ -6,14 +6,12 @@ using System.Threading;
 
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Configuration;
-using BeldeLix.Console.Configuration.Values;
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Launcher;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.Resources;
 using BeldeLix.Console.Resources.Configuration;
-using BeldeLix.Console.Resources.Security;
 using BeldeLix.Console.Solution;
 using BeldeLix.Console.Comm;
 
@@ -367,8 +365,8 @@ namespace BeldeLix.Console.Webserver
                     xmlwebConfig.LoadXml("<x3webadmin><request id=\"setx3world\"><data/></request></x3webadmin>");
                 }
             
-                // delx3world goes through the same merge as addx3world before the configurator
-                // runs.
+                // delx3world goes through the same merge as addx3world, leaving the file's solutions
+                // out, before the configurator runs.
                 this.publishWeb(xmlwebConfig, "delx3world");
             }
         }
@@ -766,11 +764,11 @@ namespace BeldeLix.Console.Webserver
                 #endregion
 
                 #region from webserver list
-                else if (strRoot == "webs")
+                else if (strRoot == "webservers")
                 {
-                    // A webs file stores each server under /webs/web, with configpath and
+                    // A webs.xml file stores each server under /webservers/webserver, with configpath and
                     // servername children instead of the component.web.* ones.
-                    _xmlnlweb = xmlTargetWeb.SelectNodes("/webs/web");
+                    _xmlnlweb = xmlTargetWeb.SelectNodes("/webservers/webserver");
                     ncWeb = _xmlnlweb.Count;
 
                     if (ncWeb == 0)
@@ -799,7 +797,7 @@ namespace BeldeLix.Console.Webserver
                         //multiple web but a name is given
                         if ((WebName != null) && (WebName.Trim() != ""))
                         {
-                            xmlWeb = xmlTargetWeb.SelectSingleNode("/webs/web[@name='" + WebName.Trim() + "']");
+                            xmlWeb = xmlTargetWeb.SelectSingleNode("/webservers/webserver[@name='" + WebName.Trim() + "']");
                             if (xmlWeb == null)
                             {
                                 if (log.IsFatalEnabled)
@@ -1057,7 +1055,7 @@ namespace BeldeLix.Console.Webserver
             // host's module.
             if ((AdxXmlDefTargetWeb.DocumentElement.SelectSingleNode("./configpath").InnerText == null) || (AdxXmlDefTargetWeb.DocumentElement.SelectSingleNode("./configpath").InnerText.Trim() == ""))
             {
-                AdxXmlDefTargetWeb.DocumentElement.SelectSingleNode("./configpath").InnerText = xmlWeb.SelectSingleNode("./configpath").InnerText;
+                AdxXmlDefTargetWeb.DocumentElement.SelectSingleNode("./configpath").InnerText = xmlWeb.SelectSingleNode("./component.web.path").InnerText;
             }
 
             // A web server is added to the console's list and saved only when its name is not
@@ -1230,8 +1228,8 @@ namespace BeldeLix.Console.Webserver
                                         "</x3webadmin>");
 
                 // Each solution already published is kept; when the file holds an entry for the
-                // same solution id and application server host, that host node is imported in
-                // place of the whole current solution.
+                // same solution id and application server host, that solution is imported in
+                // place of the current one (a removal leaves it out).
                 XmlNodeList xmlListCurrent = xmlResponse1.SelectNodes("/x3webadmin/reply/data/solutions/solution");
                 foreach (XmlNode xmlCurrentSol in xmlListCurrent)
                 {
@@ -1240,11 +1238,11 @@ namespace BeldeLix.Console.Webserver
                     // solution without such a connection makes this line throw.
                     String strConPro = xmlCurrentSol.SelectSingleNode("./connexions/connexion[@applisrv='yes']/host").Attributes["id"].InnerText;
 
-                    XmlNode xmlPublishSol = pXmlConfig.SelectSingleNode("/x3webadmin/request/data/solutions/solution[@id='" + strSolNam + "']/connexions/connexion[@applisrv='yes']/host[@id='" + strConPro + "']");
+                    XmlNode xmlPublishSol = pXmlConfig.SelectSingleNode("/x3webadmin/request/data/solutions/solution[@id='" + strSolNam + "'][connexions/connexion[@applisrv='yes']/host/@id='" + strConPro + "']");
 
                     if (xmlPublishSol != null)
                     {
-                        xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions").AppendChild(xmlPublish.ImportNode(xmlPublishSol,true));
+                        if (pstrCommand != "delx3world") xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions").AppendChild(xmlPublish.ImportNode(xmlPublishSol,true));
                     }
                     else
                     {
@@ -1262,7 +1260,7 @@ namespace BeldeLix.Console.Webserver
 
                     XmlNode xmlPublishSol = xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions/solution[@id='" + strSolNam + "']/connexions/connexion[@applisrv='yes']/host[@id='" + strConPro + "']");
 
-                    if (xmlPublishSol == null)
+                    if (xmlPublishSol == null && pstrCommand != "delx3world")
                     {
                         xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions").AppendChild(xmlPublish.ImportNode(xmlNewSol, true));
                     }
