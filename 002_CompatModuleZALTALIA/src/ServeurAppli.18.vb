@@ -181,9 +181,9 @@ Partial Public Class ServeurAppli
 
                 ' chargement des tables par BCP
                 If UCase(_DbType) = "SQLSERVER" Then
-                    wSqlBase = _adxSolution.ComponentDatabase.dictionnaryGet("database.lornetro.sqlbase")
+                    wSqlBase = _adxSolution.ComponentDatabase.dictionnaryGet("database.adonix.sqlbase")
                     wSqlPwd = Comm.Client.AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlinternalpwd"))
-                    wSqlInstance = _adxSolution.ComponentDatabase.dictionnaryGet("database.lornetro.sqlinstance")
+                    wSqlInstance = _adxSolution.ComponentDatabase.dictionnaryGet("database.adonix.sqlinstance")
 
                     bcpCmd = New StringBuilder
                     ' The target is database.schema.table, with the import folder name as the

@@ -923,15 +923,15 @@ Partial Public Class ServeurAppli
                     _DbHome = _adxSolution.ComponentDatabase.dictionnaryGet("database.software.dbhome")
                 End If
                 If UCase(_DbType) = "ORACLE" Then
-                    _OraSid = _adxSolution.ComponentDatabase.dictionnaryGet("database.lornetro.orasid")
-                    _OraDirDat = _adxSolution.ComponentDatabase.dictionnaryGet("database.lornetro.oradirdat")
+                    _OraSid = _adxSolution.ComponentDatabase.dictionnaryGet("database.adonix.orasid")
+                    _OraDirDat = _adxSolution.ComponentDatabase.dictionnaryGet("database.adonix.oradirdat")
                     _OraPort = _adxSolution.ComponentDatabase.dictionnaryGet("database.software.oraport")
                     ' The Oracle internal password goes into the same field as the SQL Server one;
                     ' only the branch matching the database type sets it.
                     _SqlInternalPwd = AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.orainternalpwd"))
                 ElseIf UCase(_DbType) = "SQLSERVER" Then
-                    _SqlBase = _adxSolution.ComponentDatabase.dictionnaryGet("database.lornetro.sqlbase")
-                    _SqlInstance = _adxSolution.ComponentDatabase.dictionnaryGet("database.lornetro.sqlinstance")
+                    _SqlBase = _adxSolution.ComponentDatabase.dictionnaryGet("database.adonix.sqlbase")
+                    _SqlInstance = _adxSolution.ComponentDatabase.dictionnaryGet("database.adonix.sqlinstance")
                     _SqlInternalPwd = AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlinternalpwd"))
                 End If
             Case "RUNTIME"

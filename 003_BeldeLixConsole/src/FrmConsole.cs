@@ -936,7 +936,8 @@ namespace BeldeLix.Console
 		{
 			if (tvScope.InvokeRequired) { tvScope.Invoke(new MethodInvoker(delegate { selectElement(pElement); })); return; }
 			TreeNode node = findNode(tvScope.Nodes, pElement);
-			if (node != null) tvScope.SelectedNode = node;
+			// an element selecting itself from its own Select event is already being selected
+			if (node != null && node != _nodeSelecting) tvScope.SelectedNode = node;
 		}
 
 		private delegate IModuleScopeElement GetElementDelegate(ModuleSection pSection);
@@ -944,16 +945,23 @@ namespace BeldeLix.Console
 		/// <summary>
 		/// The element accepts or refuses its selection; the one left is told after.
 		/// </summary>
+		private TreeNode _nodeSelecting;
+
 		private void TvScopeBeforeSelect(object sender, TreeViewCancelEventArgs e)
 		{
 			if (_bUpdatingTree) return;
 			IModuleScopeElement element = e.Node.Tag as IModuleScopeElement;
 			IModuleScopeElement previous = (tvScope.SelectedNode != null) ? tvScope.SelectedNode.Tag as IModuleScopeElement : null;
-			if (element != null && !element.moduleScopeElementSelect())
+			_nodeSelecting = e.Node;
+			try
 			{
-				e.Cancel = true;
-				return;
+				if (element != null && !element.moduleScopeElementSelect())
+				{
+					e.Cancel = true;
+					return;
+				}
 			}
+			finally { _nodeSelecting = null; }
 			if (previous != null && previous != element) previous.moduleScopeElementUnSelected();
 		}
 

@@ -60,6 +60,7 @@ namespace BeldeLix.Console.CommonControls
 		protected Label label4;
 		protected Panel panel1;
 		protected Panel panel2;
+		private Panel panelButtons;
 		protected Panel panelContainer;
 		protected Panel panelfond;
 		protected GroupBox groupBox1;
@@ -126,6 +127,7 @@ namespace BeldeLix.Console.CommonControls
 			label4 = new Label();
 			panel1 = new Panel();
 			panel2 = new Panel();
+			panelButtons = new Panel();
 			panelContainer = new Panel();
 			panelfond = new Panel();
 			groupBox1 = new GroupBox();
@@ -149,8 +151,8 @@ namespace BeldeLix.Console.CommonControls
 			description.SetBounds(64, 28, 400, 28);
 			panel1.Controls.AddRange(new Control[] { icone, titre, description });
 
-			panel2.Dock = DockStyle.Bottom;
-			panel2.Height = 40;
+			panelButtons.Dock = DockStyle.Bottom;
+			panelButtons.Height = 40;
 			button4.SetBounds(200, 8, 80, 24);
 			button2.SetBounds(290, 8, 80, 24);
 			button1.SetBounds(380, 8, 80, 24);
@@ -158,7 +160,7 @@ namespace BeldeLix.Console.CommonControls
 			button2.Name = "button2";
 			button2.Click += new EventHandler(Button2Click);
 			button4.Click += new EventHandler(Button4Click);
-			panel2.Controls.AddRange(new Control[] { button4, button2, button1 });
+			panelButtons.Controls.AddRange(new Control[] { button4, button2, button1 });
 
 			panelContainer.Dock = DockStyle.Fill;
 			panelfond.Dock = DockStyle.Fill;
@@ -190,6 +192,9 @@ namespace BeldeLix.Console.CommonControls
 			listView1.HideSelection = false;
 			listView1.SmallImageList = new ImageList();
 			listView1.DoubleClick += new EventHandler(Button2Click);
+			// the list page (the wizards swap it with their own pages in panelContainer)
+			panel2.Dock = DockStyle.Fill;
+			panel2.Controls.Add(listView1);
 
 			ClientSize = new Size(474, 353);
 			FormBorderStyle = FormBorderStyle.FixedDialog;
@@ -199,7 +204,7 @@ namespace BeldeLix.Console.CommonControls
 			CancelButton = button1;
 			AcceptButton = button2;
 			Controls.Add(panelContainer);
-			Controls.Add(panel2);
+			Controls.Add(panelButtons);
 			Controls.Add(panel1);
 		}
 
@@ -294,7 +299,7 @@ namespace BeldeLix.Console.CommonControls
 				}
 			}
 			panelContainer.Controls.Clear();
-			panelContainer.Controls.Add(listView1);
+			panelContainer.Controls.Add(panel2);
 			button4.Visible = true;
 			getTitres();
 		}

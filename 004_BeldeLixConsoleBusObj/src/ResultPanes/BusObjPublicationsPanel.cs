@@ -838,7 +838,7 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 				if(soltmp.ComponentDatabase.Type == "ORACLE")
 				{
 					sb.Append("superuser='sys' superpwd='").Append(soltmp.ComponentDatabase.dictionnaryGet("database.software.orainternalpwd")).Append("'>") ;
-					sb.Append("<name>").Append(soltmp.ComponentDatabase.dictionnaryGet("database.lornetro.orasid")).Append("</name>") ;
+					sb.Append("<name>").Append(soltmp.ComponentDatabase.dictionnaryGet("database.adonix.orasid")).Append("</name>") ;
 					sb.Append("<type>").Append(soltmp.ComponentDatabase.Type).Append("</type>") ;
 					sb.Append("<host>").Append(soltmp.ComponentDatabase.ServerName).Append("</host>") ;
 					sb.Append("<port>").Append(soltmp.ComponentDatabase.dictionnaryGet("database.software.oraport")).Append("</port>") ;
@@ -848,8 +848,8 @@ namespace BeldeLix.Console.BusObj.ResultPanes
 				} else
 				{
 					sb.Append("superuser='sa' superpwd='").Append(soltmp.ComponentDatabase.dictionnaryGet("database.software.sqlinternalpwd")).Append("'>") ;
-					sb.Append("<instance>").Append(soltmp.ComponentDatabase.dictionnaryGet("database.lornetro.sqlinstance")).Append("</instance>") ;
-					sb.Append("<name>").Append(soltmp.ComponentDatabase.dictionnaryGet("database.lornetro.sqlbase")).Append("</name>") ;
+					sb.Append("<instance>").Append(soltmp.ComponentDatabase.dictionnaryGet("database.adonix.sqlinstance")).Append("</instance>") ;
+					sb.Append("<name>").Append(soltmp.ComponentDatabase.dictionnaryGet("database.adonix.sqlbase")).Append("</name>") ;
 					sb.Append("<type>").Append(soltmp.ComponentDatabase.Type).Append("</type>") ;
 					sb.Append("<host>").Append(soltmp.ComponentDatabase.ServerName).Append("</host>") ;
 					sb.Append("<port>").Append("").Append("</port>") ;

@@ -594,7 +594,7 @@ namespace BeldeLix.Console.Solution.Forms
                 if (null != sForceImportE)
                     sForceImportE = sForceImportE.ToUpper();
 
-                if (this.wizardFrame3.txtName.Text == "")
+                if (!_solCtrl.checkSolutionName(this.wizardFrame3.txtName.Text, _cfgConfig))
                 {
                     MessageBox.Show(this._txtHelper.getText("errSolutionName"), this._txtHelper.getText("titNewSolution"),
                     MessageBoxButtons.OK, MessageBoxIcon.Error);

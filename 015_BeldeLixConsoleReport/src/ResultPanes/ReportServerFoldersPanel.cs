@@ -270,14 +270,14 @@ namespace BeldeLix.Console.Report.ResultPanes
                 if (document2.SelectSingleNode("/solution/module [@family='DATABASE']").Attributes["type"].InnerText == "ORACLE")
                 {
                     document.SelectSingleNode("/solution/odbc").Attributes["db"].InnerText = "1";
-                    document.SelectSingleNode("/solution/odbc").Attributes["base"].InnerText = document2.SelectSingleNode("/solution/module [@family='DATABASE']/database.lornetro.orasid").InnerText;
+                    document.SelectSingleNode("/solution/odbc").Attributes["base"].InnerText = document2.SelectSingleNode("/solution/module [@family='DATABASE']/database.adonix.orasid").InnerText;
                     document.SelectSingleNode("/solution/odbc").Attributes["port"].InnerText = document2.SelectSingleNode("/solution/module [@family='DATABASE']/database.software.oraport").InnerText;
                 }
                 else
                 {
                     document.SelectSingleNode("/solution/odbc").Attributes["db"].InnerText = "2";
-                    document.SelectSingleNode("/solution/odbc").Attributes["base"].InnerText = document2.SelectSingleNode("/solution/module [@family='DATABASE']/database.lornetro.sqlbase").InnerText;
-                    document.SelectSingleNode("/solution/odbc").Attributes["instance"].InnerText = document2.SelectSingleNode("/solution/module [@family='DATABASE']/database.lornetro.sqlinstance").InnerText;
+                    document.SelectSingleNode("/solution/odbc").Attributes["base"].InnerText = document2.SelectSingleNode("/solution/module [@family='DATABASE']/database.adonix.sqlbase").InnerText;
+                    document.SelectSingleNode("/solution/odbc").Attributes["instance"].InnerText = document2.SelectSingleNode("/solution/module [@family='DATABASE']/database.adonix.sqlinstance").InnerText;
                 }
             }
             catch (Exception exception)

@@ -34,6 +34,9 @@ namespace BeldeLix.Console.Solution.Forms.Components
 
 		private void init()
 		{
+			txtName.Name = "txtName";
+			txtLabel.Name = "txtLabel";
+			txtComment.Name = "txtComment";
 			txtName.MaxLength = 20;
 			txtName.CharacterCasing = CharacterCasing.Upper;
 			txtComment.Multiline = true;
