@@ -4,6 +4,7 @@ using System.Windows.Forms;
 using System.Xml;
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Comm;
+using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Components;
 using BeldeLix.Console.Modules;
@@ -131,6 +132,145 @@ namespace BeldeLix.Console.Tests
 			FrmConsole frm = Start(out mod);
 			Assert.Contains("20 characters", NewSolution(mod, "bad-name"));
 			Assert.False(mod.getSolutionList().Contains("bad-name"));
+			frm.Close();
+		}
+		/// <summary>A solution of the host's components saved on the host (solution.xml, listsolutions.xml) and in the local list.</summary>
+		private static IAdxSolution Seed(ModuleSolution mod, string pName, bool pbLocal)
+		{
+			Config cfg = Config.getConfig();
+			CAdxInstall inst;
+			Assert.True(mod.SolutionCtrl.loadAdxInstall(out inst, ServeurProvider.getServeur("localhost", cfg)));
+			CAdxSolution sol = new CAdxSolution(pName, cfg);
+			sol.Type = "X3";
+			sol.Server = "localhost";
+			sol.Label = "Label " + pName;
+			sol.ConfigPath = Path.Combine(TestHost.AdxDir, "APP1");
+			foreach (IAdxComponent c in inst.Components) { c.Status = CAdxComponentStatus.ACTIVE; sol.Components.Add(c); }
+			sol.ComponentDatabase.dictionnaryAdd("component.database.manualconf", "False");
+			Assert.True(mod.SolutionCtrl.saveSolution(sol, false, cfg));
+			File.WriteAllText(Path.Combine(sol.ConfigPath, "FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=\"ROOT\"><VERSION/><RELEASE/><PATCH/><UPDATE/>"
+				+ "<LANGS>ENG</LANGS></FOLDER><FOLDER ID=\"DEMO\" MOTH1=\"ROOT\"><VERSION/><RELEASE/><PATCH/><UPDATE/><LANGS>ENG</LANGS></FOLDER></ACTUAL></INFOFOLDERS>");
+			if (pbLocal)
+			{
+				mod.getSolutionList().Add(pName, sol);
+				mod.saveSolutions();
+				((SolutionScopePane) mod.ModuleScopePane).createElements();
+			}
+			return sol;
+		}
+
+		/// <summary>Clicks the action (result pane) menu entry of the text pTextId.</summary>
+		private static void Action(FrmConsole frm, string pTextId)
+		{
+			string text = BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText(pTextId);
+			MenuItem item = Find(frm.Menu.MenuItems, text);
+			Assert.NotNull(item);
+			item.PerformClick();
+		}
+
+		private static MenuItem Find(Menu.MenuItemCollection pItems, string pText)
+		{
+			foreach (MenuItem item in pItems)
+			{
+				if (item.Text == pText) return item;
+				MenuItem found = Find(item.MenuItems, pText);
+				if (found != null) return found;
+			}
+			return null;
+		}
+
+		[Fact]
+		public void ImportDeleteAndRefreshTheLocalList()
+		{
+			ModuleSolution mod;
+			FrmConsole frm = Start(out mod);
+			Seed(mod, "IMP1", false);
+			SolutionScopePane scope = (SolutionScopePane) mod.ModuleScopePane;
+			CoreUi.OnModal("AdxFrmInstallation", f => { Login(f); Pick(f, "IMP1"); });
+			scope.ImportSolution(null, EventArgs.Empty);
+			Assert.True(mod.getSolutionList().Contains("IMP1"));
+			Assert.Contains("IMP1", File.ReadAllText(Path.Combine(Config.CONFIGHOME, "solutions.xml")));
+			scope.SelectedElement = scope.Elements[0];
+			scope.DelSolution(null, EventArgs.Empty);
+			Assert.False(mod.getSolutionList().Contains("IMP1"));
+			File.WriteAllText(Path.Combine(Config.CONFIGHOME, "solutions.xml"), "<solutions><solution name=\"R1\" type=\"X3\"><label/><comment/>"
+				+ "<servername>localhost</servername><configpath>/x</configpath></solution></solutions>");
+			scope.RefreshSolution(null, EventArgs.Empty);
+			Assert.Equal("[ID : R1]", scope.Elements[0].ElementText);
+			scope.HelpSolution(null, EventArgs.Empty);
+			frm.Close();
+		}
+
+		[Fact]
+		public void OpenedSolutionShowsItsTreeAndEditsItsDescription()
+		{
+			ModuleSolution mod;
+			FrmConsole frm = Start(out mod);
+			IAdxSolution sol = Seed(mod, "TREE1", true);
+			SolutionScopePane scope = (SolutionScopePane) mod.ModuleScopePane;
+			Assert.True(scope.loadSolution(sol));
+			IModuleScopeElement[] childs = scope.Elements[0].Childs;
+			Assert.EndsWith("DB1", childs[0].ElementText);
+			Assert.EndsWith("APP1", childs[1].ElementText);
+			Assert.Equal("ROOT", childs[1].Childs[0].ElementText);
+			Assert.EndsWith("RUN1 (1801)", childs[2].ElementText);
+			mod.SolutionCtrl.loadSolEditorResultPane(sol);
+			Control editor = frm.Controls.Find("scintillaEditor", true)[0];
+			Assert.Contains("TREE1", editor.Text);
+			editor.Text = editor.Text.Replace("Label TREE1", "Edited");
+			Action(frm, "btnSave");
+			Assert.Contains("Edited", File.ReadAllText(Path.Combine(sol.ConfigPath, "solution.xml")));
+			frm.Close();
+		}
+		/// <summary>Closes the progress dialog at its closing message; the progress trace.</summary>
+		private static Func<string> OnProgressEnd()
+		{
+			string trace = null;
+			CoreUi.OnModal("MessageBoxForm", m =>
+			{
+				m.DialogResult = DialogResult.OK;
+				foreach (Form f in new System.Collections.ArrayList(Application.OpenForms))
+					if (f is AdxFrmProgress) { trace = ((AdxFrmProgress) f).StrTrace; f.DialogResult = DialogResult.Cancel; }
+			});
+			return () => trace;
+		}
+
+		private static FrmConsole OpenMain(out ModuleSolution mod, out IAdxSolution sol, string pName)
+		{
+			FrmConsole frm = Start(out mod);
+			sol = Seed(mod, pName, true);
+			sol.ComponentDatabase.Status = CAdxComponentStatus.IDLE;
+			Assert.True(mod.SolutionCtrl.saveSolution(sol, false, Config.getConfig()));
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadSolutionResultPane(sol);
+			return frm;
+		}
+
+		[Fact]
+		public void MainPanelShowsSavesAndConfiguresTheDatabase()
+		{
+			ModuleSolution mod;
+			IAdxSolution sol;
+			string insts = Path.Combine(Inst, "adxinstalls.xml");
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace("<component.database.installstatus>active", "<component.database.installstatus>idle"));
+			FrmConsole frm = OpenMain(out mod, out sol, "MAIN1");
+			ObdelixComposant db = CoreUi.Find<ObdelixComposant>(frm, "adxCompDatabase");
+			Assert.Equal("SID1", db.getValue("database.adonix.orasid"));
+			Assert.Equal("1801", CoreUi.Find<ObdelixComposant>(frm, "adxCompMainRuntime").getValue("runtime.adxd.adxport"));
+			db.setValue("database.software.dbhome", "/opt/oracle");
+			db.setValue("database.software.orainternalpwd", AdxServeur.cryptPasswd("syspw"));
+			db.setValue("database.software.sqlsystempwd", AdxServeur.cryptPasswd("systempw"));
+			Action(frm, "btnSaveSolution");
+			Assert.Contains("/opt/oracle", File.ReadAllText(Path.Combine(Inst, "adxinstalls.xml")));
+			Assert.Contains("/opt/oracle", File.ReadAllText(Path.Combine(sol.ConfigPath, "solution.xml")));
+
+			CoreUi.OnModal("Frm_AskDatabase", f => { ((RadioButton) f.Controls[0]).Checked = true; f.DialogResult = DialogResult.OK; });
+			Func<string> trace = OnProgressEnd();
+			Action(frm, "btnData");
+			string script = File.ReadAllText(Path.Combine(TestHost.AdxDir, "DB1/scripts/create_db.sql"));
+			Assert.Contains("create database SID1", script);
+			Assert.Contains("SYS/syspw AS SYSDBA", script);
+			Assert.Contains("ORACLE_HOME=/opt/oracle;", File.ReadAllText(Path.Combine(TestHost.AdxDir, "DB1/scripts/create_db.sh")));
 			frm.Close();
 		}
 	}

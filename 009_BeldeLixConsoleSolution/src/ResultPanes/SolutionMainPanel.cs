@@ -1221,7 +1221,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                 return false;
             }
 
-            if (this.adxCompDatabase.getValue("database.software.orasystempwd") == "") {
+            if (this.adxCompDatabase.getValue("database.software.sqlsystempwd") == "") {
                 MessageBox.Show(this._txtHelper.getText("errDBSystemRequired"), this._txtHelper.getText("titVerifDatabaseParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                 return false;
             }
