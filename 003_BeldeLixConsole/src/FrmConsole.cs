@@ -920,7 +920,7 @@ namespace BeldeLix.Console
 		private ModuleSection selectedSection()
 		{
 			if (_panelState == ModulesPanelState.Single) return _currentSection;
-			TreeNode node = tvScope.SelectedNode;
+			TreeNode node = _nodeSelecting ?? tvScope.SelectedNode;
 			while (node != null && node.Parent != null) node = node.Parent;
 			return (node != null) ? node.Tag as ModuleSection : null;
 		}
@@ -928,7 +928,9 @@ namespace BeldeLix.Console
 		private IModuleScopeElement getSelectedElement(ModuleSection pSection)
 		{
 			if (tvScope.InvokeRequired) return (IModuleScopeElement) tvScope.Invoke(new GetElementDelegate(getSelectedElement), new object[] { pSection });
-			IModuleScopeElement element = (tvScope.SelectedNode != null) ? tvScope.SelectedNode.Tag as IModuleScopeElement : null;
+			// while a node is being selected (its Select event runs), it is the selected one
+			TreeNode node = _nodeSelecting ?? tvScope.SelectedNode;
+			IModuleScopeElement element = (node != null) ? node.Tag as IModuleScopeElement : null;
 			return (element != null && selectedSection() == pSection) ? element : null;
 		}
 

@@ -94,6 +94,7 @@ namespace BeldeLix.Console.Tests
 		private string NewSolution(ModuleSolution mod, string pName)
 		{
 			string refused = null;
+			Timer refusal = null;
 			CoreUi.OnModal("NewSolutionWizard", f =>
 			{
 				Login(f);
@@ -103,10 +104,11 @@ namespace BeldeLix.Console.Tests
 				Login(f);
 				Pick(f, "DB1");
 				f.Controls.Find("txtName", true)[0].Text = pName;
-				CoreUi.OnModal("MessageBoxForm", m => { refused = Text(m); m.Close(); f.Close(); });
+				refusal = CoreUi.OnModal("MessageBoxForm", m => { refused = Text(m); m.Close(); f.Close(); });
 				CoreUi.Find<Button>(f, "button2").PerformClick();
 			});
 			((SolutionScopePane) mod.ModuleScopePane).NewSolution(null, EventArgs.Empty);
+			if (refusal != null) refusal.Stop();
 			return refused;
 		}
 
@@ -222,16 +224,30 @@ namespace BeldeLix.Console.Tests
 			Assert.Contains("Edited", File.ReadAllText(Path.Combine(sol.ConfigPath, "solution.xml")));
 			frm.Close();
 		}
-		/// <summary>Closes the progress dialog at its closing message; the progress trace.</summary>
+		/// <summary>Closes the progress dialog once its configurators ended (and its closing message, if any); the progress trace.</summary>
 		private static Func<string> OnProgressEnd()
 		{
 			string trace = null;
-			CoreUi.OnModal("MessageBoxForm", m =>
+			string close = BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("btnClose");
+			Timer timer = new Timer();
+			timer.Interval = 300;
+			timer.Tick += delegate
 			{
-				m.DialogResult = DialogResult.OK;
 				foreach (Form f in new System.Collections.ArrayList(Application.OpenForms))
-					if (f is AdxFrmProgress) { trace = ((AdxFrmProgress) f).StrTrace; f.DialogResult = DialogResult.Cancel; }
-			});
+				{
+					if (f.Modal && f.GetType().Name == "MessageBoxForm") { f.DialogResult = DialogResult.OK; return; }
+				}
+				foreach (Form f in new System.Collections.ArrayList(Application.OpenForms))
+				{
+					if (f is AdxFrmProgress && CoreUi.Find<Button>(f, "btCancel").Text == close)
+					{
+						timer.Stop();
+						trace = ((AdxFrmProgress) f).StrTrace;
+						f.DialogResult = DialogResult.Cancel;
+					}
+				}
+			};
+			timer.Start();
 			return () => trace;
 		}
 
@@ -271,6 +287,78 @@ namespace BeldeLix.Console.Tests
 			Assert.Contains("create database SID1", script);
 			Assert.Contains("SYS/syspw AS SYSDBA", script);
 			Assert.Contains("ORACLE_HOME=/opt/oracle;", File.ReadAllText(Path.Combine(TestHost.AdxDir, "DB1/scripts/create_db.sh")));
+			frm.Close();
+		}
+		/// <summary>Answers pAnswer to the next message box, then closes the progress dialog at its end; the progress trace.</summary>
+		private static Func<string> AnswerThenProgress(DialogResult pAnswer)
+		{
+			Func<string> trace = null;
+			CoreUi.OnModal("MessageBoxForm", m => { m.DialogResult = pAnswer; trace = OnProgressEnd(); });
+			return () => trace == null ? null : trace();
+		}
+
+		[Fact]
+		public void MainPanelRunsTheApplicationConfiguratorsAndUnconfigures()
+		{
+			string insts = Path.Combine(Inst, "adxinstalls.xml");
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace("<database.software.dbver>", "<database.software.dbsver>2</database.software.dbsver>"
+				+ "<database.software.oraport>1521</database.software.oraport><database.adonix.orasizsys>500</database.adonix.orasizsys>"
+				+ "<database.adonix.orasiztmp>200</database.adonix.orasiztmp><database.adonix.orasizundo>200</database.adonix.orasizundo>"
+				+ "<database.adonix.oraundotimret>900</database.adonix.oraundotimret><database.adonix.oranbprocess>200</database.adonix.oranbprocess>"
+				+ "<database.adonix.oranbfiles>200</database.adonix.oranbfiles><database.software.dbver>"));
+			ModuleSolution mod;
+			IAdxSolution sol;
+			FrmConsole frm = OpenMain(out mod, out sol, "APPC1");
+			ObdelixComposant main = CoreUi.Find<ObdelixComposant>(frm, "adxCompMainRuntime");
+			main.setValue("runtime.login.adxserviceusr", TestHost.User);
+			main.setValue("runtime.login.adxservicepwd", AdxServeur.cryptPasswd(TestHost.Password));
+			CoreUi.Find<ObdelixComposant>(frm, "adxCompApplication").setValue("application.http.apachedir", Path.Combine(TestHost.AdxDir, "apache"));
+			Func<string> trace = AnswerThenProgress(DialogResult.Yes);
+			Action(frm, "btnAppli");
+			Assert.NotNull(trace());
+			trace = AnswerThenProgress(DialogResult.Yes);
+			Action(frm, "btnDeconf");
+			Assert.NotNull(trace());
+			Assert.False(mod.getSolutionList().Contains("APPC1"));
+			frm.Close();
+		}
+		[Fact]
+		public void PropertiesPanelSavesLabelAndCommentOnTheHostAndLocally()
+		{
+			ModuleSolution mod;
+			FrmConsole frm = Start(out mod);
+			IAdxSolution sol = Seed(mod, "PROP1", true);
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadPropertiesResultPane(sol);
+			frm.Controls.Find("txtLabel", true)[0].Text = "New label";
+			frm.Controls.Find("txtComment", true)[0].Text = "Some comment";
+			CoreUi.OnModal("MessageBoxForm", m => m.Close());
+			Action(frm, "btnSave");
+			string list = File.ReadAllText(Path.Combine(Inst, "listsolutions.xml"));
+			Assert.Contains("New label", list);
+			Assert.Contains("Some comment", list);
+			Assert.Contains("New label", File.ReadAllText(Path.Combine(Config.CONFIGHOME, "solutions.xml")));
+			frm.Close();
+		}
+
+		[Fact]
+		public void LinkedServersPanelListsTheOtherComponentsWithTheirVersions()
+		{
+			string web = Path.Combine(TestHost.AdxDir, "WEB1");
+			Directory.CreateDirectory(Path.Combine(web, "TOOLS/ADXADMIN"));
+			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(web, "TOOLS/ADXADMIN/adxadmin.sh"), true);
+			File.WriteAllText(Path.Combine(web, "TOOLS/ADXADMIN/family"), "WEB");
+			string insts = Path.Combine(Inst, "adxinstalls.xml");
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", Module("WEB1", "APACHE", "WEB", "web", "", "active") + "</install>"));
+			ModuleSolution mod;
+			FrmConsole frm = Start(out mod);
+			IAdxSolution sol = Seed(mod, "LINK1", true);
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadLinkedResultPane(sol);
+			ListView list = CoreUi.Find<ListView>(frm, "listView1");
+			Assert.Equal("WEB1", list.Items[0].Text);
+			CoreUi.WaitFor(() => list.Items[0].SubItems[4].Text != "" && list.Items[0].SubItems[4].Text != BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("lblRunning"));
+			Assert.NotEqual("???", list.Items[0].SubItems[4].Text);
 			frm.Close();
 		}
 	}
