@@ -919,8 +919,16 @@ namespace BeldeLix.Console
 		/// </summary>
 		private ModuleSection selectedSection()
 		{
+			return sectionOf(tvScope.SelectedNode);
+		}
+
+		/// <summary>
+		/// The module section of a node of the tree.
+		/// </summary>
+		private ModuleSection sectionOf(TreeNode pNode)
+		{
 			if (_panelState == ModulesPanelState.Single) return _currentSection;
-			TreeNode node = _nodeSelecting ?? tvScope.SelectedNode;
+			TreeNode node = pNode;
 			while (node != null && node.Parent != null) node = node.Parent;
 			return (node != null) ? node.Tag as ModuleSection : null;
 		}
@@ -928,17 +936,21 @@ namespace BeldeLix.Console
 		private IModuleScopeElement getSelectedElement(ModuleSection pSection)
 		{
 			if (tvScope.InvokeRequired) return (IModuleScopeElement) tvScope.Invoke(new GetElementDelegate(getSelectedElement), new object[] { pSection });
-			// while a node is being selected (its Select event runs), it is the selected one
+			// While a node is being selected, its element is the one selected.
 			TreeNode node = _nodeSelecting ?? tvScope.SelectedNode;
 			IModuleScopeElement element = (node != null) ? node.Tag as IModuleScopeElement : null;
-			return (element != null && selectedSection() == pSection) ? element : null;
+			return (element != null && sectionOf(node) == pSection) ? element : null;
 		}
+
+		/// <summary>
+		/// The node whose element is being asked to accept its selection.
+		/// </summary>
+		private TreeNode _nodeSelecting;
 
 		private void selectElement(IModuleScopeElement pElement)
 		{
 			if (tvScope.InvokeRequired) { tvScope.Invoke(new MethodInvoker(delegate { selectElement(pElement); })); return; }
 			TreeNode node = findNode(tvScope.Nodes, pElement);
-			// an element selecting itself from its own Select event is already being selected
 			if (node != null && node != _nodeSelecting) tvScope.SelectedNode = node;
 		}
 
@@ -947,8 +959,6 @@ namespace BeldeLix.Console
 		/// <summary>
 		/// The element accepts or refuses its selection; the one left is told after.
 		/// </summary>
-		private TreeNode _nodeSelecting;
-
 		private void TvScopeBeforeSelect(object sender, TreeViewCancelEventArgs e)
 		{
 			if (_bUpdatingTree) return;
@@ -963,7 +973,10 @@ namespace BeldeLix.Console
 					return;
 				}
 			}
-			finally { _nodeSelecting = null; }
+			finally
+			{
+				_nodeSelecting = null;
+			}
 			if (previous != null && previous != element) previous.moduleScopeElementUnSelected();
 		}
 
