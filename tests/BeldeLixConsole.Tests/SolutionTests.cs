@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
 using System.Xml;
 using BeldeLix.Console.AdxComponents;
@@ -359,6 +360,68 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal("WEB1", list.Items[0].Text);
 			CoreUi.WaitFor(() => list.Items[0].SubItems[4].Text != "" && list.Items[0].SubItems[4].Text != BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("lblRunning"));
 			Assert.NotEqual("???", list.Items[0].SubItems[4].Text);
+			frm.Close();
+		}
+		[Fact]
+		public void SqlScriptsPanelListsViewsEditsAndSavesTheScripts()
+		{
+			ModuleSolution mod;
+			FrmConsole frm = Start(out mod);
+			IAdxSolution sol = Seed(mod, "SCR1", true);
+			string scr = Path.Combine(TestHost.AdxDir, "DB1/scripts"), tra = Path.Combine(TestHost.AdxDir, "DB1/traces");
+			Directory.CreateDirectory(scr);
+			Directory.CreateDirectory(tra);
+			File.WriteAllText(Path.Combine(scr, "create_db.sql"), "select 1 from dual;");
+			File.WriteAllText(Path.Combine(tra, "create_db.log"), "done");
+			sol.ComponentDatabase.dictionnaryAdd("database.adonix.dbdirtra", tra);
+			Assert.True(mod.SolutionCtrl.saveSolution(sol, false, Config.getConfig()));
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadScriptsResultPane(sol);
+			ListView list = CoreUi.Find<ListView>(frm, "listView1");
+			Assert.Equal(2, list.Items.Count);
+			foreach (ListViewItem item in list.Items) item.Selected = item.Text == "create_db.sql";
+			Control editor = CoreUi.Find<Control>(frm, "scintillaEditor");
+			Assert.Equal("select 1 from dual;", editor.Text);
+			// the user types in the editor
+			typeof(Control).GetMethod("OnKeyPress", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(editor, new object[] { new KeyPressEventArgs('2') });
+			editor.Text = "select 2 from dual;";
+			Action(frm, "btnSave");
+			Assert.Equal("select 2 from dual;", File.ReadAllText(Path.Combine(scr, "create_db.sql")));
+			frm.Close();
+		}
+
+		[Fact]
+		public void FoldersPanelListsTheFoldersAndRefusesAnImportWithoutFolderName()
+		{
+			ModuleSolution mod;
+			FrmConsole frm = Start(out mod);
+			IAdxSolution sol = Seed(mod, "FLD1", true);
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadFoldersResultPane(sol);
+			ListView list = CoreUi.Find<ListView>(frm, "listView1");
+			Assert.Contains(list.Items.Cast<ListViewItem>(), i => i.Text == "ROOT");
+			string refused = null;
+			CoreUi.OnModal("Frm_ImpFold", f =>
+			{
+				CoreUi.OnModal("MessageBoxForm", m => { refused = Text(m); m.Close(); f.Close(); });
+				f.AcceptButton.PerformClick();
+			});
+			Action(frm, "btnImport");
+			Assert.Equal("The folder name is required.", refused);
+			frm.Close();
+		}
+
+		[Fact]
+		public void RuntimesPanelListsTheRuntimesWithStateAndVersion()
+		{
+			ModuleSolution mod;
+			FrmConsole frm = Start(out mod);
+			IAdxSolution sol = Seed(mod, "RUNS1", true);
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadRuntimesResultPane(sol);
+			ListView list = CoreUi.Find<ListView>(frm, "lvRuntimes");
+			Assert.Equal("RUN1", list.Items[0].Text);
+			CoreUi.WaitFor(() => list.Items[0].SubItems[list.Items[0].SubItems.Count - 1].Text != "");
 			frm.Close();
 		}
 	}

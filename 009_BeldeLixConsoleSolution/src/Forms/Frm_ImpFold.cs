@@ -55,6 +55,7 @@ namespace BeldeLix.Console.Solution.Forms
 			Controls.Add(frameImp);
 			Controls.Add(top);
 			Controls.Add(panelButtons);
+			AcceptButton = btnOk;
 			CancelButton = btnCancel;
 			StartPosition = FormStartPosition.CenterParent;
 			ClientSize = new System.Drawing.Size(480, 440);
