@@ -252,11 +252,11 @@ namespace BeldeLix.Console.Tests
 			return () => trace;
 		}
 
-		private static FrmConsole OpenMain(out ModuleSolution mod, out IAdxSolution sol, string pName)
+		private static FrmConsole OpenMain(out ModuleSolution mod, out IAdxSolution sol, string pName, CAdxComponentStatus pDbStatus)
 		{
 			FrmConsole frm = Start(out mod);
 			sol = Seed(mod, pName, true);
-			sol.ComponentDatabase.Status = CAdxComponentStatus.IDLE;
+			sol.ComponentDatabase.Status = pDbStatus;
 			Assert.True(mod.SolutionCtrl.saveSolution(sol, false, Config.getConfig()));
 			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
 			mod.SolutionCtrl.loadSolutionResultPane(sol);
@@ -270,7 +270,7 @@ namespace BeldeLix.Console.Tests
 			IAdxSolution sol;
 			string insts = Path.Combine(Inst, "adxinstalls.xml");
 			File.WriteAllText(insts, File.ReadAllText(insts).Replace("<component.database.installstatus>active", "<component.database.installstatus>idle"));
-			FrmConsole frm = OpenMain(out mod, out sol, "MAIN1");
+			FrmConsole frm = OpenMain(out mod, out sol, "MAIN1", CAdxComponentStatus.IDLE);
 			ObdelixComposant db = CoreUi.Find<ObdelixComposant>(frm, "adxCompDatabase");
 			Assert.Equal("SID1", db.getValue("database.adonix.orasid"));
 			Assert.Equal("1801", CoreUi.Find<ObdelixComposant>(frm, "adxCompMainRuntime").getValue("runtime.adxd.adxport"));
@@ -309,11 +309,14 @@ namespace BeldeLix.Console.Tests
 				+ "<database.adonix.oranbfiles>200</database.adonix.oranbfiles><database.software.dbver>"));
 			ModuleSolution mod;
 			IAdxSolution sol;
-			FrmConsole frm = OpenMain(out mod, out sol, "APPC1");
+			FrmConsole frm = OpenMain(out mod, out sol, "APPC1", CAdxComponentStatus.ACTIVE);
 			ObdelixComposant main = CoreUi.Find<ObdelixComposant>(frm, "adxCompMainRuntime");
 			main.setValue("runtime.login.adxserviceusr", TestHost.User);
 			main.setValue("runtime.login.adxservicepwd", AdxServeur.cryptPasswd(TestHost.Password));
-			CoreUi.Find<ObdelixComposant>(frm, "adxCompApplication").setValue("application.http.apachedir", Path.Combine(TestHost.AdxDir, "apache"));
+			ObdelixComposant app = CoreUi.Find<ObdelixComposant>(frm, "adxCompApplication");
+			app.setValue("application.http.apachedir", Path.Combine(TestHost.AdxDir, "apache"));
+			app.setValue("application.folders.flddirmain", Path.Combine(TestHost.AdxDir, "APP1/folders/SEED"));
+			Action(frm, "btnSaveSolution");
 			Func<string> trace = AnswerThenProgress(DialogResult.Yes);
 			Action(frm, "btnAppli");
 			Assert.NotNull(trace());
