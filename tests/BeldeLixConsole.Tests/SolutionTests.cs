@@ -427,5 +427,40 @@ namespace BeldeLix.Console.Tests
 			CoreUi.WaitFor(() => list.Items[0].SubItems[list.Items[0].SubItems.Count - 1].Text != "");
 			frm.Close();
 		}
+		/// <summary>Clicks the result pane's toolbar button of the text pTextId.</summary>
+		private static void Button(FrmConsole frm, string pTextId)
+		{
+			string text = BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText(pTextId);
+			foreach (Control c in frm.Controls.Find("panel1", true))
+			{
+				IModuleResultPane pane = c.Parent as IModuleResultPane;
+				if (pane == null) continue;
+				foreach (IToolBarButton b in pane.ActionToolBar)
+					if (b.Text == text) { b.Click(); return; }
+			}
+			Assert.True(false, pTextId);
+		}
+
+		[Fact]
+		public void RuntimesPanelEditsTheRuntimeVolumes()
+		{
+			ModuleSolution mod;
+			FrmConsole frm = Start(out mod);
+			IAdxSolution sol = Seed(mod, "VOL1", true);
+			string vol = Path.Combine(TestHost.AdxDir, "RUN1/adxvolumes");
+			File.WriteAllText(vol, "VOLUMES\nA:/data/a\n");
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadRuntimesResultPane(sol);
+			CoreUi.OnModal("Frm_AdxVol", f =>
+			{
+				TextBox box = (TextBox) f.Controls[0];
+				Assert.Equal("VOLUMES\r\nA:/data/a\r\n", box.Text);
+				box.Text = box.Text + "B:/data/b\r\n";
+				f.DialogResult = DialogResult.OK;
+			});
+			Button(frm, "btnEditAdxVolume");
+			Assert.Equal("VOLUMES\nA:/data/a\nB:/data/b\n", File.ReadAllText(vol));
+			frm.Close();
+		}
 	}
 }
