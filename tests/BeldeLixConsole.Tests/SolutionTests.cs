@@ -316,7 +316,6 @@ namespace BeldeLix.Console.Tests
 			ObdelixComposant app = CoreUi.Find<ObdelixComposant>(frm, "adxCompApplication");
 			app.setValue("application.http.apachedir", Path.Combine(TestHost.AdxDir, "apache"));
 			app.setValue("application.folders.flddirmain", Path.Combine(TestHost.AdxDir, "APP1/folders/SEED"));
-			Action(frm, "btnSaveSolution");
 			Func<string> trace = AnswerThenProgress(DialogResult.Yes);
 			Action(frm, "btnAppli");
 			Assert.NotNull(trace());
@@ -348,19 +347,19 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void LinkedServersPanelListsTheOtherComponentsWithTheirVersions()
 		{
-			string web = Path.Combine(TestHost.AdxDir, "WEB1");
+			string web = Path.Combine(TestHost.AdxDir, "LWEB1");
 			Directory.CreateDirectory(Path.Combine(web, "TOOLS/ADXADMIN"));
 			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(web, "TOOLS/ADXADMIN/adxadmin.sh"), true);
 			File.WriteAllText(Path.Combine(web, "TOOLS/ADXADMIN/family"), "WEB");
 			string insts = Path.Combine(Inst, "adxinstalls.xml");
-			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", Module("WEB1", "APACHE", "WEB", "web", "", "active") + "</install>"));
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", Module("LWEB1", "APACHE", "WEB", "web", "", "active") + "</install>"));
 			ModuleSolution mod;
 			FrmConsole frm = Start(out mod);
 			IAdxSolution sol = Seed(mod, "LINK1", true);
 			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
 			mod.SolutionCtrl.loadLinkedResultPane(sol);
 			ListView list = CoreUi.Find<ListView>(frm, "listView1");
-			Assert.Equal("WEB1", list.Items[0].Text);
+			Assert.Equal("LWEB1", list.Items[0].Text);
 			CoreUi.WaitFor(() => list.Items[0].SubItems[4].Text != "" && list.Items[0].SubItems[4].Text != BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("lblRunning"));
 			Assert.NotEqual("???", list.Items[0].SubItems[4].Text);
 			frm.Close();
