@@ -18,8 +18,9 @@ using Xunit;
 
 namespace BeldeLix.Console.Tests
 {
-	public class ExaleadTests
+	public class ExaleadTests : IDisposable
 	{
+		private readonly getSolutionList _solutions = ModuleCtrl.getSolutionListDelegate;
 		private static readonly string Exa = Path.Combine(TestHost.AdxDir, "EXA1");
 		private static readonly string Data = Path.Combine(Exa, "data");
 		private static readonly string Services = Path.Combine(TestHost.AdxDir, "services");
@@ -36,6 +37,9 @@ namespace BeldeLix.Console.Tests
 			ModuleCtrl.getSolutionListDelegate = () => new CAdxSolutionList(Xml("<solutions><solution name=\"SOL1\" type=\"X3\"><label>Sol</label><comment/><servername>localhost</servername><configpath>"
 				+ Path.Combine(TestHost.AdxDir, "SOL1") + "</configpath></solution></solutions>"), Config.getConfig());
 		}
+
+		/// <summary>The solution list the console had before (the Solution module's) is given back.</summary>
+		public void Dispose() { ModuleCtrl.getSolutionListDelegate = _solutions; }
 
 		private static string Module(string name, string type, string status)
 		{
