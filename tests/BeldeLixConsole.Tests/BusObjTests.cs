@@ -238,6 +238,7 @@ namespace BeldeLix.Console.Tests
 			// publication is taken back
 			Assert.Contains("Publication of the solution=Success", seen);
 			Assert.Contains("Database link of the BI solution=Error", seen);
+			CoreUi.WaitFor(() => !File.ReadAllText(Path.Combine(BoPath, "boworld.xml")).Contains("SOL1"));
 			Assert.DoesNotContain("SOL1", File.ReadAllText(Path.Combine(BoPath, "boworld.xml")));
 			Assert.DoesNotContain("BUSOBJ", File.ReadAllText(Path.Combine(SolPath, "solution.xml")));
 		}
