@@ -45,7 +45,7 @@ namespace BeldeLix.Console.Tests
 		}
 
 		/// <summary>The console as it starts with the Solution module in its modules folder; the host account is stored.</summary>
-		private static FrmConsole Start(out ModuleSolution mod)
+		internal static FrmConsole Start(out ModuleSolution mod)
 		{
 			string dir = Path.Combine(Config.DEFAULTCONFIGHOME, "modules");
 			Directory.CreateDirectory(dir);
@@ -70,20 +70,20 @@ namespace BeldeLix.Console.Tests
 			frm.Close();
 		}
 		/// <summary>The text of a message box (Mono's MessageBoxForm).</summary>
-		private static string Text(Form m)
+		internal static string Text(Form m)
 		{
 			return (string) m.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(m);
 		}
 
 		/// <summary>The wizard's Next with the row named pRow chosen in its list.</summary>
-		private static void Pick(Form f, string pRow)
+		internal static void Pick(Form f, string pRow)
 		{
 			ListView list = CoreUi.Find<ListView>(f, "listView1");
 			foreach (ListViewItem item in list.Items) item.Selected = (item.Text == pRow);
 			CoreUi.Find<Button>(f, "button2").PerformClick();
 		}
 
-		private static void Login(Form f)
+		internal static void Login(Form f)
 		{
 			CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
 			CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
@@ -138,7 +138,7 @@ namespace BeldeLix.Console.Tests
 			frm.Close();
 		}
 		/// <summary>A solution of the host's components saved on the host (solution.xml, listsolutions.xml) and in the local list.</summary>
-		private static IAdxSolution Seed(ModuleSolution mod, string pName, bool pbLocal)
+		internal static IAdxSolution Seed(ModuleSolution mod, string pName, bool pbLocal)
 		{
 			Config cfg = Config.getConfig();
 			CAdxInstall inst;
@@ -163,7 +163,7 @@ namespace BeldeLix.Console.Tests
 		}
 
 		/// <summary>Clicks the action (result pane) menu entry of the text pTextId.</summary>
-		private static void Action(FrmConsole frm, string pTextId)
+		internal static void Action(FrmConsole frm, string pTextId)
 		{
 			string text = BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText(pTextId);
 			MenuItem item = Find(frm.Menu.MenuItems, text);
@@ -226,7 +226,7 @@ namespace BeldeLix.Console.Tests
 			frm.Close();
 		}
 		/// <summary>Closes the progress dialog once its configurators ended (and its closing message, if any); the progress trace.</summary>
-		private static Func<string> OnProgressEnd()
+		internal static Func<string> OnProgressEnd()
 		{
 			string trace = null;
 			string close = BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("btnClose");
@@ -291,7 +291,7 @@ namespace BeldeLix.Console.Tests
 			frm.Close();
 		}
 		/// <summary>Answers pAnswer to the next message box, then closes the progress dialog at its end; the progress trace.</summary>
-		private static Func<string> AnswerThenProgress(DialogResult pAnswer)
+		internal static Func<string> AnswerThenProgress(DialogResult pAnswer)
 		{
 			Func<string> trace = null;
 			CoreUi.OnModal("MessageBoxForm", m => { m.DialogResult = pAnswer; trace = OnProgressEnd(); });
@@ -427,7 +427,7 @@ namespace BeldeLix.Console.Tests
 			frm.Close();
 		}
 		/// <summary>Clicks the result pane's toolbar button of the text pTextId.</summary>
-		private static void Button(FrmConsole frm, string pTextId)
+		internal static void Button(FrmConsole frm, string pTextId)
 		{
 			string text = BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText(pTextId);
 			foreach (Control c in frm.Controls.Find("panel1", true))

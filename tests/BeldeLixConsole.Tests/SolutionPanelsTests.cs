@@ -1,0 +1,112 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Reflection;
+using System.Windows.Forms;
+using BeldeLix.Console.AdxComponents;
+using BeldeLix.Console.Solution;
+using BeldeLix.Console.Resources.Configuration;
+using Xunit;
+
+namespace BeldeLix.Console.Tests
+{
+	/// <summary>Runtimes and folders panels of the Solution module; the host and its solution as in SolutionTests.</summary>
+	public class SolutionPanelsTests : IDisposable
+	{
+		private readonly string _port, _rt = Path.Combine(TestHost.AdxDir, "RUN1");
+
+		public SolutionPanelsTests()
+		{
+			new SolutionTests();
+			TcpListener l = new TcpListener(IPAddress.Loopback, 0);
+			l.Start(); _port = ((IPEndPoint) l.LocalEndpoint).Port.ToString(); l.Stop();
+			string insts = Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml");
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace(">1801<", ">" + _port + "<").Replace("</runtime.adxd.adxport>", "</runtime.adxd.adxport>"
+				+ "<runtime.login.adxserviceusr>" + TestHost.User + "</runtime.login.adxserviceusr><runtime.login.adxservicepwd>" + TestHost.Password + "</runtime.login.adxservicepwd>"));
+			// the runtime as its configuration leaves it: listener and session lister in bin, the start script in tmp, .profile
+			foreach (string d in new[] { "bin", "ebin", "tmp" }) Directory.CreateDirectory(Path.Combine(_rt, d));
+			foreach (string t in new[] { "adxd", "psadx" }) File.Copy(Path.Combine(TestHost.Out, "hostbin", t), Path.Combine(_rt, "bin", t), true);
+			File.WriteAllText(Path.Combine(_rt, "tmp/startadxd"), _rt + "/bin/adxd -s " + _port + " &\n");
+			File.WriteAllText(Path.Combine(_rt, ".profile"), "ADXDIR=" + _rt + "; export ADXDIR\n");
+			Process.Start("chmod", "-R 755 " + _rt + "/bin " + _rt + "/tmp").WaitForExit();
+		}
+
+		public void Dispose()
+		{
+			Process.Start("/bin/sh", "-c \"kill $(ps -eo pid,args | grep 'adxd.exe -s " + _port + "$' | grep -v grep | awk '{print $1}') 2>/dev/null\"").WaitForExit();
+		}
+
+		private static bool Listening(string pPort)
+		{
+			try { using (TcpClient c = new TcpClient()) c.Connect(IPAddress.Loopback, int.Parse(pPort)); return true; }
+			catch (SocketException) { return false; }
+		}
+
+		/// <summary>The runtimes panel of a seeded solution, its runtime row selected and activated.</summary>
+		private Control OpenRuntimes(out FrmConsole frm, out ModuleSolution mod, string pName)
+		{
+			frm = SolutionTests.Start(out mod);
+			IAdxSolution sol = SolutionTests.Seed(mod, pName, true);
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadRuntimesResultPane(sol);
+			ListView list = CoreUi.Find<ListView>(frm, "lvRuntimes");
+			list.Items[0].Selected = true;
+			Control pane = list.Parent;
+			while (pane.GetType().Name != "SolutionRuntimesPanel") pane = pane.Parent;
+			Call(pane, "lvRuntimes_ItemActivate", null, EventArgs.Empty);
+			return pane;
+		}
+
+		private static void Call(object pOn, string pMethod, params object[] pArgs)
+		{
+			pOn.GetType().GetMethod(pMethod, BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance).Invoke(pOn, pArgs);
+		}
+
+		/// <summary>Clicks the runtimes toolbar button of index pIndex (0 start, 1 stop, 2 restart, 4 users); message boxes are closed.</summary>
+		private static void Tool(Control pPane, int pIndex)
+		{
+			ToolBar bar = CoreUi.Find<ToolBar>(pPane, "toolBar1");
+			Timer boxes = new Timer();
+			boxes.Interval = 300;
+			boxes.Tick += delegate { foreach (Form f in Application.OpenForms) if (f.Modal && f.GetType().Name == "MessageBoxForm") { f.DialogResult = DialogResult.Yes; return; } };
+			boxes.Start();
+			Call(pPane, "toolBar1_ButtonClick", bar, new ToolBarButtonClickEventArgs(bar.Buttons[pIndex]));
+			boxes.Stop();
+		}
+
+		[Fact]
+		public void RuntimeStartsStopsAndRestarts()
+		{
+			FrmConsole frm;
+			ModuleSolution mod;
+			Control pane = OpenRuntimes(out frm, out mod, "RST1");
+			Tool(pane, 0);
+			CoreUi.WaitFor(() => Listening(_port));
+			Assert.True(Listening(_port));
+			Tool(pane, 1);
+			CoreUi.WaitFor(() => !Listening(_port));
+			Assert.False(Listening(_port));
+			Tool(pane, 2);
+			CoreUi.WaitFor(() => Listening(_port));
+			Assert.True(Listening(_port));
+			frm.Close();
+		}
+
+		[Fact]
+		public void UsersDialogListsTheRuntimeSessions()
+		{
+			File.WriteAllText(Path.Combine(_rt, "tmp/sessions"), _port + ":p4242 ADMIN SEED ENG 05:10\n1" + _port + ":p7 OTHER SEED ENG 05:11\n");
+			FrmConsole frm;
+			ModuleSolution mod;
+			Control pane = OpenRuntimes(out frm, out mod, "USR1");
+			string count = null, user = null;
+			CoreUi.OnModal("Frm_Sessions", f => { count = CoreUi.Find<TextBox>(f, "textBox1").Text; user = CoreUi.Find<ListView>(f, "listView1").Items[0].SubItems[2].Text; f.Close(); });
+			Tool(pane, 4);
+			Assert.EndsWith(" 1", count);
+			Assert.Equal("ADMIN", user);
+			frm.Close();
+		}
+	}
+}
