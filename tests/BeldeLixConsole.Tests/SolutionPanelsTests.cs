@@ -108,5 +108,59 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal("ADMIN", user);
 			frm.Close();
 		}
+
+		[Fact]
+		public void EnvironmentFileIsEditedAndSaved()
+		{
+			FrmConsole frm;
+			ModuleSolution mod;
+			OpenRuntimes(out frm, out mod, "ENV1");
+			SolutionTests.Action(frm, "mnuEditEnv");
+			Control editor = CoreUi.Find<Control>(frm, "scintillaEditor");
+			Assert.Contains("ADXDIR=", editor.Text);
+			editor.Text += "LANG=C\r\n";
+			SolutionTests.Action(frm, "btnSave");
+			Assert.EndsWith("LANG=C\n", File.ReadAllText(Path.Combine(_rt, ".profile")));
+			frm.Close();
+		}
+
+		[Fact]
+		public void MissingAdcrapLocalIsCopiedFromTheStandardOneAndEdited()
+		{
+			File.WriteAllText(Path.Combine(_rt, "ebin/adcrap.std"), "# standard\n");
+			FrmConsole frm;
+			ModuleSolution mod;
+			OpenRuntimes(out frm, out mod, "CRP1");
+			CoreUi.OnModal("MessageBoxForm", m => m.DialogResult = DialogResult.Yes);
+			SolutionTests.Action(frm, "mnuEditAdCrap");
+			Control editor = CoreUi.Find<Control>(frm, "scintillaEditor");
+			Assert.Contains("# standard", editor.Text);
+			editor.Text = "# local\r\n";
+			SolutionTests.Action(frm, "btnSave");
+			Assert.Equal("# local\n", File.ReadAllText(Path.Combine(_rt, "ebin/adcrap.local")));
+			frm.Close();
+		}
+
+		[Fact]
+		public void TmpFolderIsBrowsedAndAFileSaved()
+		{
+			File.WriteAllText(Path.Combine(_rt, "tmp/adxd.log"), "started\n");
+			FrmConsole frm;
+			ModuleSolution mod;
+			OpenRuntimes(out frm, out mod, "TMP1");
+			string box = null;
+			CoreUi.OnModal("MessageBoxForm", m => { box = SolutionTests.Text(m); m.Close(); });
+			SolutionTests.Action(frm, "mnuEditTmpDir");
+			Assert.Null(box);
+			ListView list = CoreUi.Find<ListView>(frm, "listView1");
+			foreach (ListViewItem item in list.Items) item.Selected = item.Text == "adxd.log";
+			Control editor = CoreUi.Find<Control>(frm, "scintillaEditor");
+			Assert.Equal("started\r\n", editor.Text);
+			typeof(Control).GetMethod("OnKeyPress", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(editor, new object[] { new KeyPressEventArgs('x') });
+			editor.Text = "seen\r\n";
+			SolutionTests.Action(frm, "btnSave");
+			Assert.Equal("seen\n", File.ReadAllText(Path.Combine(_rt, "tmp/adxd.log")));
+			frm.Close();
+		}
 	}
 }
