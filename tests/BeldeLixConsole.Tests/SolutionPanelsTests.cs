@@ -35,7 +35,7 @@ namespace BeldeLix.Console.Tests
 
 		public void Dispose()
 		{
-			Process.Start("/bin/sh", "-c \"kill $(ps -eo pid,args | grep 'adxd.exe -s " + _port + "$' | grep -v grep | awk '{print $1}') 2>/dev/null\"").WaitForExit();
+			Process.Start("/bin/sh", "-c \"kill $(ps -eo pid,args | grep -E 'adxd.exe -s (" + _port + "|" + (int.Parse(_port) + 1) + ")$' | grep -v grep | awk '{print $1}') 2>/dev/null\"").WaitForExit();
 		}
 
 		private static bool Listening(string pPort)
@@ -160,6 +160,52 @@ namespace BeldeLix.Console.Tests
 			editor.Text = "seen\r\n";
 			SolutionTests.Action(frm, "btnSave");
 			Assert.Equal("seen\n", File.ReadAllText(Path.Combine(_rt, "tmp/adxd.log")));
+			frm.Close();
+		}
+
+		[Fact]
+		public void TestRuntimeIsAddedConfiguredAndUnconfigured()
+		{
+			string rt2 = Path.Combine(TestHost.AdxDir, "RUN2"), port2 = (int.Parse(_port) + 1).ToString();
+			foreach (string d in new[] { "bin", "ebin", "tmp" }) Directory.CreateDirectory(Path.Combine(rt2, d));
+			foreach (string t in new[] { "adxd", "psadx", "valfil" }) File.Copy(Path.Combine(TestHost.Out, "hostbin", t), Path.Combine(rt2, "bin", t), true);
+			File.Copy(Path.Combine(TestHost.Out, "hostbin/adcrap"), Path.Combine(rt2, "ebin/adcrap"), true);
+			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "ora/bin"));
+			File.Copy(Path.Combine(TestHost.Out, "hostbin/sqlplus"), Path.Combine(TestHost.AdxDir, "ora/bin/sqlplus"), true);
+			Process.Start("chmod", "-R 755 " + rt2 + " " + TestHost.AdxDir + "/ora").WaitForExit();
+			string insts = Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml");
+			string run1 = File.ReadAllText(insts);
+			run1 = run1.Substring(run1.IndexOf("<module name=\"RUN1\""));
+			run1 = run1.Substring(0, run1.IndexOf("</module>") + 9);
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", run1.Replace("RUN1", "RUN2").Replace("\"MAIN\"", "\"TEST\"").Replace(">" + _port + "<", ">" + port2 + "<")
+				.Replace("<runtime.adxd.adxport>", "<runtime.adxd.adxlan>ENG</runtime.adxd.adxlan><runtime.odbc.dbhome>" + TestHost.AdxDir + "/ora</runtime.odbc.dbhome><runtime.odbc.dblink/>"
+				+ "<runtime.adxd.adxserialpath>" + TestHost.AdxDir + "/serial</runtime.adxd.adxserialpath><runtime.adxd.adxport>") + "</install>")
+				.Replace("<component.application.installstatus>", "<application.folders.flddirmain>" + TestHost.AdxDir + "/APP1/X3</application.folders.flddirmain><component.application.installstatus>")
+				.Replace("<database.software.dbver>", "<database.software.dbhome>" + TestHost.AdxDir + "/ora</database.software.dbhome><database.software.dbver>"));
+			FrmConsole frm;
+			ModuleSolution mod;
+			OpenRuntimes(out frm, out mod, "ADD1");
+			CoreUi.OnModal("AdxFrmInstallation", f => { SolutionTests.Login(f); SolutionTests.Pick(f, "RUN2"); });
+			SolutionTests.Action(frm, "mnuAddRuntime");
+			ListView list = CoreUi.Find<ListView>(frm, "lvRuntimes");
+			Assert.Equal(2, list.Items.Count);
+			foreach (ListViewItem item in list.Items) item.Selected = item.Text == "RUN2";
+			Control pane = list.Parent;
+			while (pane.GetType().Name != "SolutionRuntimesPanel") pane = pane.Parent;
+			Call(pane, "lvRuntimes_ItemActivate", null, EventArgs.Empty);
+			Func<string> trace = SolutionTests.AnswerThenProgress(DialogResult.Yes);
+			Call(pane, "ConfigRuntime_Click", null, EventArgs.Empty);
+			Assert.NotNull(trace());
+			Assert.True(File.Exists(Path.Combine(rt2, "tmp/startadxd")), trace());
+			Assert.True(Listening(port2));
+			list = CoreUi.Find<ListView>(frm, "lvRuntimes");
+			foreach (ListViewItem item in list.Items) item.Selected = item.Text == "RUN2";
+			Call(pane, "lvRuntimes_ItemActivate", null, EventArgs.Empty);
+			Func<string> drop = null;
+			CoreUi.OnModal("MessageBoxForm", m => { m.DialogResult = DialogResult.Yes; drop = SolutionTests.AnswerThenProgress(DialogResult.Yes); });
+			Call(pane, "DeleteRuntime_Click", null, EventArgs.Empty);
+			Assert.Contains("[End]", drop());
+			Assert.False(Listening(port2));
 			frm.Close();
 		}
 	}
