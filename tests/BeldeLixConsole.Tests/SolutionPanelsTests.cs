@@ -208,5 +208,30 @@ namespace BeldeLix.Console.Tests
 			Assert.False(Listening(port2));
 			frm.Close();
 		}
+
+		/// <summary>Fills the next input dialog (Frm_Saisie) with pValue and confirms it; then pNext.</summary>
+		private static void Input(string pValue, Action pNext)
+		{
+			CoreUi.OnModal("Frm_Saisie", f => { CoreUi.Find<TextBox>(f, "tbValeur").Text = pValue; pNext(); CoreUi.Find<Button>(f, "btOk").PerformClick(); });
+		}
+
+		[Fact]
+		public void FolderPasswordIsChanged()
+		{
+			FrmConsole frm = SolutionTests.Start(out ModuleSolution mod);
+			IAdxSolution sol = SolutionTests.Seed(mod, "PWD1", true);
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadFoldersResultPane(sol);
+			foreach (ListViewItem item in CoreUi.Find<ListView>(frm, "listView1").Items) item.Selected = item.Text == "DEMO";
+			Func<string> trace = null;
+			Input("oldpw", () => Input("newpw", () => Input("newpw", () => trace = SolutionTests.AnswerThenProgress(DialogResult.Yes))));
+			SolutionTests.Button(frm, "btnPassFld");
+			Assert.NotNull(trace());
+			string log = File.ReadAllText(Path.Combine(TestHost.AdxDir, "tmp/database.log"));
+			Assert.Contains("-S -L DEMO/oldpw", log);
+			Assert.Contains("alter user DEMO identified by newpw", log);
+			Assert.Contains("adxora -b SID1 -u DEMO -p newpw DEMO", log);
+			frm.Close();
+		}
 	}
 }
