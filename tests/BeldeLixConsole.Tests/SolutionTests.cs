@@ -299,10 +299,10 @@ namespace BeldeLix.Console.Tests
 		}
 
 		[Fact]
-		public void MainPanelRunsTheApplicationConfiguratorsAndUnconfigures()
+		public void MainPanelConfiguresTheApplicationWithItsMainRuntimeAndHttp()
 		{
 			string insts = Path.Combine(Inst, "adxinstalls.xml");
-			File.WriteAllText(insts, File.ReadAllText(insts).Replace("<database.software.dbver>", "<database.software.dbsver>2</database.software.dbsver>"
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace("<database.software.dbver>", "<database.software.dbsver>2</database.software.dbsver><database.software.dbhome>" + Path.Combine(TestHost.AdxDir, "oracle") + "</database.software.dbhome>"
 				+ "<database.software.oraport>1521</database.software.oraport><database.adonix.orasizsys>500</database.adonix.orasizsys>"
 				+ "<database.adonix.orasiztmp>200</database.adonix.orasiztmp><database.adonix.orasizundo>200</database.adonix.orasizundo>"
 				+ "<database.adonix.oraundotimret>900</database.adonix.oraundotimret><database.adonix.oranbprocess>200</database.adonix.oranbprocess>"
@@ -310,19 +310,42 @@ namespace BeldeLix.Console.Tests
 			ModuleSolution mod;
 			IAdxSolution sol;
 			FrmConsole frm = OpenMain(out mod, out sol, "APPC1", CAdxComponentStatus.ACTIVE);
+			foreach (string t in new[] { "oracle/bin/sqlplus", "RUN1/bin/adxd", "RUN1/bin/valfil", "RUN1/ebin/adcrap" })
+			{
+				Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(TestHost.AdxDir, t)));
+				File.Copy(Path.Combine(TestHost.Out, "hostbin", Path.GetFileName(t)), Path.Combine(TestHost.AdxDir, t), true);
+				System.Diagnostics.Process.Start("chmod", "755 " + Path.Combine(TestHost.AdxDir, t)).WaitForExit();
+			}
+			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "RUN1/tmp"));
+			string seed = Path.Combine(TestHost.AdxDir, "APP1/folders/X3");
+			foreach (string d in new[] { "FIL", "FILPLAT", "FILPLATSYS", "../../X3_PUB" }) Directory.CreateDirectory(Path.Combine(seed, d));
+			foreach (string ext in new[] { ".dat", ".fde", ".ora" }) File.WriteAllText(Path.Combine(seed, "FILPLAT/ABANK" + ext), "ABANK");
+			foreach (string t in new[] { "ADOSSIER", "ADOSACT", "ADOSDIM" })
+			{
+				// a folder table description: 4 header lines, the number of fields, then name, type, -, dimension
+				File.WriteAllText(Path.Combine(seed, "FILPLATSYS/" + t + ".srf"), t);
+				File.WriteAllText(Path.Combine(seed, "FILPLATSYS/" + t + ".ora"), t + "\n1\n1\n1\n1\nDOSSIER\t4\t0\t1\t\n");
+			}
 			ObdelixComposant main = CoreUi.Find<ObdelixComposant>(frm, "adxCompMainRuntime");
 			main.setValue("runtime.login.adxserviceusr", TestHost.User);
 			main.setValue("runtime.login.adxservicepwd", AdxServeur.cryptPasswd(TestHost.Password));
 			ObdelixComposant app = CoreUi.Find<ObdelixComposant>(frm, "adxCompApplication");
 			app.setValue("application.http.apachedir", Path.Combine(TestHost.AdxDir, "apache"));
-			app.setValue("application.folders.flddirmain", Path.Combine(TestHost.AdxDir, "APP1/folders/SEED"));
+			app.setValue("application.http.hostnamepublic", "localhost");
+			app.setValue("application.http.portpublic", "80");
+			app.setValue("application.folders.flddirmain", Path.Combine(TestHost.AdxDir, "APP1/folders/X3"));
 			Func<string> trace = AnswerThenProgress(DialogResult.Yes);
 			Action(frm, "btnAppli");
-			Assert.NotNull(trace());
-			trace = AnswerThenProgress(DialogResult.Yes);
-			Action(frm, "btnDeconf");
-			Assert.NotNull(trace());
-			Assert.False(mod.getSolutionList().Contains("APPC1"));
+			// the view reopened as the console does for the pushed button
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadSolutionResultPane(sol);
+			Assert.Equal("active", CoreUi.Find<ObdelixComposant>(frm, "adxCompApplication").getValue("component.application.installstatus"));
+			Assert.Contains("[End]", trace());
+			trace = OnProgressEnd();
+			Action(frm, "btnConfHttp");
+			Assert.Contains("[End]", trace());
+			// the runtime daemon stopped as the runtime stop does (found with ps, kill -9)
+			System.Diagnostics.Process.Start("sh", "-c \"kill -9 $(ps -eo pid,args | grep '[a]dxd.exe -s 1801' | cut -c1-8)\"").WaitForExit();
 			frm.Close();
 		}
 		[Fact]

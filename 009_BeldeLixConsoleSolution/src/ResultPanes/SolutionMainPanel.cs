@@ -811,6 +811,8 @@ namespace BeldeLix.Console.Solution.ResultPanes {
 
                     if (this.verifRuntimeParams() && this.verifApplicationParams()) {
                         try {
+                            // the main runtime configured in the same run reads the application of the solution
+                            this.updateApplicationComponent();
                             IAdxComponent appComp = this.getUpdatedApplicationComponent();
                             IAdxComponent mainComp = this.getUpdatedRuntimeComponent();
 
