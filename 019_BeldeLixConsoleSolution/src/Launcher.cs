@@ -812,7 +812,7 @@ namespace BeldeLix.Console.Solution
             args.Add("False");
             args.Add(pstrSizDat);
             args.Add(pstrSizIdx);
-            args.Add(pbUseGrp.ToString());
+            args.Add(pbUseGrp ? "2" : "1");
             args.Add(pstrAdxUsr);
             args.Add(pstrAdxPwd);
             args.Add(pstrDosRef);
@@ -862,7 +862,7 @@ namespace BeldeLix.Console.Solution
                 args.Add("False");
                 args.Add(pstrSizDat);
                 args.Add(pstrSizIdx);
-                args.Add(pbUseGrp.ToString());
+                args.Add(pbUseGrp ? "2" : "1");
                 args.Add(pstrAdxUsr);
                 args.Add(pstrAdxPwd);
                 args.Add(pstrDosRef);
