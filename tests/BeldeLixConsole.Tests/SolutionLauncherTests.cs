@@ -68,5 +68,15 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal(19, Launch("-a " + _account + " -T \"" + Target("LBAD", "NOAPP") + "\" -C"));
 			Assert.Equal(70, Launch("-a " + _account + " -T \"" + Target("LSOL2", "LAPP") + "\" -D 9"));
 		}
+
+		[Fact]
+		public void PickListsAndChecksAnswerForThisHost()
+		{
+			string hosts = "-a " + _account + " -H localhost -B localhost ";
+			Assert.Equal(0, Launch(hosts + "--ApacheDirList \"" + Path.Combine(TestHost.Root, "apache.txt") + "\""));
+			// a Unix host has no registry to list the Oracle homes from
+			Assert.Equal(26, Launch(hosts + "--OraHomeList \"" + Path.Combine(TestHost.Root, "ora.txt") + "\""));
+			Assert.Equal(0, Launch("-a " + _account + " -T \"" + Target("LCHK", "LAPP") + "\" --VerifPort 1802"));
+		}
 	}
 }
