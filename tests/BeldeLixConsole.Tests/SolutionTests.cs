@@ -301,14 +301,32 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void MainPanelConfiguresTheApplicationWithItsMainRuntimeAndHttp()
 		{
+			ModuleSolution mod;
+			IAdxSolution sol;
+			ConfigureMain(out mod, out sol).Close();
+		}
+		[Fact]
+		public void MainPanelUnconfiguresTheConfiguredApplication()
+		{
+			ModuleSolution mod;
+			IAdxSolution sol;
+			FrmConsole frm = ConfigureMain(out mod, out sol);
+			File.Copy(Path.Combine(TestHost.Out, "hostbin", "psadx"), Path.Combine(TestHost.AdxDir, "RUN1/bin/psadx"), true);
+			System.Diagnostics.Process.Start("chmod", "755 " + Path.Combine(TestHost.AdxDir, "RUN1/bin/psadx")).WaitForExit();
+			Func<string> trace = AnswerThenProgress(DialogResult.Yes);
+			Action(frm, "btnDeconf");
+			Assert.Contains("[End]", trace());
+			Assert.False(mod.getSolutionList().Contains(sol.Name));
+			frm.Close();
+		}
+		private FrmConsole ConfigureMain(out ModuleSolution mod, out IAdxSolution sol)
+		{
 			string insts = Path.Combine(Inst, "adxinstalls.xml");
 			File.WriteAllText(insts, File.ReadAllText(insts).Replace("<database.software.dbver>", "<database.software.dbsver>2</database.software.dbsver><database.software.dbhome>" + Path.Combine(TestHost.AdxDir, "oracle") + "</database.software.dbhome>"
 				+ "<database.software.oraport>1521</database.software.oraport><database.adonix.orasizsys>500</database.adonix.orasizsys>"
 				+ "<database.adonix.orasiztmp>200</database.adonix.orasiztmp><database.adonix.orasizundo>200</database.adonix.orasizundo>"
 				+ "<database.adonix.oraundotimret>900</database.adonix.oraundotimret><database.adonix.oranbprocess>200</database.adonix.oranbprocess>"
 				+ "<database.adonix.oranbfiles>200</database.adonix.oranbfiles><database.software.dbver>"));
-			ModuleSolution mod;
-			IAdxSolution sol;
 			FrmConsole frm = OpenMain(out mod, out sol, "APPC1", CAdxComponentStatus.ACTIVE);
 			foreach (string t in new[] { "oracle/bin/sqlplus", "RUN1/bin/adxd", "RUN1/bin/valfil", "RUN1/ebin/adcrap" })
 			{
@@ -346,7 +364,7 @@ namespace BeldeLix.Console.Tests
 			Assert.Contains("[End]", trace());
 			// the runtime daemon stopped as the runtime stop does (found with ps, kill -9)
 			System.Diagnostics.Process.Start("sh", "-c \"kill -9 $(ps -eo pid,args | grep '[a]dxd.exe -s 1801' | cut -c1-8)\"").WaitForExit();
-			frm.Close();
+			return frm;
 		}
 		[Fact]
 		public void PropertiesPanelSavesLabelAndCommentOnTheHostAndLocally()
