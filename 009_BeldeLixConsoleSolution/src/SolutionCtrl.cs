@@ -2051,7 +2051,7 @@ namespace BeldeLix.Console.Solution
 				}
 			}
 			if (adxAdmin.PlateForm == ConfigCST.CST_UNIX)
-				response = (adxAdmin.AdxSadfsqCli).isFileExistDos(adxAdmin.getAdxDir() + "/inst/adxinstalls.xml");
+				response = (adxAdmin.AdxSadfsqCli).isFileExistUnix(adxAdmin.getAdxDir() + "/inst/adxinstalls.xml");
 			else
 				response = (adxAdmin.AdxSadfsqCli).isFileExistDos(adxAdmin.getAdxDir() + "\\inst\\adxinstalls.xml");
 
