@@ -175,7 +175,7 @@ namespace BeldeLix.Console.Tests
 			frm.Close();
 		}
 
-		[Fact(Skip = "fails or waits on an error dialog since the last merges; to be looked into (issue 12)")]
+		[Fact]
 		public void UpdateReinstallsTheRunningInstanceAndActivatesIt()
 		{
 			Installed("EXA1");
@@ -183,7 +183,7 @@ namespace BeldeLix.Console.Tests
 			ModuleExalead mod;
 			FrmConsole frm = Start(out mod);
 			ExaleadConfigurator cfg = Run(mod, Added(mod), "config", null);
-			Assert.Equal(new[] { "ok", "ok", "ok", "ok", "ok", "ok", "ok", "ok", "ok" }, Steps(cfg));
+			Assert.True(string.Join(",", Steps(cfg)) == "ok,ok,ok,ok,ok,ok,ok,ok,ok", ((BeldeLix.Console.Traces.MemoryTrace) cfg.ConfiguratorTrace).getTraceContent());
 			Assert.Equal("active", Status("EXA1"));
 			Assert.True(File.Exists(Path.Combine(Services, "Exalead CloudView - EXA1")));
 			Assert.Equal("2", File.ReadAllText(Path.Combine(Data, "config/slices")).Trim());
@@ -194,7 +194,7 @@ namespace BeldeLix.Console.Tests
 			frm.Close();
 		}
 
-		[Fact(Skip = "fails or waits on an error dialog since the last merges; to be looked into (issue 12)")]
+		[Fact]
 		public void SearchApplicationSettingsAreWrittenIntoTheInstanceConfiguration()
 		{
 			Installed("EXA1");
@@ -202,7 +202,7 @@ namespace BeldeLix.Console.Tests
 			ModuleExalead mod;
 			FrmConsole frm = Start(out mod);
 			ExaleadConfigurator cfg = new ExaleadConfigurator(Xml(Added(mod).SelectSingleNode("//module").OuterXml), "config", (IAdxSolution) null, null, mod.ExaleadCtrl, Config.getConfig("Exalead"));
-			Assert.Equal("ok", cfg.configSpe());
+			Assert.True(cfg.configSpe() == "ok", ((BeldeLix.Console.Traces.MemoryTrace) cfg.ConfiguratorTrace).getTraceContent());
 			Assert.True(File.Exists(Path.Combine(Data, "javabin/sage.jar")));
 			Assert.Contains("<gatewayPort>15011</gatewayPort>", File.ReadAllText(Path.Combine(Data, "SageSearchUI/war-directory/WEB-INF/Instal.xml")));
 			Assert.Contains("JavaAnalyzer", File.ReadAllText(Path.Combine(Data, "config/Deployment.xml")));
@@ -217,7 +217,7 @@ namespace BeldeLix.Console.Tests
 			public void Delete() { DeleteRuntime_Click(null, null); }
 		}
 
-		[Fact(Skip = "fails or waits on an error dialog since the last merges; to be looked into (issue 12)")]
+		[Fact]
 		public void RuntimesPaneAddsConfiguresStartsStopsAndDeletesARuntime()
 		{
 			Installed("EXA1");
