@@ -285,7 +285,7 @@ namespace BeldeLix.Console.Tests
 			Func<string> trace = OnProgressEnd();
 			Action(frm, "btnData");
 			string script = File.ReadAllText(Path.Combine(TestHost.AdxDir, "DB1/scripts/create_db.sql"));
-			Assert.Contains("create database SID1", script);
+			Assert.True(script.Contains("create database SID1"), trace());
 			Assert.Contains("SYS/syspw AS SYSDBA", script);
 			Assert.Contains("ORACLE_HOME=/opt/oracle;", File.ReadAllText(Path.Combine(TestHost.AdxDir, "DB1/scripts/create_db.sh")));
 			frm.Close();
@@ -363,7 +363,7 @@ namespace BeldeLix.Console.Tests
 			Action(frm, "btnConfHttp");
 			Assert.Contains("[End]", trace());
 			// the runtime daemon stopped as the runtime stop does (found with ps, kill -9)
-			System.Diagnostics.Process.Start("sh", "-c \"kill -9 $(ps -eo pid,args | grep '[a]dxd.exe -s 1801' | cut -c1-8)\"").WaitForExit();
+			System.Diagnostics.Process.Start("sh", "-c \"kill -9 $(ps -eo pid,args | grep '[a]dxd.exe -s 1801' | awk '{print $1}')\"").WaitForExit();
 			return frm;
 		}
 		[Fact]

@@ -17,7 +17,7 @@ Public Class ConfiguratorJobs
         Dim conf As New SrvApplication(h.Sol, h.Sol.ComponentApplication.toXml(), h.Sol.ComponentRuntimeMain.toXml(), args, h.Ctrl, h.Cfg)
         Dim trace As String = SolutionHost.Run(conf)
         For Each status As XmlNode In conf.XmlProgress.SelectNodes("/progress/step/status")
-            Assert.Contains(status.InnerText, {"ok", "warn"})
+            Assert.True(status.InnerText = "ok" OrElse status.InnerText = "warn", trace)
         Next
         Return trace
     End Function
