@@ -82,7 +82,7 @@ namespace com.adonix.x3.comm.client
 			return kept;
 		}
 
-		/// <summary>False for the port of a runtime of this host whose listener is not started.</summary>
+		/// <summary>False for the port of a runtime of this host whose listener (the adxd stand-in) is not started.</summary>
 		public static bool Answers(string port)
 		{
 			string file = Path.Combine(AdxDir, "inst/adxinstalls.xml");
@@ -93,8 +93,18 @@ namespace com.adonix.x3.comm.client
 			foreach (XmlNode node in doc.SelectNodes("//module[@family='RUNTIME']/runtime.adxd.adxport"))
 				runtimePort |= node.InnerText.Trim() == port.Trim();
 			if (!runtimePort) return true;
-			try { using (TcpClient client = new TcpClient()) client.Connect(IPAddress.Loopback, int.Parse(port)); return true; }
+			// the listener greets each connection; one killed but not yet gone still lets the system connect, and greets none
+			try
+			{
+				using (TcpClient client = new TcpClient())
+				{
+					client.Connect(IPAddress.Loopback, int.Parse(port));
+					client.ReceiveTimeout = 5000;
+					return client.GetStream().ReadByte() >= 0;
+				}
+			}
 			catch (SocketException) { return false; }
+			catch (IOException) { return false; }
 		}
 
 		/// <summary>Runs a command with /bin/sh (as sh -c would, the command text kept in a file) and waits for it.</summary>

@@ -1,7 +1,7 @@
 // Stand-in for the runtime listener (adxd) of a runtime on its host; this machine is the host.
 // The adxd script (out/hostbin/adxd, copied into <runtime path>/bin) runs it as `adxd -s <port>`: it listens on
-// the loopback port until killed, which is what the host's admin client sees of a started runtime
-// (a runtime whose port does not answer is stopped).
+// the loopback port until killed and greets each connection with a line feed, which is what the host's admin
+// client sees of a started runtime (a runtime whose port does not greet is stopped).
 using System;
 using System.Net;
 using System.Net.Sockets;
@@ -22,7 +22,7 @@ namespace BeldeLix.Stubs.HostTools
 			listener.Start();
 			while (true)
 			{
-				listener.AcceptTcpClient().Close();
+				using (TcpClient client = listener.AcceptTcpClient()) client.GetStream().WriteByte((byte) '\n');
 			}
 		}
 	}

@@ -40,8 +40,10 @@ namespace BeldeLix.Console.Tests
 
 		private static bool Listening(string pPort)
 		{
-			try { using (TcpClient c = new TcpClient()) c.Connect(IPAddress.Loopback, int.Parse(pPort)); return true; }
+			// the runtime listener greets each connection (a killed one may still let the system connect)
+			try { using (TcpClient c = new TcpClient()) { c.Connect(IPAddress.Loopback, int.Parse(pPort)); c.ReceiveTimeout = 5000; return c.GetStream().ReadByte() >= 0; } }
 			catch (SocketException) { return false; }
+			catch (IOException) { return false; }
 		}
 
 		/// <summary>The runtimes panel of a seeded solution, its runtime row selected and activated.</summary>

@@ -105,8 +105,9 @@ namespace BeldeLix.Console.Tests
 				Login(f);
 				Pick(f, "DB1");
 				f.Controls.Find("txtName", true)[0].Text = pName;
-				refusal = CoreUi.OnModal("MessageBoxForm", m => { refused = Text(m); m.Close(); f.Close(); });
+				refusal = CoreUi.OnModal("MessageBoxForm", m => { refused = Text(m); m.Close(); });
 				CoreUi.Find<Button>(f, "button2").PerformClick();
+				if (refused != null) f.Close();
 			});
 			((SolutionScopePane) mod.ModuleScopePane).NewSolution(null, EventArgs.Empty);
 			if (refusal != null) refusal.Stop();
@@ -446,8 +447,9 @@ namespace BeldeLix.Console.Tests
 			string refused = null;
 			CoreUi.OnModal("Frm_ImpFold", f =>
 			{
-				CoreUi.OnModal("MessageBoxForm", m => { refused = Text(m); m.Close(); f.Close(); });
+				CoreUi.OnModal("MessageBoxForm", m => { refused = Text(m); m.Close(); });
 				f.AcceptButton.PerformClick();
+				f.Close();
 			});
 			Action(frm, "btnImport");
 			Assert.Equal("The folder name is required.", refused);

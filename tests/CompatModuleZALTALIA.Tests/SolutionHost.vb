@@ -97,11 +97,15 @@ Public Class SolutionHost
     ''' <summary>True while a listener answers on the port.</summary>
     Public Shared Function Listening(rtPort As String) As Boolean
         Try
+            ' the runtime listener greets each connection (a killed one may still let the system connect)
             Using c As New TcpClient()
                 c.Connect(IPAddress.Loopback, CInt(rtPort))
+                c.ReceiveTimeout = 5000
+                Return c.GetStream().ReadByte() >= 0
             End Using
-            Return True
         Catch ex As SocketException
+            Return False
+        Catch ex As IOException
             Return False
         End Try
     End Function
