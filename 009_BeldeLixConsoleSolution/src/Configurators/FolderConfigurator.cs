@@ -692,7 +692,7 @@ namespace BeldeLix.Console.Solution.Configurators
             }
 
             this._traceHelper.info(this._txtHelper.getText("msgEndExtractTablesUx"));
-            return strRetour;
+            return "ok";
         }
 
         public virtual string extractTablesWin32(string pstrFolder, string pstrFolderPath, string pstrFolderPathSVG, ArrayList plstTables, ArrayList plstViews, bool pbSVGNoData)
@@ -833,7 +833,7 @@ namespace BeldeLix.Console.Solution.Configurators
             }
 
             this._traceHelper.info(this._txtHelper.getText("msgEndExtractTablesWin"));
-            return strRetour;
+            return "ok";
         }
 
         public virtual string extractSequence(string pstrFolder, string pstrDbAdminPass, string pstrFolderPathSVG, ArrayList plstTables, ArrayList plstViews, bool pbSVGNoData, bool pbUseDbImp)
@@ -938,7 +938,7 @@ namespace BeldeLix.Console.Solution.Configurators
             }
 
             this._traceHelper.info(this._txtHelper.getText("msgEndExtractSeqUx"));
-            return strRetour;
+            return "ok";
         }
 
         public virtual string extractSequenceWin32Ora(string pstrFolder, string pstrDbAdminPass, string pstrFolderPathSVG, ArrayList plstTables, ArrayList plstViews, bool pbSVGNoData, bool pbUseDbImp)
@@ -1014,7 +1014,7 @@ namespace BeldeLix.Console.Solution.Configurators
             }
 
             this._traceHelper.info(this._txtHelper.getText("msgEndExtractSeqWxo"));
-            return strRetour;
+            return "ok";
         }
 
         public virtual string extractSequenceWin32Sql(string pstrFolder, string pstrDbAdminPass, string pstrFolderPathSVG, ArrayList plstTables, ArrayList plstViews, bool pbSVGNoData, bool pbUseDbImp)
@@ -1086,7 +1086,7 @@ namespace BeldeLix.Console.Solution.Configurators
             }
 
             this._traceHelper.info(this._txtHelper.getText("msgEndExtractSeqWxs"));
-            return strRetour;
+            return "ok";
         }
 
         //Creer les fichiers SRF : AdxSrf.exe sous Windows, awk sur hote UNIX
