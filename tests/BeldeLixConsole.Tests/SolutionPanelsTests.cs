@@ -1,12 +1,15 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
 using System.Windows.Forms;
 using BeldeLix.Console.AdxComponents;
+using BeldeLix.Console.Comm;
 using BeldeLix.Console.Solution;
+using BeldeLix.Console.Solution.Forms.Components;
 using BeldeLix.Console.Resources.Configuration;
 using Xunit;
 
@@ -16,6 +19,14 @@ namespace BeldeLix.Console.Tests
 	public class SolutionPanelsTests : IDisposable
 	{
 		private readonly string _port, _rt = Path.Combine(TestHost.AdxDir, "RUN1");
+
+		static SolutionPanelsTests()
+		{
+			// Mono now and then paints the progress dialog's help link with a link region it has not measured (ArgumentNullException in
+			// LinkLabelPainter.Draw): with no handler Mono ends the application (every window closed under the running job). Only that
+			// paint glitch is let pass; a repaint follows.
+			Application.ThreadException += (s, e) => { if (!e.Exception.StackTrace.Contains("LinkLabelPainter")) throw e.Exception; };
+		}
 
 		public SolutionPanelsTests()
 		{
@@ -231,6 +242,205 @@ namespace BeldeLix.Console.Tests
 			Assert.Contains("-S -L DEMO/oldpw", log);
 			Assert.Contains("alter user DEMO identified by newpw", log);
 			Assert.Contains("adxora -b SID1 -u DEMO -p newpw DEMO", log);
+			frm.Close();
+		}
+
+		/// <summary>Answers the next message boxes in turn, then closes the progress dialog at its end; the progress trace.</summary>
+		private static Func<string> Answers(params DialogResult[] pAnswers)
+		{
+			if (pAnswers.Length == 1) return SolutionTests.AnswerThenProgress(pAnswers[0]);
+			Func<string> trace = null;
+			CoreUi.OnModal("MessageBoxForm", m => { m.DialogResult = pAnswers[0]; trace = Answers(pAnswers.Skip(1).ToArray()); });
+			return () => trace == null ? null : trace();
+		}
+
+		/// <summary>A folder's parameter files: folder parameters (PARAM.ini), its mother folder ROOT and language (APL.ini).</summary>
+		private static void Ini(string pFolder)
+		{
+			File.WriteAllText(Path.Combine(pFolder, "PARAM.ini"), "ADS\nDOSSIER\n4\n\n#\nADA\n#\nADE\n#\n");
+			File.WriteAllText(Path.Combine(pFolder, "APL.ini"), "[APL]\nadxmother(0) = \"ROOT\"\nadxlan = \"ENG\"\n");
+		}
+
+		private static string Host(string pPath)
+		{
+			return File.ReadAllText(Path.Combine(TestHost.AdxDir, pPath));
+		}
+
+		/// <summary>
+		/// The folders panel of a seeded solution whose application APP1 is configured (mother folder ROOT, runtime .profile
+		/// with the database client) and whose folder DEMO holds the tables ABANK and ACCES; DEMO selected.
+		/// </summary>
+		private static FrmConsole OpenFolders(string pName, out IAdxSolution sol, out ModuleSolution mod)
+		{
+			string insts = Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), ora = Path.Combine(TestHost.AdxDir, "ora"), app = Path.Combine(TestHost.AdxDir, "APP1");
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace("<runtime.adxd.adxport>", "<runtime.odbc.dbhome>" + ora + "</runtime.odbc.dbhome><runtime.adxd.adxport>")
+				.Replace("<component.application.installstatus>idle", "<application.folders.flddirmain>" + app + "/ROOT</application.folders.flddirmain><application.folders.fldlegislation>FRA"
+				+ "</application.folders.fldlegislation><component.application.installstatus>active")
+				.Replace("<database.software.dbver>", "<database.software.dbhome>" + ora + "</database.software.dbhome><database.software.oraport>1521</database.software.oraport><database.software.dbver>"));
+			foreach (string t in new[] { "ora/bin/sqlplus", "ora/bin/impdp", "ora/bin/expdp", "RUN1/bin/valfil", "RUN1/ebin/adcrap" })
+			{
+				Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(TestHost.AdxDir, t)));
+				File.Copy(Path.Combine(TestHost.Out, "hostbin", Path.GetFileName(t)), Path.Combine(TestHost.AdxDir, t), true);
+			}
+			Process.Start("chmod", "-R 755 " + ora + " " + TestHost.AdxDir + "/RUN1").WaitForExit();
+			File.AppendAllText(Path.Combine(TestHost.AdxDir, "RUN1/.profile"), "ORACLE_HOME=" + ora + "; export ORACLE_HOME\n");
+			// the mother folder's folder tables: 4 header lines, the number of fields, then name, type, -, dimension
+			Directory.CreateDirectory(Path.Combine(app, "ROOT/FIL"));
+			foreach (string t in new[] { "ADOSSIER", "ADOSACT", "ADOSDIM" }) File.WriteAllText(Path.Combine(app, "ROOT/FIL/" + t + ".srf"), t + "\n1\n1\n1\n1\nDOSSIER\t4\t0\t1\t\n");
+			FrmConsole frm = SolutionTests.Start(out mod);
+			sol = SolutionTests.Seed(mod, pName, true);
+			string fil = Path.Combine(app, "DEMO/FIL");
+			Directory.CreateDirectory(fil);
+			Directory.CreateDirectory(Path.Combine(app, "X3_PUB/DEMO"));
+			File.WriteAllText(Path.Combine(app, "X3_PUB/DEMO/index.htm"), "DEMO");
+			Ini(Path.Combine(app, "DEMO"));
+			// DEMO's tables: descriptions in FIL; rows and sequences as the host's database stand-ins keep them
+			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "tmp/tables"));
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "tmp/database.sequences"), "DEMO.SEQ_ABANK*7\nDEMO.SEQ_ACCES*7\n");
+			foreach (string t in new[] { "ABANK", "ACCES" })
+			{
+				foreach (string ext in new[] { ".fde", ".srf" }) File.WriteAllText(Path.Combine(fil, t + ext), t + ext + "\n");
+				File.Copy(Path.Combine(fil, t + ".fde"), Path.Combine(TestHost.AdxDir, "tmp/tables/DEMO." + t + ".fde"), true);
+				File.WriteAllText(Path.Combine(TestHost.AdxDir, "tmp/tables/DEMO." + t + ".dat"), t + " rows\n");
+			}
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
+			mod.SolutionCtrl.loadFoldersResultPane(sol);
+			foreach (ListViewItem item in CoreUi.Find<ListView>(frm, "listView1").Items) item.Selected = item.Text == "DEMO";
+			return frm;
+		}
+
+		[Fact]
+		public void FolderIsExportedWithItsRowsAndSequences()
+		{
+			FrmConsole frm = OpenFolders("EXP1", out IAdxSolution sol, out _);
+			Func<string> trace = null;
+			Input("SVGX", () => trace = Answers(DialogResult.Yes, DialogResult.No, DialogResult.OK));
+			SolutionTests.Button(frm, "btnExportFld");
+			Assert.DoesNotContain("ERROR", trace());
+			string svg = Path.Combine(sol.ConfigPath, "DEMO/SVGX/");
+			Assert.Equal("ABANK rows\n", File.ReadAllText(svg + "ABANK.dat"));
+			Assert.Equal("7\n", File.ReadAllText(svg + "ACCES.seq"));
+			Assert.True(File.Exists(svg + "ACCES.srf"));
+			frm.Close();
+		}
+
+		private static object Member(object pOn, string pName)
+		{
+			for (Type t = pOn.GetType(); ; t = t.BaseType)
+			{
+				FieldInfo f = t.GetField(pName, BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance);
+				if (f != null) return f.GetValue(pOn);
+			}
+		}
+
+		[Fact]
+		public void FolderIsImportedWithItsHistory()
+		{
+			FrmConsole frm = OpenFolders("IMP2", out IAdxSolution sol, out _);
+			foreach (string fld in new[] { "NEWF", "HNEWF" })
+			{
+				string svg = Path.Combine(sol.ConfigPath, fld, "SVG");
+				Directory.CreateDirectory(svg);
+				foreach (string t in new[] { "ABANK", "ACCES" })
+				{
+					foreach (string ext in new[] { ".dat", ".fde", ".srf" }) File.WriteAllText(Path.Combine(svg, t + ext), t + ext);
+					File.WriteAllText(Path.Combine(svg, t + ".seq"), "42\n");
+				}
+				Ini(Path.Combine(sol.ConfigPath, fld));
+			}
+			Func<string> trace = null;
+			CoreUi.OnModal("Frm_ImpFold", f =>
+			{
+				((TextBox) Member(f, "tbFolder")).Text = "NEWF";
+				((TextBox) Member(f, "tbSvg")).Text = "SVG";
+				((TextBox) Member(f, "tbHisto")).Text = "HNEWF";
+				((WizardFrameTypImp) Member(f, "frameImp")).comboBox33.Text = "ROOT";
+				trace = SolutionTests.OnProgressEnd();
+				f.AcceptButton.PerformClick();
+			});
+			SolutionTests.Button(frm, "btnImportFld");
+			Assert.EndsWith("[End]", trace().TrimEnd());
+			Assert.Equal("ABANK.dat", File.ReadAllText(Path.Combine(TestHost.AdxDir, "tmp/tables/NEWF.ABANK.dat")));
+			// the history folder, imported by the second (/VIEW) run, has the folder as its origin
+			Assert.Contains("adcrap -p -r ROOT -o NEWF -d 400 -i 220 HNEWF HNEWF", Host("tmp/database.log"));
+			Assert.Contains("HNEWF.SEQ_ACCES*42", Host("tmp/database.sequences"));
+			frm.Close();
+		}
+
+		[Fact]
+		public void FolderIsDuplicated()
+		{
+			FrmConsole frm = OpenFolders("DUP1", out IAdxSolution sol, out _);
+			Func<string> trace = null;
+			Input("COPYF", () => CoreUi.OnModal("MessageBoxForm", m => { m.DialogResult = DialogResult.Yes; CoreUi.OnModal("ImportWizard", w => { trace = SolutionTests.OnProgressEnd(); CoreUi.Find<Button>(w, "button2").PerformClick(); }); }));
+			SolutionTests.Button(frm, "btnDupliFld");
+			Assert.EndsWith("[End]", trace().TrimEnd());
+			Assert.True(File.Exists(Path.Combine(sol.ConfigPath, "COPYF/FIL/ABANK.fde")));
+			// Oracle 11: the rows go through the database's own export and import
+			Assert.Contains("remap_schema=DEMO:COPYF", Host("tmp/database.log"));
+			Assert.Contains("COPYF.SEQ_ABANK*7", Host("tmp/database.sequences"));
+			frm.Close();
+		}
+
+		private static void Pick(object pFrame, string pRow)
+		{
+			foreach (ListViewItem item in ((ListView) Member(pFrame, "listView1")).Items) item.Selected = item.Text == pRow;
+		}
+
+		[Fact]
+		public void FolderIsCopiedFromAnotherSolution()
+		{
+			FrmConsole frm = OpenFolders("CPS1", out IAdxSolution src, out ModuleSolution mod);
+			// the destination CPD1: this host's application APP2 (mother folder ROOT), with the same runtime and database
+			string insts = Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), app2 = Path.Combine(TestHost.AdxDir, "APP2"), xml = File.ReadAllText(insts);
+			string app1 = xml.Substring(xml.IndexOf("<module name=\"APP1\""));
+			File.WriteAllText(insts, xml.Replace("</install>", app1.Substring(0, app1.IndexOf("</module>") + 9).Replace("APP1", "APP2") + "</install>"));
+			Directory.CreateDirectory(Path.Combine(app2, "ROOT/FIL"));
+			foreach (string f in Directory.GetFiles(Path.Combine(src.ConfigPath, "ROOT/FIL"))) File.Copy(f, Path.Combine(app2, "ROOT/FIL", Path.GetFileName(f)), true);
+			File.WriteAllText(Path.Combine(app2, "FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=\"ROOT\"><LANGS>ENG</LANGS></FOLDER></ACTUAL></INFOFOLDERS>");
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "RUN1/adxvolumes"), "VOLUMES\nA:" + src.ConfigPath + "\n");
+			Config cfg = Config.getConfig();
+			Assert.True(mod.SolutionCtrl.loadAdxInstall(out CAdxInstall inst, ServeurProvider.getServeur("localhost", cfg)));
+			CAdxSolution dst = new CAdxSolution("CPD1", cfg);
+			dst.Type = "X3";
+			dst.Server = "localhost";
+			dst.ConfigPath = app2;
+			foreach (IAdxComponent c in inst.Components) if (c.Name != "APP1") { c.Status = CAdxComponentStatus.ACTIVE; dst.Components.Add(c); }
+			dst.ComponentDatabase.dictionnaryAdd("component.database.manualconf", "False");
+			Assert.True(mod.SolutionCtrl.saveSolution(dst, false, cfg));
+			mod.getSolutionList().Add("CPD1", dst);
+			((SolutionScopePane) mod.ModuleScopePane).createElements();
+			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(dst));
+			mod.SolutionCtrl.loadFoldersResultPane(dst);
+			Timer yes = new Timer();
+			yes.Interval = 300;
+			yes.Tick += delegate { foreach (Form f in Application.OpenForms) if (f.Modal && f.GetType().Name == "MessageBoxForm") { f.DialogResult = DialogResult.Yes; return; } };
+			Func<string> trace = null;
+			CoreUi.OnModal("DistantFolderWizard", w =>
+			{
+				// a solution of the console, its folder DEMO, no history, saved in SVG, renamed CPY
+				Button next = CoreUi.Find<Button>(w, "button2");
+				yes.Start();
+				next.PerformClick();
+				Pick(Member(w, "wizardFrame2"), "CPS1");
+				next.PerformClick();
+				Pick(Member(w, "wizardFrame3"), "DEMO");
+				next.PerformClick();
+				next.PerformClick();
+				((WizardFrameTypExp) Member(w, "wizardFrame5")).textBox3.Text = "SVG";
+				next.PerformClick();
+				WizardFrameTypImp imp = (WizardFrameTypImp) Member(w, "wizardFrame7");
+				imp.checkBox9.Checked = true;
+				imp.textBox9.Text = "CPY";
+				imp.comboBox33.Text = "ROOT";
+				next.PerformClick();
+				yes.Stop();
+				trace = SolutionTests.OnProgressEnd();
+			});
+			SolutionTests.Button(frm, "btnImpDistFld");
+			Assert.EndsWith("[End]", trace().TrimEnd());
+			Assert.True(File.Exists(Path.Combine(app2, "CPY/FIL/ABANK.srf")));
+			Assert.Equal("ABANK rows\n", Host("tmp/tables/CPY.ABANK.dat"));
 			frm.Close();
 		}
 	}
