@@ -368,9 +368,13 @@ namespace BeldeLix.Console.Tests
 		}
 
 		[Fact]
-		public void FolderIsDuplicated()
+		public void FolderIsDuplicatedUnderAnAllowedName()
 		{
 			FrmConsole frm = OpenFolders("DUP1", out IAdxSolution sol, out _);
+			string refused = null;
+			Input("PARAM", () => CoreUi.OnModal("MessageBoxForm", m => { refused = SolutionTests.Text(m); m.Close(); }));
+			SolutionTests.Button(frm, "btnDupliFld");
+			Assert.Equal("PARAM : " + BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("errFolderNameValid"), refused);
 			Func<string> trace = null;
 			Input("COPYF", () => CoreUi.OnModal("MessageBoxForm", m => { m.DialogResult = DialogResult.Yes; CoreUi.OnModal("ImportWizard", w => { trace = SolutionTests.OnProgressEnd(); CoreUi.Find<Button>(w, "button2").PerformClick(); }); }));
 			SolutionTests.Button(frm, "btnDupliFld");
