@@ -20,14 +20,6 @@ namespace BeldeLix.Console.Tests
 	{
 		private readonly string _port, _rt = Path.Combine(TestHost.AdxDir, "RUN1");
 
-		static SolutionPanelsTests()
-		{
-			// Mono now and then paints the progress dialog's help link with a link region it has not measured (ArgumentNullException in
-			// LinkLabelPainter.Draw): with no handler Mono ends the application (every window closed under the running job). Only that
-			// paint glitch is let pass; a repaint follows.
-			Application.ThreadException += (s, e) => { if (!e.Exception.StackTrace.Contains("LinkLabelPainter")) throw e.Exception; };
-		}
-
 		public SolutionPanelsTests()
 		{
 			new SolutionTests();
