@@ -25,7 +25,7 @@ namespace BeldeLix.Console.Tests
 		/// <summary>Acts once on the next modal window whose type is named pTypeName (Mono's message box is MessageBoxForm).</summary>
 		public static Timer OnModal(string pTypeName, Action<Form> pAct)
 		{
-			Timer timer = new Timer();
+			Timer timer = NewTimer();
 			timer.Interval = 300;
 			timer.Tick += delegate
 			{
@@ -36,6 +36,23 @@ namespace BeldeLix.Console.Tests
 			};
 			timer.Start();
 			return timer;
+		}
+
+		private static readonly System.Collections.Generic.List<Timer> Timers = new System.Collections.Generic.List<Timer>();
+
+		/// <summary>A dialog-answering timer, stopped by StopAll when its test ended without the dialog.</summary>
+		public static Timer NewTimer()
+		{
+			Timer timer = new Timer();
+			Timers.Add(timer);
+			return timer;
+		}
+
+		/// <summary>Stops the answers a test before left waiting, so that they don't answer this test's dialogs.</summary>
+		public static void StopAll()
+		{
+			foreach (Timer timer in Timers) timer.Stop();
+			Timers.Clear();
 		}
 
 		public static void WaitFor(Func<bool> pDone)

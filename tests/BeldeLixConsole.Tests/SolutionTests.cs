@@ -47,6 +47,7 @@ namespace BeldeLix.Console.Tests
 		/// <summary>The console as it starts with the Solution module in its modules folder; the host account is stored.</summary>
 		internal static FrmConsole Start(out ModuleSolution mod)
 		{
+			CoreUi.StopAll();
 			string dir = Path.Combine(Config.DEFAULTCONFIGHOME, "modules");
 			Directory.CreateDirectory(dir);
 			File.Copy(typeof(ModuleSolution).Assembly.Location, Path.Combine(dir, "BeldeLixConsoleSolution.dll"), true);
@@ -231,7 +232,7 @@ namespace BeldeLix.Console.Tests
 		{
 			string trace = null;
 			string close = BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("btnClose");
-			Timer timer = new Timer();
+			Timer timer = CoreUi.NewTimer();
 			timer.Interval = 300;
 			timer.Tick += delegate
 			{
