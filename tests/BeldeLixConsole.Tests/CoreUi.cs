@@ -1,5 +1,7 @@
 using System;
 using System.Windows.Forms;
+using BeldeLix.Console.Launcher;
+using BeldeLix.Console.Modules;
 
 namespace BeldeLix.Console.Tests
 {
@@ -59,6 +61,43 @@ namespace BeldeLix.Console.Tests
 		{
 			DateTime end = DateTime.Now.AddSeconds(30);
 			while (!pDone() && DateTime.Now < end) { Application.DoEvents(); System.Threading.Thread.Sleep(50); }
+		}
+	}
+
+	/// <summary>What the main window does for one module: keeps its tree selection, shows its result pane in a window.</summary>
+	public class TestConsole : IConsole, IModuleScopePane
+	{
+		public IModuleResultPane Pane;
+		private readonly Form _window = new Form();
+		public IModuleScopeElement[] Elements { get; set; }
+		public IToolBarButton[] ScopeSmallToolBar { get; set; }
+		public IModuleScopeElement SelectedElement { get; set; }
+		public IConsole Console { get { return this; } set { } }
+		public bool scopePaneInit(IModuleScopePane p) { return true; }
+		public bool scopePaneLoad() { return true; }
+		public bool scopePaneUnload() { return true; }
+		public bool scopePaneTerminate() { return true; }
+		public string StatusText { set { } }
+		public IConsoleAlert FastDialog { get { return new CVirtualConsoleAlert(); } }
+		public IConsoleNetActivityMonitor NetMonitor { get { return new CVirtualConsoleNetMon(); } }
+		public IMenuEntry[] ModuleMenu { set { } }
+		public IToolBarButton[] ModuleToolBar { set { } }
+		public bool setModulePanel(IModuleResultPane p)
+		{
+			if (!unloadModulePanel()) return false;
+			if (p == null || !p.load()) return p == null;
+			Pane = p;
+			_window.Controls.Add(p.ResultPane);
+			_window.Show();
+			p.launch();
+			return true;
+		}
+		public bool unloadModulePanel()
+		{
+			if (Pane != null && !Pane.release()) return false;
+			_window.Controls.Clear();
+			Pane = null;
+			return true;
 		}
 	}
 }

@@ -21,37 +21,8 @@ namespace BeldeLix.Console.Tests
 {
 	public class DocumentationTests
 	{
-		/// <summary>What the console does for the module: keeps its tree selection, shows its result pane.</summary>
-		private class Host : IConsole, IModuleScopePane
-		{
-			public IModuleResultPane Pane;
-			public IModuleScopeElement[] Elements { get; set; }
-			public IToolBarButton[] ScopeSmallToolBar { get; set; }
-			public IModuleScopeElement SelectedElement { get; set; }
-			public IConsole Console { get { return this; } set { } }
-			public bool scopePaneInit(IModuleScopePane p) { return true; }
-			public bool scopePaneLoad() { return true; }
-			public bool scopePaneUnload() { return true; }
-			public bool scopePaneTerminate() { return true; }
-			public string StatusText { set { } }
-			public IConsoleAlert FastDialog { get { return new CVirtualConsoleAlert(); } }
-			public IConsoleNetActivityMonitor NetMonitor { get { return new CVirtualConsoleNetMon(); } }
-			public IMenuEntry[] ModuleMenu { set { } }
-			public IToolBarButton[] ModuleToolBar { set { } }
-			public bool setModulePanel(IModuleResultPane p)
-			{
-				if (Pane != null && !Pane.release()) return false;
-				Pane = null;
-				if (p == null || !p.load()) return p == null;
-				Pane = p;
-				p.launch();
-				return true;
-			}
-			public bool unloadModulePanel() { return setModulePanel(null); }
-		}
-
 		private readonly Config _cfg;
-		private readonly Host _host = new Host();
+		private readonly TestConsole _host = new TestConsole();
 		private ModuleDocumentation _mod;
 		private readonly ArrayList _captions = new ArrayList();
 		private static readonly string Doc = Path.Combine(TestHost.AdxDir, "doc1"), Apache = Path.Combine(TestHost.AdxDir, "apache1"), Sol = Path.Combine(TestHost.AdxDir, "docsol");

@@ -22,45 +22,8 @@ namespace BeldeLix.Console.Tests
 {
 	public class JavaServerTests
 	{
-		/// <summary>What the console does for the module: keeps its tree selection, shows its result pane.</summary>
-		private class Host : IConsole, IModuleScopePane
-		{
-			public IModuleResultPane Pane;
-			private readonly Form _window = new Form();
-			public IModuleScopeElement[] Elements { get; set; }
-			public IToolBarButton[] ScopeSmallToolBar { get; set; }
-			public IModuleScopeElement SelectedElement { get; set; }
-			public IConsole Console { get { return this; } set { } }
-			public bool scopePaneInit(IModuleScopePane p) { return true; }
-			public bool scopePaneLoad() { return true; }
-			public bool scopePaneUnload() { return true; }
-			public bool scopePaneTerminate() { return true; }
-			public string StatusText { set { } }
-			public IConsoleAlert FastDialog { get { return new CVirtualConsoleAlert(); } }
-			public IConsoleNetActivityMonitor NetMonitor { get { return new CVirtualConsoleNetMon(); } }
-			public IMenuEntry[] ModuleMenu { set { } }
-			public IToolBarButton[] ModuleToolBar { set { } }
-			public bool setModulePanel(IModuleResultPane p)
-			{
-				if (!unloadModulePanel()) return false;
-				if (p == null || !p.load()) return p == null;
-				Pane = p;
-				_window.Controls.Add(p.ResultPane);
-				_window.Show();
-				p.launch();
-				return true;
-			}
-			public bool unloadModulePanel()
-			{
-				if (Pane != null && !Pane.release()) return false;
-				_window.Controls.Clear();
-				Pane = null;
-				return true;
-			}
-		}
-
 		private readonly Config _cfg;
-		private readonly Host _host = new Host();
+		private readonly TestConsole _host = new TestConsole();
 		private ModuleJavaServer _mod;
 		private JavaServerScopePane _pane;
 		private readonly ArrayList _captions = new ArrayList();

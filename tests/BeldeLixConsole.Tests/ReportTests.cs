@@ -18,33 +18,6 @@ using Xunit;
 
 namespace BeldeLix.Console.Tests
 {
-	/// <summary>The main window's part for one module: shows a result pane (load, then launch), keeps the scope selection.</summary>
-	public class ReportTestConsole : IConsole, IModuleScopePane
-	{
-		public IModuleResultPane Pane;
-		public string StatusText { set { } }
-		public IConsoleAlert FastDialog { get { return new CVirtualConsoleAlert(); } }
-		public IConsoleNetActivityMonitor NetMonitor { get { return new CVirtualConsoleNetMon(); } }
-		public IMenuEntry[] ModuleMenu { set { } }
-		public IToolBarButton[] ModuleToolBar { set { } }
-		public bool setModulePanel(IModuleResultPane pPane)
-		{
-			if (Pane != null && !Pane.release()) return false;
-			Pane = pPane;
-			if (pPane != null && pPane.load()) { pPane.ResultPane.CreateControl(); pPane.launch(); }
-			return true;
-		}
-		public bool unloadModulePanel() { return setModulePanel(null); }
-		public IModuleScopeElement[] Elements { get; set; }
-		public IToolBarButton[] ScopeSmallToolBar { get; set; }
-		public IModuleScopeElement SelectedElement { get; set; }
-		public IConsole Console { get; set; }
-		public bool scopePaneInit(IModuleScopePane pContainer) { return true; }
-		public bool scopePaneLoad() { return true; }
-		public bool scopePaneUnload() { return true; }
-		public bool scopePaneTerminate() { return true; }
-	}
-
 	/// <summary>Answers the modal windows as a user does, by window type; message boxes get Yes and end a finished progress window.</summary>
 	public class ReportModals : IDisposable
 	{
@@ -83,7 +56,7 @@ namespace BeldeLix.Console.Tests
 
 	public class ReportTests
 	{
-		private readonly ReportTestConsole _console = new ReportTestConsole();
+		private readonly TestConsole _console = new TestConsole();
 		private readonly string _path = Path.Combine(TestHost.AdxDir, "R1");
 		private readonly string _sol = Path.Combine(TestHost.AdxDir, "RSOL");
 		private readonly ModuleReportServer _module;

@@ -12,43 +12,9 @@ using Xunit;
 
 namespace BeldeLix.Console.Tests
 {
-	/// <summary>A console that shows result panes as the main window does: load, then launch.</summary>
-	public class WebTestConsole : IConsole
-	{
-		public IModuleResultPane Pane;
-		private readonly Form _window = new Form();
-		public string StatusText { set { } }
-		public IConsoleAlert FastDialog { get { return new CVirtualConsoleAlert(); } }
-		public IConsoleNetActivityMonitor NetMonitor { get { return new CVirtualConsoleNetMon(); } }
-		public IMenuEntry[] ModuleMenu { set { } }
-		public IToolBarButton[] ModuleToolBar { set { } }
-		public bool setModulePanel(IModuleResultPane pPane)
-		{
-			if (Pane != null && !Pane.release()) return false;
-			Pane = pPane;
-			_window.Controls.Clear();
-			if (pPane != null && pPane.load()) { _window.Controls.Add(pPane.ResultPane); _window.Show(); pPane.launch(); }
-			return true;
-		}
-		public bool unloadModulePanel() { return setModulePanel(null); }
-	}
-
-	/// <summary>The scope tree's section of the main window: it keeps the elements and the selection.</summary>
-	public class WebTestScope : IModuleScopePane
-	{
-		public IModuleScopeElement[] Elements { get; set; }
-		public IToolBarButton[] ScopeSmallToolBar { get; set; }
-		public IModuleScopeElement SelectedElement { get; set; }
-		public IConsole Console { get; set; }
-		public bool scopePaneInit(IModuleScopePane pContainer) { return true; }
-		public bool scopePaneLoad() { return true; }
-		public bool scopePaneUnload() { return true; }
-		public bool scopePaneTerminate() { return true; }
-	}
-
 	public class WebserverTests : System.IDisposable
 	{
-		private readonly WebTestConsole _console = new WebTestConsole();
+		private readonly TestConsole _console = new TestConsole();
 		private readonly ModuleWebServer _module;
 		private readonly string _path = Path.Combine(TestHost.AdxDir, "websrv1");
 
@@ -65,7 +31,7 @@ namespace BeldeLix.Console.Tests
 			File.Delete(_module.CST_WEB_FILE);
 			_module.moduleLoad();
 			_module.moduleInit(_console);
-			_module.ModuleScopePane.scopePaneInit(new WebTestScope());
+			_module.ModuleScopePane.scopePaneInit(_console);
 			_module.ModuleScopePane.scopePaneLoad();
 		}
 
