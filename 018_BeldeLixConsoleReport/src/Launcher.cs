@@ -1047,8 +1047,9 @@ namespace BeldeLix.Console.Report
 
         /// <summary>
         /// pstrCommand selects the flow: "setadxsols" sends the whole document in one run, while
-        /// add and delete run one configurator per solution listed under data/solutions/solution,
-        /// each needing that solution to exist both in the console and on its host.
+        /// add and delete merge it with the host's published set and run one configurator per
+        /// solution listed under data/solutions/solution, each with the merged set and each
+        /// needing that solution to exist both in the console and on its host.
         /// </summary>
         public void publishReport(XmlDocument pXmlConfig, string pstrCommand)
         {
@@ -1083,7 +1084,32 @@ namespace BeldeLix.Console.Report
             }
             else
             {
+                // The published set is read from the host and merged: a file entry replaces the
+                // published one of the same id or is added (add), or leaves it out (delete).
+                SadFsq fsq = new SadFsq(ServeurProvider.getServeur(AdxXmlDefTargetReport.SelectSingleNode("//component.report.servername").InnerText, _cfgConfig), _cfgConfig);
+                XmlDocument xmlCurrent = null;
+                string strResult = _reportCtrl.AdxAdminRequest(AdxXmlDefTargetReport, fsq, _reportCtrl.getXmlRequest(AdxXmlDefTargetReport, "getadxsols"), out xmlCurrent);
+                fsq.close();
+                if (strResult != AdxServeur.CST_RESPONSE_OK)
+                {
+                    if (log.IsFatalEnabled) { log.Fatal("Could not get published solutions from host !"); }
+                    // TRACE
+                    _cfgConfig.MODULETRACE.fatal(strResult + "\r\nCould not get published solutions from host !");
+                    Config.Exit(Config.CST_ERR_CONFIG, strResult + "\r\nCould not get published solutions from host !");
+                }
+                XmlDocument xmlPublish = new XmlDocument();
+                xmlPublish.LoadXml("<x3webadmin><request id=\"setadxsols\"><data><solutions/></data></request></x3webadmin>");
+                XmlNode xmlSolutions = xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions");
+                foreach (XmlNode xmlCurrentSol in xmlCurrent.SelectNodes("/x3webadmin/reply/data/solutions/solution"))
+                {
+                    XmlNode xmlPublishSol = pXmlConfig.SelectSingleNode("/x3webadmin/request/data/solutions/solution[@id='" + xmlCurrentSol.Attributes["id"].InnerText + "']");
+                    if (xmlPublishSol == null || pstrCommand != "deladxsols") xmlSolutions.AppendChild(xmlPublish.ImportNode(xmlPublishSol ?? xmlCurrentSol, true));
+                }
                 XmlNodeList cloudSolutionsList = pXmlConfig.SelectNodes("/x3webadmin/request/data/solutions/solution");
+                foreach (XmlNode xmlNewSol in cloudSolutionsList)
+                {
+                    if (pstrCommand != "deladxsols" && xmlSolutions.SelectSingleNode("solution[@id='" + xmlNewSol.Attributes["id"].InnerText + "']") == null) xmlSolutions.AppendChild(xmlPublish.ImportNode(xmlNewSol, true));
+                }
                 foreach (XmlNode solution in cloudSolutionsList)
                 {
                     // SolutionName is overwritten on each pass because loadSolutionFromHost reads
@@ -1092,7 +1118,7 @@ namespace BeldeLix.Console.Report
 
                     // loadSolutionFromHost exits the process itself on any lookup failure, so a
                     // bad id stops the remaining solutions from being processed.
-                    ReportConfigurator configurator = new ReportConfigurator(AdxXmlDefTargetReport, pstrCommand, pXmlConfig, loadSolutionFromHost(), _reportCtrl, _cfgConfig);
+                    ReportConfigurator configurator = new ReportConfigurator(AdxXmlDefTargetReport, pstrCommand, xmlPublish, loadSolutionFromHost(), _reportCtrl, _cfgConfig);
 
                     int iResult = MonitorConfigurator(configurator);
 

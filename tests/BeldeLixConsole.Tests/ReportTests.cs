@@ -275,10 +275,14 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(pub, "<x3webadmin><request id=\"setadxsols\"><data><solutions><solution id=\"RSOL\"><dossiers><dossier id=\"X3\"/></dossiers>"
 				+ "<connexions><connexion id=\"M\" user=\"\" pass=\"\" applisrv=\"yes\"><host id=\"localhost\"/><port id=\"1818\"/></connexion></connexions></solution></solutions></data></request></x3webadmin>");
 			File.WriteAllText(Path.Combine(Config.CONFIGHOME, "solutions.xml"), File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/listsolutions.xml")));
+			File.WriteAllText(Path.Combine(_path, "TOOLS/ADXADMIN/state/adxsols.xml"), "<adxsols><solutions><solution id=\"OLD\"/></solutions></adxsols>");
 			Assert.Equal(0, Launch("-N R1 -B \"" + pub + "\""));
-			Assert.Equal("RSOL", State("adxsols", "solutions/solution").GetAttribute("id"));
+			Assert.Equal("OLD", State("adxsols", "solutions/solution[1]").GetAttribute("id"));
+			Assert.NotNull(State("adxsols", "solutions/solution[2][@id='RSOL']"));
 			Assert.Contains("family=\"REPORT\"", File.ReadAllText(Path.Combine(_sol, "solution.xml")));
 			Assert.Equal(0, Launch("-N R1 -E \"" + pub + "\""));
+			Assert.Equal("OLD", State("adxsols", "solutions/solution").GetAttribute("id"));
+			Assert.Null(State("adxsols", "solutions/solution[2]"));
 			Assert.DoesNotContain("family=\"REPORT\"", File.ReadAllText(Path.Combine(_sol, "solution.xml")));
 			Assert.Equal(0, Launch("-R \"" + _module.CST_REPORT_FILE + "\" -P \"\""));
 			Assert.Null(State("adxsols", "solutions/solution"));
