@@ -1088,15 +1088,8 @@ namespace BeldeLix.Console.Report
                 // published one of the same id or is added (add), or leaves it out (delete).
                 SadFsq fsq = new SadFsq(ServeurProvider.getServeur(AdxXmlDefTargetReport.SelectSingleNode("//component.report.servername").InnerText, _cfgConfig), _cfgConfig);
                 XmlDocument xmlCurrent = null;
-                string strResult = _reportCtrl.AdxAdminRequest(AdxXmlDefTargetReport, fsq, _reportCtrl.getXmlRequest(AdxXmlDefTargetReport, "getadxsols"), out xmlCurrent);
+                _reportCtrl.AdxAdminRequest(AdxXmlDefTargetReport, fsq, _reportCtrl.getXmlRequest(AdxXmlDefTargetReport, "getadxsols"), out xmlCurrent);
                 fsq.close();
-                if (strResult != AdxServeur.CST_RESPONSE_OK)
-                {
-                    if (log.IsFatalEnabled) { log.Fatal("Could not get published solutions from host !"); }
-                    // TRACE
-                    _cfgConfig.MODULETRACE.fatal(strResult + "\r\nCould not get published solutions from host !");
-                    Config.Exit(Config.CST_ERR_CONFIG, strResult + "\r\nCould not get published solutions from host !");
-                }
                 XmlDocument xmlPublish = new XmlDocument();
                 xmlPublish.LoadXml("<x3webadmin><request id=\"setadxsols\"><data><solutions/></data></request></x3webadmin>");
                 XmlNode xmlSolutions = xmlPublish.SelectSingleNode("/x3webadmin/request/data/solutions");
