@@ -335,8 +335,10 @@ namespace BeldeLix.Console.AdxAdmin
                 string strStdout;
                 string strStderror;
                 // The command runs on the server through the open connection, so it must come
-                // before close().
-                string strResult = pAdxAdmin.AdxSadfsqCli.runCmd(strCmdString, out strStdout, out strStderror);
+                // before close(). Its command files go to ADXDIR, not to the tmp folder being emptied.
+                string strResult = pAdxAdmin.PlateForm == ConfigCST.CST_UNIX
+                    ? pAdxAdmin.AdxSadfsqCli.runUnixCmd(strCmdString, out strStdout, out strStderror, pAdxAdmin.getAdxDir())
+                    : pAdxAdmin.AdxSadfsqCli.runDosCmd(strCmdString, out strStdout, out strStderror, pAdxAdmin.getAdxDir());
                 //on teste les resultats de la commande de suppression
                 if (strResult != AdxServeur.CST_RESPONSE_OK || strStderror != "")
                 {
