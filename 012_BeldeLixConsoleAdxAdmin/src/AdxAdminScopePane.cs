@@ -286,14 +286,14 @@ namespace BeldeLix.Console.AdxAdmin
                 // menus keep the same refresh entry.
                 menuRoot.Childs = new CMenuEntry[]
 				  {
-					  mnuNewAdxAdmin,
-					  mnuSupprAdxAdmin,
-					  seperator1,
 					  mnuAdxInstallEdit,
                       mnuAdxLstSolEdit,
                       mnuAdxTmpEdit,
                       mnuAdxTmpReset,
                       seperator2,
+					  mnuNewAdxAdmin,
+					  mnuSupprAdxAdmin,
+					  seperator1,
                       mnuAdxAdminRefresh
 				  };
 
