@@ -980,9 +980,18 @@ namespace BeldeLix.Console
 			if (previous != null && previous != element) previous.moduleScopeElementUnSelected();
 		}
 
+		/// <summary>
+		/// The selected module's menu and toolbar stand in the bars; an inactive module has none.
+		/// </summary>
 		private void TvScopeAfterSelect(object sender, TreeViewEventArgs e)
 		{
 			refreshScopeToolBar();
+			ModuleSection section = selectedSection();
+			bool bActive = section != null && section.State != ConsoleModuleCompSate.Inactive;
+			_moduleMenu = bActive ? section.Module.ModuleMenu : null;
+			_moduleToolBar = bActive ? section.Module.ModuleToolBar : null;
+			rebuildMenus();
+			rebuildToolBar();
 		}
 
 		private void TvScopeBeforeExpand(object sender, TreeViewCancelEventArgs e)

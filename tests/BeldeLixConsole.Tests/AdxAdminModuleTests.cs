@@ -53,7 +53,8 @@ namespace BeldeLix.Console.Tests
 			IText txt = RessourceHelper.getText(cfg);
 			string modules = Path.Combine(Config.DEFAULTCONFIGHOME, "modules");
 			Directory.CreateDirectory(modules);
-			File.Copy(Path.Combine(TestHost.Out, "modules/BeldeLixConsoleAdxAdmin.dll"), Path.Combine(modules, "BeldeLixConsoleAdxAdmin.dll"), true);
+			foreach (string dll in new[] { "BeldeLixConsoleAdxAdmin.dll", "BeldeLixConsoleReport.dll" })
+				File.Copy(Path.Combine(TestHost.Out, "modules", dll), Path.Combine(modules, dll), true);
 			string install = Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml");
 			File.WriteAllText(install, "<install/>");
 			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "tmp"));
@@ -74,15 +75,19 @@ namespace BeldeLix.Console.Tests
 				FileEditorPanel editor = pane<FileEditorPanel>(frm);
 				CoreUi.Find<Control>(editor, "scintillaEditor").Text = "<install><!-- edited --></install>";
 				editor.ClickMnuSave(null, null);
+				Assert.True(menu(frm.Menu, txt.getText("mnuAdxInstallEdit")).Checked);
+				Assert.False(menu(frm.Menu, txt.getText("mnuNewAdxAdmin")).Checked);
 				Assert.Contains("edited", File.ReadAllText(install));
 
 				menu(frm.Menu, txt.getText("mnuAdxTmpEdit")).PerformClick();
 				DirectoryFileViewer viewer = pane<DirectoryFileViewer>(frm);
 				Assert.NotNull(CoreUi.Find<ListView>(viewer, "listView1").FindItemWithText("old.log"));
 
-				CoreUi.OnModal("MessageBoxForm", f => f.Close());
+				string box = null;
+				CoreUi.OnModal("MessageBoxForm", f => { box = SolutionTests.Text(f); f.Close(); });
 				menu(frm.Menu, txt.getText("mnuAdxTmpReset")).PerformClick();
 				Assert.False(File.Exists(Path.Combine(TestHost.AdxDir, "tmp/old.log")));
+				Assert.Equal(txt.getText("msgDelFilesOk"), box);
 
 				tree.SelectedNode = node(tree.Nodes, "gone.invalid");
 				menu(frm.Menu, txt.getText("mnuSupprAdxAdmin")).PerformClick();
@@ -95,11 +100,17 @@ namespace BeldeLix.Console.Tests
 				CoreUi.OnModal("AdxAccountForm", f => { CoreUi.Find<TextBox>(f, "userTextBox").Text = TestHost.User; CoreUi.Find<TextBox>(f, "pwdTextBox").Text = TestHost.Password; CoreUi.Find<Button>(f, "btOk").PerformClick(); });
 				menu(frm.Menu, txt.getText("mnuNewAdxAdmin")).PerformClick();
 				Assert.NotNull(node(tree.Nodes, Serveur.getFullHostName(host, cfg)));
+
+				// the report servers' branch (position 30, before this module's 70): its menu replaces this module's
+				string reportMenu = tree.Nodes[0].Text, adxMenu = tree.Nodes[1].Text;
+				tree.SelectedNode = tree.Nodes[0];
+				Assert.Null(menu(frm.Menu, adxMenu));
+				Assert.NotNull(menu(frm.Menu, reportMenu));
 			}
 			finally
 			{
 				if (frm != null) frm.Close();
-				File.Delete(Path.Combine(modules, "BeldeLixConsoleAdxAdmin.dll"));
+				foreach (string dll in Directory.GetFiles(modules, "*.dll")) File.Delete(dll);
 			}
 		}
 	}
