@@ -1,4 +1,5 @@
 using System.IO;
+using System.Windows.Forms;
 using System.Xml;
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Comm;
@@ -84,7 +85,14 @@ namespace BeldeLix.Console.Tests
 		{
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"),
 				"<install><module name=\"APP1\" type=\"X3\" family=\"APPLICATION\"><component.application.path>/p</component.application.path></module></install>");
+			// an application-server login is not kept: the host's admin-daemon account stays as it was
+			Serveur login = ServeurProvider.getServeur("localhost", _cfg);
+			login.setPort("1801");
+			login.setPwd("");
+			CoreUi.OnModal("AdxAccountForm", f => { CoreUi.Find<TextBox>(f, "pwdTextBox").Text = TestHost.Password; CoreUi.Find<Button>(f, "btOk").PerformClick(); });
+			Assert.True(_ctrl.chargeServeur(login, false, "", "", _cfg));
 			Serveur srv = ServeurProvider.getServeur("localhost", _cfg);
+			Assert.Equal("1818", srv.getPort());
 			Assert.True(_ctrl.chargeServeur(srv, _cfg));
 			CAdxInstall inst;
 			Assert.True(_ctrl.loadAdxInstall(out inst, srv));
@@ -109,7 +117,6 @@ namespace BeldeLix.Console.Tests
 
 namespace BeldeLix.Console.Tests
 {
-	using System.Windows.Forms;
 	using BeldeLix.Console.CommonControls;
 
 	public class InstallPickerTests

@@ -67,7 +67,8 @@ namespace BeldeLix.Console.ModulesCommons
 
 		/// <summary>
 		/// Asks the account through AdxAccountForm when port, user or password is missing; false
-		/// when the dialog is left without OK.
+		/// when the dialog is left without OK. Only with pbSave is the account kept as the host's
+		/// (its password when the user chooses so).
 		/// </summary>
 		public bool chargeServeur(Serveur psrv, bool pbSave, string pstrTitle, string pstrDesc, Config pConfig)
 		{
@@ -87,7 +88,7 @@ namespace BeldeLix.Console.ModulesCommons
 				{
 					ServeurProvider.setServeur(psrv, pConfig);
 				}
-				else
+				else if (pbSave)
 				{
 					string wpwd = psrv.getPwd();
 					psrv.setPwd("");
