@@ -118,6 +118,7 @@ namespace BeldeLix.Console.Tests
 namespace BeldeLix.Console.Tests
 {
 	using BeldeLix.Console.CommonControls;
+	using BeldeLix.Console.Resources;
 
 	public class InstallPickerTests
 	{
@@ -131,11 +132,22 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install>"
 				+ "<module name=\"R1\" type=\"V6\" family=\"REPORT\"><component.report.installstatus>active</component.report.installstatus></module>"
 				+ "<module name=\"W1\" type=\"APACHE\" family=\"WEB\"><component.web.installstatus>idle</component.web.installstatus></module></install>");
-			ModuleCtrl ctrl = new ModuleCtrl(null, null, cfg);
+			// a module's picker proposes the admin-daemon port of the global settings
+			cfg.addValue(cfg.getModuleParameter(CommCST.CST_MODULE_ADXD_PORT), "1819");
+			Config report = Config.getConfig("report");
+			ModuleCtrl ctrl = new ModuleCtrl(null, null, report);
 			AdxFrmInstallation frm = new AdxFrmInstallation(AdxFrmInstallation.InstallationType.ITEM, null,
-				new AdxFrmInstallation.GetItemComponentDelegate(ctrl.GetItemComponentDelegate), new string[] { "REPORT" }, null, false, true, cfg);
+				new AdxFrmInstallation.GetItemComponentDelegate(ctrl.GetItemComponentDelegate), new string[] { "REPORT" }, null, false, true, report);
 			frm.Show();
+			Assert.Equal("1819", CoreUi.Find<TextBox>(frm, "textBox2").Text);
 			CoreUi.Find<TextBox>(frm, "textBox1").Text = "localhost";
+			// an emptied port is refused with its message, on the host page
+			CoreUi.Find<TextBox>(frm, "textBox2").Text = "";
+			string box = null;
+			CoreUi.OnModal("MessageBoxForm", f => { box = SolutionTests.Text(f); f.Close(); });
+			CoreUi.Find<Button>(frm, "button2").PerformClick();
+			Assert.Contains(RessourceHelper.getText(cfg).getText("errPortRequired"), box);
+			CoreUi.Find<TextBox>(frm, "textBox2").Text = "1818";
 			CoreUi.Find<TextBox>(frm, "textBox3").Text = TestHost.User;
 			CoreUi.Find<TextBox>(frm, "textBox4").Text = TestHost.Password;
 			CoreUi.Find<Button>(frm, "button2").PerformClick();

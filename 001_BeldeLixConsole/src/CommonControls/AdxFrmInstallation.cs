@@ -247,8 +247,12 @@ namespace BeldeLix.Console.CommonControls
 			}
 			else if (textBox2.Text == "" && _cfgConfig != null)
 			{
-				textBox2.Text = _cfgConfig.getValue(_cfgConfig.getModuleParameter(CommCST.CST_MODULE_ADXD_PORT)) ?? CommCST.CST_DEFAULT_ADXD_PORT;
-				textBox3.Text = _cfgConfig.getValue(_cfgConfig.getModuleParameter(CommCST.CST_MODULE_ADXD_USER)) ?? CommCST.CST_DEFAULT_ADXD_USER;
+				// the module's key, then the global settings, then the default (as ServeurProvider.getServeur)
+				Config cfgGlobal = Config.getConfig();
+				textBox2.Text = _cfgConfig.getValue(_cfgConfig.getModuleParameter(CommCST.CST_MODULE_ADXD_PORT))
+					?? cfgGlobal.getValue(cfgGlobal.getModuleParameter(CommCST.CST_MODULE_ADXD_PORT)) ?? CommCST.CST_DEFAULT_ADXD_PORT;
+				textBox3.Text = _cfgConfig.getValue(_cfgConfig.getModuleParameter(CommCST.CST_MODULE_ADXD_USER))
+					?? cfgGlobal.getValue(cfgGlobal.getModuleParameter(CommCST.CST_MODULE_ADXD_USER)) ?? CommCST.CST_DEFAULT_ADXD_USER;
 			}
 			button4.Visible = false;
 			getTitres();
@@ -329,6 +333,11 @@ namespace BeldeLix.Console.CommonControls
 				if (textBox1.Text.Trim() == "")
 				{
 					afficheConnectError(_txtHelper.getText("errServerEmpty"));
+					return;
+				}
+				if (textBox2.Text.Trim() == "")
+				{
+					afficheConnectError(_txtHelper.getText("errPortRequired"));
 					return;
 				}
 				Serveur srv = new Serveur(textBox1.Text.Trim(), textBox2.Text.Trim(), textBox3.Text.Trim(), AdxServeur.cryptPasswd(textBox4.Text), _cfgConfig);
