@@ -183,6 +183,7 @@ namespace BeldeLix.Console.Tests
 			Start();
 			Open("JVC");
 			Find<ObdelixComposant>("adxComposant1").setValue("all.srvjava.adxdport", "1900");
+			typeof(ObdelixComposant).GetMethod("OnValueChanged", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(Find<ObdelixComposant>("adxComposant1"), new object[] { new System.ComponentModel.PropertyChangedEventArgs("all.srvjava.adxdport") }); // as the edit dialog does
 			using (AnswerAll())
 			{
 				Action(0);
@@ -190,6 +191,7 @@ namespace BeldeLix.Console.Tests
 				Assert.Contains("<all.host.port>1900</all.host.port>", Installs);
 				Assert.Contains("<all.host.httpport>28880</all.host.httpport>", Installs);
 				Assert.Contains("family=\"SERVERJAVA\"", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
+				Assert.False((bool) typeof(ModulesCommons.ResultPanes.ResultPanelBase).GetField("_bHasModif", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(_host.Pane)); // leaving asks nothing
 				Action(1);
 			}
 			Assert.Contains("<component.serverjava.installstatus>active</", Installs);

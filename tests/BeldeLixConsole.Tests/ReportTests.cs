@@ -164,7 +164,9 @@ namespace BeldeLix.Console.Tests
 		{
 			AddR1();
 			ReportServerPanel pane = (ReportServerPanel) _console.Pane;
+			typeof(CommonControls.ObdelixComposant).GetMethod("OnValueChanged", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(CoreUi.Find<Control>(pane, "adxComposant1"), new object[] { new System.ComponentModel.PropertyChangedEventArgs("report.service.printport") }); // as the edit dialog does
 			using (new ReportModals(new Dictionary<string, Action<Form>>())) Click(pane, "configure_ButtonClick");
+			Assert.False((bool) typeof(ModulesCommons.ResultPanes.ResultPanelBase).GetField("_bHasModif", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(pane)); // leaving asks nothing
 			Assert.Equal("active", Module()["component.report.installstatus"].InnerText);
 			Assert.Equal("1890", Module()["report.service.printport"].InnerText);
 

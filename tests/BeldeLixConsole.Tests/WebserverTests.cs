@@ -170,11 +170,13 @@ namespace BeldeLix.Console.Tests
 			CommonControls.ObdelixComposant grid = CoreUi.Find<CommonControls.ObdelixComposant>(pane, "obdelixComposant1");
 			Assert.Equal("8124", grid.getValue("all.apache.apacheport"));
 			grid.setValue("all.apache.apacheport", "8200");
+			typeof(CommonControls.ObdelixComposant).GetMethod("OnValueChanged", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(grid, new object[] { new System.ComponentModel.PropertyChangedEventArgs("all.apache.apacheport") }); // as the edit dialog does
 			Timer t = Answer(DialogResult.Yes);
 			Click(pane, "configure_ButtonClick");
 			Assert.Equal("active", InstallValue("component.web.installstatus"));
 			Assert.Equal("8200", InstallValue("web.http.port"));
 			Assert.Contains("8200", File.ReadAllText(Path.Combine(_path, "TOOLS/ADXADMIN/state/config.xml")));
+			Assert.False((bool) typeof(ModulesCommons.ResultPanes.ResultPanelBase).GetField("_bHasModif", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(pane)); // leaving asks nothing
 
 			Click((Control)_console.Pane, "unconfigure_ButtonClick");
 			t.Stop();

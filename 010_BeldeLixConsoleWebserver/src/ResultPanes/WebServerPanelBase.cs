@@ -372,6 +372,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 					}
 					// We reload the complete configuration
 					_webScopePane.loadWebServer(_xmlWebServer);
+					_bHasModif = false;
 					// Reloads the document again and refills the component through load and
 					// launch.
 					refresh_ButtonClick(null, null);
@@ -530,6 +531,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 					}
 					// We reload the complete configuration
 					_webScopePane.loadWebServer(_xmlWebServer);
+					_bHasModif = false;
 					refresh_ButtonClick(null, null);
 				}
 			}

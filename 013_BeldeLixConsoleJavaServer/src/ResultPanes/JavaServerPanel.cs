@@ -218,6 +218,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
                         _xmlJavaServer.DocumentElement.RemoveChild( _xmlJavaServer.DocumentElement.SelectSingleNode("./getconfig"));
                     }
                     _javaserverScopePane.loadJavaServer(_xmlJavaServer);
+                    _bHasModif = false;
                     // Reloading happens after the progress dialog closes, whatever its outcome, so
                     // the panel always shows the server's current state.
                     this.refresh_ButtonClick(null, null);
@@ -341,6 +342,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
                         _xmlJavaServer.DocumentElement.RemoveChild( _xmlJavaServer.DocumentElement.SelectSingleNode("./getconfig"));
 					}
                     _javaserverScopePane.loadJavaServer(_xmlJavaServer);
+                    _bHasModif = false;
                     this.refresh_ButtonClick(null, null);
                 }
             }

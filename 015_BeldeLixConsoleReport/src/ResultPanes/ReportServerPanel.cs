@@ -249,6 +249,7 @@ namespace BeldeLix.Console.Report.ResultPanes
                     _xmlReportServer.DocumentElement.RemoveChild(_xmlReportServer.DocumentElement.SelectSingleNode("./getconfig"));
                 }
                 _reportScopePane.loadReportServer(_xmlReportServer);
+                _bHasModif = false;
                 // Pas d'arguments à la méthode refresh_ButtonClick
                 refresh_ButtonClick(null, null);
             }
@@ -378,6 +379,7 @@ namespace BeldeLix.Console.Report.ResultPanes
                         _xmlReportServer.DocumentElement.RemoveChild(_xmlReportServer.DocumentElement.SelectSingleNode("./getconfig"));
                     }
                     _reportScopePane.loadReportServer(_xmlReportServer);
+                    _bHasModif = false;
                     // Pas d'arguments à la méthode refresh_ButtonClick
                     refresh_ButtonClick(null, null);
                 }
