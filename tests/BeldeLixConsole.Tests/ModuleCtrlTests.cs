@@ -1,4 +1,5 @@
 using System.IO;
+using System.Windows.Forms;
 using System.Xml;
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Comm;
@@ -84,7 +85,14 @@ namespace BeldeLix.Console.Tests
 		{
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"),
 				"<install><module name=\"APP1\" type=\"X3\" family=\"APPLICATION\"><component.application.path>/p</component.application.path></module></install>");
+			// an application-server login is not kept: the host's admin-daemon account stays as it was
+			Serveur login = ServeurProvider.getServeur("localhost", _cfg);
+			login.setPort("1801");
+			login.setPwd("");
+			CoreUi.OnModal("AdxAccountForm", f => { CoreUi.Find<TextBox>(f, "pwdTextBox").Text = TestHost.Password; CoreUi.Find<Button>(f, "btOk").PerformClick(); });
+			Assert.True(_ctrl.chargeServeur(login, false, "", "", _cfg));
 			Serveur srv = ServeurProvider.getServeur("localhost", _cfg);
+			Assert.Equal("1818", srv.getPort());
 			Assert.True(_ctrl.chargeServeur(srv, _cfg));
 			CAdxInstall inst;
 			Assert.True(_ctrl.loadAdxInstall(out inst, srv));
@@ -109,8 +117,8 @@ namespace BeldeLix.Console.Tests
 
 namespace BeldeLix.Console.Tests
 {
-	using System.Windows.Forms;
 	using BeldeLix.Console.CommonControls;
+	using BeldeLix.Console.Resources;
 
 	public class InstallPickerTests
 	{
@@ -124,11 +132,22 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install>"
 				+ "<module name=\"R1\" type=\"V6\" family=\"REPORT\"><component.report.installstatus>active</component.report.installstatus></module>"
 				+ "<module name=\"W1\" type=\"APACHE\" family=\"WEB\"><component.web.installstatus>idle</component.web.installstatus></module></install>");
-			ModuleCtrl ctrl = new ModuleCtrl(null, null, cfg);
+			// a module's picker proposes the admin-daemon port of the global settings
+			cfg.addValue(cfg.getModuleParameter(CommCST.CST_MODULE_ADXD_PORT), "1819");
+			Config report = Config.getConfig("report");
+			ModuleCtrl ctrl = new ModuleCtrl(null, null, report);
 			AdxFrmInstallation frm = new AdxFrmInstallation(AdxFrmInstallation.InstallationType.ITEM, null,
-				new AdxFrmInstallation.GetItemComponentDelegate(ctrl.GetItemComponentDelegate), new string[] { "REPORT" }, null, false, true, cfg);
+				new AdxFrmInstallation.GetItemComponentDelegate(ctrl.GetItemComponentDelegate), new string[] { "REPORT" }, null, false, true, report);
 			frm.Show();
+			Assert.Equal("1819", CoreUi.Find<TextBox>(frm, "textBox2").Text);
 			CoreUi.Find<TextBox>(frm, "textBox1").Text = "localhost";
+			// an emptied port is refused with its message, on the host page
+			CoreUi.Find<TextBox>(frm, "textBox2").Text = "";
+			string box = null;
+			CoreUi.OnModal("MessageBoxForm", f => { box = SolutionTests.Text(f); f.Close(); });
+			CoreUi.Find<Button>(frm, "button2").PerformClick();
+			Assert.Contains(RessourceHelper.getText(cfg).getText("errPortRequired"), box);
+			CoreUi.Find<TextBox>(frm, "textBox2").Text = "1818";
 			CoreUi.Find<TextBox>(frm, "textBox3").Text = TestHost.User;
 			CoreUi.Find<TextBox>(frm, "textBox4").Text = TestHost.Password;
 			CoreUi.Find<Button>(frm, "button2").PerformClick();
