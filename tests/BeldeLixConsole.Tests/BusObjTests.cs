@@ -244,11 +244,13 @@ namespace BeldeLix.Console.Tests
 		}
 	
 		[Fact]
-		public void UnpublishTakesTheSolutionBackAndReportsTheLicenceStepWithoutKeys()
+		public void UnpublishTakesTheSolutionBackAndTheServerRefusesTheDebugModeLicenceKey()
 		{
 			string install = Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml");
 			File.WriteAllText(install, File.ReadAllText(install).Replace(">idle<", ">active<"));
-			File.WriteAllText(Path.Combine(BoPath, "boworld.xml"), Published.Replace("path=\"x\"", "path=\"" + SolPath + "\""));
+			// SOL2 stays published: its 10 sessions need a licence key once SOL1 is taken back
+			File.WriteAllText(Path.Combine(BoPath, "boworld.xml"), Published.Replace("path=\"x\"", "path=\"" + SolPath + "\"").Replace("</solutions>", "<solution id=\"SOL2\" host=\"localhost\" path=\"y\" nb=\"10\">"
+				+ "<solutionbis><solutionbi id=\"SOL2\"><host>localhost</host><path>y</path></solutionbi></solutionbis></solution></solutions>"));
 			string sol = Path.Combine(SolPath, "solution.xml");
 			File.WriteAllText(sol, File.ReadAllText(sol).Replace("</solution>", "<module name=\"BO1\" type=\"BOXI\" family=\"BUSOBJ\">"
 				+ "<component.busobj.servername>localhost</component.busobj.servername></module></solution>"));
@@ -257,9 +259,13 @@ namespace BeldeLix.Console.Tests
 			ListView list = CoreUi.Find<ListView>(_console, "listView1");
 			list.Items[0].Selected = true;
 			List<string> seen = Answer(true, DialogResult.Yes);
+			// debug mode (/debug, config.Business_Objects.debug) takes the code's built-in keys when licensekeys.xml is missing
+			Config.getConfig("Business_Objects").BDEBUG = true;
 			Act("Unpublish the solution");
-			// 12 sessions need a licence key, and there is no key (licensekeys.xml is not made)
+			Config.getConfig("Business_Objects").BDEBUG = false;
 			Assert.Contains("Licence keys=Warning", seen);
+			Assert.StartsWith("License key command failed", File.ReadAllText(Path.Combine(TestHost.AdxDir, "tmp/scriptlicensekey.log")));
+			Assert.Equal("", File.ReadAllText(Path.Combine(TestHost.AdxDir, "busobj-cms/licensekeys")));
 			Assert.DoesNotContain("SOL1", File.ReadAllText(Path.Combine(BoPath, "boworld.xml")));
 			Assert.DoesNotContain("BUSOBJ", File.ReadAllText(sol));
 		}

@@ -162,15 +162,22 @@ namespace BeldeLix.Console.Tests
 		}
 
 		[Fact]
-		public void FirstConfigurationStopsWithoutTheLicenseFile()
+		public void FirstConfigurationStopsAtTheLicenseStep()
 		{
 			Directory.CreateDirectory(Data);
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install>" + Module("EXA1", "MASTER", "idle") + "</install>");
 			ModuleExalead mod;
 			FrmConsole frm = Start(out mod);
-			ExaleadConfigurator cfg = Run(mod, Added(mod), "config", null);
+			XmlDocument srv = Added(mod);
+			ExaleadConfigurator cfg = Run(mod, srv, "config", null);
 			Assert.Equal(new[] { "ko", "wait", "wait", "wait", "wait", "wait", "wait", "wait", "wait" }, Steps(cfg));
-			Assert.Contains(Path.Combine(Exa, "tools/license.txt"), ((BeldeLix.Console.Traces.MemoryTrace) cfg.ConfiguratorTrace).getTraceContent());
+			Assert.Contains("License file not found - " + Path.Combine(Exa, "tools/license.txt"), ((BeldeLix.Console.Traces.MemoryTrace) cfg.ConfiguratorTrace).getTraceContent());
+			// a license file is refused by the install script whatever it holds (here nothing)
+			File.WriteAllText(Path.Combine(Exa, "tools/license.txt"), "");
+			cfg = Run(mod, srv, "config", null);
+			Assert.Equal(new[] { "ko", "wait", "wait", "wait", "wait", "wait", "wait", "wait", "wait" }, Steps(cfg));
+			Assert.Contains("The search engine's installation failed.", ((BeldeLix.Console.Traces.MemoryTrace) cfg.ConfiguratorTrace).getTraceContent());
+			Assert.Empty(Directory.GetFileSystemEntries(Data));
 			Assert.Equal("idle", Status("EXA1"));
 			frm.Close();
 		}
