@@ -3,9 +3,6 @@ using System.Reflection;
 using System.Text.RegularExpressions;
 using Microsoft.Win32;
 
-using CommandLine;
-using CommandLine.Text;
-
 using log4net;
 
 using BeldeLix.Console.Comm;
@@ -14,8 +11,6 @@ using BeldeLix.Console.Configuration;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons;
-using BeldeLix.Console.ModulesCommons.Staffing;
-using BeldeLix.Console.ModulesCommons.PSM;
 using System.Xml;
 
 using System.Diagnostics;
@@ -39,6 +34,13 @@ namespace BeldeLix.Console.Launcher {
     public const string CST_STR_STATE_KO   = "ko";
     public const string CST_STR_STATE_WAIT = "wait";
     public const string CST_STR_STATE_WARN = "warn";
+
+    /// <summary>
+    /// The launchers' exit codes that this class names: CST_EXIT_KO_ is their failure code, 26 as in CLauncherBase.
+    /// </summary>
+    private static class e_Exit {
+      public const int CST_EXIT_KO_ = 26;
+    }
 
     #endregion
 
