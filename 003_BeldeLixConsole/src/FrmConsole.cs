@@ -75,6 +75,22 @@ namespace BeldeLix.Console
 		#endregion
 
 		#region Start
+		/// <summary>
+		/// Mono now and then paints a link label with a link region it has not measured (ArgumentNullException in its
+		/// LinkLabelPainter) or fails a drawing call (GDI+ InvalidParameter); unhandled, either ends the console with all
+		/// its windows. Only these paint glitches are let pass (a repaint follows); any other exception is thrown on.
+		/// </summary>
+		static FrmConsole()
+		{
+			Application.ThreadException += delegate(object sender, System.Threading.ThreadExceptionEventArgs e)
+			{
+				string strTrace = e.Exception.StackTrace ?? "";
+				if (!strTrace.Contains("WmPaint") || !(e.Exception is ArgumentNullException && strTrace.Contains("LinkLabelPainter")
+					|| e.Exception is ArgumentException && e.Exception.Message.Contains("GDI+ status: InvalidParameter")))
+					System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(e.Exception).Throw();
+			};
+		}
+
 		[STAThread]
 		public static void Main()
 		{

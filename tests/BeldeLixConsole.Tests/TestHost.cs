@@ -26,10 +26,8 @@ namespace BeldeLix.Console.Tests
 			Environment.SetEnvironmentVariable("BELDELIX_HOST_USER", User);
 			Environment.SetEnvironmentVariable("BELDELIX_HOST_PASSWORD", Password);
 			Environment.SetEnvironmentVariable("BELDELIX_STUBS", Out);
-			// Mono now and then paints the progress dialog's help link with a link region it has not measured (ArgumentNullException in
-			// LinkLabelPainter.Draw), or fails a drawing call (GDI+ InvalidParameter): with no handler Mono ends the application (every
-			// window closed under the running job). Only such paint glitches are let pass; a repaint follows.
-			System.Windows.Forms.Application.ThreadException += (s, e) => { if (!e.Exception.StackTrace.Contains("WmPaint")) throw e.Exception; };
+			// the program's own start: its handler of Mono's paint glitches (FrmConsole's static constructor), also for tests that open no console
+			System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(FrmConsole).TypeHandle);
 		}
 
 		public static void Init() { }
