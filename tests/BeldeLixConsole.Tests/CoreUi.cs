@@ -1,13 +1,58 @@
 using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
 using System.Windows.Forms;
-using BeldeLix.Console.Launcher;
+using BeldeLix.Console.Comm;
+using BeldeLix.Console.Comm.Client;
+using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Modules;
+using BeldeLix.Console.Resources.Configuration;
 
 namespace BeldeLix.Console.Tests
 {
-	/// <summary>What a user does in the windows under test: click menus, find controls, answer dialogs.</summary>
+	/// <summary>What a user does in the windows under test: start the console, click menus, find controls, answer dialogs.</summary>
 	public static class CoreUi
 	{
+		private static FrmConsole _console;
+
+		/// <summary>The console as it starts with the assembly of module T in its modules folder and the host account stored; the module as its
+		/// home view lists it. A console an earlier test left open is closed when the next test begins (TestHost.Init).</summary>
+		public static FrmConsole Start<T>(out T pModule) where T : class, IModule
+		{
+			StopAll();
+			Config cfg = Config.getConfig();
+			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, cfg), cfg);
+			string dir = Path.Combine(Config.DEFAULTCONFIGHOME, "modules");
+			Directory.CreateDirectory(dir);
+			File.Copy(typeof(T).Assembly.Location, Path.Combine(dir, Path.GetFileName(typeof(T).Assembly.Location)), true);
+			try { _console = new FrmConsole(); }
+			finally { Directory.Delete(dir, true); }
+			_console.Show();
+			pModule = Find<ListView>(_console, "lvHome").Items.Cast<ListViewItem>().Select(i => i.Tag).OfType<T>().First();
+			return _console;
+		}
+
+		/// <summary>Closes the console the last test started (answering its questions) and stops the answers left waiting.</summary>
+		public static void Close()
+		{
+			if (_console != null && !_console.IsDisposed) using (new Answers()) _console.Close();
+			_console = null;
+			StopAll();
+		}
+
+		/// <summary>The result pane the console shows in its work area; null on the home view.</summary>
+		public static IModuleResultPane Pane(Form pConsole)
+		{
+			return Find<Panel>(pConsole, "panWork").Controls.OfType<IModuleResultPane>().FirstOrDefault();
+		}
+
+		/// <summary>The user clicks the component named pName in the console's tree (the module's pane selects it there).</summary>
+		public static void Select(IModuleScopePane pScope, string pName)
+		{
+			pScope.SelectedElement = pScope.Elements.First(e => ((System.Xml.XmlDocument) e.Tag).DocumentElement.GetAttribute("name") == pName);
+		}
+
 		public static T Find<T>(Control pParent, string pName) where T : Control
 		{
 			return (T) pParent.Controls.Find(pName, true)[0];
@@ -23,6 +68,25 @@ namespace BeldeLix.Console.Tests
 			}
 			return null;
 		}
+
+		/// <summary>The host page of the install picker (and of the wizards that share it): this machine, the host account, Next.</summary>
+		public static void Login(Form f)
+		{
+			Find<TextBox>(f, "textBox1").Text = "localhost";
+			Find<TextBox>(f, "textBox3").Text = TestHost.User;
+			Find<TextBox>(f, "textBox4").Text = TestHost.Password;
+			Find<Button>(f, "button2").PerformClick();
+		}
+
+		/// <summary>The wizard's Next with the row named pRow chosen in its list.</summary>
+		public static void Pick(Form f, string pRow)
+		{
+			foreach (ListViewItem item in Find<ListView>(f, "listView1").Items) item.Selected = (item.Text == pRow);
+			Find<Button>(f, "button2").PerformClick();
+		}
+
+		/// <summary>Answers the next install picker: logs into this machine and picks the component or solution pRow.</summary>
+		public static void Install(string pRow) { OnModal("AdxFrmInstallation", f => { Login(f); Pick(f, pRow); }); }
 
 		/// <summary>Acts once on the next modal window whose type is named pTypeName (Mono's message box is MessageBoxForm).</summary>
 		public static Timer OnModal(string pTypeName, Action<Form> pAct)
@@ -40,7 +104,7 @@ namespace BeldeLix.Console.Tests
 			return timer;
 		}
 
-		private static readonly System.Collections.Generic.List<Timer> Timers = new System.Collections.Generic.List<Timer>();
+		private static readonly List<Timer> Timers = new List<Timer>();
 
 		/// <summary>A dialog-answering timer, stopped by StopAll when its test ended without the dialog.</summary>
 		public static Timer NewTimer()
@@ -64,40 +128,43 @@ namespace BeldeLix.Console.Tests
 		}
 	}
 
-	/// <summary>What the main window does for one module: keeps its tree selection, shows its result pane in a window.</summary>
-	public class TestConsole : IConsole, IModuleScopePane
+	/// <summary>Answers the modal windows as a user does while it lives: a message box Yes (its title kept in Captions), the account form with the
+	/// host account, the solution list with its first row, the value dialog with Typed, the language question with its first language; a progress
+	/// window whose run has ended is closed once no message box shows.</summary>
+	public class Answers : IDisposable
 	{
-		public IModuleResultPane Pane;
-		private readonly Form _window = new Form();
-		public IModuleScopeElement[] Elements { get; set; }
-		public IToolBarButton[] ScopeSmallToolBar { get; set; }
-		public IModuleScopeElement SelectedElement { get; set; }
-		public IConsole Console { get { return this; } set { } }
-		public bool scopePaneInit(IModuleScopePane p) { return true; }
-		public bool scopePaneLoad() { return true; }
-		public bool scopePaneUnload() { return true; }
-		public bool scopePaneTerminate() { return true; }
-		public string StatusText { set { } }
-		public IConsoleAlert FastDialog { get { return new CVirtualConsoleAlert(); } }
-		public IConsoleNetActivityMonitor NetMonitor { get { return new CVirtualConsoleNetMon(); } }
-		public IMenuEntry[] ModuleMenu { set { } }
-		public IToolBarButton[] ModuleToolBar { set { } }
-		public bool setModulePanel(IModuleResultPane p)
+		public readonly List<string> Captions = new List<string>();
+		public string Typed;
+		private readonly Timer _timer = CoreUi.NewTimer();
+
+		public Answers(string pTyped = null)
 		{
-			if (!unloadModulePanel()) return false;
-			if (p == null || !p.load()) return p == null;
-			Pane = p;
-			_window.Controls.Add(p.ResultPane);
-			_window.Show();
-			p.launch();
-			return true;
+			Typed = pTyped;
+			_timer.Interval = 200;
+			_timer.Tick += delegate
+			{
+				Form[] forms = Application.OpenForms.Cast<Form>().Where(f => f.Modal && f.Visible).ToArray();
+				Form box = forms.FirstOrDefault(f => f.GetType().Name == "MessageBoxForm");
+				if (box != null) { Captions.Add(box.Text); box.DialogResult = DialogResult.Yes; }
+				else foreach (Form f in forms) Answer(f);
+			};
+			_timer.Start();
 		}
-		public bool unloadModulePanel()
+
+		private void Answer(Form f)
 		{
-			if (Pane != null && !Pane.release()) return false;
-			_window.Controls.Clear();
-			Pane = null;
-			return true;
+			if (f is AdxFrmProgress && CoreUi.Find<Button>(f, "btCancel").DialogResult == DialogResult.Cancel) f.DialogResult = DialogResult.Cancel;
+			else if (f is AdxAccountForm)
+			{
+				CoreUi.Find<TextBox>(f, "userTextBox").Text = TestHost.User;
+				CoreUi.Find<TextBox>(f, "pwdTextBox").Text = TestHost.Password;
+				CoreUi.Find<Button>(f, "btOk").PerformClick();
+			}
+			else if (f is ModulesCommons.Forms.FrmLstSol) { f.Controls.OfType<ListView>().First().Items[0].Selected = true; f.DialogResult = DialogResult.OK; }
+			else if (f is Frm_Saisie) { CoreUi.Find<TextBox>(f, "tbValeur").Text = Typed; CoreUi.Find<Button>(f, "btOk").PerformClick(); }
+			else if (f.GetType().Name == "FrmLangAsk") { CoreUi.Find<ComboBox>(f, "comboBox1").SelectedIndex = 0; f.DialogResult = DialogResult.OK; }
 		}
+
+		public void Dispose() { _timer.Stop(); }
 	}
 }

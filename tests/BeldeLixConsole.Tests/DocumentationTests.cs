@@ -1,17 +1,14 @@
 using System;
-using System.Collections;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using System.Xml;
 using BeldeLix.Console.AdxComponents;
-using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Documentation;
 using BeldeLix.Console.Documentation.ResultPanes;
-using BeldeLix.Console.Launcher;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Resources.Configuration;
@@ -22,9 +19,9 @@ namespace BeldeLix.Console.Tests
 	public class DocumentationTests
 	{
 		private readonly Config _cfg;
-		private readonly TestConsole _host = new TestConsole();
+		private FrmConsole _frm;
 		private ModuleDocumentation _mod;
-		private readonly ArrayList _captions = new ArrayList();
+		private Answers _answers;
 		private static readonly string Doc = Path.Combine(TestHost.AdxDir, "doc1"), Apache = Path.Combine(TestHost.AdxDir, "apache1"), Sol = Path.Combine(TestHost.AdxDir, "docsol");
 		private static string Installs { get { return File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")); } }
 		private static string Pubs { get { return Path.Combine(Doc, "solutions.xml"); } }
@@ -33,8 +30,6 @@ namespace BeldeLix.Console.Tests
 		{
 			TestHost.Init();
 			_cfg = Config.getConfig();
-			ServeurProvider.init(new CVirtualConsole());
-			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, _cfg), _cfg);
 			ModuleCtrl.getSolutionListDelegate = delegate
 			{
 				XmlDocument d = new XmlDocument();
@@ -72,41 +67,18 @@ namespace BeldeLix.Console.Tests
 				+ Doc + "</configpath><servername>localhost</servername></documentation></documentations>");
 		}
 
-		private void Start()
-		{
-			_mod = new ModuleDocumentation();
-			_mod.moduleLoad();
-			_mod.moduleInit(_host);
-			_mod.DocumentationScopePane.scopePaneInit(_host);
-		}
+		/// <summary>The console with the module; its dialogs answered as a user does (Answers) until the test ends.</summary>
+		private void Start() { _frm = CoreUi.Start(out _mod); _answers = new Answers(); }
 
 		/// <summary>Module toolbar: 0 add, 1 delete; with a server selected 3 parameters, 4 publications.</summary>
 		private void Module(int pIndex) { _mod.ModuleToolBar[pIndex].Click(); }
 
 		/// <summary>The action of the result pane with this text.</summary>
-		private void Action(string pTextId) { _host.Pane.ActionToolBar.First(b => b.Text == RessourceText(pTextId)).Click(); }
+		private void Action(string pTextId) { CoreUi.Pane(_frm).ActionToolBar.First(b => b.Text == RessourceText(pTextId)).Click(); }
 
 		private string RessourceText(string pId) { return BeldeLix.Console.Resources.RessourceHelper.getText(_cfg).getText(pId); }
 
 		private void Open() { ((CModuleScopeElement) _mod.DocumentationScopePane.Elements[0]).moduleScopeElementDoubleClick(); }
-
-		/// <summary>Says yes to every message box (keeping its title) and closes a finished progress dialog.</summary>
-		private Timer AnswerAll()
-		{
-			Timer timer = new Timer();
-			timer.Interval = 200;
-			timer.Tick += delegate
-			{
-				Form[] forms = Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToArray();
-				Form box = forms.LastOrDefault(f => f.GetType().Name == "MessageBoxForm");
-				if (box == null) return;
-				_captions.Add(box.Text);
-				box.DialogResult = DialogResult.Yes;
-				foreach (Form f in forms.OfType<AdxFrmProgress>()) f.DialogResult = DialogResult.Cancel;
-			};
-			timer.Start();
-			return timer;
-		}
 
 		[Fact]
 		public void AddFromTheHostOpenRefreshAndDelete()
@@ -114,21 +86,14 @@ namespace BeldeLix.Console.Tests
 			Seed("UNIX", false, "", true);
 			File.WriteAllText(Path.Combine(Config.CONFIGHOME, "documentations.xml"), "<documentations/>");
 			Start();
-			CoreUi.OnModal("AdxFrmInstallation", f =>
-			{
-				CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
-				CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
-				CoreUi.Find<TextBox>(f, "textBox4").Text = TestHost.Password;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-				CoreUi.Find<ListView>(f, "listView1").Items[0].Selected = true;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-			});
+			CoreUi.Install("DOC1");
 			Module(0);
 			Assert.Contains("<documentation name=\"DOC1\" type=\"X3\">", File.ReadAllText(Path.Combine(Config.CONFIGHOME, "documentations.xml")));
-			Assert.Equal("help.chm", CoreUi.Find<ObdelixComposant>((Control) _host.Pane, "adxComposant1").getValue("doc.files.chm"));
+			Assert.Equal("help.chm", CoreUi.Find<ObdelixComposant>(_frm, "adxComposant1").getValue("doc.files.chm"));
 			Assert.Equal("Demo [ID : DOCSOL]", _mod.DocumentationScopePane.Elements[0].Childs.Single().ElementText);
 			_mod.DocumentationScopePane.RefreshDoc(null, null);
 			Assert.Single(_mod.DocumentationScopePane.Elements);
+			CoreUi.Select(_mod.DocumentationScopePane, "DOC1");
 			Module(1);
 			Assert.DoesNotContain("DOC1", File.ReadAllText(Path.Combine(Config.CONFIGHOME, "documentations.xml")));
 			Assert.Empty(_mod.DocumentationScopePane.Elements);
@@ -140,18 +105,16 @@ namespace BeldeLix.Console.Tests
 			Seed("UNIX", false, Apache, true);
 			Start();
 			Open();
-			Timer answers = AnswerAll();
 			Action("btnConfigDocumentation");
 			string conf = File.ReadAllText(Path.Combine(Apache, "conf/httpd.conf"));
 			Assert.Contains("Alias /AdxDoc_DOC1 \"" + Doc + "\"", conf);
 			Assert.Contains("<component.doc.installstatus>active<", Installs);
 			Assert.Contains("<doc.files.clientwebaccessurl>http://localhost:8088/AdxDoc_DOC1<", File.ReadAllText(Path.Combine(Sol, "solution.xml")).Replace("\n", "").Replace(" ", ""));
 			Action("btnDeconfDocumentation");
-			Assert.Equal(RessourceText("titConfAbort"), _captions[_captions.Count - 1]);
+			Assert.Equal(RessourceText("titConfAbort"), _answers.Captions.Last());
 			Assert.Contains("Alias /AdxDoc_DOC1", File.ReadAllText(Path.Combine(Apache, "conf/httpd.conf")));
 			File.WriteAllText(Pubs, "<solutions/>");
 			Action("btnDeconfDocumentation");
-			answers.Stop();
 			Assert.DoesNotContain("AdxDoc_DOC1", File.ReadAllText(Path.Combine(Apache, "conf/httpd.conf")));
 			Assert.Contains("Listen 8088", File.ReadAllText(Path.Combine(Apache, "conf/httpd.conf")));
 			Assert.Contains("<component.doc.installstatus>idle<", Installs);
@@ -165,7 +128,6 @@ namespace BeldeLix.Console.Tests
 			File.AppendAllText(Path.Combine(fra, "help.hhp"), "missing.htm\r\n");
 			Start();
 			Open();
-			Timer answers = AnswerAll();
 			Action("btnDocCompress");
 			Assert.False(File.Exists(Path.Combine(fra, "help.chm")));
 			File.WriteAllText(Path.Combine(fra, "missing.htm"), "<html/>");
@@ -173,7 +135,6 @@ namespace BeldeLix.Console.Tests
 			Assert.True(File.Exists(Path.Combine(fra, "help.chm")));
 			File.Delete(Path.Combine(fra, "index.htm"));
 			Action("btnDocExpand");
-			answers.Stop();
 			Assert.True(File.Exists(Path.Combine(fra, "index.htm")));
 			Assert.Contains("<doc.files.bexpanded>True<", Installs);
 		}
@@ -192,11 +153,8 @@ namespace BeldeLix.Console.Tests
 			{
 				Start();
 				Open();
-				foreach (string test in new[] { "btnDocClientTest", "btnDocWebTest" })
-				{
-					CoreUi.OnModal("FrmLangAsk", f => { CoreUi.Find<ComboBox>(f, "comboBox1").SelectedIndex = 0; f.DialogResult = DialogResult.OK; });
-					Action(test);
-				}
+				Action("btnDocClientTest");
+				Action("btnDocWebTest");
 				CoreUi.WaitFor(() => File.Exists(log) && File.ReadAllLines(log).Length == 2);
 				Assert.Equal(new[] { Doc + "/FRA/index.htm", "http://localhost:8088/AdxDoc_DOC1/FRA/index.htm" }, File.ReadAllLines(log));
 			}
@@ -209,22 +167,19 @@ namespace BeldeLix.Console.Tests
 			Seed("UNIX", false, "", false);
 			Start();
 			Open();
-			Timer answers = AnswerAll();
 			Module(4);
-			Assert.Equal(RessourceText("msgLoadDocPubs"), _captions[0]);
+			Assert.Equal(RessourceText("msgLoadDocPubs"), _answers.Captions[0]);
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), Installs.Replace(">idle<", ">active<"));
 			Open();
 			Module(4);
-			Assert.IsType<DocumentationPublicationsPanel>(_host.Pane);
-			CoreUi.OnModal("FrmLstSol", f => { f.Controls.OfType<ListView>().First().Items[0].Selected = true; f.DialogResult = DialogResult.OK; });
+			Assert.IsType<DocumentationPublicationsPanel>(CoreUi.Pane(_frm));
 			Action("btnAddPublish");
 			Assert.Contains("name=\"DOCSOL\"", File.ReadAllText(Pubs));
 			Assert.Contains("family=\"DOC\"", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
-			ListView list = CoreUi.Find<ListView>((Control) _host.Pane, "listView1");
+			ListView list = CoreUi.Find<ListView>((Control) CoreUi.Pane(_frm), "listView1");
 			list.Handle.ToString();
 			list.Items[0].Selected = true;
 			Action("btnUnpublish");
-			answers.Stop();
 			Assert.DoesNotContain("DOCSOL", File.ReadAllText(Pubs));
 			Assert.DoesNotContain("family=\"DOC\"", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
 		}

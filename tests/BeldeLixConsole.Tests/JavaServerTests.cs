@@ -1,17 +1,14 @@
 using System;
-using System.Collections;
 using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using System.Xml;
 using BeldeLix.Console.AdxComponents;
-using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.JavaServer;
 using BeldeLix.Console.JavaServer.ResultPanes;
-using BeldeLix.Console.Launcher;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Resources;
@@ -23,18 +20,16 @@ namespace BeldeLix.Console.Tests
 	public class JavaServerTests
 	{
 		private readonly Config _cfg;
-		private readonly TestConsole _host = new TestConsole();
+		private FrmConsole _frm;
 		private ModuleJavaServer _mod;
 		private JavaServerScopePane _pane;
-		private readonly ArrayList _captions = new ArrayList();
+		private Answers _answers;
 		private static string Sol { get { return Path.Combine(TestHost.AdxDir, "SOL1"); } }
 
 		public JavaServerTests()
 		{
 			TestHost.Init();
 			_cfg = Config.getConfig();
-			ServeurProvider.init(new CVirtualConsole());
-			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, _cfg), _cfg);
 			ModuleCtrl.getSolutionListDelegate = delegate
 			{
 				XmlDocument d = new XmlDocument();
@@ -80,14 +75,15 @@ namespace BeldeLix.Console.Tests
 
 		private string Text(string pId) { return RessourceHelper.getText(_cfg).getText(pId); }
 
+		/// <summary>The console with the module; its dialogs answered as a user does (Answers, typing pub.example) until the test ends.</summary>
 		private void Start()
 		{
-			_mod = new ModuleJavaServer();
-			_mod.moduleLoad();
-			_mod.moduleInit(_host);
+			_frm = CoreUi.Start(out _mod);
 			_pane = (JavaServerScopePane) _mod.ModuleScopePane;
-			_pane.scopePaneInit(_host);
+			_answers = new Answers("pub.example");
 		}
+
+		private IModuleResultPane Pane { get { return CoreUi.Pane(_frm); } }
 
 		/// <summary>The user double-clicks the server in the tree.</summary>
 		private void Open(string pName)
@@ -98,36 +94,9 @@ namespace BeldeLix.Console.Tests
 		/// <summary>Module toolbar: 0 add, 1 delete; with a server selected 3 parameters, 4 services, 5 publications.</summary>
 		private void Module(int pIndex) { ((CToolBarButton) _mod.ModuleToolBar[pIndex]).Click(); }
 
-		private void Action(int pIndex) { ((CToolBarButton) _host.Pane.ActionToolBar[pIndex]).Click(); }
+		private void Action(int pIndex) { ((CToolBarButton) Pane.ActionToolBar[pIndex]).Click(); }
 
-		private T Find<T>(string pName) where T : Control { return CoreUi.Find<T>((Control) _host.Pane, pName); }
-
-		/// <summary>Says yes to every message box (keeping its title) and then closes a finished progress dialog.</summary>
-		private Timer AnswerAll()
-		{
-			Timer timer = new Timer();
-			timer.Interval = 200;
-			Form finished = null;
-			timer.Tick += delegate
-			{
-				Form box = null, progress = null;
-				foreach (Form f in Application.OpenForms)
-				{
-					if (f.Modal && f.GetType().Name == "MessageBoxForm") box = f;
-					if (f.Modal && f is AdxFrmProgress) progress = f;
-				}
-				if (box == null && finished != null) finished.DialogResult = DialogResult.Cancel;
-				finished = null;
-				if (box == null) return;
-				_captions.Add(box.Text);
-				box.DialogResult = DialogResult.Yes;
-				finished = progress;
-			};
-			timer.Start();
-			return timer;
-		}
-
-		private static void PickSol1() { CoreUi.OnModal("FrmLstSol", f => { f.Controls.OfType<ListView>().First().Items[0].Selected = true; f.DialogResult = DialogResult.OK; }); }
+		private T Find<T>(string pName) where T : Control { return CoreUi.Find<T>((Control) Pane, pName); }
 
 		private static void Activate(ListView pList, int pItem)
 		{
@@ -141,20 +110,13 @@ namespace BeldeLix.Console.Tests
 			Seed("JAV.109", "idle", null, "JVADD");
 			File.WriteAllText(ListFile, "<javaservers/>");
 			Start();
-			CoreUi.OnModal("AdxFrmInstallation", f =>
-			{
-				CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
-				CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
-				CoreUi.Find<TextBox>(f, "textBox4").Text = TestHost.Password;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-				CoreUi.Find<ListView>(f, "listView1").Items[0].Selected = true;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-			});
+			CoreUi.Install("JVADD");
 			Module(0);
 			Assert.Contains("<javaserver name=\"JVADD\" type=\"SERVERJAVA\">", File.ReadAllText(ListFile));
-			Assert.IsType<JavaServerPanel>(_host.Pane);
+			Assert.IsType<JavaServerPanel>(Pane);
 			_pane.RefreshJavaServer(null, null);
 			Assert.Single(_pane.Elements);
+			CoreUi.Select(_pane, "JVADD");
 			Module(1);
 			Assert.DoesNotContain("JVADD", File.ReadAllText(ListFile));
 			Assert.Empty(_pane.Elements);
@@ -183,15 +145,12 @@ namespace BeldeLix.Console.Tests
 			Start();
 			Open("JVC");
 			Find<ObdelixComposant>("adxComposant1").setValue("all.srvjava.adxdport", "1900");
-			using (AnswerAll())
-			{
-				Action(0);
-				Assert.Contains("<component.serverjava.installstatus>active</", Installs);
-				Assert.Contains("<all.host.port>1900</all.host.port>", Installs);
-				Assert.Contains("<all.host.httpport>28880</all.host.httpport>", Installs);
-				Assert.Contains("family=\"SERVERJAVA\"", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
-				Action(1);
-			}
+			Action(0);
+			Assert.Contains("<component.serverjava.installstatus>active</", Installs);
+			Assert.Contains("<all.host.port>1900</all.host.port>", Installs);
+			Assert.Contains("<all.host.httpport>28880</all.host.httpport>", Installs);
+			Assert.Contains("family=\"SERVERJAVA\"", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
+			Action(1);
 			Assert.Contains("<component.serverjava.installstatus>active</", Installs);
 			Assert.True(File.Exists(State("JVC", "config")));
 		}
@@ -203,7 +162,7 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(State("JVD", "config"), "<config><all.srvjava.adxdport>1901</all.srvjava.adxdport></config>");
 			Start();
 			Open("JVD");
-			using (AnswerAll()) Action(1);
+			Action(1);
 			Assert.Contains("<component.serverjava.installstatus>idle</", Installs);
 			Assert.False(File.Exists(State("JVD", "config")));
 		}
@@ -215,11 +174,11 @@ namespace BeldeLix.Console.Tests
 			Start();
 			Open("JVE");
 			Module(4);
-			Func<string> state = () => { _host.Pane.load(); _host.Pane.launch(); return Find<ListView>("listView1").Items[0].SubItems[2].Text; };
+			Func<string> state = () => { Pane.load(); Pane.launch(); return Find<ListView>("listView1").Items[0].SubItems[2].Text; };
 			Assert.Equal(Text("lblStateStop"), state());
-			_host.Pane.GetType().GetMethod("startSvc").Invoke(_host.Pane, new object[] { "javasrv" });
+			Pane.GetType().GetMethod("startSvc").Invoke(Pane, new object[] { "javasrv" });
 			Assert.Equal(Text("lblStateStart"), state());
-			_host.Pane.GetType().GetMethod("stopSvc").Invoke(_host.Pane, new object[] { "javasrv" });
+			Pane.GetType().GetMethod("stopSvc").Invoke(Pane, new object[] { "javasrv" });
 			Assert.Equal(Text("lblStateStop"), state());
 		}
 
@@ -230,16 +189,12 @@ namespace BeldeLix.Console.Tests
 			Start();
 			Open("JVF");
 			Module(5);
-			Assert.Equal("JavaServerPublicationsPanel", _host.Pane.GetType().Name);
-			using (AnswerAll())
-			{
-				PickSol1();
-				Action(0);
-				Assert.Contains("name=\"SOL1\"", File.ReadAllText(State("JVF", "x3world")));
-				Assert.Contains("family=\"SERVERJAVA\"", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
-				Find<ListView>("listView1").Items[0].Selected = true;
-				Action(1);
-			}
+			Assert.Equal("JavaServerPublicationsPanel", Pane.GetType().Name);
+			Action(0);
+			Assert.Contains("name=\"SOL1\"", File.ReadAllText(State("JVF", "x3world")));
+			Assert.Contains("family=\"SERVERJAVA\"", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
+			Find<ListView>("listView1").Items[0].Selected = true;
+			Action(1);
 			Assert.DoesNotContain("SOL1", File.ReadAllText(State("JVF", "x3world")));
 			Assert.DoesNotContain("SERVERJAVA", File.ReadAllText(Path.Combine(Sol, "solution.xml")));
 		}
@@ -251,31 +206,19 @@ namespace BeldeLix.Console.Tests
 			Start();
 			Open("JVG");
 			Module(5);
-			Assert.Equal("JavaServerFoldersPanel", _host.Pane.GetType().Name);
-			using (AnswerAll())
-			{
-				PickSol1();
-				Action(0);
-				ListView sols = Find<ListView>("listView1");
-				sols.Items[0].Selected = true;
-				Find<ListView>("listView2").Items[0].Checked = true;
-				CoreUi.OnModal("AdxAccountForm", f =>
-				{
-					CoreUi.Find<TextBox>(f, "userTextBox").Text = TestHost.User;
-					CoreUi.Find<TextBox>(f, "pwdTextBox").Text = TestHost.Password;
-					CoreUi.Find<Button>(f, "btOk").PerformClick();
-				});
-				Find<TabControl>("tabControl1").SelectedIndex = 1;
-				Activate(Find<ListView>("listView3"), 0);
-				Assert.Equal(TestHost.User, Find<ListView>("listView3").Items[0].SubItems[2].Text);
-				CoreUi.OnModal("Frm_Saisie", f => { CoreUi.Find<TextBox>(f, "tbValeur").Text = "pub.example"; CoreUi.Find<Button>(f, "btOk").PerformClick(); });
-				Find<TabControl>("tabControl1").SelectedIndex = 2;
-				ListView http = Find<ListView>("listView4");
-				ListViewItem host = http.Items.Cast<ListViewItem>().First(i => i.SubItems[1].Text == "hostnamepublic");
-				Activate(http, host.Index);
-				Assert.Equal("pub.example", host.SubItems[2].Text);
-				Action(2);
-			}
+			Assert.Equal("JavaServerFoldersPanel", Pane.GetType().Name);
+			Action(0);
+			Find<ListView>("listView1").Items[0].Selected = true;
+			Find<ListView>("listView2").Items[0].Checked = true;
+			Find<TabControl>("tabControl1").SelectedIndex = 1;
+			Activate(Find<ListView>("listView3"), 0);
+			Assert.Equal(TestHost.User, Find<ListView>("listView3").Items[0].SubItems[2].Text);
+			Find<TabControl>("tabControl1").SelectedIndex = 2;
+			ListView http = Find<ListView>("listView4");
+			ListViewItem host = http.Items.Cast<ListViewItem>().First(i => i.SubItems[1].Text == "hostnamepublic");
+			Activate(http, host.Index);
+			Assert.Equal("pub.example", host.SubItems[2].Text);
+			Action(2);
 			XmlDocument world = new XmlDocument();
 			world.Load(State("JVG", "x3world"));
 			Assert.Equal("SEED", world.SelectSingleNode("//solution[@id='SOL1']/dossiers/dossier/@id").Value);
@@ -290,9 +233,9 @@ namespace BeldeLix.Console.Tests
 			Seed("JAV.109", "idle", null, "JVH");
 			Start();
 			Open("JVH");
-			using (AnswerAll()) Module(5);
-			Assert.Null(_host.Pane);
-			Assert.Contains(Text("msgLoadJavaServerPubs"), _captions.Cast<string>());
+			Module(5);
+			Assert.Null(Pane);
+			Assert.Contains(Text("msgLoadJavaServerPubs"), _answers.Captions);
 		}
 
 		[Fact]
@@ -301,9 +244,9 @@ namespace BeldeLix.Console.Tests
 			Seed("JAV.109", "idle", null, "JVI");
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "JVI", ConfigCST.CST_LOCK_FILENAME), "otherhost/someone/1");
 			Start();
-			using (AnswerAll()) Open("JVI");
-			Assert.Null(_host.Pane);
-			Assert.Contains(Text("msgCommandLaunchLock"), _captions.Cast<string>());
+			Open("JVI");
+			Assert.Null(Pane);
+			Assert.Contains(Text("msgCommandLaunchLock"), _answers.Captions);
 		}
 	}
 }

@@ -1,12 +1,9 @@
 using System;
-using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
-using System.Linq;
 using System.Windows.Forms;
 using System.Xml;
 using BeldeLix.Console.AdxComponents;
-using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Launcher;
 using BeldeLix.Console.Modules;
@@ -18,45 +15,10 @@ using Xunit;
 
 namespace BeldeLix.Console.Tests
 {
-	/// <summary>Answers the modal windows as a user does, by window type; message boxes get Yes and end a finished progress window.</summary>
-	public class ReportModals : IDisposable
-	{
-		public readonly List<string> Captions = new List<string>();
-		private readonly Timer _timer = new Timer();
-		private readonly HashSet<Form> _done = new HashSet<Form>();
-
-		public ReportModals(Dictionary<string, Action<Form>> pActs)
-		{
-			bool bEnded = false;
-			pActs["MessageBoxForm"] = f =>
-			{
-				Captions.Add(f.Text);
-				bEnded = Application.OpenForms.Cast<Form>().Any(p => p.GetType().Name == "AdxFrmProgress");
-				f.DialogResult = DialogResult.Yes;
-			};
-			_timer.Interval = 200;
-			_timer.Tick += delegate
-			{
-				Form[] forms = Application.OpenForms.Cast<Form>().ToArray();
-				if (bEnded && !forms.Any(f => f.GetType().Name == "MessageBoxForm"))
-				{
-					bEnded = false;
-					foreach (Form p in forms.Where(p => p.GetType().Name == "AdxFrmProgress")) p.DialogResult = DialogResult.Cancel;
-				}
-				foreach (Form f in forms)
-				{
-					if (f.Modal && f.Visible && !_done.Contains(f) && pActs.ContainsKey(f.GetType().Name)) { _done.Add(f); pActs[f.GetType().Name](f); }
-				}
-			};
-			_timer.Start();
-		}
-
-		public void Dispose() { _timer.Stop(); _timer.Dispose(); }
-	}
-
 	public class ReportTests
 	{
-		private readonly TestConsole _console = new TestConsole();
+		private readonly FrmConsole _console;
+		private readonly Answers _answers;
 		private readonly string _path = Path.Combine(TestHost.AdxDir, "R1");
 		private readonly string _sol = Path.Combine(TestHost.AdxDir, "RSOL");
 		private readonly ModuleReportServer _module;
@@ -64,7 +26,6 @@ namespace BeldeLix.Console.Tests
 		public ReportTests()
 		{
 			TestHost.Init();
-			Config cfg = Config.getConfig();
 			Directory.CreateDirectory(Path.Combine(_path, "TOOLS/ADXADMIN"));
 			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(_path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
 			if (Directory.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state"))) Directory.Delete(Path.Combine(_path, "TOOLS/ADXADMIN/state"), true);
@@ -83,31 +44,20 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/listsolutions.xml"), sols);
 			XmlDocument xmlSols = new XmlDocument();
 			xmlSols.LoadXml(sols);
-			CAdxSolutionList lstSols = new CAdxSolutionList(xmlSols, cfg);
+			CAdxSolutionList lstSols = new CAdxSolutionList(xmlSols, Config.getConfig());
 			ModuleCtrl.getSolutionListDelegate = () => lstSols;
-			ServeurProvider.init(_console);
-			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, cfg), cfg);
-			_module = new ModuleReportServer();
-			File.Delete(_module.CST_REPORT_FILE);
-			_module.moduleLoad();
-			_module.moduleInit(_console);
-			_module.ModuleScopePane.scopePaneInit(_console);
-			_module.ModuleScopePane.scopePaneLoad();
+			File.Delete(Path.Combine(Config.CONFIGHOME, ModuleReportServer.CST_REPORT_FILENAME));
+			// the console with the module; its dialogs answered as a user does until the test ends
+			_console = CoreUi.Start(out _module);
+			_answers = new Answers();
 		}
 
 		/// <summary>Adds R1 through the install picker ("new report server"); it opens on its configuration pane.</summary>
 		private void AddR1()
 		{
-			using (new ReportModals(new Dictionary<string, Action<Form>> { { "AdxFrmInstallation", f =>
-			{
-				CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
-				CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
-				CoreUi.Find<TextBox>(f, "textBox4").Text = TestHost.Password;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-				CoreUi.Find<ListView>(f, "listView1").Items[0].Selected = true;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-			} } }))
-				_module.ReportScopePane.NewReportServer(null, null);
+			CoreUi.Install("R1");
+			_module.ReportScopePane.NewReportServer(null, null);
+			CoreUi.Select(_module.ReportScopePane, "R1");
 		}
 
 		private static void Click(Control pPane, string pMethod)
@@ -149,7 +99,7 @@ namespace BeldeLix.Console.Tests
 			reports.Load(_module.CST_REPORT_FILE);
 			Assert.Equal(_path, reports.SelectSingleNode("/reportservers/reportserver[@name='R1']/configpath").InnerText);
 			Assert.True(File.Exists(Path.Combine(_path, "lock.lck")));
-			Assert.IsType<ReportServerPanel>(_console.Pane);
+			Assert.IsType<ReportServerPanel>(CoreUi.Pane(_console));
 
 			_module.ReportScopePane.RefreshReportServer(null, null);
 			Assert.Single(_module.ReportScopePane.Elements);
@@ -163,19 +113,18 @@ namespace BeldeLix.Console.Tests
 		public void ConfigureThenUnconfigureOnlyOnceNothingIsPublished()
 		{
 			AddR1();
-			ReportServerPanel pane = (ReportServerPanel) _console.Pane;
-			using (new ReportModals(new Dictionary<string, Action<Form>>())) Click(pane, "configure_ButtonClick");
+			ReportServerPanel pane = (ReportServerPanel) CoreUi.Pane(_console);
+			Click(pane, "configure_ButtonClick");
 			Assert.Equal("active", Module()["component.report.installstatus"].InnerText);
 			Assert.Equal("1890", Module()["report.service.printport"].InnerText);
 
 			Publications("<solution id=\"RSOL\"/>");
-			ReportModals refused = new ReportModals(new Dictionary<string, Action<Form>>());
-			using (refused) Click(pane, "unconfigure_ButtonClick");
-			Assert.Contains(RessourceText("titDeconfAbort"), refused.Captions);
+			Click(pane, "unconfigure_ButtonClick");
+			Assert.Contains(RessourceText("titDeconfAbort"), _answers.Captions);
 			Assert.Equal("active", Module()["component.report.installstatus"].InnerText);
 
 			Publications("");
-			using (new ReportModals(new Dictionary<string, Action<Form>>())) Click(pane, "unconfigure_ButtonClick");
+			Click(pane, "unconfigure_ButtonClick");
 			Assert.Equal("idle", Module()["component.report.installstatus"].InnerText);
 			Assert.False(File.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state/config.xml")));
 		}
@@ -192,15 +141,11 @@ namespace BeldeLix.Console.Tests
 		{
 			AddR1();
 			_module.ReportCtrl.loadServicesResultPane((XmlDocument) _module.ReportScopePane.Elements[0].Tag);
-			ReportServerServicesPanel pane = (ReportServerServicesPanel) _console.Pane;
+			ReportServerServicesPanel pane = (ReportServerServicesPanel) CoreUi.Pane(_console);
 			ListView list = CoreUi.Find<ListView>(pane, "listView1");
 			Assert.Equal("printsrv", list.Items[0].SubItems[1].Text);
-			using (new ReportModals(new Dictionary<string, Action<Form>> { { "Frm_Saisie", f =>
-			{
-				CoreUi.Find<TextBox>(f, "tbValeur").Text = "-trace 2";
-				CoreUi.Find<Button>(f, "btOk").PerformClick();
-			} } }))
-				Assert.True(pane.startSvcArgs("printsrv"));
+			_answers.Typed = "-trace 2";
+			Assert.True(pane.startSvcArgs("printsrv"));
 			Assert.Equal("-trace 2", State("services", "service[@id='printsrv']").GetAttribute("params"));
 
 			list.Items[0].Selected = true;
@@ -219,38 +164,24 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")).Replace(">idle<", ">active<"));
 			AddR1();
 			_module.ReportCtrl.loadFoldersResultPane((XmlDocument) _module.ReportScopePane.Elements[0].Tag);
-			ReportServerFoldersPanel pane = (ReportServerFoldersPanel) _console.Pane;
-			using (new ReportModals(new Dictionary<string, Action<Form>> { { "FrmLstSol", f =>
-			{
-				f.Controls.OfType<ListView>().First().Items[0].Selected = true;
-				f.DialogResult = DialogResult.OK;
-			} } }))
-				Click(pane, "ButtonAdd_Click");
+			ReportServerFoldersPanel pane = (ReportServerFoldersPanel) CoreUi.Pane(_console);
+			Click(pane, "ButtonAdd_Click");
 			Assert.Equal("RSOL", State("adxsols", "solutions/solution").GetAttribute("id"));
 			Assert.Contains("family=\"REPORT\"", File.ReadAllText(Path.Combine(_sol, "solution.xml")));
 
 			CoreUi.Find<ListView>(pane, "listView2").Items[0].Checked = true;
 			Select(CoreUi.Find<ListView>(pane, "listView4"), 8);
 			Select(CoreUi.Find<ListView>(pane, "listView3"), 0);
-			using (new ReportModals(new Dictionary<string, Action<Form>> {
-				{ "Frm_Saisie", f => { CoreUi.Find<TextBox>(f, "tbValeur").Text = "OraDriver"; CoreUi.Find<Button>(f, "btOk").PerformClick(); } },
-				{ "AdxAccountForm", f =>
-				{
-					CoreUi.Find<TextBox>(f, "userTextBox").Text = TestHost.User;
-					CoreUi.Find<TextBox>(f, "pwdTextBox").Text = TestHost.Password;
-					CoreUi.Find<Button>(f, "btOk").PerformClick();
-				} } }))
-			{
-				Click(pane, "listview4_itemactivate");
-				Click(pane, "listview3_itemactivate");
-				Click(pane, "ButtonPublish_Click");
-			}
+			_answers.Typed = "OraDriver";
+			Click(pane, "listview4_itemactivate");
+			Click(pane, "listview3_itemactivate");
+			Click(pane, "ButtonPublish_Click");
 			Assert.Equal("OraDriver", State("adxsols", "solutions/solution/odbc").GetAttribute("driver"));
 			Assert.Equal(TestHost.User, State("adxsols", "solutions/solution/connexions/connexion").GetAttribute("user"));
 			Assert.NotNull(State("adxsols", "solutions/solution/dossiers/dossier[@id='X3']"));
 
 			CoreUi.Find<ListView>(pane, "listView1").Items[0].Selected = true;
-			using (new ReportModals(new Dictionary<string, Action<Form>>())) Click(pane, "ButtonDel_Click");
+			Click(pane, "ButtonDel_Click");
 			Assert.Null(State("adxsols", "solutions/solution"));
 			Assert.DoesNotContain("family=\"REPORT\"", File.ReadAllText(Path.Combine(_sol, "solution.xml")));
 		}

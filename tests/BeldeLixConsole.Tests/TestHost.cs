@@ -30,6 +30,7 @@ namespace BeldeLix.Console.Tests
 			System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(FrmConsole).TypeHandle);
 		}
 
-		public static void Init() { }
+		/// <summary>Called first by each test: the console an earlier test left open is closed, its answers stopped.</summary>
+		public static void Init() { CoreUi.Close(); }
 	}
 }

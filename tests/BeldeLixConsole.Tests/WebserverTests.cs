@@ -4,7 +4,6 @@ using System.Xml;
 using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
-using BeldeLix.Console.Launcher;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.Webserver;
@@ -12,27 +11,24 @@ using Xunit;
 
 namespace BeldeLix.Console.Tests
 {
-	public class WebserverTests : System.IDisposable
+	public class WebserverTests
 	{
-		private readonly TestConsole _console = new TestConsole();
+		private readonly FrmConsole _console;
 		private readonly ModuleWebServer _module;
+		private readonly Answers _answers;
 		private readonly string _path = Path.Combine(TestHost.AdxDir, "websrv1");
 
 		public WebserverTests()
 		{
 			TestHost.Init();
-			_module = new ModuleWebServer();
 			Directory.CreateDirectory(Path.Combine(_path, "TOOLS/ADXADMIN"));
 			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(_path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
 			if (Directory.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state"))) Directory.Delete(Path.Combine(_path, "TOOLS/ADXADMIN/state"), true);
 			WriteInstalls("idle");
-			ServeurProvider.init(_console);
-			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, Config.getConfig()), Config.getConfig());
-			File.Delete(_module.CST_WEB_FILE);
-			_module.moduleLoad();
-			_module.moduleInit(_console);
-			_module.ModuleScopePane.scopePaneInit(_console);
-			_module.ModuleScopePane.scopePaneLoad();
+			File.Delete(Path.Combine(Config.CONFIGHOME, ModuleWebServer.CST_WEB_FILENAME));
+			// the console with the module; its dialogs answered as a user does until the test ends
+			_console = CoreUi.Start(out _module);
+			_answers = new Answers("pub.example");
 		}
 
 		private void WriteInstalls(string pStatus)
@@ -80,64 +76,13 @@ namespace BeldeLix.Console.Tests
 		}
 
 		/// <summary>Adds WEB1 through the install picker, as the "new web server" button does; it opens on its configuration pane.</summary>
-		private void AddWeb1() { AddWeb(0); }
+		private void AddWeb1() { AddWeb("WEB1"); }
 
-		private void AddWeb(int pIndex)
+		private void AddWeb(string pName)
 		{
-			CoreUi.OnModal("AdxFrmInstallation", f =>
-			{
-				CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
-				CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
-				CoreUi.Find<TextBox>(f, "textBox4").Text = TestHost.Password;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-				CoreUi.Find<ListView>(f, "listView1").Items[pIndex].Selected = true;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-			});
+			CoreUi.Install(pName);
 			_module.WebScopePane.NewWebServer(null, null);
-		}
-
-		/// <summary>What the user types in the next value dialog.</summary>
-		private static string _typed = "pub.example";
-
-		/// <summary>Answers every message box with pAnswer and closes the progress dialog behind the closing one; stop it when done.</summary>
-		private static Timer _answering;
-
-		public void Dispose() { if (_answering != null) _answering.Stop(); }
-
-		private static Timer Answer(DialogResult pAnswer)
-		{
-			Timer timer = _answering = new Timer();
-			timer.Interval = 200;
-			timer.Tick += delegate
-			{
-				Form[] forms = new System.Collections.Generic.List<Form>(System.Linq.Enumerable.Cast<Form>(Application.OpenForms)).ToArray();
-				if (System.Array.Exists(forms, f => f.GetType().Name == "MessageBoxForm"))
-					foreach (Form f in forms)
-						if (f.GetType().Name == "MessageBoxForm") f.DialogResult = pAnswer;
-						else if (f.Modal && f.Visible) f.DialogResult = DialogResult.Cancel;
-				foreach (Form f in forms)
-				{
-					if (!f.Modal) continue;
-					if (f is CommonControls.AdxAccountForm)
-					{
-						CoreUi.Find<TextBox>(f, "userTextBox").Text = TestHost.User;
-						CoreUi.Find<TextBox>(f, "pwdTextBox").Text = TestHost.Password;
-						CoreUi.Find<Button>(f, "btOk").PerformClick();
-					}
-					else if (f is ModulesCommons.Forms.FrmLstSol)
-					{
-						System.Linq.Enumerable.First(System.Linq.Enumerable.OfType<ListView>(f.Controls)).Items[0].Selected = true;
-						f.DialogResult = DialogResult.OK;
-					}
-					else if (f is CommonControls.Frm_Saisie)
-					{
-						CoreUi.Find<TextBox>(f, "tbValeur").Text = _typed;
-						CoreUi.Find<Button>(f, "btOk").PerformClick();
-					}
-				}
-			};
-			timer.Start();
-			return timer;
+			CoreUi.Select(_module.WebScopePane, pName);
 		}
 
 		/// <summary>Shows the tab of the list and selects its row pIndex.</summary>
@@ -166,18 +111,16 @@ namespace BeldeLix.Console.Tests
 		public void ConfigureSendsTheGridAndUnconfigureResets()
 		{
 			AddWeb1();
-			Control pane = (Control)_console.Pane;
+			Control pane = (Control)CoreUi.Pane(_console);
 			CommonControls.ObdelixComposant grid = CoreUi.Find<CommonControls.ObdelixComposant>(pane, "obdelixComposant1");
 			Assert.Equal("8124", grid.getValue("all.apache.apacheport"));
 			grid.setValue("all.apache.apacheport", "8200");
-			Timer t = Answer(DialogResult.Yes);
 			Click(pane, "configure_ButtonClick");
 			Assert.Equal("active", InstallValue("component.web.installstatus"));
 			Assert.Equal("8200", InstallValue("web.http.port"));
 			Assert.Contains("8200", File.ReadAllText(Path.Combine(_path, "TOOLS/ADXADMIN/state/config.xml")));
 
-			Click((Control)_console.Pane, "unconfigure_ButtonClick");
-			t.Stop();
+			Click((Control)CoreUi.Pane(_console), "unconfigure_ButtonClick");
 			Assert.Equal("idle", InstallValue("component.web.installstatus"));
 			Assert.False(File.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state/config.xml")));
 		}
@@ -195,7 +138,7 @@ namespace BeldeLix.Console.Tests
 		{
 			AddWeb1();
 			_module.WebCtrl.loadServicesResultPane((XmlDocument)_module.WebScopePane.Elements[0].Tag);
-			Control pane = (Control)_console.Pane;
+			Control pane = (Control)CoreUi.Pane(_console);
 			ListView list = CoreUi.Find<ListView>(pane, "listView1");
 			Assert.Equal("apache", list.Items[0].SubItems[1].Text);
 			Assert.Equal("Stopped", list.Items[0].SubItems[2].Text);
@@ -213,8 +156,7 @@ namespace BeldeLix.Console.Tests
 			SeedSolution();
 			AddWeb1();
 			_module.WebCtrl.loadFoldersResultPane((XmlDocument)_module.WebScopePane.Elements[0].Tag);
-			Control pane = (Control)_console.Pane;
-			Timer t = Answer(DialogResult.Yes);
+			Control pane = (Control)CoreUi.Pane(_console);
 			Click(pane, "ButtonAdd_Click");
 			Assert.NotNull(State("x3world").SelectSingleNode("//solution[@id='SOL1']/connexions/connexion[host/@id='localhost'][port/@id='17000']"));
 			Assert.Contains("family=\"WEB\"", File.ReadAllText(Path.Combine(TestHost.AdxDir, "SOL1/solution.xml")));
@@ -231,7 +173,6 @@ namespace BeldeLix.Console.Tests
 
 			CoreUi.Find<ListView>(pane, "listView1").Items[0].Selected = true;
 			Click(pane, "ButtonDel_Click");
-			t.Stop();
 			Assert.Null(State("x3world").SelectSingleNode("//solution"));
 			Assert.DoesNotContain("family=\"WEB\"", File.ReadAllText(Path.Combine(TestHost.AdxDir, "SOL1/solution.xml")));
 		}
@@ -245,15 +186,14 @@ namespace BeldeLix.Console.Tests
 			PublishSol1();
 			web.DocumentElement.RemoveChild(web.DocumentElement.SelectSingleNode("getx3world"));
 			_module.WebCtrl.loadWebServicesResultPane(web);
-			Control pane = (Control)_console.Pane;
+			Control pane = (Control)CoreUi.Pane(_console);
 			TreeView tree = CoreUi.Find<TreeView>(pane, "treeView1");
 			tree.SelectedNode = tree.Nodes[0].Nodes[0].Nodes[0];
-			Timer t = Answer(DialogResult.Yes);
 			Click(pane, "ButtonAdd_Click");
 			CommonControls.ObdelixComposant grid = CoreUi.Find<CommonControls.ObdelixComposant>(pane, "obdelixComposant1");
 			foreach (string id in new string[] { "alias", "lang", "user" })
 			{
-				_typed = id.ToUpper();
+				_answers.Typed = id.ToUpper();
 				ListView rows = CoreUi.Find<ListView>(grid, "lvParams");
 				foreach (ListViewItem row in rows.Items) row.Selected = (string)row.Tag == id;
 				grid.GetType().GetMethod("listview1_itemactivate", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(grid, new object[] { rows, System.EventArgs.Empty });
@@ -270,7 +210,6 @@ namespace BeldeLix.Console.Tests
 			}
 			Click(pane, "ButtonDel_Click");
 			Click(pane, "ButtonPublish_Click");
-			t.Stop();
 			Assert.Null(State("pools").SelectSingleNode("//entries"));
 		}
 
@@ -312,12 +251,12 @@ namespace BeldeLix.Console.Tests
 				+ "</component.web.path><component.web.version>V15</component.web.version></module></install>"));
 			PublishSol1();
 
-			AddWeb(0);
+			AddWeb("WEB1");
 			IModuleScopeElement sol = _module.WebScopePane.Elements[0].Childs[0];
 			Assert.Equal("[ID:SOL1]", sol.ElementText);
 			Assert.Equal("DEMO", sol.Childs[0].ElementText);
 			Assert.True(File.Exists(Path.Combine(_path, "lock.lck")));
-			AddWeb(1);
+			AddWeb("WEB2");
 			Assert.True(File.Exists(Path.Combine(web2, "lock.lck")));
 			Assert.False(File.Exists(Path.Combine(_path, "lock.lck")));
 		}
@@ -328,15 +267,13 @@ namespace BeldeLix.Console.Tests
 			SeedSolution();
 			PublishSol1();
 			AddWeb1();
-			Timer t = Answer(DialogResult.Yes);
-			Click((Control)_console.Pane, "unconfigure_ButtonClick");
+			Click((Control)CoreUi.Pane(_console), "unconfigure_ButtonClick");
 			Assert.Equal("active", InstallValue("component.web.installstatus"));
 			Config cfg = Config.getConfig("Web");
 			string key = cfg.getModuleParameter(WebCST.CST_MODULE_WEB_FORCERESET_ENABLED_KEY);
 			cfg.SetValue(key, "true");
-			Click((Control)_console.Pane, "unconfigure_ButtonClick");
+			Click((Control)CoreUi.Pane(_console), "unconfigure_ButtonClick");
 			cfg.SetValue(key, "false");
-			t.Stop();
 			Assert.Equal("idle", InstallValue("component.web.installstatus"));
 		}
 
@@ -348,7 +285,7 @@ namespace BeldeLix.Console.Tests
 			webs.Load(_module.CST_WEB_FILE);
 			Assert.Equal(_path, webs.SelectSingleNode("/webservers/webserver[@name='WEB1']/configpath").InnerText);
 			Assert.True(File.Exists(Path.Combine(_path, "lock.lck")));
-			Assert.IsType<Webserver.ResultPanes.WebServerPanel>(_console.Pane);
+			Assert.IsType<Webserver.ResultPanes.WebServerPanel>(CoreUi.Pane(_console));
 
 			_module.WebScopePane.RefreshWebServer(null, null);
 			Assert.Single(_module.WebScopePane.Elements);
