@@ -2036,13 +2036,13 @@ namespace BeldeLix.Console.Solution
 				while ((s = sr.ReadLine()) != null)
 				{
 					s = s.Trim();
-					string[] sSep = s.Split(new char[0]);
-					// The services file is split on white space, and the second field is compared
-					// with the port followed by "/". Any such entry whose service name differs
-					// from this component counts as a conflict.
-					if (sSep.Length > 1 && sSep[1].Trim() == pstrPort + "/")
+					string[] sSep = s.Split((char[]) null, StringSplitOptions.RemoveEmptyEntries);
+					// A services line reads "name port/protocol": the second field starts with the
+					// port followed by "/". Any such entry whose service name differs from this
+					// component counts as a conflict.
+					if (sSep.Length > 1 && sSep[1].StartsWith(pstrPort + "/"))
 					{
-						if (sSep[1].Trim() != pstrPort + "/" || sSep[0].Trim() != strCompName)
+						if (sSep[0] != strCompName)
 						{
 							adxAdmin.close();
 							return this._textHelper.getText("errPortExist");

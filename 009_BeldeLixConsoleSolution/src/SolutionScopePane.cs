@@ -307,6 +307,7 @@ namespace BeldeLix.Console.Solution
 				if (selectedSol != null  && selectedSol.Name == adxSol.Name)
 				{
 					this.SelectedElement = (IModuleScopeElement)stdElementSol;
+					selectedElement = stdElementSol;
 				}
 				trtLstSolutionsElements.Add(adxSol.Name, stdElementSol);
 			}
@@ -319,7 +320,9 @@ namespace BeldeLix.Console.Solution
 			ArrayList elts = new ArrayList(trtLstSolutionsElements.Values);
 			
 			this.Elements = (IModuleScopeElement[])elts.ToArray(typeof(CModuleScopeElement));
-			
+
+			// Set again once the new nodes are in place (as loadSolution does), so the solution stays selected.
+			if (selectedSol != null) this.SelectedElement = selectedElement;
 		}
 
 		/// <summary>
@@ -1069,6 +1072,8 @@ namespace BeldeLix.Console.Solution
 		{
 			if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
 
+			// The buttons are taken first: reselecting the solution in createElements rebuilds the toolbar.
+			IToolBarButton[] toolBars = this.ModuleSolution.ModuleToolBar;
 			((ModuleSolution)(this.Module)).loadSolutions();
 			this.createElements();
 
@@ -1079,7 +1084,6 @@ namespace BeldeLix.Console.Solution
 			{
 				IAdxSolution solutionSelected = (IAdxSolution) this.getSelectedElement().Tag;
 
-				IToolBarButton[] toolBars = this.ModuleSolution.ModuleToolBar;
 				foreach (IToolBarButton toolBarBtn in toolBars)
 				{
 					if (toolBarBtn.Pushed)

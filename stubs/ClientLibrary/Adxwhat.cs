@@ -1,6 +1,6 @@
 // Stand-in for the outside adxwhat client (host facts): ADXDIR is LocalHost's folder, other names come from
 // this machine's environment; the Windows-only names answer empty. A runtime port whose listener is not started
-// refuses the connection (see LocalHost.Answers).
+// refuses the connection, answered as a server it can't open (CANT_OPEN; see LocalHost.Answers).
 using System;
 using com.adonix.tracecli;
 using com.adonix.x3.comm.util;
@@ -38,7 +38,7 @@ namespace com.adonix.x3.comm.client.adxwhat
 			if (!LocalHost.Accept(_config.Host, _config.User, _config.Pass, reply)) return reply;
 			if (!LocalHost.Answers(_config.Port))
 			{
-				reply.fail("x|CONNECT|Connection refused=" + _config.Host + ":" + _config.Port);
+				reply.fail("x|CANT_OPEN|Connection refused=" + _config.Host + ":" + _config.Port);
 				return reply;
 			}
 			if (name == "ADXDIR") reply.setValue(LocalHost.AdxDir);

@@ -109,7 +109,11 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal(0, Launch(hosts + "--ApacheDirList \"" + Path.Combine(TestHost.Root, "apache.txt") + "\""));
 			// a Unix host has no registry to list the Oracle homes from
 			Assert.Equal(26, Launch(hosts + "--OraHomeList \"" + Path.Combine(TestHost.Root, "ora.txt") + "\""));
-			Assert.Equal(0, Launch("-a " + _account + " -T \"" + Target("LCHK", "LAPP") + "\" --VerifPort 1802"));
+			// the host's services file: another service's port, and the main runtime's own line
+			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, ".host/etc"));
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, ".host/etc/services"), "other\t\t1804/tcp\nLRUN    " + Port + "/tcp    #Solution\n");
+			Assert.Equal(26, Launch("-a " + _account + " -T \"" + Target("LCHK", "LAPP") + "\" --VerifPort 1804"));
+			Assert.Equal(0, Launch("-a " + _account + " -T \"" + Target("LCHK", "LAPP") + "\" --VerifPort " + Port));
 			// the port of another runtime of the host
 			Assert.Equal(26, Launch("-a " + _account + " -T \"" + Target("LCHK", "LAPP") + "\" --VerifPort 1803"));
 		}

@@ -277,10 +277,16 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal("SID1", db.getValue("database.adonix.orasid"));
 			Assert.Equal("1801", CoreUi.Find<ObdelixComposant>(frm, "adxCompMainRuntime").getValue("runtime.adxd.adxport"));
 			db.setValue("database.software.dbhome", "/opt/oracle");
-			db.setValue("database.software.orainternalpwd", AdxServeur.cryptPasswd("syspw"));
+			// the SYS password typed in its row: the input is masked, the value kept in its CRYPT: form
+			foreach (ListViewItem item in CoreUi.Find<ListView>(db, "lvParams").Items) item.Selected = (string) item.Tag == "database.software.orainternalpwd";
+			char mask = '\0';
+			CoreUi.OnModal("Frm_Saisie", f => { TextBox box = CoreUi.Find<TextBox>(f, "tbValeur"); mask = box.PasswordChar; box.Text = "syspw"; CoreUi.Find<Button>(f, "btOk").PerformClick(); });
+			typeof(ObdelixComposant).GetMethod("listview1_itemactivate", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(db, new object[] { null, EventArgs.Empty });
+			Assert.NotEqual('\0', mask);
 			db.setValue("database.software.sqlsystempwd", AdxServeur.cryptPasswd("systempw"));
 			Action(frm, "btnSaveSolution");
 			Assert.Contains("/opt/oracle", File.ReadAllText(Path.Combine(Inst, "adxinstalls.xml")));
+			Assert.DoesNotContain("syspw", File.ReadAllText(Path.Combine(Inst, "adxinstalls.xml")));
 			Assert.Contains("/opt/oracle", File.ReadAllText(Path.Combine(sol.ConfigPath, "solution.xml")));
 
 			CoreUi.OnModal("Frm_AskDatabase", f => { ((RadioButton) f.Controls[0]).Checked = true; f.DialogResult = DialogResult.OK; });
@@ -301,14 +307,7 @@ namespace BeldeLix.Console.Tests
 		}
 
 		[Fact]
-		public void MainPanelConfiguresTheApplicationWithItsMainRuntimeAndHttp()
-		{
-			ModuleSolution mod;
-			IAdxSolution sol;
-			ConfigureMain(out mod, out sol).Close();
-		}
-		[Fact]
-		public void MainPanelUnconfiguresTheConfiguredApplication()
+		public void MainPanelConfiguresTheApplicationWithItsMainRuntimeAndHttpThenUnconfiguresIt()
 		{
 			ModuleSolution mod;
 			IAdxSolution sol;
@@ -356,9 +355,6 @@ namespace BeldeLix.Console.Tests
 			app.setValue("application.folders.flddirmain", Path.Combine(TestHost.AdxDir, "APP1/folders/X3"));
 			Func<string> trace = AnswerThenProgress(DialogResult.Yes);
 			Action(frm, "btnAppli");
-			// the view reopened as the console does for the pushed button
-			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
-			mod.SolutionCtrl.loadSolutionResultPane(sol);
 			Assert.Equal("active", CoreUi.Find<ObdelixComposant>(frm, "adxCompApplication").getValue("component.application.installstatus"));
 			Assert.Contains("[End]", trace());
 			trace = OnProgressEnd();
@@ -467,7 +463,11 @@ namespace BeldeLix.Console.Tests
 			mod.SolutionCtrl.loadRuntimesResultPane(sol);
 			ListView list = CoreUi.Find<ListView>(frm, "lvRuntimes");
 			Assert.Equal("RUN1", list.Items[0].Text);
-			CoreUi.WaitFor(() => list.Items[0].SubItems[list.Items[0].SubItems.Count - 1].Text != "");
+			BeldeLix.Console.Resources.Texts.IText texts = BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig());
+			CoreUi.WaitFor(() => list.Items[0].SubItems[7].Text != texts.getText("lblRunning"));
+			// its listener is not started: a refused port is a stopped runtime, of no known version
+			Assert.Equal(texts.getText("lblStateStop"), list.Items[0].SubItems[4].Text);
+			Assert.Equal("???", list.Items[0].SubItems[7].Text);
 			frm.Close();
 		}
 		/// <summary>Clicks the result pane's toolbar button of the text pTextId.</summary>
