@@ -2,6 +2,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
+using System.Xml;
 using Xunit;
 
 namespace BeldeLix.Console.Tests
@@ -153,19 +154,31 @@ namespace BeldeLix.Console.Tests
 				foreach (string t in new[] { "/ABANK", "/ACCES" }) File.WriteAllText(Path.Combine(app, "DEMO/SVG" + t + ext), "42\n");
 			File.WriteAllText(Path.Combine(app, "DEMO/PARAM.ini"), "ADS\nDOSSIER\n4\n\n#\nADA\n#\nADE\n#\n");
 			File.WriteAllText(Path.Combine(app, "DEMO/APL.ini"), "[APL]\nadxmother(0) = \"X3\"\nadxlan = \"ENG\"\n");
+			Seed("pgm");
+			File.Copy(Path.Combine(TestHost.Out, "hostbin/pgm/AINSTCONS.sh"), Path.Combine(TestHost.AdxDir, "pgm/AINSTCONS.sh"), true);
+			string wrongSys = Target("LWRONG", "LAPP");
+			File.WriteAllText(wrongSys, File.ReadAllText(wrongSys).Replace(">syspw<", ">wrongpw<"));
 			try
 			{
 				Assert.Equal(0, Launch(sol + "-C"));
 				Assert.Equal(0, Launch(sol + "-D 3"));
+				// the database now has its SYS password: another one is refused
+				Assert.Equal(26, Launch("-a " + _account + " -T \"" + wrongSys + "\" --VerifORADba"));
 				Assert.Equal(0, Launch(sol + "-M"));
 				Assert.Equal(0, Launch(sol + "-A"));
 				Assert.DoesNotContain("installstatus>idle", File.ReadAllText(Path.Combine(app, "solution.xml")));
-				// the folder list of the configured application, as the application writes it
-				File.WriteAllText(Path.Combine(app, "FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=\"X3\"><LANGS>ENG</LANGS></FOLDER></ACTUAL></INFOFOLDERS>");
-				Assert.Equal(0, Launch(sol + "-F \"folder=DEMO;x3user=" + TestHost.User + ";x3pwd=" + TestHost.Password + ";dosref=X3\""));
+				string folder = sol + "-F \"folder=DEMO;x3user=" + TestHost.User + ";x3pwd=" + TestHost.Password + ";dosref=X3\"";
+				Assert.Equal(0, Launch(folder));
 				string log = File.ReadAllText(Path.Combine(TestHost.AdxDir, "tmp/database.log"));
 				Assert.Contains("create database LSID", log);
 				Assert.Contains("valfil -s DEMO ABANK", log);
+				// the application server lists the folder under the main folder, with its publication copy
+				XmlDocument folders = new XmlDocument();
+				folders.Load(Path.Combine(app, "FOLDERS.xml"));
+				Assert.NotNull(folders.SelectSingleNode("//FOLDER[@ID='DEMO' and @MOTH1='X3']"));
+				Assert.True(Directory.Exists(Path.Combine(app, "X3_PUB/DEMO")));
+				// the save is left whole: it imports again
+				Assert.Equal(0, Launch(folder));
 			}
 			finally
 			{

@@ -182,14 +182,16 @@ namespace BeldeLix.Console.Tests
 			string run1 = File.ReadAllText(insts);
 			run1 = run1.Substring(run1.IndexOf("<module name=\"RUN1\""));
 			run1 = run1.Substring(0, run1.IndexOf("</module>") + 9);
-			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", run1.Replace("RUN1", "RUN2").Replace("\"MAIN\"", "\"TEST\"").Replace(">" + _port + "<", ">" + port2 + "<")
-				.Replace("<runtime.adxd.adxport>", "<runtime.adxd.adxlan>ENG</runtime.adxd.adxlan><runtime.odbc.dbhome>" + TestHost.AdxDir + "/ora</runtime.odbc.dbhome><runtime.odbc.dblink/>"
-				+ "<runtime.adxd.adxserialpath>" + TestHost.AdxDir + "/serial</runtime.adxd.adxserialpath><runtime.adxd.adxport>") + "</install>")
+			File.WriteAllText(insts, File.ReadAllText(insts)
 				.Replace("<component.application.installstatus>", "<application.folders.flddirmain>" + TestHost.AdxDir + "/APP1/X3</application.folders.flddirmain><component.application.installstatus>")
 				.Replace("<database.software.dbver>", "<database.software.dbhome>" + TestHost.AdxDir + "/ora</database.software.dbhome><database.software.dbver>"));
 			FrmConsole frm;
 			ModuleSolution mod;
 			OpenRuntimes(out frm, out mod, "ADD1");
+			// the TEST runtime RUN2 installed on the host, not in the solution yet
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", run1.Replace("RUN1", "RUN2").Replace("\"MAIN\"", "\"TEST\"").Replace(">" + _port + "<", ">" + port2 + "<")
+				.Replace("<runtime.adxd.adxport>", "<runtime.adxd.adxlan>ENG</runtime.adxd.adxlan><runtime.odbc.dbhome>" + TestHost.AdxDir + "/ora</runtime.odbc.dbhome><runtime.odbc.dblink/>"
+				+ "<runtime.adxd.adxserialpath>" + TestHost.AdxDir + "/serial</runtime.adxd.adxserialpath><runtime.adxd.adxport>") + "</install>"));
 			CoreUi.OnModal("AdxFrmInstallation", f => { SolutionTests.Login(f); SolutionTests.Pick(f, "RUN2"); });
 			SolutionTests.Action(frm, "mnuAddRuntime");
 			ListView list = CoreUi.Find<ListView>(frm, "lvRuntimes");
@@ -236,6 +238,13 @@ namespace BeldeLix.Console.Tests
 			Assert.Contains("-S -L DEMO/oldpw", log);
 			Assert.Contains("alter user DEMO identified by newpw", log);
 			Assert.Contains("adxora -b SID1 -u DEMO -p newpw DEMO", log);
+			// the database now holds DEMO's password: the old one is refused
+			foreach (ListViewItem item in CoreUi.Find<ListView>(frm, "listView1").Items) item.Selected = item.Text == "DEMO";
+			string refused = null;
+			Input("oldpw", () => { CoreUi.OnModal("MessageBoxForm", m => { refused = SolutionTests.Text(m); m.Close(); }); CoreUi.OnModal("Frm_Saisie", f => f.Close()); });
+			SolutionTests.Button(frm, "btnPassFld");
+			Assert.StartsWith(BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("errPwdCheck"), refused);
+			Assert.Contains("ORA-01017", refused);
 			frm.Close();
 		}
 
@@ -260,9 +269,19 @@ namespace BeldeLix.Console.Tests
 			return File.ReadAllText(Path.Combine(TestHost.AdxDir, pPath));
 		}
 
+		/// <summary>Runs a command on the stand-in host (this machine) as its admin daemon does.</summary>
+		private static void Sh(string pCommand)
+		{
+			ProcessStartInfo psi = new ProcessStartInfo("/bin/sh", "-c \"" + pCommand + "\"");
+			psi.UseShellExecute = false;
+			psi.EnvironmentVariables["ADXDIR"] = TestHost.AdxDir;
+			Process.Start(psi).WaitForExit();
+		}
+
 		/// <summary>
 		/// The folders panel of a seeded solution whose application APP1 is configured (mother folder ROOT, runtime .profile
-		/// with the database client) and whose folder DEMO holds the tables ABANK and ACCES; DEMO selected.
+		/// with the database client, the application server's folder program) and whose folder DEMO holds the tables ABANK and
+		/// ACCES; DEMO selected.
 		/// </summary>
 		private static FrmConsole OpenFolders(string pName, out IAdxSolution sol, out ModuleSolution mod)
 		{
@@ -276,6 +295,8 @@ namespace BeldeLix.Console.Tests
 				Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(TestHost.AdxDir, t)));
 				File.Copy(Path.Combine(TestHost.Out, "hostbin", Path.GetFileName(t)), Path.Combine(TestHost.AdxDir, t), true);
 			}
+			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "pgm"));
+			File.Copy(Path.Combine(TestHost.Out, "hostbin/pgm/AINSTCONS.sh"), Path.Combine(TestHost.AdxDir, "pgm/AINSTCONS.sh"), true);
 			Process.Start("chmod", "-R 755 " + ora + " " + TestHost.AdxDir + "/RUN1").WaitForExit();
 			File.AppendAllText(Path.Combine(TestHost.AdxDir, "RUN1/.profile"), "ORACLE_HOME=" + ora + "; export ORACLE_HOME\n");
 			// the mother folder's folder tables: 4 header lines, the number of fields, then name, type, -, dimension
@@ -285,18 +306,12 @@ namespace BeldeLix.Console.Tests
 			sol = SolutionTests.Seed(mod, pName, true);
 			string fil = Path.Combine(app, "DEMO/FIL");
 			Directory.CreateDirectory(fil);
-			Directory.CreateDirectory(Path.Combine(app, "X3_PUB/DEMO"));
-			File.WriteAllText(Path.Combine(app, "X3_PUB/DEMO/index.htm"), "DEMO");
 			Ini(Path.Combine(app, "DEMO"));
-			// DEMO's tables: descriptions in FIL; rows and sequences as the host's database stand-ins keep them
-			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "tmp/tables"));
-			File.WriteAllText(Path.Combine(TestHost.AdxDir, "tmp/database.sequences"), "DEMO.SEQ_ABANK*7\nDEMO.SEQ_ACCES*7\n");
+			// DEMO's tables loaded by valfil from FIL (ACCES's sequence moved on to 7), the folder made by the application server
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "tmp/database.sequences"), "DEMO.SEQ_ACCES*7\n");
 			foreach (string t in new[] { "ABANK", "ACCES" })
-			{
-				foreach (string ext in new[] { ".fde", ".srf" }) File.WriteAllText(Path.Combine(fil, t + ext), t + ext + "\n");
-				File.Copy(Path.Combine(fil, t + ".fde"), Path.Combine(TestHost.AdxDir, "tmp/tables/DEMO." + t + ".fde"), true);
-				File.WriteAllText(Path.Combine(TestHost.AdxDir, "tmp/tables/DEMO." + t + ".dat"), t + " rows\n");
-			}
+				foreach (string ext in new[] { ".fde", ".srf", ".dat" }) File.WriteAllText(Path.Combine(fil, t + ext), t + (ext == ".dat" ? " rows\n" : ext + "\n"));
+			Sh("cd " + fil + " && for t in ABANK ACCES; do ../../../RUN1/bin/valfil -s DEMO $t; done; FOLDER=ROOT sh ../../../pgm/AINSTCONS.sh INIT_CONSOLE DEMO");
 			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
 			mod.SolutionCtrl.loadFoldersResultPane(sol);
 			foreach (ListViewItem item in CoreUi.Find<ListView>(frm, "listView1").Items) item.Selected = item.Text == "DEMO";
@@ -314,6 +329,8 @@ namespace BeldeLix.Console.Tests
 			string svg = Path.Combine(sol.ConfigPath, "DEMO/SVGX/");
 			Assert.Equal("ABANK rows\n", File.ReadAllText(svg + "ABANK.dat"));
 			Assert.Equal("7\n", File.ReadAllText(svg + "ACCES.seq"));
+			// a table valfil loaded has its sequence
+			Assert.Equal("1\n", File.ReadAllText(svg + "ABANK.seq"));
 			Assert.True(File.Exists(svg + "ACCES.srf"));
 			frm.Close();
 		}
@@ -358,6 +375,8 @@ namespace BeldeLix.Console.Tests
 			// the history folder, imported by the second (/VIEW) run, has the folder as its origin
 			Assert.Contains("adcrap -p -r ROOT -o NEWF -d 400 -i 220 HNEWF HNEWF", Host("tmp/database.log"));
 			Assert.Contains("HNEWF.SEQ_ACCES*42", Host("tmp/database.sequences"));
+			// the application server made the folder: the panel, shown again, lists it
+			Assert.Contains(CoreUi.Find<ListView>(frm, "listView1").Items.Cast<ListViewItem>(), i => i.Text == "NEWF");
 			frm.Close();
 		}
 
@@ -376,7 +395,7 @@ namespace BeldeLix.Console.Tests
 			Assert.True(File.Exists(Path.Combine(sol.ConfigPath, "COPYF/FIL/ABANK.fde")));
 			// Oracle 11: the rows go through the database's own export and import
 			Assert.Contains("remap_schema=DEMO:COPYF", Host("tmp/database.log"));
-			Assert.Contains("COPYF.SEQ_ABANK*7", Host("tmp/database.sequences"));
+			Assert.Contains("COPYF.SEQ_ACCES*7", Host("tmp/database.sequences"));
 			frm.Close();
 		}
 

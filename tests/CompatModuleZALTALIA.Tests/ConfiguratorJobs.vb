@@ -107,13 +107,16 @@ Public Class ConfiguratorJobs
                 Next
                 File.WriteAllText(Path.Combine(svg, t & ".seq"), "42" & vbLf)
             Next
-            File.WriteAllText(Path.Combine(h.Dir, "app/FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=""X3""><LANGS>ENG;FRA</LANGS></FOLDER></ACTUAL></INFOFOLDERS>")
+            Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "pgm"))
+            File.Copy(Path.Combine(TestHost.Out, "hostbin/pgm/AINSTCONS.sh"), Path.Combine(TestHost.AdxDir, "pgm/AINSTCONS.sh"), True)
             File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/PARAM.ini"), String.Join(vbLf, {"ADS", "DOSSIER", "4", "", "#", "ADA", "#", "ADE", "#", ""}))
             File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/APL.ini"), "[APL]" & vbLf & "adxmother(0) = ""X3""" & vbLf & "adxlan = ""ENG""" & vbLf)
             Assert.EndsWith("[End]", Application(h, "/IMPFLD", "DEMO", "SVG", "false", "", "", "", TestHost.User, TestHost.Password, "X3", "", "DEMO", "", "false").TrimEnd())
             Assert.Contains("adcrap -p manager -r X3 -d 400 -i 220 DEMO DEMO", Database())
             Assert.Contains("valfil -s DEMO ACCES", Database())
             Assert.Contains("insert into X3.ADOSSIER", Database())
+            ' the application server lists the folder under the main folder it keeps in FOLDERS.xml
+            Assert.Contains("<FOLDER ID=""DEMO"" MOTH1=""X3"">", File.ReadAllText(Path.Combine(h.Dir, "app/FOLDERS.xml")))
         End Using
     End Sub
 
