@@ -861,7 +861,8 @@ namespace BeldeLix.Console
 			{
 				addNodes(tvScope.Nodes, _currentSection.Elements);
 			}
-			TreeNode node = findNode(tvScope.Nodes, selected);
+			TreeNode node = findNode(tvScope.Nodes, _pendingSelection) ?? findNode(tvScope.Nodes, selected);
+			_pendingSelection = null;
 			if (node != null) tvScope.SelectedNode = node;
 			tvScope.EndUpdate();
 			_bUpdatingTree = false;
@@ -886,7 +887,8 @@ namespace BeldeLix.Console
 			tvScope.BeginUpdate();
 			nodes.Clear();
 			addNodes(nodes, pSection.Elements);
-			TreeNode node = findNode(tvScope.Nodes, selected);
+			TreeNode node = findNode(tvScope.Nodes, _pendingSelection) ?? findNode(tvScope.Nodes, selected);
+			_pendingSelection = null;
 			if (node != null) tvScope.SelectedNode = node;
 			tvScope.EndUpdate();
 			_bUpdatingTree = false;
@@ -952,6 +954,7 @@ namespace BeldeLix.Console
 		private IModuleScopeElement getSelectedElement(ModuleSection pSection)
 		{
 			if (tvScope.InvokeRequired) return (IModuleScopeElement) tvScope.Invoke(new GetElementDelegate(getSelectedElement), new object[] { pSection });
+			if (_pendingSelection != null && _pendingSection == pSection) return _pendingSelection;
 			// While a node is being selected, its element is the one selected.
 			TreeNode node = _nodeSelecting ?? tvScope.SelectedNode;
 			IModuleScopeElement element = (node != null) ? node.Tag as IModuleScopeElement : null;
@@ -963,12 +966,22 @@ namespace BeldeLix.Console
 		/// </summary>
 		private TreeNode _nodeSelecting;
 
-		private void selectElement(IModuleScopeElement pElement)
+		private void selectElement(ModuleSection pSection, IModuleScopeElement pElement)
 		{
-			if (tvScope.InvokeRequired) { tvScope.Invoke(new MethodInvoker(delegate { selectElement(pElement); })); return; }
+			if (tvScope.InvokeRequired) { tvScope.Invoke(new MethodInvoker(delegate { selectElement(pSection, pElement); })); return; }
 			TreeNode node = findNode(tvScope.Nodes, pElement);
 			if (node != null && node != _nodeSelecting) tvScope.SelectedNode = node;
+			// a module selects a new element before it hands on the elements that hold it
+			_pendingSelection = (node == null) ? pElement : null;
+			_pendingSection = pSection;
 		}
+
+		/// <summary>
+		/// The element a module selected before its node was in the tree (its selection for the module until then);
+		/// selected once its elements come.
+		/// </summary>
+		private IModuleScopeElement _pendingSelection;
+		private ModuleSection _pendingSection;
 
 		private delegate IModuleScopeElement GetElementDelegate(ModuleSection pSection);
 
@@ -1084,7 +1097,7 @@ namespace BeldeLix.Console
 			public IModuleScopeElement SelectedElement
 			{
 				get { return _host.getSelectedElement(this); }
-				set { _host.selectElement(value); }
+				set { _host.selectElement(this, value); }
 			}
 
 			public IConsole Console

@@ -116,7 +116,6 @@ namespace BeldeLix.Console.Tests
 			Assert.IsType<JavaServerPanel>(Pane);
 			_pane.RefreshJavaServer(null, null);
 			Assert.Single(_pane.Elements);
-			CoreUi.Select(_pane, "JVADD");
 			Module(1);
 			Assert.DoesNotContain("JVADD", File.ReadAllText(ListFile));
 			Assert.Empty(_pane.Elements);

@@ -57,7 +57,6 @@ namespace BeldeLix.Console.Tests
 		{
 			CoreUi.Install("R1");
 			_module.ReportScopePane.NewReportServer(null, null);
-			CoreUi.Select(_module.ReportScopePane, "R1");
 		}
 
 		private static void Click(Control pPane, string pMethod)

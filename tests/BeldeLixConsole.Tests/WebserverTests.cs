@@ -82,7 +82,6 @@ namespace BeldeLix.Console.Tests
 		{
 			CoreUi.Install(pName);
 			_module.WebScopePane.NewWebServer(null, null);
-			CoreUi.Select(_module.WebScopePane, pName);
 		}
 
 		/// <summary>Shows the tab of the list and selects its row pIndex.</summary>
