@@ -1,4 +1,3 @@
-using System.Collections.Generic;
 using System.IO;
 using System.Windows.Forms;
 using System.Xml;
@@ -7,7 +6,6 @@ using BeldeLix.Console.BusObj;
 using BeldeLix.Console.BusObj.Configurators;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
-using BeldeLix.Console.Components;
 using BeldeLix.Console.Launcher;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons;
@@ -28,7 +26,6 @@ namespace BeldeLix.Console.Tests
 			TestHost.Init();
 			Config cfg = Config.getConfig();
 			ServeurProvider.init(new CVirtualConsole());
-			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, cfg), cfg);
 			Directory.CreateDirectory(BoPath);
 			Directory.CreateDirectory(SolPath);
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install><module name=\"BO1\" type=\"BOXI\" family=\"BUSOBJ\">"
@@ -53,57 +50,14 @@ namespace BeldeLix.Console.Tests
 			ModuleCtrl.getSolutionListDelegate = () => sols;
 			File.Delete(Path.Combine(Config.CONFIGHOME, "busobjs.xml"));
 			File.Delete(Path.Combine(TestHost.AdxDir, "busobj-cms/Administrator.pwd"));
-			// the console as it starts with the module in its modules folder
-			string dir = Path.Combine(Config.DEFAULTCONFIGHOME, "modules");
-			Directory.CreateDirectory(dir);
-			File.Copy(typeof(ModuleBusObj).Assembly.Location, Path.Combine(dir, "BeldeLixConsoleBusObj.dll"), true);
-			try { _console = new FrmConsole(); }
-			finally { Directory.Delete(dir, true); }
-			_console.Show();
-			_module = (ModuleBusObj) CoreUi.Find<ListView>(_console, "lvHome").Items[0].Tag;
+			_console = CoreUi.Start(out _module);
 		}
 
 		private BusObjScopePane Pane { get { return (BusObjScopePane) _module.ModuleScopePane; } }
 
-		/// <summary>Answers the message boxes in turn (then OK) until a progress window is closed once its run ended (pProgress) or the answers are
-		/// given; returns the captions and steps seen.</summary>
-		private static List<string> Answer(bool pProgress, params DialogResult[] pAnswers)
-		{
-			List<string> seen = new List<string>();
-			Queue<DialogResult> answers = new Queue<DialogResult>(pAnswers);
-			Timer timer = new Timer();
-			timer.Interval = 200;
-			timer.Tick += delegate
-			{
-				foreach (Form f in new List<Form>(System.Linq.Enumerable.Cast<Form>(Application.OpenForms)))
-				{
-					if (f.Modal && f.GetType().Name == "MessageBoxForm") { seen.Add(f.Text); f.DialogResult = answers.Count > 0 ? answers.Dequeue() : DialogResult.OK; if (!pProgress && answers.Count == 0) timer.Stop(); return; }
-				}
-				foreach (Form f in new List<Form>(System.Linq.Enumerable.Cast<Form>(Application.OpenForms)))
-				{
-					if (f.GetType().Name == "AdxFrmProgress" && CoreUi.Find<Button>(f, "btCancel").DialogResult == DialogResult.Cancel)
-					{
-						foreach (ListViewItem step in CoreUi.Find<ListView>(f, "listView1").Items) seen.Add(step.Text + "=" + step.SubItems[1].Text);
-						f.DialogResult = DialogResult.Cancel;
-						timer.Stop();
-					}
-				}
-			};
-			timer.Start();
-			return seen;
-		}
-
 		private XmlDocument Add()
 		{
-			CoreUi.OnModal("AdxFrmInstallation", f =>
-			{
-				CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
-				CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
-				CoreUi.Find<TextBox>(f, "textBox4").Text = TestHost.Password;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-				CoreUi.Find<ListView>(f, "listView1").Items[0].Selected = true;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-			});
+			CoreUi.Install("BO1");
 			Pane.NewBusObj(null, null);
 			return Click("BO1");
 		}
@@ -111,21 +65,10 @@ namespace BeldeLix.Console.Tests
 		/// <summary>Selects the tree node whose text starts with pText and double-clicks it.</summary>
 		private XmlDocument Click(string pText, bool pOpen = true)
 		{
-			TreeNode node = Node(CoreUi.Find<TreeView>(_console, "tvScope").Nodes, pText);
+			TreeNode node = CoreUi.Node(CoreUi.Find<TreeView>(_console, "tvScope").Nodes, pText);
 			node.TreeView.SelectedNode = node;
 			if (pOpen) ((IModuleScopeElement) node.Tag).moduleScopeElementDoubleClick();
 			return (XmlDocument) ((IModuleScopeElement) node.Tag).Tag;
-		}
-
-		private static TreeNode Node(TreeNodeCollection pNodes, string pText)
-		{
-			foreach (TreeNode n in pNodes)
-			{
-				if (n.Text.StartsWith(pText)) return n;
-				TreeNode found = Node(n.Nodes, pText);
-				if (found != null) return found;
-			}
-			return null;
 		}
 
 		[Fact]
@@ -146,19 +89,7 @@ namespace BeldeLix.Console.Tests
 		/// <summary>Clicks the entry of the console's menus whose text is pText.</summary>
 		private void Act(string pText)
 		{
-			MenuItem item = MenuText(_console.Menu.MenuItems, pText);
-			item.PerformClick();
-		}
-
-		private static MenuItem MenuText(Menu.MenuItemCollection pItems, string pText)
-		{
-			foreach (MenuItem item in pItems)
-			{
-				if (item.Text == pText) return item;
-				MenuItem found = MenuText(item.MenuItems, pText);
-				if (found != null) return found;
-			}
-			return null;
+			CoreUi.Menu(_console.Menu, pText).PerformClick();
 		}
 
 		private const string Published = "<boworld><data><solutions><solution id=\"SOL1\" host=\"localhost\" path=\"x\" nb=\"12\"><solutionbis><solutionbi id=\"SOL1\">"
@@ -181,23 +112,17 @@ namespace BeldeLix.Console.Tests
 			Add();
 			Control grid = CoreUi.Find<Control>(_console, "adxComposant1");
 			((BeldeLix.Console.CommonControls.ObdelixComposant) grid).setValue("busobj.login.adminpwd", AdxServeur.cryptPasswd("bo-admin-1"));
-			List<string> seen = Answer(true, DialogResult.Yes);
-			Act("Configure");
-			Assert.Contains("Server configuration=Success", seen);
+			using (Answers a = new Answers()) { Act("Configure"); Assert.Contains("Server configuration=Success", a.Steps); }
 			Assert.Equal("bo-admin-1", File.ReadAllText(Path.Combine(TestHost.AdxDir, "busobj-cms/Administrator.pwd")));
 			string install = File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"));
 			Assert.Contains("<component.busobj.installstatus>active</component.busobj.installstatus>", install);
 			Assert.Contains(AdxServeur.cryptPasswd("bo-admin-1"), install);
 
 			File.WriteAllText(Path.Combine(BoPath, "boworld.xml"), Published);
-			seen = Answer(false);
-			Act("Unconfigure");
-			Assert.Equal(new[] { "Configuration refused" }, seen.ToArray());
+			using (Answers a = new Answers()) { Act("Unconfigure"); Assert.Equal(new[] { "Configuration refused" }, a.Captions.ToArray()); }
 			Config bo = Config.getConfig("Business_Objects");
 			bo.addValue(bo.getModuleParameter(BusObjCST.CST_MODULE_BUSOBJ_FORCERESET_ENABLED_KEY), "true");
-			seen = Answer(true, DialogResult.Yes);
-			Act("Unconfigure");
-			Assert.Contains("Server unconfiguration=Success", seen);
+			using (Answers a = new Answers()) { Act("Unconfigure"); Assert.Contains("Server unconfiguration=Success", a.Steps); }
 			Assert.Contains("<component.busobj.installstatus>idle</component.busobj.installstatus>", File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")));
 		}
 	
@@ -208,9 +133,7 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "busobj-cms/Administrator.pwd"), "set-elsewhere");
 			Add();
 			((BeldeLix.Console.CommonControls.ObdelixComposant) CoreUi.Find<Control>(_console, "adxComposant1")).setValue("busobj.login.adminpwd", AdxServeur.cryptPasswd("bo-admin-2"));
-			List<string> seen = Answer(true, DialogResult.Yes);
-			Act("Configure");
-			Assert.Contains("Server configuration=Error", seen);
+			using (Answers a = new Answers()) { Act("Configure"); Assert.Contains("Server configuration=Error", a.Steps); }
 			Assert.Equal("set-elsewhere", File.ReadAllText(Path.Combine(TestHost.AdxDir, "busobj-cms/Administrator.pwd")));
 			Assert.Contains(">idle<", File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")));
 		}
@@ -232,12 +155,14 @@ namespace BeldeLix.Console.Tests
 				CoreUi.Find<TextBox>(f, "pwdTextBox").Text = "x3pwd";
 				CoreUi.Find<Button>(f, "btOk").PerformClick();
 			});
-			List<string> seen = Answer(true, DialogResult.No);
+			// the first question answered No, the rest as a user does
+			Answers seen = null;
+			CoreUi.OnModal("MessageBoxForm", m => { m.DialogResult = DialogResult.No; seen = new Answers(); });
 			Act("Add a solution to publish");
 			// the database link (ODBC source, Oracle home) is made in a Windows registry: a Unix host has none, so the
 			// publication is taken back
-			Assert.Contains("Publication of the solution=Success", seen);
-			Assert.Contains("Database link of the BI solution=Error", seen);
+			Assert.Contains("Publication of the solution=Success", seen.Steps);
+			Assert.Contains("Database link of the BI solution=Error", seen.Steps);
 			CoreUi.WaitFor(() => !File.ReadAllText(Path.Combine(BoPath, "boworld.xml")).Contains("SOL1"));
 			Assert.DoesNotContain("SOL1", File.ReadAllText(Path.Combine(BoPath, "boworld.xml")));
 			Assert.DoesNotContain("BUSOBJ", File.ReadAllText(Path.Combine(SolPath, "solution.xml")));
@@ -258,12 +183,13 @@ namespace BeldeLix.Console.Tests
 			Act("Publications");
 			ListView list = CoreUi.Find<ListView>(_console, "listView1");
 			list.Items[0].Selected = true;
-			List<string> seen = Answer(true, DialogResult.Yes);
 			// debug mode (/debug, config.Business_Objects.debug) takes the code's built-in keys when licensekeys.xml is missing
 			Config.getConfig("Business_Objects").BDEBUG = true;
+			Answers seen = new Answers();
 			Act("Unpublish the solution");
+			seen.Dispose();
 			Config.getConfig("Business_Objects").BDEBUG = false;
-			Assert.Contains("Licence keys=Warning", seen);
+			Assert.Contains("Licence keys=Warning", seen.Steps);
 			Assert.StartsWith("License key command failed", File.ReadAllText(Path.Combine(TestHost.AdxDir, "tmp/scriptlicensekey.log")));
 			Assert.Equal("", File.ReadAllText(Path.Combine(TestHost.AdxDir, "busobj-cms/licensekeys")));
 			Assert.DoesNotContain("SOL1", File.ReadAllText(Path.Combine(BoPath, "boworld.xml")));

@@ -16,16 +16,17 @@ namespace BeldeLix.Console.Tests
 	{
 		private static FrmConsole _console;
 
-		/// <summary>The console as it starts with the assembly of module T in its modules folder and the host account stored; the module as its
-		/// home view lists it. A console an earlier test left open is closed when the next test begins (TestHost.Init).</summary>
-		public static FrmConsole Start<T>(out T pModule) where T : class, IModule
+		/// <summary>The console as it starts with the assemblies of module T (and of the modules pOthers) in its modules folder and the host account
+		/// stored; the module as its home view lists it. A console an earlier test left open is closed when the next test begins (TestHost.Init).</summary>
+		public static FrmConsole Start<T>(out T pModule, params Type[] pOthers) where T : class, IModule
 		{
 			StopAll();
 			Config cfg = Config.getConfig();
 			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, cfg), cfg);
 			string dir = Path.Combine(Config.DEFAULTCONFIGHOME, "modules");
 			Directory.CreateDirectory(dir);
-			File.Copy(typeof(T).Assembly.Location, Path.Combine(dir, Path.GetFileName(typeof(T).Assembly.Location)), true);
+			foreach (Type t in pOthers.Concat(new[] { typeof(T) }))
+				File.Copy(t.Assembly.Location, Path.Combine(dir, Path.GetFileName(t.Assembly.Location)), true);
 			try { _console = new FrmConsole(); }
 			finally { Directory.Delete(dir, true); }
 			_console.Show();
@@ -71,15 +72,44 @@ namespace BeldeLix.Console.Tests
 			return (T) pParent.Controls.Find(pName, true)[0];
 		}
 
+		/// <summary>The menu entry whose tag or text is pTag.</summary>
 		public static MenuItem Menu(Menu pMenu, object pTag)
 		{
 			foreach (MenuItem item in pMenu.MenuItems)
 			{
-				if (pTag.Equals(item.Tag)) return item;
+				if (pTag.Equals(item.Tag) || pTag.Equals(item.Text)) return item;
 				MenuItem found = Menu(item, pTag);
 				if (found != null) return found;
 			}
 			return null;
+		}
+
+		/// <summary>The tree node whose text starts with pText.</summary>
+		public static TreeNode Node(TreeNodeCollection pNodes, string pText)
+		{
+			foreach (TreeNode n in pNodes)
+			{
+				if (n.Text.StartsWith(pText)) return n;
+				TreeNode found = Node(n.Nodes, pText);
+				if (found != null) return found;
+			}
+			return null;
+		}
+
+		/// <summary>The text of a message box (Mono's MessageBoxForm).</summary>
+		public static string Text(Form m)
+		{
+			return (string) m.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(m);
+		}
+
+		/// <summary>A component folder pName on the host with the admin script (and its family file pFamily, if given); its path.</summary>
+		public static string Component(string pName, string pFamily = null)
+		{
+			string path = Path.Combine(TestHost.AdxDir, pName), adm = Path.Combine(path, "TOOLS/ADXADMIN");
+			Directory.CreateDirectory(adm);
+			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(adm, "adxadmin.sh"), true);
+			if (pFamily != null) File.WriteAllText(Path.Combine(adm, "family"), pFamily);
+			return path;
 		}
 
 		/// <summary>The host page of the install picker (and of the wizards that share it): this machine, the host account, Next.</summary>
@@ -143,10 +173,12 @@ namespace BeldeLix.Console.Tests
 
 	/// <summary>Answers the modal windows as a user does while it lives: a message box Yes (its title kept in Captions), the account form with the
 	/// host account, the solution list with its first row, the value dialog with Typed, the language question with its first language; a progress
-	/// window whose run has ended is closed once no message box shows.</summary>
+	/// window whose run has ended is closed (its steps kept in Steps) once no message box shows.</summary>
 	public class Answers : IDisposable
 	{
 		public readonly List<string> Captions = new List<string>();
+		/// <summary>The steps of the progress windows closed, as "step=state".</summary>
+		public readonly List<string> Steps = new List<string>();
 		public string Typed;
 		private readonly Timer _timer = CoreUi.NewTimer();
 
@@ -166,7 +198,11 @@ namespace BeldeLix.Console.Tests
 
 		private void Answer(Form f)
 		{
-			if (f is AdxFrmProgress && CoreUi.Find<Button>(f, "btCancel").DialogResult == DialogResult.Cancel) f.DialogResult = DialogResult.Cancel;
+			if (f is AdxFrmProgress && CoreUi.Find<Button>(f, "btCancel").DialogResult == DialogResult.Cancel)
+			{
+				Steps.AddRange(CoreUi.Find<ListView>(f, "listView1").Items.Cast<ListViewItem>().Select(s => s.Text + "=" + s.SubItems[1].Text));
+				f.DialogResult = DialogResult.Cancel;
+			}
 			else if (f is AdxAccountForm)
 			{
 				CoreUi.Find<TextBox>(f, "userTextBox").Text = TestHost.User;

@@ -6,12 +6,10 @@ using System.Reflection;
 using System.Windows.Forms;
 using System.Xml;
 using BeldeLix.Console.AdxComponents;
-using BeldeLix.Console.Comm;
 using BeldeLix.Console.Comm.Client;
 using BeldeLix.Console.Exalead;
 using BeldeLix.Console.Exalead.Configurators;
 using BeldeLix.Console.Exalead.ResultPanes;
-using BeldeLix.Console.Modules;
 using BeldeLix.Console.ModulesCommons;
 using BeldeLix.Console.Resources.Configuration;
 using Xunit;
@@ -71,43 +69,14 @@ namespace BeldeLix.Console.Tests
 			return inst.SelectSingleNode("//module[@name='" + name + "']/component.exalead.installstatus").InnerText;
 		}
 
-		private static FrmConsole Start(out ModuleExalead mod)
-		{
-			string dir = Path.Combine(Config.DEFAULTCONFIGHOME, "modules");
-			Directory.CreateDirectory(dir);
-			File.Copy(typeof(ModuleExalead).Assembly.Location, Path.Combine(dir, "BeldeLixConsoleExalead.dll"), true);
-			FrmConsole frm;
-			try { frm = new FrmConsole(); }
-			finally { Directory.Delete(dir, true); }
-			frm.Show();
-			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, Config.getConfig()), Config.getConfig());
-			mod = null;
-			foreach (ListViewItem item in CoreUi.Find<ListView>(frm, "lvHome").Items) if (item.Tag is ModuleExalead) mod = (ModuleExalead) item.Tag;
-			return frm;
-		}
-
-		/// <summary>Picks the first component the host's list offers in the install picker.</summary>
-		private static void Pick()
-		{
-			CoreUi.OnModal("AdxFrmInstallation", f =>
-			{
-				CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
-				CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
-				CoreUi.Find<TextBox>(f, "textBox4").Text = TestHost.Password;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-				CoreUi.Find<ListView>(f, "listView1").Items[0].Selected = true;
-				CoreUi.Find<Button>(f, "button2").PerformClick();
-			});
-		}
-
 		/// <summary>The server as added from the host's list, with its module read from the host.</summary>
 		private static XmlDocument Added(ModuleExalead mod)
 		{
-			Pick();
+			CoreUi.Install("EXA1");
 			mod.ExaleadScopePane.NewExalead(null, null);
 			XmlDocument srv = (XmlDocument) mod.ExaleadScopePane.Elements[0].Tag;
 			Assert.True(mod.ExaleadScopePane.loadExaleadServer(srv));
-			mod.ExaleadScopePane.SelectedElement = mod.ExaleadScopePane.Elements[0];
+			CoreUi.Select(mod.ExaleadScopePane, "EXA1");
 			mod.ExaleadScopePane.initMenu();
 			return srv;
 		}
@@ -132,14 +101,13 @@ namespace BeldeLix.Console.Tests
 			Installed("EXA1");
 			File.WriteAllText(Path.Combine(Data, "solutions.xml"), "<solutions><solution name=\"SOL1\" type=\"X3\"><label>Sol</label><comment/><servername>localhost</servername><configpath>/s</configpath></solution></solutions>");
 			File.WriteAllText(Path.Combine(Data, "runtimes.xml"), "<runtimes>" + Module("EXS1", "SEARCH", "active") + "</runtimes>");
-			ModuleExalead mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleExalead mod);
 			XmlDocument srv = Added(mod);
 			Assert.Contains("name=\"EXA1\"", File.ReadAllText(Path.Combine(Config.CONFIGHOME, "exaleads.xml")));
 			Assert.Equal(2, mod.ExaleadScopePane.Elements[0].Childs.Length);
 			mod.ExaleadScopePane.RefreshExalead(null, null);
 			Assert.Equal(1, mod.ExaleadScopePane.Elements.Length);
-			mod.ExaleadScopePane.SelectedElement = mod.ExaleadScopePane.Elements[0];
+			CoreUi.Select(mod.ExaleadScopePane, "EXA1");
 			mod.ExaleadScopePane.DelExalead(null, null);
 			Assert.DoesNotContain("EXA1", File.ReadAllText(Path.Combine(Config.CONFIGHOME, "exaleads.xml")));
 			frm.Close();
@@ -149,8 +117,7 @@ namespace BeldeLix.Console.Tests
 		public void ParametersPaneShowsTheDictionaryAndUnconfigureEmptiesTheInstance()
 		{
 			Installed("EXA1");
-			ModuleExalead mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleExalead mod);
 			XmlDocument srv = Added(mod);
 			mod.ExaleadCtrl.loadExaleadServerResultPane(srv);
 			Assert.Equal("15000", CoreUi.Find<BeldeLix.Console.CommonControls.ObdelixComposant>(frm, "adxComposant1").getValue("exalead.tools.baseport"));
@@ -166,8 +133,7 @@ namespace BeldeLix.Console.Tests
 		{
 			Directory.CreateDirectory(Data);
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install>" + Module("EXA1", "MASTER", "idle") + "</install>");
-			ModuleExalead mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleExalead mod);
 			XmlDocument srv = Added(mod);
 			ExaleadConfigurator cfg = Run(mod, srv, "config", null);
 			Assert.Equal(new[] { "ko", "wait", "wait", "wait", "wait", "wait", "wait", "wait", "wait" }, Steps(cfg));
@@ -187,8 +153,7 @@ namespace BeldeLix.Console.Tests
 		{
 			Installed("EXA1");
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install>" + Module("EXA1", "MASTER", "update") + "</install>");
-			ModuleExalead mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleExalead mod);
 			ExaleadConfigurator cfg = Run(mod, Added(mod), "config", null);
 			Assert.True(string.Join(",", Steps(cfg)) == "ok,ok,ok,ok,ok,ok,ok,ok,ok", ((BeldeLix.Console.Traces.MemoryTrace) cfg.ConfiguratorTrace).getTraceContent());
 			Assert.Equal("active", Status("EXA1"));
@@ -206,8 +171,7 @@ namespace BeldeLix.Console.Tests
 		{
 			Installed("EXA1");
 			Directory.CreateDirectory(Path.Combine(Data, "SageSearchUI/war-directory/WEB-INF"));
-			ModuleExalead mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleExalead mod);
 			ExaleadConfigurator cfg = new ExaleadConfigurator(Xml(Added(mod).SelectSingleNode("//module").OuterXml), "config", (IAdxSolution) null, null, mod.ExaleadCtrl, Config.getConfig("Exalead"));
 			Assert.True(cfg.configSpe() == "ok", ((BeldeLix.Console.Traces.MemoryTrace) cfg.ConfiguratorTrace).getTraceContent());
 			Assert.True(File.Exists(Path.Combine(Data, "javabin/sage.jar")));
@@ -230,11 +194,10 @@ namespace BeldeLix.Console.Tests
 			Installed("EXA1");
 			Installed("EXS1");
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install>" + Module("EXA1", "MASTER", "active") + Module("EXS1", "SEARCH", "idle") + "</install>");
-			ModuleExalead mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleExalead mod);
 			RunPanel panel = new RunPanel(mod, Added(mod));
 			frm.setModulePanel(panel);
-			Pick();
+			CoreUi.Install("EXS1");
 			panel.Add();
 			ListView list = CoreUi.Find<ListView>(panel, "lvRuntimes");
 			Assert.Equal("idle", list.Items[0].SubItems[6].Text);
@@ -268,8 +231,7 @@ namespace BeldeLix.Console.Tests
 		public void ServicesPaneListsStartsAndStopsTheHostServices()
 		{
 			Installed("EXA1");
-			ModuleExalead mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleExalead mod);
 			XmlDocument srv = Added(mod);
 			ExaleadServicesPanel panel = new ExaleadServicesPanel(mod, srv, Config.getConfig("Exalead"));
 			frm.setModulePanel(panel);
@@ -291,8 +253,7 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(Path.Combine(sol, "FOLDERS.xml"), "<INFOFOLDERS><ACTUAL><FOLDER ID=\"ROOT\"><LANGS>ENG</LANGS></FOLDER><FOLDER ID=\"F1\" MOTH1=\"ROOT\"><LANGS>ENG</LANGS></FOLDER></ACTUAL></INFOFOLDERS>");
 			Directory.CreateDirectory(Path.Combine(TestHost.AdxDir, "pgm"));
 			File.Copy(Path.Combine(TestHost.Out, "hostbin/exalead/pgm/PATCHASR.sh"), Path.Combine(TestHost.AdxDir, "pgm/PATCHASR.sh"), true);
-			ModuleExalead mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleExalead mod);
 			XmlDocument srv = Added(mod);
 			IAdxSolution solution = (IAdxSolution) ModuleCtrl.getSolutionListDelegate()["SOL1"];
 			CAdxSolution desc = new CAdxSolution("SOL1", Config.getConfig());

@@ -44,9 +44,8 @@ namespace BeldeLix.Console.Tests
 			string mods = "", list = "";
 			foreach (string name in pNames)
 			{
-				string path = Path.Combine(TestHost.AdxDir, name);
+				string path = CoreUi.Component(name);
 				Directory.CreateDirectory(Path.Combine(path, "TOOLS/ADXADMIN/state"));
-				File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
 				mods += "<module name=\"" + name + "\" type=\"JAVA\" family=\"SERVERJAVA\"><component.serverjava.path>" + path + "</component.serverjava.path>"
 					+ "<component.serverjava.servername>localhost</component.serverjava.servername><component.serverjava.installstatus>" + pStatus
 					+ "</component.serverjava.installstatus><component.serverjava.version>" + pVersion + "</component.serverjava.version></module>";

@@ -28,10 +28,7 @@ namespace BeldeLix.Console.Tests
 		/// <summary>A WEB component folder seeded with the admin script, and its server document.</summary>
 		private XmlDocument SeedWebComponent(string name)
 		{
-			string path = Path.Combine(TestHost.AdxDir, name);
-			Directory.CreateDirectory(Path.Combine(path, "TOOLS/ADXADMIN"));
-			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
-			File.WriteAllText(Path.Combine(path, "TOOLS/ADXADMIN/family"), "WEB");
+			string path = CoreUi.Component(name, "WEB");
 			XmlDocument srv = new XmlDocument();
 			srv.LoadXml("<webserver name=\"" + name + "\" type=\"WEB\"><servername>localhost</servername><module name=\"" + name
 				+ "\" type=\"APACHE\" family=\"WEB\"><component.web.path>" + path + "</component.web.path></module></webserver>");
@@ -144,7 +141,7 @@ namespace BeldeLix.Console.Tests
 			// an emptied port is refused with its message, on the host page
 			CoreUi.Find<TextBox>(frm, "textBox2").Text = "";
 			string box = null;
-			CoreUi.OnModal("MessageBoxForm", f => { box = SolutionTests.Text(f); f.Close(); });
+			CoreUi.OnModal("MessageBoxForm", f => { box = CoreUi.Text(f); f.Close(); });
 			CoreUi.Find<Button>(frm, "button2").PerformClick();
 			Assert.Contains(RessourceHelper.getText(cfg).getText("errPortRequired"), box);
 			CoreUi.Find<TextBox>(frm, "textBox2").Text = "1818";

@@ -26,8 +26,7 @@ namespace BeldeLix.Console.Tests
 		public ReportTests()
 		{
 			TestHost.Init();
-			Directory.CreateDirectory(Path.Combine(_path, "TOOLS/ADXADMIN"));
-			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(_path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
+			CoreUi.Component("R1");
 			if (Directory.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state"))) Directory.Delete(Path.Combine(_path, "TOOLS/ADXADMIN/state"), true);
 			File.Delete(Path.Combine(_path, "lock.lck"));
 			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), "<install><module name=\"R1\" type=\"V6\" family=\"REPORT\">"
@@ -103,7 +102,7 @@ namespace BeldeLix.Console.Tests
 
 			_module.ReportScopePane.RefreshReportServer(null, null);
 			Assert.Single(_module.ReportScopePane.Elements);
-			_module.ReportScopePane.SelectedElement = _module.ReportScopePane.Elements[0];
+			CoreUi.Select(_module.ReportScopePane, "R1");
 			_module.ReportScopePane.DelReportServer(null, null);
 			reports.Load(_module.CST_REPORT_FILE);
 			Assert.Equal(0, reports.DocumentElement.ChildNodes.Count);

@@ -52,7 +52,7 @@ namespace BeldeLix.Console.Tests
 		/// <summary>The runtimes panel of a seeded solution, its runtime row selected and activated.</summary>
 		private Control OpenRuntimes(out FrmConsole frm, out ModuleSolution mod, string pName)
 		{
-			frm = SolutionTests.Start(out mod);
+			frm = CoreUi.Start(out mod);
 			IAdxSolution sol = SolutionTests.Seed(mod, pName, true);
 			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
 			mod.SolutionCtrl.loadRuntimesResultPane(sol);
@@ -69,16 +69,11 @@ namespace BeldeLix.Console.Tests
 			pOn.GetType().GetMethod(pMethod, BindingFlags.NonPublic | BindingFlags.Public | BindingFlags.Instance).Invoke(pOn, pArgs);
 		}
 
-		/// <summary>Clicks the runtimes toolbar button of index pIndex (0 start, 1 stop, 2 restart, 4 users); message boxes are closed.</summary>
+		/// <summary>Clicks the runtimes toolbar button of index pIndex (0 start, 1 stop, 2 restart, 4 users); message boxes are answered Yes.</summary>
 		private static void Tool(Control pPane, int pIndex)
 		{
 			ToolBar bar = CoreUi.Find<ToolBar>(pPane, "toolBar1");
-			Timer boxes = new Timer();
-			boxes.Interval = 300;
-			boxes.Tick += delegate { foreach (Form f in Application.OpenForms) if (f.Modal && f.GetType().Name == "MessageBoxForm") { f.DialogResult = DialogResult.Yes; return; } };
-			boxes.Start();
-			Call(pPane, "toolBar1_ButtonClick", bar, new ToolBarButtonClickEventArgs(bar.Buttons[pIndex]));
-			boxes.Stop();
+			using (new Tests.Answers()) Call(pPane, "toolBar1_ButtonClick", bar, new ToolBarButtonClickEventArgs(bar.Buttons[pIndex]));
 		}
 
 		[Fact]
@@ -154,7 +149,7 @@ namespace BeldeLix.Console.Tests
 			ModuleSolution mod;
 			OpenRuntimes(out frm, out mod, "TMP1");
 			string box = null;
-			CoreUi.OnModal("MessageBoxForm", m => { box = SolutionTests.Text(m); m.Close(); });
+			CoreUi.OnModal("MessageBoxForm", m => { box = CoreUi.Text(m); m.Close(); });
 			SolutionTests.Action(frm, "mnuEditTmpDir");
 			Assert.Null(box);
 			ListView list = CoreUi.Find<ListView>(frm, "listView1");
@@ -192,7 +187,7 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", run1.Replace("RUN1", "RUN2").Replace("\"MAIN\"", "\"TEST\"").Replace(">" + _port + "<", ">" + port2 + "<")
 				.Replace("<runtime.adxd.adxport>", "<runtime.adxd.adxlan>ENG</runtime.adxd.adxlan><runtime.odbc.dbhome>" + TestHost.AdxDir + "/ora</runtime.odbc.dbhome><runtime.odbc.dblink/>"
 				+ "<runtime.adxd.adxserialpath>" + TestHost.AdxDir + "/serial</runtime.adxd.adxserialpath><runtime.adxd.adxport>") + "</install>"));
-			CoreUi.OnModal("AdxFrmInstallation", f => { SolutionTests.Login(f); SolutionTests.Pick(f, "RUN2"); });
+			CoreUi.Install("RUN2");
 			SolutionTests.Action(frm, "mnuAddRuntime");
 			ListView list = CoreUi.Find<ListView>(frm, "lvRuntimes");
 			Assert.Equal(2, list.Items.Count);
@@ -225,7 +220,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void FolderPasswordIsChanged()
 		{
-			FrmConsole frm = SolutionTests.Start(out ModuleSolution mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			IAdxSolution sol = SolutionTests.Seed(mod, "PWD1", true);
 			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
 			mod.SolutionCtrl.loadFoldersResultPane(sol);
@@ -241,7 +236,7 @@ namespace BeldeLix.Console.Tests
 			// the database now holds DEMO's password: the old one is refused
 			foreach (ListViewItem item in CoreUi.Find<ListView>(frm, "listView1").Items) item.Selected = item.Text == "DEMO";
 			string refused = null;
-			Input("oldpw", () => { CoreUi.OnModal("MessageBoxForm", m => { refused = SolutionTests.Text(m); m.Close(); }); CoreUi.OnModal("Frm_Saisie", f => f.Close()); });
+			Input("oldpw", () => { CoreUi.OnModal("MessageBoxForm", m => { refused = CoreUi.Text(m); m.Close(); }); CoreUi.OnModal("Frm_Saisie", f => f.Close()); });
 			SolutionTests.Button(frm, "btnPassFld");
 			Assert.StartsWith(BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("errPwdCheck"), refused);
 			Assert.Contains("ORA-01017", refused);
@@ -302,7 +297,7 @@ namespace BeldeLix.Console.Tests
 			// the mother folder's folder tables: 4 header lines, the number of fields, then name, type, -, dimension
 			Directory.CreateDirectory(Path.Combine(app, "ROOT/FIL"));
 			foreach (string t in new[] { "ADOSSIER", "ADOSACT", "ADOSDIM" }) File.WriteAllText(Path.Combine(app, "ROOT/FIL/" + t + ".srf"), t + "\n1\n1\n1\n1\nDOSSIER\t4\t0\t1\t\n");
-			FrmConsole frm = SolutionTests.Start(out mod);
+			FrmConsole frm = CoreUi.Start(out mod);
 			sol = SolutionTests.Seed(mod, pName, true);
 			string fil = Path.Combine(app, "DEMO/FIL");
 			Directory.CreateDirectory(fil);
@@ -385,7 +380,7 @@ namespace BeldeLix.Console.Tests
 		{
 			FrmConsole frm = OpenFolders("DUP1", out IAdxSolution sol, out _);
 			string refused = null;
-			Input("PARAM", () => CoreUi.OnModal("MessageBoxForm", m => { refused = SolutionTests.Text(m); m.Close(); }));
+			Input("PARAM", () => CoreUi.OnModal("MessageBoxForm", m => { refused = CoreUi.Text(m); m.Close(); }));
 			SolutionTests.Button(frm, "btnDupliFld");
 			Assert.Equal("PARAM : " + BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("errFolderNameValid"), refused);
 			Func<string> trace = null;

@@ -7,7 +7,6 @@ using BeldeLix.Console.AdxComponents;
 using BeldeLix.Console.Comm;
 using BeldeLix.Console.CommonControls;
 using BeldeLix.Console.Comm.Client;
-using BeldeLix.Console.Components;
 using BeldeLix.Console.Modules;
 using BeldeLix.Console.Resources.Configuration;
 using BeldeLix.Console.Solution;
@@ -44,54 +43,15 @@ namespace BeldeLix.Console.Tests
 				+ ".installstatus>" + more + "</module>";
 		}
 
-		/// <summary>The console as it starts with the Solution module in its modules folder; the host account is stored.</summary>
-		internal static FrmConsole Start(out ModuleSolution mod)
-		{
-			CoreUi.StopAll();
-			string dir = Path.Combine(Config.DEFAULTCONFIGHOME, "modules");
-			Directory.CreateDirectory(dir);
-			File.Copy(typeof(ModuleSolution).Assembly.Location, Path.Combine(dir, "BeldeLixConsoleSolution.dll"), true);
-			FrmConsole frm;
-			try { frm = new FrmConsole(); }
-			finally { Directory.Delete(dir, true); }
-			frm.Show();
-			ServeurProvider.setServeur(new Serveur("localhost", "1818", TestHost.User, TestHost.Password, Config.getConfig()), Config.getConfig());
-			mod = (ModuleSolution) CoreUi.Find<ListView>(frm, "lvHome").Items[0].Tag;
-			return frm;
-		}
-
 		[Fact]
 		public void ModuleLoadsAndListsTheSolutionsOfSolutionsXml()
 		{
 			File.WriteAllText(Path.Combine(Config.CONFIGHOME, "solutions.xml"), "<solutions><solution name=\"S1\" type=\"X3\"><label>First</label><comment/>"
 				+ "<servername>localhost</servername><configpath>/x</configpath></solution></solutions>");
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			Assert.Equal("First [ID : S1]", mod.ModuleScopePane.Elements[0].ElementText);
 			frm.Close();
 		}
-		/// <summary>The text of a message box (Mono's MessageBoxForm).</summary>
-		internal static string Text(Form m)
-		{
-			return (string) m.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(m);
-		}
-
-		/// <summary>The wizard's Next with the row named pRow chosen in its list.</summary>
-		internal static void Pick(Form f, string pRow)
-		{
-			ListView list = CoreUi.Find<ListView>(f, "listView1");
-			foreach (ListViewItem item in list.Items) item.Selected = (item.Text == pRow);
-			CoreUi.Find<Button>(f, "button2").PerformClick();
-		}
-
-		internal static void Login(Form f)
-		{
-			CoreUi.Find<TextBox>(f, "textBox1").Text = "localhost";
-			CoreUi.Find<TextBox>(f, "textBox3").Text = TestHost.User;
-			CoreUi.Find<TextBox>(f, "textBox4").Text = TestHost.Password;
-			CoreUi.Find<Button>(f, "button2").PerformClick();
-		}
-
 		/// <summary>Runs the new solution wizard through its steps and names the solution pName; the text of a refusal, if any.</summary>
 		private string NewSolution(ModuleSolution mod, string pName)
 		{
@@ -99,14 +59,14 @@ namespace BeldeLix.Console.Tests
 			Timer refusal = null;
 			CoreUi.OnModal("NewSolutionWizard", f =>
 			{
-				Login(f);
-				Pick(f, "APP1");
-				Pick(f, "RUN1");
+				CoreUi.Login(f);
+				CoreUi.Pick(f, "APP1");
+				CoreUi.Pick(f, "RUN1");
 				CoreUi.Find<Button>(f, "button2").PerformClick();
-				Login(f);
-				Pick(f, "DB1");
+				CoreUi.Login(f);
+				CoreUi.Pick(f, "DB1");
 				f.Controls.Find("txtName", true)[0].Text = pName;
-				refusal = CoreUi.OnModal("MessageBoxForm", m => { refused = Text(m); m.Close(); });
+				refusal = CoreUi.OnModal("MessageBoxForm", m => { refused = CoreUi.Text(m); m.Close(); });
 				CoreUi.Find<Button>(f, "button2").PerformClick();
 				if (refused != null) f.Close();
 			});
@@ -118,8 +78,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void NewSolutionWizardWritesTheSolutionOnTheHostAndInTheList()
 		{
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			Assert.Null(NewSolution(mod, "SOL_1"));
 			XmlDocument list = new XmlDocument();
 			list.Load(Path.Combine(Inst, "listsolutions.xml"));
@@ -133,8 +92,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void NewSolutionNameOutsideTheRuleIsRefused()
 		{
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			Assert.Contains("20 characters", NewSolution(mod, "bad-name"));
 			Assert.False(mod.getSolutionList().Contains("bad-name"));
 			frm.Close();
@@ -168,30 +126,18 @@ namespace BeldeLix.Console.Tests
 		internal static void Action(FrmConsole frm, string pTextId)
 		{
 			string text = BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText(pTextId);
-			MenuItem item = Find(frm.Menu.MenuItems, text);
+			MenuItem item = CoreUi.Menu(frm.Menu, text);
 			Assert.NotNull(item);
 			item.PerformClick();
-		}
-
-		private static MenuItem Find(Menu.MenuItemCollection pItems, string pText)
-		{
-			foreach (MenuItem item in pItems)
-			{
-				if (item.Text == pText) return item;
-				MenuItem found = Find(item.MenuItems, pText);
-				if (found != null) return found;
-			}
-			return null;
 		}
 
 		[Fact]
 		public void ImportDeleteAndRefreshTheLocalList()
 		{
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			Seed(mod, "IMP1", false);
 			SolutionScopePane scope = (SolutionScopePane) mod.ModuleScopePane;
-			CoreUi.OnModal("AdxFrmInstallation", f => { Login(f); Pick(f, "IMP1"); });
+			CoreUi.Install("IMP1");
 			scope.ImportSolution(null, EventArgs.Empty);
 			Assert.True(mod.getSolutionList().Contains("IMP1"));
 			Assert.Contains("IMP1", File.ReadAllText(Path.Combine(Config.CONFIGHOME, "solutions.xml")));
@@ -209,8 +155,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void OpenedSolutionShowsItsTreeAndEditsItsDescription()
 		{
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			IAdxSolution sol = Seed(mod, "TREE1", true);
 			SolutionScopePane scope = (SolutionScopePane) mod.ModuleScopePane;
 			Assert.True(scope.loadSolution(sol));
@@ -256,7 +201,7 @@ namespace BeldeLix.Console.Tests
 
 		private static FrmConsole OpenMain(out ModuleSolution mod, out IAdxSolution sol, string pName, CAdxComponentStatus pDbStatus)
 		{
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out mod);
 			sol = Seed(mod, pName, true);
 			sol.ComponentDatabase.Status = pDbStatus;
 			Assert.True(mod.SolutionCtrl.saveSolution(sol, false, Config.getConfig()));
@@ -367,8 +312,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void PropertiesPanelSavesLabelAndCommentOnTheHostAndLocally()
 		{
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			IAdxSolution sol = Seed(mod, "PROP1", true);
 			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
 			mod.SolutionCtrl.loadPropertiesResultPane(sol);
@@ -386,14 +330,10 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void LinkedServersPanelListsTheOtherComponentsWithTheirVersions()
 		{
-			string web = Path.Combine(TestHost.AdxDir, "LWEB1");
-			Directory.CreateDirectory(Path.Combine(web, "TOOLS/ADXADMIN"));
-			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(web, "TOOLS/ADXADMIN/adxadmin.sh"), true);
-			File.WriteAllText(Path.Combine(web, "TOOLS/ADXADMIN/family"), "WEB");
+			CoreUi.Component("LWEB1", "WEB");
 			string insts = Path.Combine(Inst, "adxinstalls.xml");
 			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", Module("LWEB1", "APACHE", "WEB", "web", "", "active") + "</install>"));
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			IAdxSolution sol = Seed(mod, "LINK1", true);
 			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
 			mod.SolutionCtrl.loadLinkedResultPane(sol);
@@ -406,8 +346,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void SqlScriptsPanelListsViewsEditsAndSavesTheScripts()
 		{
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			IAdxSolution sol = Seed(mod, "SCR1", true);
 			string scr = Path.Combine(TestHost.AdxDir, "DB1/scripts"), tra = Path.Combine(TestHost.AdxDir, "DB1/traces");
 			Directory.CreateDirectory(scr);
@@ -434,8 +373,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void FoldersPanelListsTheFoldersAndRefusesAnImportWithoutFolderName()
 		{
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			IAdxSolution sol = Seed(mod, "FLD1", true);
 			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
 			mod.SolutionCtrl.loadFoldersResultPane(sol);
@@ -444,7 +382,7 @@ namespace BeldeLix.Console.Tests
 			string refused = null;
 			CoreUi.OnModal("Frm_ImpFold", f =>
 			{
-				CoreUi.OnModal("MessageBoxForm", m => { refused = Text(m); m.Close(); });
+				CoreUi.OnModal("MessageBoxForm", m => { refused = CoreUi.Text(m); m.Close(); });
 				f.AcceptButton.PerformClick();
 				f.Close();
 			});
@@ -456,8 +394,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void RuntimesPanelListsTheRuntimesWithStateAndVersion()
 		{
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			IAdxSolution sol = Seed(mod, "RUNS1", true);
 			Assert.True(((SolutionScopePane) mod.ModuleScopePane).loadSolution(sol));
 			mod.SolutionCtrl.loadRuntimesResultPane(sol);
@@ -487,8 +424,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void RuntimesPanelEditsTheRuntimeVolumes()
 		{
-			ModuleSolution mod;
-			FrmConsole frm = Start(out mod);
+			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			IAdxSolution sol = Seed(mod, "VOL1", true);
 			string vol = Path.Combine(TestHost.AdxDir, "RUN1/adxvolumes");
 			File.WriteAllText(vol, "VOLUMES\nA:/data/a\n");

@@ -21,8 +21,7 @@ namespace BeldeLix.Console.Tests
 		public WebserverTests()
 		{
 			TestHost.Init();
-			Directory.CreateDirectory(Path.Combine(_path, "TOOLS/ADXADMIN"));
-			File.Copy(Path.Combine(TestHost.Out, "hostbin/host/TOOLS/ADXADMIN/adxadmin.sh"), Path.Combine(_path, "TOOLS/ADXADMIN/adxadmin.sh"), true);
+			CoreUi.Component("websrv1");
 			if (Directory.Exists(Path.Combine(_path, "TOOLS/ADXADMIN/state"))) Directory.Delete(Path.Combine(_path, "TOOLS/ADXADMIN/state"), true);
 			WriteInstalls("idle");
 			File.Delete(Path.Combine(Config.CONFIGHOME, ModuleWebServer.CST_WEB_FILENAME));
@@ -291,7 +290,7 @@ namespace BeldeLix.Console.Tests
 
 			_module.WebScopePane.RefreshWebServer(null, null);
 			Assert.Single(_module.WebScopePane.Elements);
-			_module.WebScopePane.SelectedElement = _module.WebScopePane.Elements[0];
+			CoreUi.Select(_module.WebScopePane, "WEB1");
 			_module.WebScopePane.DelWebServer(null, null);
 			webs.Load(_module.CST_WEB_FILE);
 			Assert.Equal(0, webs.DocumentElement.ChildNodes.Count);
