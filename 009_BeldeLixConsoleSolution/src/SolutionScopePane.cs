@@ -307,7 +307,6 @@ namespace BeldeLix.Console.Solution
 				if (selectedSol != null  && selectedSol.Name == adxSol.Name)
 				{
 					this.SelectedElement = (IModuleScopeElement)stdElementSol;
-					selectedElement = stdElementSol;
 				}
 				trtLstSolutionsElements.Add(adxSol.Name, stdElementSol);
 			}
@@ -320,9 +319,7 @@ namespace BeldeLix.Console.Solution
 			ArrayList elts = new ArrayList(trtLstSolutionsElements.Values);
 			
 			this.Elements = (IModuleScopeElement[])elts.ToArray(typeof(CModuleScopeElement));
-
-			// Set again once the new nodes are in place (as loadSolution does), so the solution stays selected.
-			if (selectedSol != null) this.SelectedElement = selectedElement;
+			
 		}
 
 		/// <summary>
