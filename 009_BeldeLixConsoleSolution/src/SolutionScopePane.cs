@@ -1069,8 +1069,6 @@ namespace BeldeLix.Console.Solution
 		{
 			if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
 
-			// The buttons are taken first: reselecting the solution in createElements rebuilds the toolbar.
-			IToolBarButton[] toolBars = this.ModuleSolution.ModuleToolBar;
 			((ModuleSolution)(this.Module)).loadSolutions();
 			this.createElements();
 
@@ -1081,6 +1079,7 @@ namespace BeldeLix.Console.Solution
 			{
 				IAdxSolution solutionSelected = (IAdxSolution) this.getSelectedElement().Tag;
 
+				IToolBarButton[] toolBars = this.ModuleSolution.ModuleToolBar;
 				foreach (IToolBarButton toolBarBtn in toolBars)
 				{
 					if (toolBarBtn.Pushed)
