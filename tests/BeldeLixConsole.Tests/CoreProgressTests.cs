@@ -37,6 +37,9 @@ namespace BeldeLix.Console.Tests
 		public void RunsTheConfiguratorAndShowsItsSteps()
 		{
 			AdxFrmProgress frm = new AdxFrmProgress(new TwoSteps(), Config.getConfig());
+			// the configurator's trace and steps reach the window on its own thread (Mono crashes in painting otherwise)
+			int traced = 0;
+			CoreUi.Find<Control>(frm, "textBox3").TextChanged += delegate { traced = System.Threading.Thread.CurrentThread.ManagedThreadId; };
 			// the closing message box, then the dialog itself
 			CoreUi.OnModal("MessageBoxForm", f => { f.DialogResult = DialogResult.OK; frm.DialogResult = DialogResult.Cancel; });
 			frm.ShowDialog();
@@ -46,6 +49,7 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal("Success", steps.Items[0].SubItems[1].Text);
 			Assert.Equal("Warning", steps.Items[1].SubItems[1].Text);
 			Assert.Contains("copying files", frm.StrTrace);
+			Assert.Equal(System.Threading.Thread.CurrentThread.ManagedThreadId, traced);
 		}
 	}
 }

@@ -18,13 +18,11 @@ namespace BeldeLix.Console.Tests
 	/// <summary>Runtimes and folders panels of the Solution module; the host and its solution as in SolutionTests.</summary>
 	public class SolutionPanelsTests : IDisposable
 	{
-		private readonly string _port, _rt = Path.Combine(TestHost.AdxDir, "RUN1");
+		private readonly string _port = FreePort(), _port2 = FreePort(), _rt = Path.Combine(TestHost.AdxDir, "RUN1");
 
 		public SolutionPanelsTests()
 		{
 			new SolutionTests();
-			TcpListener l = new TcpListener(IPAddress.Loopback, 0);
-			l.Start(); _port = ((IPEndPoint) l.LocalEndpoint).Port.ToString(); l.Stop();
 			string insts = Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml");
 			File.WriteAllText(insts, File.ReadAllText(insts).Replace(">1801<", ">" + _port + "<").Replace("</runtime.adxd.adxport>", "</runtime.adxd.adxport>"
 				+ "<runtime.login.adxserviceusr>" + TestHost.User + "</runtime.login.adxserviceusr><runtime.login.adxservicepwd>" + TestHost.Password + "</runtime.login.adxservicepwd>"));
@@ -38,7 +36,15 @@ namespace BeldeLix.Console.Tests
 
 		public void Dispose()
 		{
-			Process.Start("/bin/sh", "-c \"kill $(ps -eo pid,args | grep -E 'adxd.exe -s (" + _port + "|" + (int.Parse(_port) + 1) + ")$' | grep -v grep | awk '{print $1}') 2>/dev/null\"").WaitForExit();
+			Process.Start("/bin/sh", "-c \"kill $(ps -eo pid,args | grep -E 'adxd.exe -s (" + _port + "|" + _port2 + ")$' | grep -v grep | awk '{print $1}') 2>/dev/null\"").WaitForExit();
+		}
+
+		/// <summary>A port no one listens on: the runtimes' listeners (a port next to a free one may be another connection's).</summary>
+		private static string FreePort()
+		{
+			TcpListener l = new TcpListener(IPAddress.Loopback, 0);
+			l.Start(); string port = ((IPEndPoint) l.LocalEndpoint).Port.ToString(); l.Stop();
+			return port;
 		}
 
 		private static bool Listening(string pPort)
@@ -166,7 +172,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void TestRuntimeIsAddedConfiguredAndUnconfigured()
 		{
-			string rt2 = Path.Combine(TestHost.AdxDir, "RUN2"), port2 = (int.Parse(_port) + 1).ToString();
+			string rt2 = Path.Combine(TestHost.AdxDir, "RUN2"), port2 = _port2;
 			foreach (string d in new[] { "bin", "ebin", "tmp" }) Directory.CreateDirectory(Path.Combine(rt2, d));
 			foreach (string t in new[] { "adxd", "psadx", "valfil" }) File.Copy(Path.Combine(TestHost.Out, "hostbin", t), Path.Combine(rt2, "bin", t), true);
 			File.Copy(Path.Combine(TestHost.Out, "hostbin/adcrap"), Path.Combine(rt2, "ebin/adcrap"), true);

@@ -565,7 +565,8 @@ namespace BeldeLix.Console.CommonControls
 			this.Name = "AdxFrmProgress";
 			this.Text = "Frm_ImpFold";
 			this.Closing += new System.ComponentModel.CancelEventHandler(this.AdxFrmProgressFormClosing);
-			this.Load += new System.EventHandler(this.AdxFrmProgressLoad);
+			// Started once shown: during Load Mono doesn't yet marshal the configurator thread's Invoke to this form.
+			this.Shown += new System.EventHandler(this.AdxFrmProgressLoad);
 			((System.ComponentModel.ISupportInitialize)(this.icone)).EndInit();
 			((System.ComponentModel.ISupportInitialize)(this.pictHelp)).EndInit();
 			this.panelfond.ResumeLayout(false);
@@ -855,8 +856,10 @@ namespace BeldeLix.Console.CommonControls
 		private void monitorConfigurationTrace(object sender, TraceWriteEventArgs arg)
 		{
 			// The trace event is raised on the configurator thread, so the update is marshalled to
-			// the UI thread. Invoke holds the worker until the line has been written.
-			this.textBox3.Invoke(new textBox3UpdateDelegate(this.textBox3Update), new object[] { arg.StrMessage });
+			// the UI thread through the form: the trace box has no handle while the details are
+			// hidden, and Mono then runs the call on the worker. Invoke holds the worker until the
+			// line has been written.
+			this.Invoke(new textBox3UpdateDelegate(this.textBox3Update), new object[] { arg.StrMessage });
 		}
 
 		private void textBox3Update(string strMessage)
@@ -892,8 +895,8 @@ namespace BeldeLix.Console.CommonControls
 		private void monitorprogress(object sender, EventArgs e)
 		{
 			// Progress events also come from the configurator thread, so the list is rebuilt
-			// through Invoke.
-			listView1.Invoke(new updateProgressDelegate(updateProgress));
+			// through the form's Invoke (the list has no handle while the details are hidden).
+			this.Invoke(new updateProgressDelegate(updateProgress));
 		}
 
 		private void updateProgress()
