@@ -37,7 +37,7 @@ namespace BeldeLix.Console.Tests
 		public void RunsTheConfiguratorAndShowsItsSteps()
 		{
 			AdxFrmProgress frm = new AdxFrmProgress(new TwoSteps(), Config.getConfig());
-			// the configurator's trace and steps reach the window on its own thread (Mono crashes in painting otherwise)
+			// the configurator's trace reaches the window on the window's own thread (Mono crashes in painting otherwise)
 			int traced = 0;
 			CoreUi.Find<Control>(frm, "textBox3").TextChanged += delegate { traced = System.Threading.Thread.CurrentThread.ManagedThreadId; };
 			// the closing message box, then the dialog itself

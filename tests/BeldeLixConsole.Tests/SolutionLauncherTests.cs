@@ -23,7 +23,7 @@ namespace BeldeLix.Console.Tests
 				+ Module("LDB", "DATABASE", "database", "ORACLE", "") + "</install>");
 		}
 
-		private static string FreePort()
+		internal static string FreePort()
 		{
 			TcpListener l = new TcpListener(IPAddress.Loopback, 0);
 			l.Start();

@@ -18,7 +18,7 @@ namespace BeldeLix.Console.Tests
 	/// <summary>Runtimes and folders panels of the Solution module; the host and its solution as in SolutionTests.</summary>
 	public class SolutionPanelsTests : IDisposable
 	{
-		private readonly string _port = FreePort(), _port2 = FreePort(), _rt = Path.Combine(TestHost.AdxDir, "RUN1");
+		private readonly string _port = SolutionLauncherTests.FreePort(), _port2 = SolutionLauncherTests.FreePort(), _rt = Path.Combine(TestHost.AdxDir, "RUN1");
 
 		public SolutionPanelsTests()
 		{
@@ -37,14 +37,6 @@ namespace BeldeLix.Console.Tests
 		public void Dispose()
 		{
 			Process.Start("/bin/sh", "-c \"kill $(ps -eo pid,args | grep -E 'adxd.exe -s (" + _port + "|" + _port2 + ")$' | grep -v grep | awk '{print $1}') 2>/dev/null\"").WaitForExit();
-		}
-
-		/// <summary>A port no one listens on: the runtimes' listeners (a port next to a free one may be another connection's).</summary>
-		private static string FreePort()
-		{
-			TcpListener l = new TcpListener(IPAddress.Loopback, 0);
-			l.Start(); string port = ((IPEndPoint) l.LocalEndpoint).Port.ToString(); l.Stop();
-			return port;
 		}
 
 		private static bool Listening(string pPort)
@@ -172,7 +164,7 @@ namespace BeldeLix.Console.Tests
 		[Fact]
 		public void TestRuntimeIsAddedConfiguredAndUnconfigured()
 		{
-			string rt2 = Path.Combine(TestHost.AdxDir, "RUN2"), port2 = _port2;
+			string rt2 = Path.Combine(TestHost.AdxDir, "RUN2");
 			foreach (string d in new[] { "bin", "ebin", "tmp" }) Directory.CreateDirectory(Path.Combine(rt2, d));
 			foreach (string t in new[] { "adxd", "psadx", "valfil" }) File.Copy(Path.Combine(TestHost.Out, "hostbin", t), Path.Combine(rt2, "bin", t), true);
 			File.Copy(Path.Combine(TestHost.Out, "hostbin/adcrap"), Path.Combine(rt2, "ebin/adcrap"), true);
@@ -190,7 +182,7 @@ namespace BeldeLix.Console.Tests
 			ModuleSolution mod;
 			OpenRuntimes(out frm, out mod, "ADD1");
 			// the TEST runtime RUN2 installed on the host, not in the solution yet
-			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", run1.Replace("RUN1", "RUN2").Replace("\"MAIN\"", "\"TEST\"").Replace(">" + _port + "<", ">" + port2 + "<")
+			File.WriteAllText(insts, File.ReadAllText(insts).Replace("</install>", run1.Replace("RUN1", "RUN2").Replace("\"MAIN\"", "\"TEST\"").Replace(">" + _port + "<", ">" + _port2 + "<")
 				.Replace("<runtime.adxd.adxport>", "<runtime.adxd.adxlan>ENG</runtime.adxd.adxlan><runtime.odbc.dbhome>" + TestHost.AdxDir + "/ora</runtime.odbc.dbhome><runtime.odbc.dblink/>"
 				+ "<runtime.adxd.adxserialpath>" + TestHost.AdxDir + "/serial</runtime.adxd.adxserialpath><runtime.adxd.adxport>") + "</install>"));
 			CoreUi.Install("RUN2");
@@ -205,7 +197,7 @@ namespace BeldeLix.Console.Tests
 			Call(pane, "ConfigRuntime_Click", null, EventArgs.Empty);
 			Assert.NotNull(trace());
 			Assert.True(File.Exists(Path.Combine(rt2, "tmp/startadxd")), trace());
-			Assert.True(Listening(port2));
+			Assert.True(Listening(_port2));
 			list = CoreUi.Find<ListView>(frm, "lvRuntimes");
 			foreach (ListViewItem item in list.Items) item.Selected = item.Text == "RUN2";
 			Call(pane, "lvRuntimes_ItemActivate", null, EventArgs.Empty);
@@ -213,7 +205,7 @@ namespace BeldeLix.Console.Tests
 			CoreUi.OnModal("MessageBoxForm", m => { m.DialogResult = DialogResult.Yes; drop = SolutionTests.AnswerThenProgress(DialogResult.Yes); });
 			Call(pane, "DeleteRuntime_Click", null, EventArgs.Empty);
 			Assert.Contains("[End]", drop());
-			Assert.False(Listening(port2));
+			Assert.False(Listening(_port2));
 			frm.Close();
 		}
 
