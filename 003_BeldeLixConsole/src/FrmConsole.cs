@@ -795,6 +795,7 @@ namespace BeldeLix.Console
 			{
 				_currentSection = (ModuleSection) cbModules.SelectedItem;
 				refreshTree();
+				TvScopeAfterSelect(cbModules, null);
 			}
 		}
 
