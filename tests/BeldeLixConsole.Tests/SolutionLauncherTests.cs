@@ -20,7 +20,7 @@ namespace BeldeLix.Console.Tests
 			File.WriteAllText(Path.Combine(Inst, "adxinstalls.xml"), "<install>" + Module("LAPP", "APPLICATION", "application", "X3", "<application.folders.flddirmain>"
 				+ Path.Combine(TestHost.AdxDir, "LAPP/X3") + "</application.folders.flddirmain>") + Module("LRUN", "RUNTIME", "runtime", "MAIN", "<runtime.adxd.adxport>" + Port
 				+ "</runtime.adxd.adxport>") + Module("LTEST", "RUNTIME", "runtime", "TEST", "<runtime.adxd.adxport>1803</runtime.adxd.adxport>")
-				+ Module("LDB", "DATABASE", "database", "ORACLE", "") + "</install>");
+				+ Module("LDB", "DATABASE", "database", "ORACLE", "") + Module("LAPP2", "APPLICATION", "application", "X3", "") + Module("LDB2", "DATABASE", "database", "ORACLE", "") + "</install>");
 		}
 
 		internal static string FreePort()
@@ -164,13 +164,18 @@ namespace BeldeLix.Console.Tests
 				Assert.Equal(0, Launch(sol + "-D 3"));
 				// the database now has its SYS password: another one is refused
 				Assert.Equal(26, Launch("-a " + _account + " -T \"" + wrongSys + "\" --VerifORADba"));
+				// a second solution's database on this host, with its own SYS and SYSTEM passwords; the first database's users keep theirs (the folder import logs on as SYSTEM)
+				string second = Target("LCONF2", "LAPP2");
+				File.WriteAllText(second, File.ReadAllText(second).Replace("LDB", "LDB2").Replace("LSID", "LSID2").Replace(">syspw<", ">sys2pw<").Replace(">systempw<", ">system2pw<"));
+				Assert.Equal(0, Launch("-a " + _account + " -T \"" + second + "\" -C"));
+				Assert.Equal(0, Launch("-a " + _account + " -T \"" + second + "\" -D 3"));
 				Assert.Equal(0, Launch(sol + "-M"));
 				Assert.Equal(0, Launch(sol + "-A"));
 				Assert.DoesNotContain("installstatus>idle", File.ReadAllText(Path.Combine(app, "solution.xml")));
 				string folder = sol + "-F \"folder=DEMO;x3user=" + TestHost.User + ";x3pwd=" + TestHost.Password + ";dosref=X3\"";
 				Assert.Equal(0, Launch(folder));
 				string log = File.ReadAllText(Path.Combine(TestHost.AdxDir, "tmp/database.log"));
-				Assert.Contains("create database LSID", log);
+				Assert.Contains("create database LSID2", log);
 				Assert.Contains("valfil -s DEMO ABANK", log);
 				// the application server lists the folder under the main folder, with its publication copy
 				XmlDocument folders = new XmlDocument();

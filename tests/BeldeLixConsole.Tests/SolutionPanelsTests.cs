@@ -30,7 +30,7 @@ namespace BeldeLix.Console.Tests
 			foreach (string d in new[] { "bin", "ebin", "tmp" }) Directory.CreateDirectory(Path.Combine(_rt, d));
 			foreach (string t in new[] { "adxd", "psadx" }) File.Copy(Path.Combine(TestHost.Out, "hostbin", t), Path.Combine(_rt, "bin", t), true);
 			File.WriteAllText(Path.Combine(_rt, "tmp/startadxd"), _rt + "/bin/adxd -s " + _port + " &\n");
-			File.WriteAllText(Path.Combine(_rt, ".profile"), "ADXDIR=" + _rt + "; export ADXDIR\n");
+			File.WriteAllText(Path.Combine(_rt, ".profile"), "ADXDIR=" + _rt + "; ORACLE_SID=SID1; export ADXDIR ORACLE_SID\n");
 			Process.Start("chmod", "-R 755 " + _rt + "/bin " + _rt + "/tmp").WaitForExit();
 		}
 
@@ -232,13 +232,19 @@ namespace BeldeLix.Console.Tests
 			Assert.Contains("alter user DEMO identified by newpw", log);
 			Assert.Contains("adxora -b SID1 -u DEMO -p newpw DEMO", log);
 			// the database now holds DEMO's password: the old one is refused
-			foreach (ListViewItem item in CoreUi.Find<ListView>(frm, "listView1").Items) item.Selected = item.Text == "DEMO";
-			string refused = null;
-			Input("oldpw", () => { CoreUi.OnModal("MessageBoxForm", m => { refused = CoreUi.Text(m); m.Close(); }); CoreUi.OnModal("Frm_Saisie", f => f.Close()); });
-			SolutionTests.Button(frm, "btnPassFld");
-			Assert.StartsWith(BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("errPwdCheck"), refused);
-			Assert.Contains("ORA-01017", refused);
+			Assert.Contains("ORA-01017", OldPasswordRefused(frm, "DEMO", "oldpw"));
 			frm.Close();
+		}
+
+		/// <summary>The user asks to change pFolder's password and gives pOld as the current one, which is refused: the message (errPwdCheck first).</summary>
+		private static string OldPasswordRefused(FrmConsole pConsole, string pFolder, string pOld)
+		{
+			foreach (ListViewItem item in CoreUi.Find<ListView>(pConsole, "listView1").Items) item.Selected = item.Text == pFolder;
+			string refused = null;
+			Input(pOld, () => { CoreUi.OnModal("MessageBoxForm", m => { refused = CoreUi.Text(m); m.Close(); }); CoreUi.OnModal("Frm_Saisie", f => f.Close()); });
+			SolutionTests.Button(pConsole, "btnPassFld");
+			Assert.StartsWith(BeldeLix.Console.Resources.RessourceHelper.getText(Config.getConfig()).getText("errPwdCheck"), refused);
+			return refused;
 		}
 
 		/// <summary>Answers the next message boxes in turn, then closes the progress dialog at its end; the progress trace.</summary>
@@ -370,6 +376,8 @@ namespace BeldeLix.Console.Tests
 			Assert.Contains("HNEWF.SEQ_ACCES*42", Host("tmp/database.sequences"));
 			// the application server made the folder: the panel, shown again, lists it
 			Assert.Contains(CoreUi.Find<ListView>(frm, "listView1").Items.Cast<ListViewItem>(), i => i.Text == "NEWF");
+			// the folder creation tool gave its user a password: another one is refused
+			OldPasswordRefused(frm, "NEWF", "oldpw");
 			frm.Close();
 		}
 
