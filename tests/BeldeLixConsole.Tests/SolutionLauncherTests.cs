@@ -175,6 +175,7 @@ namespace BeldeLix.Console.Tests
 				string folder = sol + "-F \"folder=DEMO;x3user=" + TestHost.User + ";x3pwd=" + TestHost.Password + ";dosref=X3\"";
 				Assert.Equal(0, Launch(folder));
 				string log = File.ReadAllText(Path.Combine(TestHost.AdxDir, "tmp/database.log"));
+				Assert.Contains("create database LSID\n", log);
 				Assert.Contains("create database LSID2", log);
 				Assert.Contains("valfil -s DEMO ABANK", log);
 				// the application server lists the folder under the main folder, with its publication copy
