@@ -690,11 +690,16 @@ namespace BeldeLix.Console.CommonControls
 			{
 				if (tbValeur.Text != "")
 				{
-					if (strMin != null && int.Parse(strMin) > int.Parse(tbValeur.Text))
+					int intValeur = 0;
+					if ((strMin != null || strMax != null) && !int.TryParse(tbValeur.Text, out intValeur))
 					{
 						return false;
 					}
-					if (strMax != null && int.Parse(strMax) < int.Parse(tbValeur.Text))
+					if (strMin != null && int.Parse(strMin) > intValeur)
+					{
+						return false;
+					}
+					if (strMax != null && int.Parse(strMax) < intValeur)
 					{
 						return false;
 					}
