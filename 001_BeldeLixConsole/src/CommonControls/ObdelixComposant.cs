@@ -869,7 +869,7 @@ namespace BeldeLix.Console.CommonControls
 					string strIdParametre = (string)lvParams.SelectedItems[0].Tag;
 					// The id is concatenated into the XPath, so an id containing an apostrophe
 					// breaks the query. A missing parameter gives null and throws below.
-					XmlNode xnParam = this._xmlComponent.SelectSingleNode(this._strXmlPrefix + "/params/param[@id='" + strIdParametre + "']");
+					XmlNode xnParam = this._xmlComponent.SelectSingleNode(this._strXmlPrefix + "/params/param[translate(@id,'ABCDEFGHIJKLMNOPQRSTUVWXYZ','abcdefghijklmnopqrstuvwxyz')='" + strIdParametre + "']");
 					this.lblParamId.Text = strIdParametre;
 
 
@@ -1001,15 +1001,15 @@ namespace BeldeLix.Console.CommonControls
 						{
 							return;
 						}
-						XmlNode xnParam = this._xmlComponent.SelectSingleNode(this._strXmlPrefix + "/params/param[@id='" + strIdParametre + "']");
+						XmlNode xnParam = this._xmlComponent.SelectSingleNode(this._strXmlPrefix + "/params/param[translate(@id,'ABCDEFGHIJKLMNOPQRSTUVWXYZ','abcdefghijklmnopqrstuvwxyz')='" + strIdParametre + "']");
 
 						// 30/10/2006 : Puisque c'est le mot de passe du serveur de connexion, on sauvegarde le serveur de connexion
 						string strNomServeur = null;
 						// The first parameter whose id ends in ".servername" supplies the server
 						// name, copied as a child element into the edited parameter so the dialog
 						// can see it. The scan is case-sensitive, unlike the ".installstatus"
-						// scan. A new element is appended on every activation, so repeated edits
-						// pile up several servername children.
+						// scan. An existing servername child is reused, so repeated edits keep
+						// a single servername child.
 						XmlNodeList xnlParams = this._xmlComponent.SelectNodes(this._strXmlPrefix + "/params/param");
 						foreach (XmlNode xnParamMonitor in xnlParams)
 						{
@@ -1017,9 +1017,13 @@ namespace BeldeLix.Console.CommonControls
 							if (strIdParametreMonitor.EndsWith(".servername"))
 							{
 								strNomServeur = xnParamMonitor.SelectSingleNode("./value_current").InnerText;
-								XmlNode xnServername = this._xmlComponent.CreateElement("servername");
+								XmlNode xnServername = xnParam.SelectSingleNode("./servername");
+								if (xnServername == null)
+								{
+									xnServername = this._xmlComponent.CreateElement("servername");
+									xnParam.AppendChild(xnServername);
+								}
 								xnServername.InnerText = strNomServeur;
-								xnParam.AppendChild(xnServername);
 								break;
 							}
 						}
