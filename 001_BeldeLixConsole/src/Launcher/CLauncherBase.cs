@@ -175,7 +175,7 @@ namespace BeldeLix.Console.Launcher
 					} else {
 						// A value with no host is only logged, and nothing is stored.
 						if (log.IsWarnEnabled) {
-							log.Warn("Host not set in value " + value.Trim());
+							log.Warn("Host not set in value " + System.Text.RegularExpressions.Regex.Replace(value.Trim(), "(?i)pass=[^;]*", "pass=***"));
 						}
 					}
 				} else {
@@ -298,7 +298,7 @@ namespace BeldeLix.Console.Launcher
 					log.Info("Calling command line Parser");
 				}
 				if (log.IsDebugEnabled) {
-					log.Debug("[cmdLine=\"" + Environment.CommandLine + "\"]");
+					log.Debug("[cmdLine=\"" + System.Text.RegularExpressions.Regex.Replace(Environment.CommandLine ?? "", "(?i)pass=[^;\"\\s]*", "pass=***") + "\"]");
 				}
 
                 // This reads the full process command line, not cmdLine. Matching switches set the
