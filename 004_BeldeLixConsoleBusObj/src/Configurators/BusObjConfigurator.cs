@@ -148,6 +148,21 @@ namespace BeldeLix.Console.BusObj.Configurators
 			// leaves the table empty, except in debug mode, where the built-in stages are loaded.
 			string strLicKeysFile = RessourceHelper.getDefaultResourcesDirectory() + Config.PLATFORMSEP + "scripts" + Config.PLATFORMSEP
 				+ "BUSOBJ" + Config.PLATFORMSEP + "licensekeys.xml";
+			try
+			{
+				// R2 ou R3 si il existe. Sinon R2
+				_busobjversion = _xmlBusObj.SelectSingleNode("/module/" + CST_BUSOBJCMS_VERSION).InnerText;
+			}
+			catch
+			{
+			};
+			
+			// A missing version node, or any value other than R3, falls back to R2. The
+			// version also selects the branch of the licence file and the publish method
+			// used later.
+			if(_busobjversion != "R3")
+				_busobjversion = "R2";
+			
 			if(File.Exists(strLicKeysFile))
 			{
 				try
@@ -155,21 +170,6 @@ namespace BeldeLix.Console.BusObj.Configurators
 					XmlDocument xmlLicKeys = new XmlDocument();
 					xmlLicKeys.Load(strLicKeysFile);
 
-					try
-					{
-						// R2 ou R3 si il existe. Sinon R2
-						_busobjversion = _xmlBusObj.SelectSingleNode("/module/" + CST_BUSOBJCMS_VERSION).InnerText;
-					}
-					catch
-					{
-					};
-					
-					// A missing version node, or any value other than R3, falls back to R2. The
-					// version also selects the branch of the licence file and the publish method
-					// used later.
-					if(_busobjversion != "R3")
-						_busobjversion = "R2";
-					
 
 					XmlNodeList xmlStageKeys = xmlLicKeys.SelectNodes("/LicenseKeys/" + _busobjversion + "/LicenseKey");
 					foreach(XmlNode xmlStageKey in xmlStageKeys)
@@ -368,6 +368,7 @@ namespace BeldeLix.Console.BusObj.Configurators
 				else if(_strCommand == CST_COMMAND_PUBLISH)
 				{
 					bool bCptF = true;
+					bool bCptPub = false;
 					_nCurrentStep = 0;
 					_lstStepState[_nCurrentStep] = "run";
 					createProgressFile();
@@ -381,6 +382,7 @@ namespace BeldeLix.Console.BusObj.Configurators
 					// publication a second time.
 					if(strCptRet != "ko")
 					{
+						bCptPub = true;
 						_nCurrentStep = 1;
 						_lstStepState[_nCurrentStep] = "run";
 						createProgressFile();
@@ -399,14 +401,14 @@ namespace BeldeLix.Console.BusObj.Configurators
 						_lstStepState[_nCurrentStep] = strCptRet;
 						createProgressFile();
 					}
-					else
+					else if(bCptPub)
 					{
 						// Once any later publish step fails, the command is switched to unpublish
 						// and DocPub runs again to take the solution out of the files. This also
 						// changes which end-of-run message is logged below.
 						_strCommand = CST_COMMAND_UNPUBLISH;
 						DocPub(out _nOldNbLic,out _nNewNbLic);
-						bCptF = false;
+						bCptF = bCptPub = false;
 					}
 					
 					if(strCptRet != "ko" && bCptF != false)
@@ -440,11 +442,11 @@ namespace BeldeLix.Console.BusObj.Configurators
 						_lstStepState[_nCurrentStep] = strCptRet;
 						createProgressFile();
 					}
-					else
+					else if(bCptPub)
 					{
 						_strCommand = CST_COMMAND_UNPUBLISH;
 						DocPub(out _nOldNbLic,out _nNewNbLic);
-						bCptF = false;
+						bCptF = bCptPub = false;
 					}
 					
 					if(strCptRet != "ko" && bCptF != false)
@@ -461,11 +463,11 @@ namespace BeldeLix.Console.BusObj.Configurators
 						_lstStepState[_nCurrentStep] = strCptRet;
 						createProgressFile();
 					}
-					else
+					else if(bCptPub)
 					{
 						_strCommand = CST_COMMAND_UNPUBLISH;
 						DocPub(out _nOldNbLic,out _nNewNbLic);
-						bCptF = false;
+						bCptF = bCptPub = false;
 					}
 					
 					// en cas d'erreur on commence a tout retirer.
@@ -1557,6 +1559,7 @@ namespace BeldeLix.Console.BusObj.Configurators
 				{
 					_adxAdmAdxInstall.close();
 					_traceHelper.warning(_txtHelper.getText("errBusObjScrLog") + " - file://" + _adxAdmAdxInstall.getHostName() + "/" + strScriptLog_Remote);												
+					_adxAdmAdxInstall = null;
 					return "warn";
 				}
 				_traceHelper.info(_txtHelper.getText("msgBusObjScrLicOk") );
@@ -1687,6 +1690,7 @@ namespace BeldeLix.Console.BusObj.Configurators
 					// callers accept before adding the new key.
 					_adxAdmAdxInstall.close();
 					_traceHelper.warning(_txtHelper.getText("errBusObjScrLog") + " - file://" + _adxAdmAdxInstall.getHostName() + "/" + strScriptLog_Remote);												
+					_adxAdmAdxInstall = null;
 					return "warn";
 				}
 				_traceHelper.info(_txtHelper.getText("msgBusObjScrLicOk") );
@@ -2420,10 +2424,10 @@ namespace BeldeLix.Console.BusObj.Configurators
 					foreach(XmlNode xmlSolPub in xmlListSolsPub)
 					{
 						string strSolHost = Serveur.getFullHostName (xmlSolPub.Attributes["host"].InnerText ,_cfgConfig);
-						// Only the host attribute is expanded to a full host name, so an entry is
-						// removed only when that expanded name equals the published solution's
-						// Server string exactly.
-						if(strSolHost == _solpublished.Server)
+						// Both the host attribute and the published solution's Server are expanded
+						// to full host names, so an entry is removed when they name the same
+						// server.
+						if(strSolHost == Serveur.getFullHostName(_solpublished.Server,_cfgConfig))
 						{
 							// recup de l'information
 							try
