@@ -1259,7 +1259,7 @@ namespace BeldeLix.Console.Exalead.ResultPanes
                     XmlDocument xmlSol = (XmlDocument)listView1.SelectedItems[0].Tag;
                     // The Tag of the selected row is read as the folder document; red rows pass
                     // the lock test with a null Tag.
-                    XmlNodeList myNodelist = xmlSol.SelectNodes("/dossiers/dossier");
+                    XmlNodeList myNodelist = (xmlSol != null) ? xmlSol.SelectNodes("/dossiers/dossier") : new XmlDocument().SelectNodes("/dossiers/dossier");
                     bool actifFolder = false;
                     foreach (XmlNode xmlNode2 in myNodelist)
                     {
