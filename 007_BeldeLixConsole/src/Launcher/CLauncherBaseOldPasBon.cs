@@ -317,7 +317,7 @@ namespace BeldeLix.Console.Launcher {
             ServeurProvider.setServeur(serveur,_cfgConfig);
             return;
           } 
-          if (log.IsWarnEnabled) log.Warn("Host not set in value "+value.Trim());
+          if (log.IsWarnEnabled) log.Warn("Host not set in value "+Regex.Replace(value.Trim(), "pass=[^;]*", "pass=***", RegexOptions.IgnoreCase));
         } else {
           if (log.IsWarnEnabled) log.Warn("Cancel null value for host");
         }
@@ -398,7 +398,7 @@ namespace BeldeLix.Console.Launcher {
       try {
 
         if (log.IsInfoEnabled) log.Info("Calling command line Parser");
-        if (log.IsDebugEnabled) log.Debug("[cmdLine=\""+Environment.CommandLine+"\"]");
+        if (log.IsDebugEnabled) log.Debug("[cmdLine=\""+Regex.Replace(Environment.CommandLine ?? "", "pass=[^;\"\\s]*", "pass=***", RegexOptions.IgnoreCase)+"\"]");
 
         // Parses the whole process command line, not cmdLine. Matching switches call the property
         // setters above, and those setters may exit the process.
