@@ -207,6 +207,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 			this.textBox1.Name = "textBox1";
             this.textBox1.Enabled = false;
 			this.textBox1.KeyPress+=new KeyPressEventHandler(textBox1_Keypress);
+			this.textBox1.KeyDown+=new KeyEventHandler(textBox1_KeyDown);
 		    this.textBox1.ScrollBars = System.Windows.Forms.ScrollBars.Both;
 		    this.textBox1.Size = new System.Drawing.Size(365, 392);
 			this.textBox1.TabIndex = 1;
@@ -220,6 +221,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 			this.scintillaEditor.Size = new System.Drawing.Size(776, 493);
 			this.scintillaEditor.SmartIndentingEnabled = false;
 			this.scintillaEditor.KeyPress+=new KeyPressEventHandler(textBox1_Keypress);
+			this.scintillaEditor.KeyDown+=new KeyEventHandler(textBox1_KeyDown);
  			this.scintillaEditor.TabIndex = 1;
 			// 
 			// label4
@@ -610,6 +612,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
                             this.scintillaEditor.Size = new System.Drawing.Size(776, 493);
                             this.scintillaEditor.SmartIndentingEnabled = false;
                             this.scintillaEditor.KeyPress += new KeyPressEventHandler(textBox1_Keypress);
+                            this.scintillaEditor.KeyDown += new KeyEventHandler(textBox1_KeyDown);
                             this.scintillaEditor.TabIndex = 1;
 
                             FileInfo fAssemblyPath = new FileInfo(Application.ExecutablePath);
@@ -640,12 +643,12 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
                             panel4.Controls.Add(this.label4);
                             panel4.ResumeLayout(true);
 
-                            // Normalises line endings to CRLF. Every CR becomes LF, the LF pairs
-                            // this produces from CRLF collapse to one, then each LF becomes CRLF.
-                            // For example, "a\r\nb" becomes "a\n\nb", then "a\nb", then "a\r\nb".
-                            this.textBox1.Text = content.Replace("\r", "\n").Replace("\n\n", "\n").Replace("\n", "\r\n");
+                            // Normalises line endings to CRLF. Every CRLF becomes LF, each
+                            // remaining CR becomes LF, then each LF becomes CRLF.
+                            // For example, "a\r\nb" becomes "a\nb", then "a\r\nb".
+                            this.textBox1.Text = content.Replace("\r\n", "\n").Replace("\r", "\n").Replace("\n", "\r\n");
                             this.scintillaEditor.Text =
-                                    content.Replace("\r", "\n").Replace("\n\n", "\n").Replace("\n", "\r\n");
+                                    content.Replace("\r\n", "\n").Replace("\r", "\n").Replace("\n", "\r\n");
 
                             this.textBox1.Enabled = true;
                             // _strFile is set only after the content is in place; ClickMnuSave
@@ -789,6 +792,15 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 			if(!this.label2.Text.EndsWith("*"))
 			{
 				this.label2.Text = this._strFilename + "*";
+			}
+		}
+
+		protected virtual void textBox1_KeyDown(object sender, KeyEventArgs e)
+		{
+			// The Delete key changes the text without raising a key press.
+			if (e.KeyCode == Keys.Delete)
+			{
+				textBox1_Keypress(sender, null);
 			}
 		}
 
