@@ -206,6 +206,7 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 			this.scintillaEditor.Size = new System.Drawing.Size(776, 493);
 			this.scintillaEditor.SmartIndentingEnabled = false;
 			this.scintillaEditor.KeyPress += new System.Windows.Forms.KeyPressEventHandler(this.textBox1_Keypress);
+			this.scintillaEditor.KeyDown += new System.Windows.Forms.KeyEventHandler(this.textBox1_KeyDown);
 			this.scintillaEditor.TabIndex = 1; 
 			// 
 			// FileEditorPanel
@@ -251,14 +252,14 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 						using ( System.IO.StreamReader sr = new System.IO.StreamReader(tmpFile) )
 						{
 							strContent = sr.ReadToEnd();
-							// Any CR, LF or CRLF becomes CR+LF: e.g. "a\r\nb" -> "a\n\nb" ->
-							// "a\nb" -> "a\r\nb". The pass also folds a real blank line ("a\n\nb")
-							// into one break, so empty lines are lost.
-							textBox1.Text = strContent.Replace("\r", "\n").Replace("\n\n", "\n").Replace("\n", "\r\n");
+							// Any CR, LF or CRLF becomes CR+LF: e.g. "a\r\nb" -> "a\nb" ->
+							// "a\r\nb". A real blank line ("a\n\nb") keeps both breaks, so empty
+							// lines are preserved.
+							textBox1.Text = strContent.Replace("\r\n", "\n").Replace("\r", "\n").Replace("\n", "\r\n");
 							textBox1.Enabled = true;
 							// The editor gets the same normalised text as textBox1, so both start
 							// with CR+LF line endings whatever the server sent.
-							this.scintillaEditor.Text = strContent.Replace("\r", "\n").Replace("\n\n", "\n").Replace("\n", "\r\n");
+							this.scintillaEditor.Text = strContent.Replace("\r\n", "\n").Replace("\r", "\n").Replace("\n", "\r\n");
 							_bHasModif = false;
 							label1.Text = _strFilename;
 							string lstrExt = null;
@@ -489,11 +490,21 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 
 		private void textBox1_Keypress(object sender, System.Windows.Forms.KeyPressEventArgs e)
 		{
-			// Only a key press marks the file as changed; the flag drives the confirmation in
+			// A key press (or the Delete key) marks the file as changed; the flag drives the confirmation in
 			// release and refresh. The "*" is added only once so repeated keys do not stack.
 			_bHasModif = true;
 			if ( ! label1.Text.EndsWith( "*" ) )
 				label1.Text = _strFilename + "*";
+		}
+
+		private void textBox1_KeyDown(object sender, System.Windows.Forms.KeyEventArgs e)
+		{
+			if ( e.KeyCode == Keys.Delete )
+			{
+				_bHasModif = true;
+				if ( ! label1.Text.EndsWith( "*" ) )
+					label1.Text = _strFilename + "*";
+			}
 		}
 
 		#endregion
