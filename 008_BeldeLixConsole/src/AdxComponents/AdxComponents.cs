@@ -178,8 +178,7 @@ namespace BeldeLix.Console.AdxComponents {
     // type of standard (generic) component
     public readonly static Type CST_DEFAULT_COMPONENT_TYPE = typeof(CAdxComponent);
     /// <summary>
-    /// Registry key for the default type. It also names the interface that registerNewType requires
-    /// via GetInterface.
+    /// Registry key for the default type.
     /// </summary>
     public readonly static string CST_DEFAULT_COMPONENT_TYPENAME = "CAdxComponent";
     private static Hashtable _tblComponentsTypes;
@@ -198,10 +197,10 @@ namespace BeldeLix.Console.AdxComponents {
     /// <returns>true if successfull</returns>
     public static bool registerNewType(string pstrTypeName, Type pAdxCompType, Config pConfig) {
       bool bRet = false;
-      // Rejects duplicate names, null types and types that expose no interface with that name.
+      // Rejects duplicate names, null types and types that do not implement IAdxComponent.
       // Duplicates return false instead of throwing.
       if (!_tblComponentsTypes.ContainsKey(pstrTypeName) && pAdxCompType != null
-           && pAdxCompType.GetInterface(CST_DEFAULT_COMPONENT_TYPENAME) != null)
+           && pAdxCompType.GetInterface(typeof(IAdxComponent).FullName) != null)
       {
         _tblComponentsTypes.Add(pstrTypeName, pAdxCompType);
         bRet = true;
