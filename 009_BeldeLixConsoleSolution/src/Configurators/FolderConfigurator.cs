@@ -2306,7 +2306,7 @@ namespace BeldeLix.Console.Solution.Configurators
                         {
                             strCmd = ". " + this._adxSolutionSrc.ComponentRuntimeMain.Path + "/.profile" + '\n';
 
-                            strCmd += "echo select APPLI_0 from ABATPAR where rownum=1 ; |" + " sqlplus -S -L " + pstrFolder + "/" + pstrPwd + '\n';
+                            strCmd += "echo 'select APPLI_0 from ABATPAR where rownum=1;' |" + " sqlplus -S -L " + pstrFolder + "/" + pstrPwd + '\n';
                         }
                         else
                         {
@@ -2362,7 +2362,7 @@ namespace BeldeLix.Console.Solution.Configurators
                         {
                             if (this._sadfsqSolutionSrc.PlateForm == ConfigCST.CST_UNIX)
                             {
-                                strCmd = "cp /f " + this._adxSolutionSrc.ComponentApplication.Path + strSlash + pstrFolder + strSlash + @"adxora " + strAdxFileOut;
+                                strCmd = "cp -f " + this._adxSolutionSrc.ComponentApplication.Path + strSlash + pstrFolder + strSlash + @"adxora " + strAdxFileOut;
                             }
                             else
                             {
