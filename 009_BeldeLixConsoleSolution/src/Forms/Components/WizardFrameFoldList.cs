@@ -150,7 +150,7 @@ namespace BeldeLix.Console.Solution.Forms.Components {
 				if (this.listView1.SelectedItems != null && this.listView1.SelectedItems.Count == 1) {
 					string str = this.listView1.SelectedItems[0].Text;
 					foreach (ListViewItem l in this.listView1.Items) {
-						if (l.SubItems[0].Text == str && l.SubItems[1].Text != null && l.SubItems[1].Text != "") {
+						if (l.SubItems.Count > 1 && l.SubItems[0].Text == str && l.SubItems[1].Text != null && l.SubItems[1].Text != "") {
 							str = l.SubItems[1].Text;
 							break;
 						}
@@ -224,6 +224,8 @@ namespace BeldeLix.Console.Solution.Forms.Components {
 		public bool LoadNoFolderList() {
 			this.listView1.BeginUpdate();
 			this.listView1.Clear();
+			// recreate columns
+			loadTable();
 			ListViewItem item1 = new ListViewItem(_txtHelper.getText("errNoFoldersFound"));
 			this.listView1.Items.Add(item1);
 			this.listView1.EndUpdate();
@@ -237,6 +239,8 @@ namespace BeldeLix.Console.Solution.Forms.Components {
 		public bool LoadWaitFolderList() {
 			this.listView1.BeginUpdate();
 			this.listView1.Clear();
+			// recreate columns
+			loadTable();
 			ListViewItem item1 = new ListViewItem(_txtHelper.getText("msgLoadFolders"));
 			this.listView1.Items.Add(item1);
 			this.listView1.EndUpdate();
