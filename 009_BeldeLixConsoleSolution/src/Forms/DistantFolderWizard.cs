@@ -563,11 +563,11 @@ namespace BeldeLix.Console.Solution.Forms
 				}
 				// The ODBC "Server" value is expected in the form "server\instance". For
 				// "DBHOST\INST1" this gives server "DBHOST" and instance "INST1". A value without
-				// a backslash makes index 1 throw.
+				// a backslash names a default instance and gives an empty instance.
 				strODBC = (string)lstRegValue[0];
 				string[] tabStrSplit = strODBC.Split(new char[]{'\\'});
 				strSrv_ODBC = tabStrSplit[0];
-				strODBC = tabStrSplit[1];
+				strODBC = tabStrSplit.Length > 1 ? tabStrSplit[1] : "";
 				strResult = _solCtrl.GetRegistryValue(adxFsq, @"SOFTWARE\Microsoft\Microsoft SQL Server\80\Tools\ClientSetup", @"SQLPath", out lstRegValue);
                 if (strResult != BeldeLix.Console.Comm.Client.AdxServeur.CST_RESPONSE_OK)
 				{
