@@ -350,7 +350,9 @@ namespace BeldeLix.Console.Solution
             // An entry is removed only while another entry with the same name is still in the
             // document, so one copy of each name survives. A message box is shown for every
             // removed copy.
-            XmlNodeList lst = xmlSolutions.SelectNodes("/solutions/solution[@name='" + xmlSolution.Attributes["name"].InnerText + "']");
+            if (xmlSolution.Attributes["name"] == null)
+              continue;
+            XmlNodeList lst = xmlSolutions.SelectNodes("/solutions/solution[@name=" + toXPathLiteral(xmlSolution.Attributes["name"].InnerText) + "]");
             if (lst.Count > 1)
             {
               // Removal happens before the list is built, so CAdxSolutionList only ever receives
@@ -378,6 +380,15 @@ namespace BeldeLix.Console.Solution
         {
           _consoleTraceHelper.error(string.Format("Loading of solution file {0} failed !", CST_SOLUTION_FILE));
           _consoleTraceHelper.error(exc);
+          // Keep a copy of the unreadable file so a later save does not lose its content.
+          try
+          {
+            File.Copy(CST_SOLUTION_FILE, CST_SOLUTION_FILE + ".bak", true);
+          }
+          catch (System.Exception excCopy)
+          {
+            _consoleTraceHelper.error(excCopy);
+          }
           // On any load failure the list falls back to an empty one. After loadSolutions,
           // getSolutionList never returns null.
           _adxSolutionList = new CAdxSolutionList(new XmlDocument(), _moduleConfig);
@@ -422,5 +433,14 @@ namespace BeldeLix.Console.Solution
       if (log.IsInfoEnabled) log.Info(MethodBase.GetCurrentMethod().Name);
       return _adxSolutionList;
     }//Fin getSolutionList
+
+    private static string toXPathLiteral(string value)
+    {
+      if (value.IndexOf('\'') < 0)
+        return "'" + value + "'";
+      if (value.IndexOf('"') < 0)
+        return "\"" + value + "\"";
+      return "concat('" + value.Replace("'", "', \"'\", '") + "')";
+    }
   }//Fin Class
 }//Fin NameSpace

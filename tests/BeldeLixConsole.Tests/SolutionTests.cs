@@ -50,6 +50,12 @@ namespace BeldeLix.Console.Tests
 				+ "<servername>localhost</servername><configpath>/x</configpath></solution></solutions>");
 			FrmConsole frm = CoreUi.Start(out ModuleSolution mod);
 			Assert.Equal("First [ID : S1]", mod.ModuleScopePane.Elements[0].ElementText);
+			// an unreadable file is kept aside, so a later save of the empty list loses nothing
+			string file = Path.Combine(Config.CONFIGHOME, "solutions.xml");
+			File.WriteAllText(file, "<solutions><solution");
+			CoreUi.OnModal("MessageBoxForm", m => m.Close());
+			mod.loadSolutions();
+			Assert.Equal("<solutions><solution", File.ReadAllText(file + ".bak"));
 			frm.Close();
 		}
 		/// <summary>Runs the new solution wizard through its steps and names the solution pName; the text of a refusal, if any.</summary>
