@@ -667,12 +667,13 @@ namespace BeldeLix.Console.Solution.ResultPanes {
         }
 
         /// <summary>
-        /// Resets the modified flag even when saveSolution returns false, then reloads the screen.
+        /// Resets the modified flag and reloads the screen only when saveSolution succeeds.
         /// </summary>
         protected virtual void Save_ButtonClick(object sender, System.EventArgs e) {
-            this.saveSolution();
-            this._bHasModif = false;
-            this.refreshSolution();
+            if (this.saveSolution()) {
+                this._bHasModif = false;
+                this.refreshSolution();
+            }
         }
 
         public virtual bool updateAdxInstalls(IAdxComponent pComp) {
@@ -945,6 +946,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                         } catch (Exception ex) {
                             MessageBox.Show(this._txtHelper.getText("errProgressEchec") + "\r\n" + ex.Message, this._txtHelper.getText("titProgress"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                             this._traceHelper.error(this._txtHelper.getText("titAppliConfiguration") + "\r\n" + this._txtHelper.getText("errProgressEchec") + "\r\n" + ex.Message);
+                            return;
                         }
 
                         ((ModuleSolution)this._module).getSolutionList().Remove(this._adxSolution.Name);
@@ -987,6 +989,7 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                             } catch (Exception ex) {
                                 MessageBox.Show(this._txtHelper.getText("errProgressEchec") + "\r\n" + ex.Message, this._txtHelper.getText("titProgress"), MessageBoxButtons.OK, MessageBoxIcon.Error);
                                 this._traceHelper.error(this._txtHelper.getText("titAppliConfiguration") + "\r\n" + this._txtHelper.getText("errProgressEchec") + "\r\n" + ex.Message);
+                                return;
                             }
                             ((ModuleSolution)this._module).getSolutionList().Remove(this._adxSolution.Name);
                             ((ModuleSolution)this._module).saveSolutions();
