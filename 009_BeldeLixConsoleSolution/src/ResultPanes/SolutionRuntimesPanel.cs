@@ -1267,7 +1267,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			
 			// Operands are evaluated in order. Nothing is asked unless the editor is open, and the
 			// remote checks in verifRuntimeParams run only after the administrator says yes.
-			if (this.panel4.Visible &&
+			if (this.panel4.Visible && this.xmlComp != null &&
                 MessageBox.Show(this._txtHelper.getText("msgConfirmConfig"), this._txtHelper.getText("titConfirmAsk"),
                                 MessageBoxButtons.YesNo, MessageBoxIcon.Question) == DialogResult.Yes
                 && this.verifRuntimeParams())
@@ -1476,10 +1476,9 @@ namespace BeldeLix.Console.Solution.ResultPanes
                 // Editeur de fichier
                 // d'abord je remplace \r par :\n , tous les deux pour apres avoir \r\n
                 var frmAdxVol = new Forms.Frm_AdxVol(this._adxSolution, this._solutionCtrl, this._cfgConfig);
-                // Line endings are made uniform for the editor. "a\r\nb" goes to "a\n\nb", then
-                // "a\nb", then "a\r\nb". A lone "\r" or "\n" also becomes "\r\n". A single blank
-                // line is removed along the way, since "\n\n" is folded to one.
-                frmAdxVol.AdxVolumeText = contents.Replace("\r", "\n").Replace("\n\n", "\n").Replace("\n", "\r\n");
+                // Line endings are made uniform for the editor. "a\r\nb" goes to "a\nb", then
+                // "a\r\nb". A lone "\r" or "\n" also becomes "\r\n". Blank lines are kept.
+                frmAdxVol.AdxVolumeText = contents.Replace("\r\n", "\n").Replace("\r", "\n").Replace("\n", "\r\n");
 
                 if (frmAdxVol.ShowDialog() == DialogResult.OK)
                 {
