@@ -357,7 +357,7 @@ namespace BeldeLix.Console.Tests
 			string scr = Path.Combine(TestHost.AdxDir, "DB1/scripts"), tra = Path.Combine(TestHost.AdxDir, "DB1/traces");
 			Directory.CreateDirectory(scr);
 			Directory.CreateDirectory(tra);
-			File.WriteAllText(Path.Combine(scr, "create_db.sql"), "select 1 from dual;");
+			File.WriteAllText(Path.Combine(scr, "create_db.sql"), "select 1\n\nfrom dual;");
 			File.WriteAllText(Path.Combine(tra, "create_db.log"), "done");
 			sol.ComponentDatabase.dictionnaryAdd("database.adonix.dbdirtra", tra);
 			Assert.True(mod.SolutionCtrl.saveSolution(sol, false, Config.getConfig()));
@@ -367,7 +367,8 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal(2, list.Items.Count);
 			foreach (ListViewItem item in list.Items) item.Selected = item.Text == "create_db.sql";
 			Control editor = CoreUi.Find<Control>(frm, "scintillaEditor");
-			Assert.Equal("select 1 from dual;", editor.Text);
+			// line endings become CRLF and the blank line stays
+			Assert.Equal("select 1\r\n\r\nfrom dual;", editor.Text);
 			// the user types in the editor
 			typeof(Control).GetMethod("OnKeyPress", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(editor, new object[] { new KeyPressEventArgs('2') });
 			editor.Text = "select 2 from dual;";

@@ -241,6 +241,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			this.textBox1.Name = "textBox1";
             this.textBox1.Enabled = false;
 			this.textBox1.KeyPress += new System.Windows.Forms.KeyPressEventHandler(this.textBox1_Keypress);
+			this.textBox1.KeyDown += new System.Windows.Forms.KeyEventHandler(this.textBox1_KeyDown);
 			this.textBox1.ScrollBars = System.Windows.Forms.ScrollBars.Both;
 			this.textBox1.Size = new System.Drawing.Size(365, 392);
 			this.textBox1.TabIndex = 1;
@@ -256,6 +257,7 @@ namespace BeldeLix.Console.Solution.ResultPanes
             this.scintillaEditor.Size = new System.Drawing.Size(776, 493);
             this.scintillaEditor.SmartIndentingEnabled = false;
             this.scintillaEditor.KeyPress += new System.Windows.Forms.KeyPressEventHandler(this.textBox1_Keypress);
+            this.scintillaEditor.KeyDown += new System.Windows.Forms.KeyEventHandler(this.textBox1_KeyDown);
             this.scintillaEditor.TabIndex = 1;
 			// 
 			// label4
@@ -418,15 +420,14 @@ namespace BeldeLix.Console.Solution.ResultPanes
                             try
                             {
                                 string strFile	= sr.ReadToEnd();
-                                // Normalises any line-ending mix to CRLF for the editor: every CR
-                                // becomes LF, doubled LFs collapse, then each LF becomes CRLF.
-                                // "a\r\nb" gives "a\n\nb", then "a\nb", then "a\r\nb". The
-                                // collapse also removes genuine blank lines, so "a\n\nb" is shown
-                                // as two lines, not three.
-                                textBox1.Text	= strFile.Replace("\r","\n").Replace("\n\n","\n").Replace("\n", "\r\n");
+                                // Normalises any line-ending mix to CRLF for the editor: every CRLF
+                                // becomes LF, any remaining CR becomes LF, then each LF becomes CRLF.
+                                // "a\r\nb" gives "a\nb", then "a\r\nb". Genuine blank lines are
+                                // kept, so "a\n\nb" is shown as three lines.
+                                textBox1.Text	= strFile.Replace("\r\n","\n").Replace("\r","\n").Replace("\n", "\r\n");
                                 // The editor gets the same normalised text as the hidden text box;
                                 // saving reads only the editor.
-                                scintillaEditor.Text = strFile.Replace("\r", "\n").Replace("\n\n", "\n").Replace("\n", "\r\n");
+                                scintillaEditor.Text = strFile.Replace("\r\n", "\n").Replace("\r", "\n").Replace("\n", "\r\n");
                                 textBox1.Enabled = true;
                                 scintillaEditor.Enabled = true;
                                 _strCurrentFile	= pstrFile;
@@ -760,6 +761,15 @@ namespace BeldeLix.Console.Solution.ResultPanes
 			catch {}
 		}
 
+		protected virtual void textBox1_KeyDown(object sender, KeyEventArgs e)
+		{
+			// The Delete key changes the text without raising a key press.
+			if (e.KeyCode == Keys.Delete)
+			{
+				textBox1_Keypress(sender, null);
+			}
+		}
+
 		protected virtual void listview_SelectedIndexChange(object sender, System.EventArgs e)
 		{
 			if ( log.IsInfoEnabled ) log.Info(MethodBase.GetCurrentMethod().Name);
@@ -802,12 +812,12 @@ namespace BeldeLix.Console.Solution.ResultPanes
 		{
 			try
 			{
-				string strFile	= (string)listView1.SelectedItems[0].Tag;
+				string strFile	= _strCurrentFile;
 				// Nothing is sent when no key press marked the file modified.
 				if ( _bModified )
 				{
-                    // Saves the editor text, not textBox1, to the path of the selected entry; this
-                    // matches the open file only while the selection has not moved.
+                    // Saves the editor text, not textBox1, to the path of the file currently
+                    // open in the editor, whatever entry is selected.
                     if (saveFile(strFile, scintillaEditor.Text) == AdxServeur.CST_RESPONSE_OK)
                     {
                         _bModified = false;
