@@ -931,9 +931,10 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 			this.listView2.EndUpdate();
 
 			this.listView3.BeginUpdate();
-			// This throws when the solution has no applisrv connexion. Its port is used to tell
+			// portNum stays null when the solution has no applisrv connexion. Its port is used to tell
 			// the two proxy icons apart.
-			string portNum = node.SelectSingleNode("./connexions/connexion[@applisrv='yes']/port").Attributes["id"].InnerText;
+			XmlNode nodeAppliPort = node.SelectSingleNode("./connexions/connexion[@applisrv='yes']/port");
+			string portNum = (nodeAppliPort != null) ? nodeAppliPort.Attributes["id"].InnerText : null;
 			XmlNodeList nodeServers = node.SelectNodes("./connexions/connexion");
 			foreach(XmlNode nodeServer in nodeServers)
 			{
