@@ -312,7 +312,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 								}
 								else
 								{
-									strSvcDisplay = xNodeService.SelectSingleNode("./label/" + currentLang).InnerText;
+									strSvcDisplay = strSvcName;
 								}
 
 								//Description
@@ -330,7 +330,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 								}
 								else
 								{
-									strSvcDesc = xNodeService.SelectSingleNode("./info/" + currentLang).InnerText;
+									strSvcDesc = "";
 								}
 				
 								// Column order must match column1 to column4 set up in the
@@ -529,6 +529,10 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 					}
 				}
 				//Refresh liste des service
+				refresh_ButtonClick(null, null);
+			}
+			else if (e.Button == btRefresh)
+			{
 				refresh_ButtonClick(null, null);
 			}
 
