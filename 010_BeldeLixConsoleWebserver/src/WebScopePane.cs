@@ -1298,8 +1298,8 @@ namespace BeldeLix.Console.Webserver
 			if (log.IsInfoEnabled) log.Info (System.Reflection.MethodBase.GetCurrentMethod().Name);
 			if (log.IsDebugEnabled) log.Debug("[pxmlWebServer=\"" + pxmlWebServer + "\"]");
 
-			// Returns false only when the controller refuses the document. Past that point the
-			// method returns true whatever the connection or command result.
+			// Returns false when the controller refuses the document or the reply cannot be
+			// handled. Otherwise the method returns true whatever the connection or command result.
 			if (_webCtrl.loadWebServer(pxmlWebServer) == false)
 				return false;
 
@@ -1493,8 +1493,12 @@ namespace BeldeLix.Console.Webserver
 					}
 				}
 			}
-			catch (Exception)
+			catch (Exception ex)
 			{
+				if (log.IsErrorEnabled) log.Error(System.Reflection.MethodBase.GetCurrentMethod().Name, ex);
+				this.Console.FastDialog.closeAlert();
+				MessageBox.Show(this._consoleTextHelper.getText("errLoadPubs") + "\r\n" + ex.Message, this._consoleTextHelper.getText("errCommandLaunch"), MessageBoxButtons.OK, MessageBoxIcon.Error);
+				return false;
 			}
 			return true;
 		}
