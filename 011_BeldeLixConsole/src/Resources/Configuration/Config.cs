@@ -1000,6 +1000,7 @@ namespace BeldeLix.Console.Resources.Configuration
                 }
 
                 // Save file.
+                Directory.CreateDirectory(new FileInfo(this.CONFIGFILE).DirectoryName);
                 XmlTextWriter xtw = new XmlTextWriter(this.CONFIGFILE, System.Text.Encoding.UTF8);
                 xtw.Formatting = System.Xml.Formatting.Indented;
                 xtw.WriteStartDocument(true);
