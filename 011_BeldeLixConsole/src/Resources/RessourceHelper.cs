@@ -548,8 +548,14 @@ namespace BeldeLix.Console.Resources
                 }
 
                 // A missing temp directory key defers entirely to the default config. The
-                // directory there is created if needed, just as for a module.
-                return getTempDirectory(Config.getConfig(ConfigCST.CST_DEFAULT_CONFIG));
+                // directory there is created if needed, just as for a module. The default
+                // config itself falls back to the system temp path.
+                if (pConfig.CONFIGNAME != ConfigCST.CST_DEFAULT_CONFIG)
+                {
+                    return getTempDirectory(Config.getConfig(ConfigCST.CST_DEFAULT_CONFIG));
+                }
+
+                return Path.GetTempPath();
             }
         }
 
