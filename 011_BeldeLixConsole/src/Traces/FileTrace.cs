@@ -75,8 +75,17 @@ namespace BeldeLix.Console.Traces
 			{
 				if(_strmTrace == null)
 				{
-					_strmTrace = File.AppendText(_strFilename);
-					_strmTrace.AutoFlush = true;
+					FileTrace owner = (FileTrace) tblFileTrace[_strFilename];
+					if(owner != null && owner != this)
+					{
+						owner.openTrace();
+						_strmTrace = owner._strmTrace;
+					}
+					else
+					{
+						_strmTrace = File.AppendText(_strFilename);
+						_strmTrace.AutoFlush = true;
+					}
 				}
 			}
 		}
@@ -92,8 +101,11 @@ namespace BeldeLix.Console.Traces
 				{
 					try
 					{
-						_strmTrace.Flush();
-						_strmTrace.Close();
+						if(tblFileTrace[_strFilename] == null || tblFileTrace[_strFilename] == this)
+						{
+							_strmTrace.Flush();
+							_strmTrace.Close();
+						}
 					}
 					catch(Exception e)
 					{
