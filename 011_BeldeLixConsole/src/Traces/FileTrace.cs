@@ -205,7 +205,7 @@ namespace BeldeLix.Console.Traces
 		/// Writes a log message in the trace file.
 		/// </summary>
 		/// <param name="pstrMessage">message that would be traced</param>
-		protected bool log(string pstrMessage)
+		protected override bool log(string pstrMessage)
 		{
 			if(Equals(Config.GLOBALTRACE))
 			{

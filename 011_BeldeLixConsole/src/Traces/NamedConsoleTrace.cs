@@ -11,7 +11,7 @@ namespace BeldeLix.Console.Traces
 			_strName = pstrName;
 		}
 		
-		protected bool log (string pstrMessage)
+		protected override bool log (string pstrMessage)
 		{ 
 			// When this instance is the global trace, the message is not passed to globalLog as
 			// well.

@@ -61,7 +61,7 @@ namespace BeldeLix.Console.Traces
         /// Log une message
         /// </summary>
         /// <seealso cref="write"/>
-        protected bool log(string pstrMessage)
+        protected virtual bool log(string pstrMessage)
         {
             // The global trace writes directly. Any other trace first copies the entry to the
             // global trace, so the global trace never forwards to itself.
