@@ -586,13 +586,13 @@ namespace BeldeLix.Console.JavaServer.Configurators{
 			}
 			
 			// maj _xmlCompJavaServer
-			_xmlCompJavaServer = adxComp.toXml();
+			XmlDocument xmlModule = adxComp.toXml();
 			if (_xmlCompJavaServer.DocumentElement.SelectSingleNode("./module") != null)
 			{
 				_xmlCompJavaServer.DocumentElement.RemoveChild(_xmlCompJavaServer.DocumentElement.SelectSingleNode("./module"));
 
 			}
-			XmlNode node = _xmlCompJavaServer.ImportNode(adxComp.toXml().DocumentElement, true);
+			XmlNode node = _xmlCompJavaServer.ImportNode(xmlModule.DocumentElement, true);
 			_xmlCompJavaServer.DocumentElement.AppendChild(node);
 			
 			strRetour = _adxAdmAdxInstall.setAdxInstall(adxInst);
