@@ -390,6 +390,7 @@ namespace BeldeLix.Console.JavaServer
 		/// <returns></returns>
 		public XmlDocument createNewNodeSolution(XmlDocument pxmlServer, IAdxSolution pAdxSol)
 		{
+			SadFsq connectedFsq = null;
 			XmlDocument xmlSolutionNode = null;
 			try
 			{
@@ -415,6 +416,8 @@ namespace BeldeLix.Console.JavaServer
 					return null;
 				}
 				
+				connectedFsq = sadfsq;
+
 				// The remote path separator follows the platform reported by the connection, so a
 				// Unix host gets "/" and a Windows host gets "\\".
 				string sSeparator = "\\";
@@ -465,6 +468,9 @@ namespace BeldeLix.Console.JavaServer
 				}
 
 
+				connectedFsq = null;
+				sadfsq.close();
+
 				// pAdxSol is refreshed from the downloaded file only after both checks pass.
 				pAdxSol.fromXml(xmlResult);
 				xmlSolutionNode = pAdxSol.toXmlDef();
@@ -514,6 +520,7 @@ namespace BeldeLix.Console.JavaServer
 			}
 			catch (Exception ex)
 			{
+				if (connectedFsq != null) connectedFsq.close();
 				_moduleJavaServerScopePane.Console.FastDialog.closeAlert();
 				MessageBox.Show(_textHelper.getText("errUnknow")+"\r\n"+ex.Message,_textHelper.getText("titPubSol"), MessageBoxButtons.OK,MessageBoxIcon.Hand);
 				return null;
