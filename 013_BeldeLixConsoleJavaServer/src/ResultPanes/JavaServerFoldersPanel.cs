@@ -820,7 +820,8 @@ namespace BeldeLix.Console.JavaServer.ResultPanes {
 
 			// Remplir listView3
 			// Connexions
-			string _strPortHostLocal = _xmlNodeSol.SelectSingleNode("./connexions/connexion[@applisrv='yes']/port").Attributes["id"].InnerText;
+			XmlNode _xmlNodePortLocal = _xmlNodeSol.SelectSingleNode("./connexions/connexion[@applisrv='yes']/port");
+			string _strPortHostLocal = _xmlNodePortLocal != null ? _xmlNodePortLocal.Attributes["id"].InnerText : null;
 			XmlNodeList _xmlNodeListConnexion = _xmlNodeSol.SelectNodes("./connexions/connexion");
 			foreach (XmlNode _xmlNodeConnexion in _xmlNodeListConnexion) {
 				int _iImgIndex = 3;
@@ -998,9 +999,9 @@ namespace BeldeLix.Console.JavaServer.ResultPanes {
 									if(!_javaserverCtrl.chargeServeur(_srvWeb, false, _txtHelper.getText("titWebLogin"), _txtHelper.getText("lblWebLogin"), _cfgConfig)) {
 										return;
 									}
-									// This user is encrypted here and then again by the loop that
-									// encrypts every user below, so the new solution's user ends
-									// up encrypted twice.
+									// This user is encrypted here. The loop that encrypts every
+									// user below leaves it as it is, since cryptPasswd skips a
+									// value that is already encrypted.
 									_nodeConnexion.Attributes["user"].InnerText = AdxServeur.cryptPasswd(_srvWeb.getUser());
 									_nodeConnexion.Attributes["pass"].InnerText = _srvWeb.getPwd();
 								}
