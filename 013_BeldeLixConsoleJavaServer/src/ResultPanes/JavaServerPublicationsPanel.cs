@@ -548,12 +548,15 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
                                                     + cfpTemp.StrTrace);
                         }
                     }
-                    catch
+                    catch ( System.Exception ex)
                     {
+                        log.Error( currentMethod.Name, ex);
+                        System.Windows.Forms.MessageBox.Show( ex.Message, this._txtHelper.getText( "tipPublish"), MessageBoxButtons.OK,
+                            MessageBoxIcon.Hand);
                     }
                     // The cached getx3world reply is dropped so that the refresh below queries the
-                    // server again. This runs even if the configurator threw, because that
-                    // exception is swallowed.
+                    // server again. This runs even if the configurator threw, after the error is
+                    // shown.
                     if ( this._xmlJavaServer.DocumentElement.SelectSingleNode(
                         "./getx3world") != null)
                     {
