@@ -468,6 +468,13 @@ namespace BeldeLix.Console.JavaServer.ResultPanes
 		/// <param name="e"></param>
 		private void ToolBar1ButtonClick(object sender, System.Windows.Forms.ToolBarButtonClickEventArgs e)
 		{
+			//rafraichissement sans selection
+			if (e.Button == this.btRefresh)
+			{
+				this.refresh_ButtonClick(null,null);
+				return;
+			}
+
 			//recupere les infos sur le service
 			if (listView1.SelectedItems != null && listView1.SelectedItems.Count > 0)
 			{
