@@ -314,7 +314,8 @@ namespace BeldeLix.Console.Comm.Client
             XmlTextWriter xmlOut = new XmlTextWriter(contentOut, Encoding.UTF8);
 
             xmlOut.Formatting = Formatting.Indented;
-            xmlOut.WriteStartDocument();
+            if (!(pxmlAdxinstall.FirstChild is XmlDeclaration))
+                xmlOut.WriteStartDocument();
             pxmlAdxinstall.WriteContentTo(xmlOut);
             xmlOut.Flush();
 
@@ -474,7 +475,8 @@ namespace BeldeLix.Console.Comm.Client
             XmlTextWriter xmlOut = new XmlTextWriter(contentOut, Encoding.UTF8);
 
             xmlOut.Formatting = Formatting.Indented;
-            xmlOut.WriteStartDocument();
+            if (!(pxmlListSolution.FirstChild is XmlDeclaration))
+                xmlOut.WriteStartDocument();
             pxmlListSolution.WriteContentTo(xmlOut);
             xmlOut.Flush();
 
