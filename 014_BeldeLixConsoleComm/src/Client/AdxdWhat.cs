@@ -196,7 +196,7 @@ namespace BeldeLix.Console.Comm.Client
                 String stArchw6432 = this.AskWhat(ConfigCST.CST_WIN32_PROCWOW6432_ARCH);
                 _adxdWhatConnected = false;
 
-                _strAdxDir = stRet;
+                _strAdxDir = stRet.StartsWith(CommCST.CST_ERR_MESSAGE_PREFIX) ? "" : stRet;
 
                 // If the directory answer is an error, the session stays disconnected and the
                 // error text is returned as the result of connect.
@@ -260,6 +260,8 @@ namespace BeldeLix.Console.Comm.Client
             {
                 _cfgContext.MODULETRACE.debug(String.Format("AdxdWhat session ended ! - {0}", this.toString()));
                 _adxdWhatClient.end();
+                _adxdWhatConnected = false;
+                _adxdWhatClient = new CAdxwhatClient(_traceur, _adxdWhatConfig);
                 return base.deconnect();
             }
             if (Config.GDEBUG == true)
@@ -267,6 +269,7 @@ namespace BeldeLix.Console.Comm.Client
                 Config.GLOBALTRACE.debug("adxdwhat non ouvert ????");
             }
             _adxdWhatClient.end();
+            _adxdWhatClient = new CAdxwhatClient(_traceur, _adxdWhatConfig);
             return base.deconnect();
         }
 
