@@ -1189,8 +1189,8 @@ namespace BeldeLix.Console.Comm.Client
 		public string readFile(string pstrRemoteFile, out string pstrFileContent)
 		{
 
-			// The UTF-8 name given here is only passed along to the trace output.
-			return readFile(pstrRemoteFile, out pstrFileContent, ENCODING_UTF_8);
+			// Without an encoding, the code page found at connect is used.
+			return readFile(pstrRemoteFile, out pstrFileContent, _strDosCodepage);
 		}
 
 		/// <summary>
@@ -1239,9 +1239,8 @@ namespace BeldeLix.Console.Comm.Client
 
 			if (lrReply.getBinValue() != null)
 			{
-				// The bytes are decoded with the code page found at connect, CP850 by default;
-				// pstrEncoding only appears in the trace.
-				pstrFileContent = System.Text.Encoding.GetEncoding(_strDosCodepage).GetString(lrReply.getBinValue());
+				// The bytes are decoded with the requested encoding.
+				pstrFileContent = System.Text.Encoding.GetEncoding(pstrEncoding).GetString(lrReply.getBinValue());
 			}
 
 			// A reply with no data gives an empty string and not null.
