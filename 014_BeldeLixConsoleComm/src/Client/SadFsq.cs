@@ -102,9 +102,9 @@ namespace BeldeLix.Console.Comm.Client
 			get
 			{
 				// Connections are shared only when config name, host, port, user, password and
-				// protocol all match. Trimmed and lower-cased, so a config "Main", host "Srv01"
-				// and port "1818" give a key starting "main_srv01_1818_".
-				return (_cfgContext.CONFIGNAME + "_" + getHostName() + "_" + getPort() + "_" + getUser() + "_" + getPwd() + "_" + ProtocolNum).Trim().ToLower();
+				// protocol all match. All but the password are trimmed and lower-cased, so a config
+				// "Main", host "Srv01" and port "1818" give a key starting "main_srv01_1818_".
+				return (_cfgContext.CONFIGNAME + "_" + getHostName() + "_" + getPort() + "_" + getUser() + "_").Trim().ToLower() + getPwd() + "_" + ProtocolNum;
 			}
 		}
 

@@ -15,12 +15,12 @@ namespace BeldeLix.Console.Comm.Client
 		protected override String PoolKey
 		{
 			// The key joins config name, host, port, user, password and protocol number, then
-			// trims and lowercases, so two clients share a pool entry only when all six match
-			// case-insensitively; a change to any of them, including the password, gives a new
-			// key.
+			// trims and lowercases all but the password, so two clients share a pool entry only
+			// when all six match, case-insensitively except the password, which must match
+			// exactly; a change to any of them, including the password, gives a new key.
 			get
 			{
-				return (_cfgContext.CONFIGNAME+"_"+getHostName()+"_"+getPort()+"_"+getUser()+"_"+getPwd()+"_"+ProtocolNum).Trim().ToLower();
+				return (_cfgContext.CONFIGNAME+"_"+getHostName()+"_"+getPort()+"_"+getUser()+"_").Trim().ToLower()+getPwd()+"_"+ProtocolNum;
 			}
 		}		
 
