@@ -247,7 +247,10 @@ namespace BeldeLix.Console.Comm.Client
                 IPAddress.Parse( strHost );
                 //--
                 //Aucune exception n'a été levée, l'adresse est correctement formatée.
-                _tblServeurName.Add( strHost, strHost );
+                lock ( _tblServeurName.SyncRoot )
+                {
+                    _tblServeurName[ strHost ] = strHost;
+                }
                 // A literal IP address is cached as itself and never sent to DNS.
                 return strHost;
             }
@@ -285,15 +288,18 @@ namespace BeldeLix.Console.Comm.Client
                 pConfig.MODULETRACE.debug( String.Format( "Could not parse Hostname {0}, time elapsed {1}" , pstrHostname , tsEcart.ToString() ) );
             }
             //--
-            _tblServeurName.Add( strHost, strResolved );
-            // The resolved name is also cached as its own key so a later call with the FQDN
-            // returns without a DNS lookup. Example: "srv01" resolving to "srv01.corp.local"
-            // leaves two entries, both mapping to "srv01.corp.local".
-            if ( !_tblServeurName.ContainsKey( strResolved ) )
+            lock ( _tblServeurName.SyncRoot )
             {
-                //--
-                //Potentiellement ambigü si le nom par lequer on a résolu le nom d'hôte avait identique à une réalité.
-                _tblServeurName.Add( strResolved, strResolved );
+                _tblServeurName[ strHost ] = strResolved;
+                // The resolved name is also cached as its own key so a later call with the FQDN
+                // returns without a DNS lookup. Example: "srv01" resolving to "srv01.corp.local"
+                // leaves two entries, both mapping to "srv01.corp.local".
+                if ( !_tblServeurName.ContainsKey( strResolved ) )
+                {
+                    //--
+                    //Potentiellement ambigü si le nom par lequer on a résolu le nom d'hôte avait identique à une réalité.
+                    _tblServeurName.Add( strResolved, strResolved );
+                }
             }
             //--
             return strResolved;
@@ -306,10 +312,13 @@ namespace BeldeLix.Console.Comm.Client
         /// </summary>
         public static void resetCache()
         {
-            _tblServeurName.Clear();
-            _tblServeurName.Add( "localhost" , "localhost" );
-            _tblServeurName.Add("localhost.localdomain", "localhost.localdomain");
-            _tblServeurName.Add( "127.0.0.1" , "127.0.0.1" );
+            lock ( _tblServeurName.SyncRoot )
+            {
+                _tblServeurName.Clear();
+                _tblServeurName.Add( "localhost" , "localhost" );
+                _tblServeurName.Add("localhost.localdomain", "localhost.localdomain");
+                _tblServeurName.Add( "127.0.0.1" , "127.0.0.1" );
+            }
         }
 
 
