@@ -225,10 +225,6 @@ namespace BeldeLix.Console.BusObj
 			bool wbOk = true;
 			try
 			{
-				// The file is deleted before the new content is written, so a failure between
-				// these steps leaves no file on disk. Any exception just returns false.
-				if(System.IO.File.Exists(CST_BUSOBJ_FILE)) 
-					System.IO.File.Delete(CST_BUSOBJ_FILE);
 				XmlDocument wxmlDoc = new XmlDocument();
 				wxmlDoc.LoadXml("<busobjs/>");
 				foreach(XmlDocument wxmlnBusObjDoc in this._lstBusObjs.Values)
@@ -241,12 +237,17 @@ namespace BeldeLix.Console.BusObj
 						wxmlnBusObj.RemoveChild(wxmlnBusObj.SelectSingleNode("./module"));
 
 				}
-				XmlTextWriter wtextWriter = new XmlTextWriter(CST_BUSOBJ_FILE, Encoding.UTF8);
+				XmlTextWriter wtextWriter = new XmlTextWriter(CST_BUSOBJ_FILE + ".tmp", Encoding.UTF8);
 				wtextWriter.Formatting = System.Xml.Formatting.Indented;
 				wxmlDoc.WriteContentTo(wtextWriter);
 				// The writer is not closed if WriteContentTo throws, leaving the file handle open
 				// until finalization.
 				wtextWriter.Close();
+				// The old file is only replaced once the new one has been written in full. Any
+				// exception just returns false.
+				if(System.IO.File.Exists(CST_BUSOBJ_FILE)) 
+					System.IO.File.Delete(CST_BUSOBJ_FILE);
+				System.IO.File.Move(CST_BUSOBJ_FILE + ".tmp", CST_BUSOBJ_FILE);
 			}
 			catch(Exception)
 			{

@@ -263,9 +263,6 @@ namespace BeldeLix.Console.Documentation
 		public bool saveDocumentations() {
 			bool _saved = true;
 			try {
-				if (System.IO.File.Exists(CST_DOCUMENTATION_FILE)) {
-					System.IO.File.Delete(CST_DOCUMENTATION_FILE);
-				}
 				XmlDocument _newDoc = new XmlDocument();
 				_newDoc.LoadXml("<documentations/>");
 				// Written back in key order, so the saved file may differ in order from the loaded
@@ -279,12 +276,17 @@ namespace BeldeLix.Console.Documentation
 					}
 				} //for
 				// Sauvegarde des modifications
-				System.Xml.XmlTextWriter _xmlTextWriter =new System.Xml.XmlTextWriter(CST_DOCUMENTATION_FILE, System.Text.Encoding.UTF8);
+				System.Xml.XmlTextWriter _xmlTextWriter =new System.Xml.XmlTextWriter(CST_DOCUMENTATION_FILE + ".tmp", System.Text.Encoding.UTF8);
 				_xmlTextWriter.Formatting = System.Xml.Formatting.Indented;
 				_newDoc.WriteContentTo(_xmlTextWriter);
-				// Close flushes the writer; any exception from delete, import or write only yields
+				// Close flushes the writer; any exception from import, write or replace only yields
 				// false, with nothing traced.
 				_xmlTextWriter.Close();
+				// The existing file is only replaced once the new one has been written in full.
+				if (System.IO.File.Exists(CST_DOCUMENTATION_FILE)) {
+					System.IO.File.Delete(CST_DOCUMENTATION_FILE);
+				}
+				System.IO.File.Move(CST_DOCUMENTATION_FILE + ".tmp", CST_DOCUMENTATION_FILE);
 			}
 			catch (Exception) {
 				_saved = false;

@@ -194,14 +194,13 @@ namespace BeldeLix.Console.Exalead
 
 		/// <summary>
 		/// Rewrites the whole file from the in-memory list, in key order since the list is sorted.
-		/// The old file is deleted first, so a failure while writing can leave no file at all; any
+		/// The old file is only replaced once the new one has been written in full; any
 		/// exception is swallowed and reported only as false.
 		/// </summary>
 		public bool saveExaleads()
 		{
 			bool bOk = true;
 			try {
-				if (File.Exists(CST_EXALEAD_FILE)) File.Delete(CST_EXALEAD_FILE);
 				XmlDocument xDocObjsEditor = new XmlDocument();
 				xDocObjsEditor.LoadXml("<exaleads/>");
 				foreach (XmlDocument xDoc in _lstExaleads.Values) {
@@ -212,10 +211,12 @@ namespace BeldeLix.Console.Exalead
 					if (oxNode.SelectSingleNode("./module") != null) oxNode.RemoveChild(oxNode.SelectSingleNode("./module"));
 				}
 
-				var xmlWritter = new XmlTextWriter(CST_EXALEAD_FILE, Encoding.UTF8);
+				var xmlWritter = new XmlTextWriter(CST_EXALEAD_FILE + ".tmp", Encoding.UTF8);
 				xmlWritter.Formatting = Formatting.Indented;
 				xDocObjsEditor.WriteContentTo(xmlWritter);
 				xmlWritter.Close();
+				if (File.Exists(CST_EXALEAD_FILE)) File.Delete(CST_EXALEAD_FILE);
+				File.Move(CST_EXALEAD_FILE + ".tmp", CST_EXALEAD_FILE);
 			} catch (Exception) {
 				bOk = false;
 			}

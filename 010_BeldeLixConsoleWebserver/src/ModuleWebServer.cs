@@ -435,13 +435,6 @@ namespace BeldeLix.Console.Webserver
 
             try
             {
-                // The existing file is deleted before the new one is built. If a later step fails,
-                // the file is lost and only false is returned.
-                if (File.Exists(CST_WEB_FILE))
-                {
-                    File.Delete(CST_WEB_FILE);
-                }
-
                 XmlDocument _xmlWebsFile = new XmlDocument();
                 _xmlWebsFile.LoadXml("<webservers/>");
 
@@ -465,11 +458,17 @@ namespace BeldeLix.Console.Webserver
                     }
                 }
 
-                XmlTextWriter _newWebsFile = new XmlTextWriter(CST_WEB_FILE, Encoding.UTF8);
+                XmlTextWriter _newWebsFile = new XmlTextWriter(CST_WEB_FILE + ".tmp", Encoding.UTF8);
                 _newWebsFile.Formatting = Formatting.Indented;
                 _newWebsFile.WriteStartDocument(true);
                 _xmlWebsFile.WriteContentTo(_newWebsFile);
                 _newWebsFile.Close();
+                // The existing file is only replaced once the new one has been written in full.
+                if (File.Exists(CST_WEB_FILE))
+                {
+                    File.Delete(CST_WEB_FILE);
+                }
+                File.Move(CST_WEB_FILE + ".tmp", CST_WEB_FILE);
 
             }
             catch (Exception)

@@ -204,11 +204,6 @@ namespace BeldeLix.Console.JavaServer
 
 			try
 			{
-				// The old file is deleted before the new one is written, so a failure after this
-				// point leaves no file at all; any failure is reported only as false.
-				if(File.Exists(CST_JAVASERVER_FILE))
-					File.Delete(CST_JAVASERVER_FILE);
-
 				XmlDocument document=new XmlDocument();
 				document.LoadXml("<javaservers/>");
 
@@ -229,12 +224,17 @@ namespace BeldeLix.Console.JavaServer
 						node.RemoveChild(node.SelectSingleNode("./version"));
 				}
 
-				XmlTextWriter xmlwriter=new XmlTextWriter(CST_JAVASERVER_FILE,System.Text.Encoding.UTF8);
+				XmlTextWriter xmlwriter=new XmlTextWriter(CST_JAVASERVER_FILE+".tmp",System.Text.Encoding.UTF8);
 				xmlwriter.Formatting = Formatting.Indented;
 				// Writes a standalone XML declaration with UTF-8 encoding.
 				xmlwriter.WriteStartDocument(true);
 				document.WriteContentTo(xmlwriter);
 				xmlwriter.Close();
+				// The old file is only replaced once the new one has been written in full; any
+				// failure is reported only as false.
+				if(File.Exists(CST_JAVASERVER_FILE))
+					File.Delete(CST_JAVASERVER_FILE);
+				File.Move(CST_JAVASERVER_FILE+".tmp",CST_JAVASERVER_FILE);
 
 			}
 			catch(Exception)

@@ -403,13 +403,6 @@ namespace BeldeLix.Console.Report
 			bool ret = true;
 			try
 			{
-				if (File.Exists(CST_REPORT_FILE))
-				{
-					// The existing file is deleted before the new one is built. If the rebuild or
-					// write fails afterwards, the file stays missing, and on the next init the
-					// old-report import runs again.
-					File.Delete(CST_REPORT_FILE);
-				}
 				XmlDocument fullDoc = new XmlDocument();
 				fullDoc.LoadXml("<reportservers/>");
 				// SortedList enumerates by key, so servers are saved in name order, not in their
@@ -423,13 +416,19 @@ namespace BeldeLix.Console.Report
 						newNode.RemoveChild(newNode.SelectSingleNode("./module"));
 					}
 				}
-				XmlTextWriter textWriter = new XmlTextWriter(CST_REPORT_FILE, System.Text.Encoding.UTF8);
+				XmlTextWriter textWriter = new XmlTextWriter(CST_REPORT_FILE+".tmp", System.Text.Encoding.UTF8);
 				textWriter.Formatting = Formatting.Indented;
 				textWriter.WriteStartDocument(true);
 				// WriteContentTo is used so the declaration written by WriteStartDocument is not
 				// followed by a second one.
 				fullDoc.WriteContentTo(textWriter);
 				textWriter.Close();
+				if (File.Exists(CST_REPORT_FILE))
+				{
+					// The existing file is only deleted once the new one has been written in full.
+					File.Delete(CST_REPORT_FILE);
+				}
+				File.Move(CST_REPORT_FILE+".tmp", CST_REPORT_FILE);
 			}
 			catch (Exception)
 			{
