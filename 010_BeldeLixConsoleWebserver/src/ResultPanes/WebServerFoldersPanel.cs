@@ -683,7 +683,7 @@ namespace BeldeLix.Console.Webserver.ResultPanes
 
 							if(lstSol.Contains(strSolName))
 							{
-								strServerName = ((IAdxSolution)lstSol[strSolName]).Server;
+								strServerName = Serveur.getFullHostName(((IAdxSolution)lstSol[strSolName]).Server, _cfgConfig);
 							}
 							// The server data is merged into a locally known solution only when
 							// that solution runs on the same host as the publication's applisrv

@@ -633,7 +633,7 @@ namespace BeldeLix.Console.JavaServer.ResultPanes {
 							// so the equality test below then fails unless the server also reports
 							// an empty host.
 							if (_lstSol.Contains(_strIdSol_Get)) {
-								_strHostSol_Ref = ((IAdxSolution)_lstSol[_strIdSol_Get]).Server;
+								_strHostSol_Ref = Serveur.getFullHostName(((IAdxSolution)_lstSol[_strIdSol_Get]).Server, _cfgConfig);
 							}
 							// Only a solution installed on the same host as the reference gets a
 							// rebuilt node with folders and logins merged in; any other row keeps

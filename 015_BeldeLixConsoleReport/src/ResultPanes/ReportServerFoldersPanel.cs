@@ -250,7 +250,7 @@ namespace BeldeLix.Console.Report.ResultPanes
                     node6.Attributes.Append(attribute5);
                     node6.Attributes.Append(attribute6);
                     // The MAIN runtime is flagged applisrv="yes". launch and afficheSelectedSol
-                    // look up exactly one such connection, and throw if none exists.
+                    // look up exactly one such connection.
                     if (node5.Attributes["type"].InnerText == "MAIN")
                     {
                         XmlAttribute attribute9 = document.CreateAttribute("applisrv");
@@ -341,9 +341,10 @@ namespace BeldeLix.Console.Report.ResultPanes
             }
             this.listView2.Items.AddRange((ListViewItem[])list2.ToArray(typeof(ListViewItem)));
             this.listView2.EndUpdate();
-            // Throws when the node has no applisrv connection; the port found here is compared
+            // Left null when the node has no applisrv connection; the port found here is compared
             // with each other runtime's port to choose its icon.
-            string innerText2 = tag.SelectSingleNode("./connexions/connexion[@applisrv='yes']/port").Attributes["id"].InnerText;
+            XmlNode mainPort = tag.SelectSingleNode("./connexions/connexion[@applisrv='yes']/port");
+            string innerText2 = (mainPort != null) ? mainPort.Attributes["id"].InnerText : null;
             XmlNodeList list3 = tag.SelectNodes("./connexions/connexion");
             foreach (XmlNode node5 in list3)
             {
@@ -1080,7 +1081,7 @@ namespace BeldeLix.Console.Report.ResultPanes
                                 base._reportScopePane.Console.FastDialog.alert(IConsoleAlertIcon.Wait, base._txtHelper.getText("msgRecupPub"));
                                 if (list2.Contains(strId))
                                 {
-                                    str3 = ((IAdxSolution)list2[strId]).Server;
+                                    str3 = Serveur.getFullHostName(((IAdxSolution)list2[strId]).Server, this._cfgConfig);
                                 }
                                 if (str3 == str2)
                                 {
