@@ -177,8 +177,8 @@ namespace BeldeLix.Console.AdxAdmin
             ScopeBtnAdxAdminDel.Text = _consoleTextHelper.getText("btnAdxAdminDel");
 
 
-            CToolBarButton ScopeBtnAdxAdminCuvege4 = new CToolBarButton();
-            ScopeBtnAdxAdminCuvege4.Separator = true;
+            CToolBarButton ScopeBtnAdxAdminSep4 = new CToolBarButton();
+            ScopeBtnAdxAdminSep4.Separator = true;
 
             CToolBarButton ScopeBtnAdxAdminRefresh = new CToolBarButton(
                 (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig),
@@ -187,8 +187,8 @@ namespace BeldeLix.Console.AdxAdmin
 
             ScopeBtnAdxAdminRefresh.ToolTipText = _consoleTextHelper.getText("tipRefreshAdxAdmin");
 
-            CToolBarButton ScopeBtnAdxAdminCuvege6 = new CToolBarButton();
-            ScopeBtnAdxAdminCuvege6.Separator = true;
+            CToolBarButton ScopeBtnAdxAdminSep6 = new CToolBarButton();
+            ScopeBtnAdxAdminSep6.Separator = true;
 
             CToolBarButton ScopeBtnAdxAdminHelp = new CToolBarButton(
                 (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig),
@@ -279,8 +279,8 @@ namespace BeldeLix.Console.AdxAdmin
                 CMenuEntry seperator2 = new CMenuEntry();
                 seperator2.Separator = true;
 
-                CToolBarButton ScopeBtnAdxInstallCuvege8 = new CToolBarButton();
-                ScopeBtnAdxInstallCuvege8.Separator = true;
+                CToolBarButton ScopeBtnAdxInstallSep8 = new CToolBarButton();
+                ScopeBtnAdxInstallSep8.Separator = true;
 
                 // Refresh is reused from the list built above, so the selected and unselected
                 // menus keep the same refresh entry.
@@ -308,9 +308,9 @@ namespace BeldeLix.Console.AdxAdmin
 				  {
 					  ScopeBtnNewAdxAdmin,
 					  ScopeBtnAdxAdminDel,
-					  ScopeBtnAdxAdminCuvege4,
+					  ScopeBtnAdxAdminSep4,
 					  ScopeBtnAdxAdminRefresh,
-					  ScopeBtnAdxAdminCuvege6,
+					  ScopeBtnAdxAdminSep6,
 					  ScopeBtnAdxAdminHelp
 				  };
 
@@ -333,16 +333,16 @@ namespace BeldeLix.Console.AdxAdmin
 				this.ModuleAdxAdmin.ModuleToolBar = new CToolBarButton[]
 				  {
                       ScopeBtnAdxAdminRefresh,
-                      ScopeBtnAdxAdminCuvege6,
+                      ScopeBtnAdxAdminSep6,
                       ScopeBtnAdxAdminHelp
                   };
 
 				this.ScopeSmallToolBar = new CToolBarButton[]
 				  {
                       ScopeBtnNewAdxAdmin,
-                      ScopeBtnAdxAdminCuvege4,
+                      ScopeBtnAdxAdminSep4,
                       ScopeBtnAdxAdminRefresh,
-					  ScopeBtnAdxAdminCuvege6,
+					  ScopeBtnAdxAdminSep6,
 					  ScopeBtnAdxAdminHelp
 				  };
 

@@ -269,7 +269,7 @@ namespace BeldeLix.Console.Exalead
       SortedList exaleadservers = this.ModuleExalead.getExaleadServerList();
 
       ArrayList elements = new ArrayList();
-      SortedList exaleadechelon = new SortedList();
+      SortedList exaleadelements = new SortedList();
       foreach (DictionaryEntry exaleadenum in exaleadservers)
       {
         XmlDocument xmlDef = (XmlDocument)exaleadenum.Value;
@@ -308,13 +308,13 @@ namespace BeldeLix.Console.Exalead
         exaleadmasterelem.Tag = xmlDefinition2;
         // The map is keyed by the name attribute, and later methods find a server's tree node by
         // that key. A second server with the same name attribute would make Add throw.
-        exaleadechelon.Add(exaleadname, exaleadmasterelem);
+        exaleadelements.Add(exaleadname, exaleadmasterelem);
         elements.Add(exaleadmasterelem);
       }
 
       //On remplace liste Exalead
       _lstExaleadElements.Clear();
-      _lstExaleadElements = exaleadechelon;
+      _lstExaleadElements = exaleadelements;
 
       // Elements follow the enumeration order of the server list, so the tree is sorted by the
       // list's keys.
@@ -760,9 +760,9 @@ namespace BeldeLix.Console.Exalead
 
                   XmlNodeList solutionListXml = xmlResp.SelectNodes("/solutions/solution");
                   // The node is looked up by the name attribute in the map built by createElements
-                  // or NewExalead. If the server was never added to the tree, echelon is null and
+                  // or NewExalead. If the server was never added to the tree, exaleadelem is null and
                   // the exception is caught below.
-                  CModuleScopeElement echelon = (CModuleScopeElement)_lstExaleadElements[pxmlExaleadServer.DocumentElement.Attributes["name"].InnerText];
+                  CModuleScopeElement exaleadelem = (CModuleScopeElement)_lstExaleadElements[pxmlExaleadServer.DocumentElement.Attributes["name"].InnerText];
                   if(solutionListXml.Count >0)
                   {
                     CAdxSolutionList lstAdxSolution = ModuleCtrl.getSolutionListDelegate();
@@ -804,8 +804,8 @@ namespace BeldeLix.Console.Exalead
 
                       lstChildElements.Add(solutionelem);
                     }
-                    echelon.Childs = (CModuleScopeElement[])lstChildElements.ToArray(typeof(CModuleScopeElement));
-                    echelon.Expanded = true;
+                    exaleadelem.Childs = (CModuleScopeElement[])lstChildElements.ToArray(typeof(CModuleScopeElement));
+                    exaleadelem.Expanded = true;
 
                     CModuleScopeElement[] allelements = new CModuleScopeElement[_lstExaleadElements.Values.Count];
                     _lstExaleadElements.Values.CopyTo(allelements, 0);
@@ -813,15 +813,15 @@ namespace BeldeLix.Console.Exalead
                     // SelectedElement is set both before and after Elements is replaced. The
                     // second assignment re-selects the node after the element list has been
                     // swapped.
-                    this.SelectedElement = echelon;
+                    this.SelectedElement = exaleadelem;
                     Elements = allelements;
 
-                    this.SelectedElement = echelon;
+                    this.SelectedElement = exaleadelem;
                   }
                   else
                   {
-                    echelon.Childs = null;
-                    this.SelectedElement = echelon;
+                    exaleadelem.Childs = null;
+                    this.SelectedElement = exaleadelem;
                     // On reste sur le root
                     ArrayList lstChildElements = new ArrayList(_lstExaleadElements.Values);
                     Elements = (CModuleScopeElement[])lstChildElements.ToArray(typeof(CModuleScopeElement));
@@ -872,15 +872,15 @@ namespace BeldeLix.Console.Exalead
                   xmlResp.LoadXml(xmlstr);
 
                   XmlNodeList updateListXml = xmlResp.SelectNodes("/runtimes/module");
-                  CModuleScopeElement echelon = (CModuleScopeElement)_lstExaleadElements[pxmlExaleadServer.DocumentElement.Attributes["name"].InnerText];
+                  CModuleScopeElement exaleadelem = (CModuleScopeElement)_lstExaleadElements[pxmlExaleadServer.DocumentElement.Attributes["name"].InnerText];
                   if(updateListXml.Count >0)
                   {
                     // Runtime children are appended after whatever children the publications step
                     // just set. This is why publications must be loaded before runtimes: reversing
                     // the order would let the publications step overwrite the runtime entries.
                     ArrayList lstChildElements = new ArrayList();
-                    if ( echelon.Childs != null ) {
-                      lstChildElements.AddRange(echelon.Childs);
+                    if ( exaleadelem.Childs != null ) {
+                      lstChildElements.AddRange(exaleadelem.Childs);
                     }
 
                     foreach (XmlNode updateInstXml in updateListXml)
@@ -913,24 +913,24 @@ namespace BeldeLix.Console.Exalead
 
                       lstChildElements.Add(updateelem);
                     }
-                    echelon.Childs = (CModuleScopeElement[])lstChildElements.ToArray(typeof(CModuleScopeElement));
-                    echelon.Expanded = true;
+                    exaleadelem.Childs = (CModuleScopeElement[])lstChildElements.ToArray(typeof(CModuleScopeElement));
+                    exaleadelem.Expanded = true;
 
                     CModuleScopeElement[] allelements = new CModuleScopeElement[_lstExaleadElements.Values.Count];
                     _lstExaleadElements.Values.CopyTo(allelements, 0);
 
-                    this.SelectedElement = echelon;
+                    this.SelectedElement = exaleadelem;
                     Elements = allelements;
 
-                    this.SelectedElement = echelon;
+                    this.SelectedElement = exaleadelem;
                   }
                   else
                   {
                     // A runtimes file with no module entries sets Childs to null. That also drops
                     // any publication children added just before, so the server node ends up with
                     // no children at all.
-                    echelon.Childs = null;
-                    this.SelectedElement = echelon;
+                    exaleadelem.Childs = null;
+                    this.SelectedElement = exaleadelem;
                     // On reste sur le root
                     ArrayList lstChildElements = new ArrayList(_lstExaleadElements.Values);
                     Elements = (CModuleScopeElement[])lstChildElements.ToArray(typeof(CModuleScopeElement));

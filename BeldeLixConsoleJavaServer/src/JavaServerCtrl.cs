@@ -216,7 +216,7 @@ namespace BeldeLix.Console.JavaServer
 				// with no null check.
 				if ((pxmlJavaServer.DocumentElement.SelectSingleNode("./module") != null) || (_moduleJavaServerScopePane.loadJavaServer(pxmlJavaServer)))
 				{
-					//cas selon WQ 109 ou pas
+					//cas selon la version
 					string strVersion = null;
 					
 					//gestion du paneau eclaté
@@ -654,10 +654,10 @@ namespace BeldeLix.Console.JavaServer
 				XmlNodeList xmlnlFolders = xmlResultf.SelectNodes("/INFOFOLDERS/ACTUAL/FOLDER");
 				// This string gathers the folder IDs separated by spaces, but nothing here reads
 				// it afterwards.
-				string sDLTVersionNumber = "";
+				string sFolderIds = "";
 				foreach (XmlNode xmlnFolder in xmlnlFolders)
 				{
-					sDLTVersionNumber = sDLTVersionNumber+" "+xmlnFolder.Attributes["ID"].InnerText;
+					sFolderIds = sFolderIds+" "+xmlnFolder.Attributes["ID"].InnerText;
 					XmlNode xmltmp = xmlSolutionNode.CreateElement("dossier");
 					XmlAttribute xmlTmpA1 = xmlSolutionNode.CreateAttribute("id");
 					xmlTmpA1.InnerText = xmlnFolder.Attributes["ID"].InnerText;

@@ -122,15 +122,15 @@ namespace BeldeLix.Console.Report
 			suppReportBigButton.ToolTipText = _consoleTextHelper.getText("tipDelReport");
             suppReportBigButton.Text = _consoleTextHelper.getText("btnDelReport");
             
-            CToolBarButton siep1 = new CToolBarButton();
-            siep1.Separator = true;
+            CToolBarButton tbSep1 = new CToolBarButton();
+            tbSep1.Separator = true;
 			
 			CToolBarButton refreshReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"refresh16.ico", _cfgConfig), new EventHandler(RefreshReportServer));
 			
 			refreshReportSmallButton.ToolTipText = _consoleTextHelper.getText("tipRefreshReport");
             
-            CToolBarButton siep2 = new CToolBarButton();
-            siep2.Separator = true;
+            CToolBarButton tbSep2 = new CToolBarButton();
+            tbSep2.Separator = true;
             
             CToolBarButton helpReportSmallButton = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"help16.ico", _cfgConfig), new EventHandler(HelpReportServer));
             
@@ -138,13 +138,13 @@ namespace BeldeLix.Console.Report
             
         	CMenuEntry menuNewReport = new CMenuEntry(_consoleTextHelper.getText("mnuNewReport"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report16new.ico", _cfgConfig), new EventHandler(NewReportServer));
 			CMenuEntry menuDelReport = new CMenuEntry(_consoleTextHelper.getText("mnuSupprReport"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "report16del.ico", _cfgConfig), new EventHandler(DelReportServer));
-			CMenuEntry siep3 = new CMenuEntry();
-			siep3.Separator = true;
+			CMenuEntry mnuSep3 = new CMenuEntry();
+			mnuSep3.Separator = true;
 			CMenuEntry menuRefreshReport = new CMenuEntry(_consoleTextHelper.getText("mnuRefreshReport"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new EventHandler(RefreshReportServer));
 			
 			CMenuEntry emplReports = new CMenuEntry(this._module.ModuleText,
 			                                             menuNewReport, menuDelReport,
-			                                             siep3, menuRefreshReport);
+			                                             mnuSep3, menuRefreshReport);
 			
 			// With a selection, the refresh and help buttons move from the large toolbar to the
 			// small one, making room for the three pane buttons.
@@ -170,35 +170,35 @@ namespace BeldeLix.Console.Report
 				
 				
 				
-				CMenuEntry siep31 = new CMenuEntry();
-				siep31.Separator = true;
-                CToolBarButton siep16 = new CToolBarButton();
-                siep16.Separator = true;
+				CMenuEntry mnuSep31 = new CMenuEntry();
+				mnuSep31.Separator = true;
+                CToolBarButton tbSep16 = new CToolBarButton();
+                tbSep16.Separator = true;
 				
 				emplReports.Childs = new CMenuEntry[] { menuNewReport, menuDelReport,
-			                                             siep3, menuAffReportServer, menuAffReportServerServices,
+			                                             mnuSep3, menuAffReportServer, menuAffReportServerServices,
 			                                             menuAffReportServerFolders,
-			                                             siep31, menuRefreshReport };
+			                                             mnuSep31, menuRefreshReport };
 				
 				ModuleReportServer.ModuleToolBar = new CToolBarButton[] { newReportBigButton, suppReportBigButton,
-			                                                         siep1, toolReportServer,
+			                                                         tbSep1, toolReportServer,
 			                                                         toolReportServerServices,
 			                                                         toolReportServerFolders };
 				
 				scopeSmallToolBar = new CToolBarButton[] { newReportSmallButton, suppReportSmallButton,
-			                                                         siep1, refreshReportSmallButton,
-			                                                         siep2, helpReportSmallButton };
+			                                                         tbSep1, refreshReportSmallButton,
+			                                                         tbSep2, helpReportSmallButton };
 			} else {
 				emplReports.Childs = new CMenuEntry[] { menuNewReport, menuDelReport,
-			                                                siep3, menuRefreshReport };
+			                                                mnuSep3, menuRefreshReport };
 				
 				ModuleReportServer.ModuleToolBar = new CToolBarButton[] { newReportBigButton, suppReportBigButton,
-			                                                         siep1, refreshReportSmallButton,
-			                                                         siep2, helpReportSmallButton };
+			                                                         tbSep1, refreshReportSmallButton,
+			                                                         tbSep2, helpReportSmallButton };
 				
 				scopeSmallToolBar = new CToolBarButton[] { newReportSmallButton, suppReportSmallButton,
-			                                                         siep1, refreshReportSmallButton,
-			                                                         siep2, helpReportSmallButton };
+			                                                         tbSep1, refreshReportSmallButton,
+			                                                         tbSep2, helpReportSmallButton };
 			}
 			
 			this.ScopeSmallToolBar = scopeSmallToolBar;

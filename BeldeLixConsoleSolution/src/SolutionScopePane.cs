@@ -686,23 +686,23 @@ namespace BeldeLix.Console.Solution
 
 					if (appliFsq.connect() == AdxServeur.CST_RESPONSE_OK)
 					{
-						string fileBnb = "";
+						string foldersFilePath = "";
 
 						string appliPath = appliComponent.dictionnaryGet("component.application.path");
 						if (appliFsq.PlateForm == Resources.Configuration.ConfigCST.CST_UNIX)
 						{
-							fileBnb = appliPath + Resources.Configuration.ConfigCST.CST_UNIX_SEP + "FOLDERS.xml";
+							foldersFilePath = appliPath + Resources.Configuration.ConfigCST.CST_UNIX_SEP + "FOLDERS.xml";
 						}
 						else
 						{
-							fileBnb = appliPath + Resources.Configuration.ConfigCST.CST_WIN32_SEP + "FOLDERS.xml";
+							foldersFilePath = appliPath + Resources.Configuration.ConfigCST.CST_WIN32_SEP + "FOLDERS.xml";
 						}
 						byte[] buffer = null;
 						// The file path is built with the separator of the server's platform, so
 						// the application path must be a path on that server, not on the console
 						// machine. Example: a path of X on a Unix server gives X + the Unix
 						// separator + "FOLDERS.xml".
-						string responseDownload = appliFsq.getFile(fileBnb, out buffer);
+						string responseDownload = appliFsq.getFile(foldersFilePath, out buffer);
 
 						// The connection is closed before parsing, so a parse failure never leaves
 						// it open.

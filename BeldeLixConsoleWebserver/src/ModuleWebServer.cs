@@ -251,35 +251,35 @@ namespace BeldeLix.Console.Webserver
 					// to load therefore leaves the previous list in place.
 					_lstWebs.Clear();
 
-					foreach(XmlNode wwww in webs)
+					foreach(XmlNode webNode in webs)
 					{
 						// Any child named "module" is stripped before the entry is copied, so the
 						// in-memory definitions never contain it; saveWebs strips it again
 						// together with "version".
-						if (wwww.SelectSingleNode("./module") != null)
+						if (webNode.SelectSingleNode("./module") != null)
 						{
-							wwww.RemoveChild(wwww.SelectSingleNode("./module"));
+							webNode.RemoveChild(webNode.SelectSingleNode("./module"));
 						}
                         
 						// Each server gets its own standalone document, keyed by its name
 						// attribute. A webserver element without a name attribute throws, and the
 						// catch below abandons the rest of the file.
 						XmlDocument www = new XmlDocument();
-						www.LoadXml(wwww.OuterXml);
+						www.LoadXml(webNode.OuterXml);
 
 						// A duplicate name keeps the first definition, drops the later one and
 						// warns the user, so the list always holds at most one entry per name.
-						if (_lstWebs.ContainsKey(wwww.Attributes["name"].InnerText))
+						if (_lstWebs.ContainsKey(webNode.Attributes["name"].InnerText))
 						{
 							MessageBox.Show(_consoleTextHelper.getText("errLoadFile") + " - " + CST_WEB_FILE + "\r\n" + 
-								_consoleTextHelper.getText("errDuplicatKey") + " - " + wwww.Attributes["name"].InnerText,
+								_consoleTextHelper.getText("errDuplicatKey") + " - " + webNode.Attributes["name"].InnerText,
 							_consoleTextHelper.getText("msgloadWebs"),
 							MessageBoxButtons.OK,
 							MessageBoxIcon.Error);
 						}
 						else
 						{
-                            _lstWebs.Add(wwww.Attributes["name"].InnerText, www);
+                            _lstWebs.Add(webNode.Attributes["name"].InnerText, www);
 						}
 					}
 				}
@@ -440,12 +440,12 @@ namespace BeldeLix.Console.Webserver
 
                 // The entries come from a SortedList, so servers are written in key order and not
                 // in their original file order.
-                foreach (XmlDocument wervuer in _lstWebs.Values)
+                foreach (XmlDocument webServerDoc in _lstWebs.Values)
                 {
 
                     // The node is imported and appended first, then "module" and "version" are
                     // removed from the copy, so the documents held in _lstWebs are left unchanged.
-                    XmlNode wwwToClone = _xmlWebsFile.ImportNode(wervuer.DocumentElement, true);
+                    XmlNode wwwToClone = _xmlWebsFile.ImportNode(webServerDoc.DocumentElement, true);
                     _xmlWebsFile.DocumentElement.AppendChild(wwwToClone);
 
                     if (wwwToClone.SelectSingleNode("./module") != null)

@@ -515,9 +515,9 @@ namespace BeldeLix.Console.Webserver {
 					XmlAttribute id = newsol.CreateAttribute("id");
 					id.InnerText = xn.Attributes["ID"].InnerText;
 					folder.Attributes.Append(id);
-					XmlAttribute carte = newsol.CreateAttribute("coche");
-					carte.InnerText = "no";
-					folder.Attributes.Append(carte);
+					XmlAttribute coche = newsol.CreateAttribute("coche");
+					coche.InnerText = "no";
+					folder.Attributes.Append(coche);
 					XmlNode xna = xn.SelectSingleNode("./ORIGINE");
 					if (xna !=null)
 					{	

@@ -200,7 +200,7 @@ namespace BeldeLix.Console.Webserver
 				btnPublications.Text = this._consoleTextHelper.getText("btnPublications");
 				#endregion Administration des répertoires
 				#region Administration des web services exposés
-				CMenuEntry mnuAdminPlubWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServerWebServices"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON,"weblink32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServices_Clicked));
+				CMenuEntry mnuAdminWebServicesWebServer = new CMenuEntry(_consoleTextHelper.getText("mnuAffWebServerWebServices"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON,"weblink32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServices_Clicked));
 				CToolBarButton btnWebservices = new CToolBarButton((Icon)RessourceHelper.getResource(ResourceTypes.ICON,"weblink32.ico", this._cfgConfig), new System.EventHandler(this.menuWebServices_Clicked));
 				btnWebservices.ToolTipText = this._consoleTextHelper.getText("tbcWebservices");
 				btnWebservices.Text = this._consoleTextHelper.getText("btnWebservices");
@@ -218,7 +218,7 @@ namespace BeldeLix.Console.Webserver
 										mnuConfigWebServer,
 										mnuAdminServiceWebServer,
 										mnuAdminDossierWebServer,
-										mnuAdminPlubWebServer,
+										mnuAdminWebServicesWebServer,
 										mnuWebSepar1,
 										mnuWebRefresh
 									 };

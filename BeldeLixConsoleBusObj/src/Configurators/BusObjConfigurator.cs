@@ -1765,16 +1765,16 @@ namespace BeldeLix.Console.BusObj.Configurators
 				adxCli.close();
 				#endregion
 				#region 3- lecture du resultat de l'envoie
-				Serveur severurAdxadmin = ServeurProvider.getServeur(_solpublished.Server,_cfgConfig);
+				Serveur serveurAdxadmin = ServeurProvider.getServeur(_solpublished.Server,_cfgConfig);
 				if(_adxAdmSolution == null)
 				{
 					try
 					{
-						_adxAdmSolution = new Comm.Client.AdxAdmin(severurAdxadmin.getHostName(),severurAdxadmin.getPort(),severurAdxadmin.getUser(),severurAdxadmin.getPwd(),_cfgConfig);;
+						_adxAdmSolution = new Comm.Client.AdxAdmin(serveurAdxadmin.getHostName(),serveurAdxadmin.getPort(),serveurAdxadmin.getUser(),serveurAdxadmin.getPwd(),_cfgConfig);;
 					}
 					catch(Exception exp)
 					{
-						_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + severurAdxadmin.getHostName() + ")");
+						_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + serveurAdxadmin.getHostName() + ")");
 						_traceHelper.error(exp.Message);
 						return "ko";
 					}
@@ -1785,7 +1785,7 @@ namespace BeldeLix.Console.BusObj.Configurators
 					strCptRet = _adxAdmSolution.connect();
 					if(strCptRet != AdxServeur.CST_RESPONSE_OK)
 					{	
-						_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + severurAdxadmin.getHostName() + ")");
+						_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + serveurAdxadmin.getHostName() + ")");
 						_traceHelper.error(strCptRet);
 						return "ko";
 					}
@@ -1977,16 +1977,16 @@ namespace BeldeLix.Console.BusObj.Configurators
 			{
 				return "ko";
 			}
-			Serveur severurAdxadmin = ServeurProvider.getServeur(_solpublished.Server,_cfgConfig);
+			Serveur serveurAdxadmin = ServeurProvider.getServeur(_solpublished.Server,_cfgConfig);
 			if(_adxAdmSolution == null)
 			{
 				try
 				{
-					_adxAdmSolution = new Comm.Client.AdxAdmin(severurAdxadmin.getHostName(),severurAdxadmin.getPort(),severurAdxadmin.getUser(),severurAdxadmin.getPwd(),_cfgConfig);;
+					_adxAdmSolution = new Comm.Client.AdxAdmin(serveurAdxadmin.getHostName(),serveurAdxadmin.getPort(),serveurAdxadmin.getUser(),serveurAdxadmin.getPwd(),_cfgConfig);;
 				}
 				catch(Exception exp)
 				{
-					_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + severurAdxadmin.getHostName() + ")");
+					_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + serveurAdxadmin.getHostName() + ")");
 					_traceHelper.error(exp.Message);
 					return "ko";
 				}
@@ -1994,7 +1994,7 @@ namespace BeldeLix.Console.BusObj.Configurators
 			strCptRet = _adxAdmSolution.connect();
 			if(strCptRet != AdxServeur.CST_RESPONSE_OK)
 			{
-				_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + severurAdxadmin.getHostName() + ")");
+				_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + serveurAdxadmin.getHostName() + ")");
 				_traceHelper.error(strCptRet);
 				return "ko";
 			}
@@ -2137,16 +2137,16 @@ namespace BeldeLix.Console.BusObj.Configurators
 				return "ko";
 			}
 			
-			Serveur severurAdxadmin = ServeurProvider.getServeur(_solpublished.Server,_cfgConfig);
+			Serveur serveurAdxadmin = ServeurProvider.getServeur(_solpublished.Server,_cfgConfig);
 			if(_adxAdmSolution == null)
 			{
 				try
 				{
-					_adxAdmSolution = new Comm.Client.AdxAdmin(severurAdxadmin.getHostName(),severurAdxadmin.getPort(),severurAdxadmin.getUser(),severurAdxadmin.getPwd(),_cfgConfig);
+					_adxAdmSolution = new Comm.Client.AdxAdmin(serveurAdxadmin.getHostName(),serveurAdxadmin.getPort(),serveurAdxadmin.getUser(),serveurAdxadmin.getPwd(),_cfgConfig);
 				}
 				catch(Exception exp)
 				{
-					_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + severurAdxadmin.getHostName() + ")");
+					_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + serveurAdxadmin.getHostName() + ")");
 					_traceHelper.error(exp.Message);
 					return "ko";
 				}
@@ -2156,7 +2156,7 @@ namespace BeldeLix.Console.BusObj.Configurators
 			strCptRet = _adxAdmSolution.connect();
 			if(strCptRet != AdxServeur.CST_RESPONSE_OK)
 			{
-				_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + severurAdxadmin.getHostName() + ")");
+				_traceHelper.error(_txtHelper.getText("errConnectAdxAdmin") + " - (" + serveurAdxadmin.getHostName() + ")");
 				_traceHelper.error(strCptRet);
 				return "ko";
 			}

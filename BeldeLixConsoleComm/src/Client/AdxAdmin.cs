@@ -321,12 +321,12 @@ namespace BeldeLix.Console.Comm.Client
 
             byte[] content = contentOut.ToArray();
 
-            StreamReader contentyout = new StreamReader(contentOut);
+            StreamReader contentReader = new StreamReader(contentOut);
             // The writer leaves the stream at its end, so it must be rewound before it is read
             // back into a string.
             contentOut.Seek(0, SeekOrigin.Begin);
-            String sContent = contentyout.ReadToEnd();
-            contentyout.Close();
+            String sContent = contentReader.ReadToEnd();
+            contentReader.Close();
 
             return setAdxInstall(sContent, ENCODING_UTF_8);
         }
@@ -347,28 +347,28 @@ namespace BeldeLix.Console.Comm.Client
                 }
             }
 
-            String sMakeDir;
-            String sCopyDir;
+            String sStdOut;
+            String sStdErr;
 
             DateTime dt = DateTime.Now;
             // Fields are not zero-padded: 5 Mar 2024 09:07:03 gives "532024_973". Different
             // moments can give the same suffix, so a later backup may overwrite an earlier one.
-            string filerenamer = dt.Day.ToString() + dt.Month + dt.Year + "_" + dt.Hour + dt.Minute + dt.Second;
+            string strBackupSuffix = dt.Day.ToString() + dt.Month + dt.Year + "_" + dt.Hour + dt.Minute + dt.Second;
             string strBackupCmd;
 
             // Backup paths are built from strings set by connect(), so the platform check and the
             // paths must come from the same connect.
             if (PlateForm == ConfigCST.CST_UNIX)
             {
-              strBackupCmd = "cp "+_strAdxInstallFile+" "+_strAdxInstallBackupDir+ConfigCST.CST_UNIX_SEP+ADXINSTALL_FILENAME+"."+filerenamer;
-             _adxSadfsqCli.runCmd("mkdir " + _strAdxInstallBackupDir, out sMakeDir, out sCopyDir);
+              strBackupCmd = "cp "+_strAdxInstallFile+" "+_strAdxInstallBackupDir+ConfigCST.CST_UNIX_SEP+ADXINSTALL_FILENAME+"."+strBackupSuffix;
+             _adxSadfsqCli.runCmd("mkdir " + _strAdxInstallBackupDir, out sStdOut, out sStdErr);
             }
             else
             {
-                strBackupCmd = "copy " + _strAdxInstallFile + " " + _strAdxInstallBackupDir + ConfigCST.CST_WIN32_SEP + ADXINSTALL_FILENAME + "." + filerenamer;
-                _adxSadfsqCli.runCmd("mkdir " + _strAdxInstallBackupDir, out sMakeDir, out sCopyDir);
+                strBackupCmd = "copy " + _strAdxInstallFile + " " + _strAdxInstallBackupDir + ConfigCST.CST_WIN32_SEP + ADXINSTALL_FILENAME + "." + strBackupSuffix;
+                _adxSadfsqCli.runCmd("mkdir " + _strAdxInstallBackupDir, out sStdOut, out sStdErr);
             }
-            String strReturn = _adxSadfsqCli.runCmd(strBackupCmd, out sMakeDir, out sCopyDir);
+            String strReturn = _adxSadfsqCli.runCmd(strBackupCmd, out sStdOut, out sStdErr);
 
 
             strReturn = _adxSadfsqCli.putFile(_strAdxInstallFile, pstrXmlAdxinstall, pstrEncoding);
@@ -482,10 +482,10 @@ namespace BeldeLix.Console.Comm.Client
 
             byte[] content = contentOut.ToArray();
 
-            StreamReader contentyout = new StreamReader(contentOut);
+            StreamReader contentReader = new StreamReader(contentOut);
             contentOut.Seek(0, SeekOrigin.Begin);
-            String sContent = contentyout.ReadToEnd();
-            contentyout.Close();
+            String sContent = contentReader.ReadToEnd();
+            contentReader.Close();
 
             return setListSolution(sContent, ENCODING_UTF_8);
         }
@@ -507,29 +507,29 @@ namespace BeldeLix.Console.Comm.Client
             String strReturn1 = null;
             if (_adxSadfsqCli.isFileExist(_strAdxListSolutionFile) == CST_RESPONSE_OK)
             {
-                String sMakeDir;
-                String sCopyDir;
+                String sStdOut;
+                String sStdErr;
 
                 DateTime dt = DateTime.Now;
-                string filerenamer = dt.Day.ToString() + dt.Month + dt.Year + "_" + dt.Hour + dt.Minute + dt.Second;
+                string strBackupSuffix = dt.Day.ToString() + dt.Month + dt.Year + "_" + dt.Hour + dt.Minute + dt.Second;
                 string strBackupCmd;
                 if (PlateForm == ConfigCST.CST_UNIX)
                 {
                   strBackupCmd = "cp " + _strAdxListSolutionFile + " " + _strAdxListSolutionBackupDir
-                                   + ConfigCST.CST_UNIX_SEP + ADXLISTSOLUTION_FILENAME + "." + filerenamer;
-                    _adxSadfsqCli.runCmd("mkdir " + _strAdxListSolutionBackupDir, out sMakeDir, out sCopyDir);
+                                   + ConfigCST.CST_UNIX_SEP + ADXLISTSOLUTION_FILENAME + "." + strBackupSuffix;
+                    _adxSadfsqCli.runCmd("mkdir " + _strAdxListSolutionBackupDir, out sStdOut, out sStdErr);
                 }
                 else
                 {
                     strBackupCmd = "copy " + _strAdxListSolutionFile + " " + _strAdxListSolutionBackupDir
-                                      + ConfigCST.CST_WIN32_SEP + ADXLISTSOLUTION_FILENAME + "." + filerenamer;
-                    _adxSadfsqCli.runCmd("mkdir " + _strAdxListSolutionBackupDir, out sMakeDir, out sCopyDir);
+                                      + ConfigCST.CST_WIN32_SEP + ADXLISTSOLUTION_FILENAME + "." + strBackupSuffix;
+                    _adxSadfsqCli.runCmd("mkdir " + _strAdxListSolutionBackupDir, out sStdOut, out sStdErr);
                 }
-                 strReturn1 = _adxSadfsqCli.runCmd(strBackupCmd, out sMakeDir, out sCopyDir);
+                 strReturn1 = _adxSadfsqCli.runCmd(strBackupCmd, out sStdOut, out sStdErr);
                 if (strReturn1 != CST_RESPONSE_OK)
                 {
                     _cfgContext.MODULETRACE.error(String.Format("Could not Backup ListSolution.xml on {0}",toString()));
-                    _cfgContext.MODULETRACE.debug( sCopyDir);
+                    _cfgContext.MODULETRACE.debug( sStdErr);
                     return strReturn1;
                 }
         }

@@ -613,17 +613,17 @@ namespace BeldeLix.Console.Documentation.Configurators {
 				bufNewConfFile.Append("   </Directory>").Append(strNewLine);
 				bufNewConfFile.Append("#").Append(strNewLine);
 				//on tente de capter aussi les majuscules
-				string strSpellDocument = _xmlDocumentation.SelectSingleNode("/module/component.doc.path").InnerText;
-				if (!strSpellDocument.EndsWith(strSep)) {
-					strSpellDocument += strSep;
+				string strDocL4GDirectory = _xmlDocumentation.SelectSingleNode("/module/component.doc.path").InnerText;
+				if (!strDocL4GDirectory.EndsWith(strSep)) {
+					strDocL4GDirectory += strSep;
 				}
-				strSpellDocument = strSpellDocument + "*" + strSep + "L4G";
+				strDocL4GDirectory = strDocL4GDirectory + "*" + strSep + "L4G";
 				// Loads mod_speling only when it is missing, so a conf that already loads it is
 				// not loaded twice.
 				bufNewConfFile.Append("   <IfModule !mod_speling.c>").Append(strNewLine);
 				bufNewConfFile.Append("       LoadModule speling_module modules/mod_speling.so").Append(strNewLine);
 				bufNewConfFile.Append("   </IfModule>").Append(strNewLine);
-				bufNewConfFile.Append("   <Directory \"").Append(strSpellDocument).Append("\">").Append(strNewLine);
+				bufNewConfFile.Append("   <Directory \"").Append(strDocL4GDirectory).Append("\">").Append(strNewLine);
 				bufNewConfFile.Append("      CheckSpelling On").Append(strNewLine);
 				bufNewConfFile.Append("      AddDefaultCharset Off").Append(strNewLine);
 				bufNewConfFile.Append("      Options Indexes FollowSymlinks MultiViews").Append(strNewLine);

@@ -382,14 +382,14 @@ namespace BeldeLix.Console.Exalead.ResultPanes
             mitUpd.Clicked += new System.EventHandler(this.ButtonPublish_Click);
 
             // Separator entry between the publication actions and the refresh/help entries.
-            CMenuEntry mmiReposition = new CMenuEntry();
-            mmiReposition.Separator = true;
+            CMenuEntry mmiSeparator = new CMenuEntry();
+            mmiSeparator.Separator = true;
 
             CMenuEntry mmiHelp = new CMenuEntry(_txtHelper.getText("btnHelp"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "help16.ico", _cfgConfig), new System.EventHandler(this.HelpEdit));
             CMenuEntry mmiRefresh = new CMenuEntry(_txtHelper.getText("btnRefresh"), (Icon)RessourceHelper.getResource(ResourceTypes.ICON, "refresh16.ico", _cfgConfig), new System.EventHandler(this.refresh_ButtonClick));
 
             // The order of this array is the order shown in the context menu.
-            _actionMenu = new CMenuEntry[] { mitAdd, mitDel, mitUpd, mmiReposition, mmiRefresh, mmiHelp };
+            _actionMenu = new CMenuEntry[] { mitAdd, mitDel, mitUpd, mmiSeparator, mmiRefresh, mmiHelp };
         }
 
         /// <summary>

@@ -1267,7 +1267,7 @@ namespace BeldeLix.Console.Solution.Configurators
 
             if (sadfsqConnectSrc(ref this._sadfsqSolutionSrc))
             {
-                string strCdm;
+                string strEnvCmd;
                 string strCmdOut, strCmdErr;
                 string strSep = "\n";
                 string strSlash = "/";
@@ -1275,13 +1275,13 @@ namespace BeldeLix.Console.Solution.Configurators
 
                 if (this._sadfsqSolutionSrc.PlateForm == ConfigCST.CST_UNIX)
                 {
-                    strCdm = ". " + this._adxSolutionSrc.ComponentRuntimeMain.Path + "/.profile" + strSep;
+                    strEnvCmd = ". " + this._adxSolutionSrc.ComponentRuntimeMain.Path + "/.profile" + strSep;
                 }
                 else
                 {
                     strSep = "\r\n";
                     strSlash = @"\";
-                    strCdm = "Call " + this._adxSolutionSrc.ComponentRuntimeMain.Path + @"\bin\env.bat" + strSep;
+                    strEnvCmd = "Call " + this._adxSolutionSrc.ComponentRuntimeMain.Path + @"\bin\env.bat" + strSep;
                 }
 
                 if ((this._adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.software.dbver") == "10")
@@ -1294,21 +1294,21 @@ namespace BeldeLix.Console.Solution.Configurators
                         string strFolderName = pstrFolder + "_" + this._strParameterSVGFolder;
                         if (this._sadfsqSolutionSrc.PlateForm == ConfigCST.CST_UNIX)
                         {
-                            this._sadfsqSolutionSrc.runCmd(strCdm + "mkdir " + pstrFolderPathSVG + "/TEMP" + "\n"
+                            this._sadfsqSolutionSrc.runCmd(strEnvCmd + "mkdir " + pstrFolderPathSVG + "/TEMP" + "\n"
                                                              + "chmod o+w " + pstrFolderPathSVG + "/TEMP" + "\n"
                                                              + "chmod g+s " + pstrFolderPathSVG + "/TEMP" + "\n"
                                                                 ,
                                 out strCmdOut, out strCmdErr);
 
                             this._sadfsqSolutionSrc.putFile(this._sadfsqSolutionSrc.StrAdxDirTmp + strSlash + "dirsql.sql", "create directory " + strFolderName + " as '" + pstrFolderPathSVG + "/TEMP';\r\nexit;");
-                            this._sadfsqSolutionSrc.runCmd(strCdm + "sqlplus -L system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " @" + this._sadfsqSolutionSrc.StrAdxDirTmp + strSlash + "dirsql.sql",
+                            this._sadfsqSolutionSrc.runCmd(strEnvCmd + "sqlplus -L system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " @" + this._sadfsqSolutionSrc.StrAdxDirTmp + strSlash + "dirsql.sql",
                             out strCmdOut, out strCmdErr);
                             this._sadfsqSolutionSrc.delFile(this._sadfsqSolutionSrc.StrAdxDirTmp + strSlash + "dirsql.sql");
                         }
                         else
                         {
                             this._sadfsqSolutionSrc.putFile(this._sadfsqSolutionSrc.StrAdxDirTmp + strSlash + "dirsql.sql", "create directory " + strFolderName + " as '" + pstrFolderPathSVG + "';\r\nexit;");
-                            this._sadfsqSolutionSrc.runCmd(strCdm + "sqlplus -L system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " @" + this._sadfsqSolutionSrc.StrAdxDirTmp + strSlash + "dirsql.sql",
+                            this._sadfsqSolutionSrc.runCmd(strEnvCmd + "sqlplus -L system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " @" + this._sadfsqSolutionSrc.StrAdxDirTmp + strSlash + "dirsql.sql",
                             out strCmdOut, out strCmdErr);
                             this._sadfsqSolutionSrc.delFile(this._sadfsqSolutionSrc.StrAdxDirTmp + strSlash + "dirsql.sql");
                         }
@@ -1316,28 +1316,28 @@ namespace BeldeLix.Console.Solution.Configurators
                         if (this._adxSolutionSrc.ComponentDatabase.dictionnaryGet("database.software.dbver") == "11"
                              && this._adxSolutionDest.ComponentDatabase.dictionnaryGet("database.software.dbver") == "11")
                         {
-                            strCdm = strCdm + "expdp system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " REUSE_DUMPFILES=yes compression=all directory=" + strFolderName + " dumpfile=" + pstrFolder + ".pdmp logfile=" + pstrFolder + "_expdp.log schemas=" + pstrFolder + strSep;
+                            strEnvCmd = strEnvCmd + "expdp system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " REUSE_DUMPFILES=yes compression=all directory=" + strFolderName + " dumpfile=" + pstrFolder + ".pdmp logfile=" + pstrFolder + "_expdp.log schemas=" + pstrFolder + strSep;
                         }
                         else
                         {
-                            strCdm = strCdm + "expdp system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " directory=" + strFolderName + " dumpfile=" + pstrFolder + ".pdmp logfile=" + pstrFolder + "_expdp.log schemas=" + pstrFolder + strSep;
+                            strEnvCmd = strEnvCmd + "expdp system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " directory=" + strFolderName + " dumpfile=" + pstrFolder + ".pdmp logfile=" + pstrFolder + "_expdp.log schemas=" + pstrFolder + strSep;
                         }
                         strExpDBaseFile = pstrFolderPathSVG + strSlash + pstrFolder + ".pdmp";
                     }
                     else
                     {
-                        strCdm = strCdm + "exp system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " file=" + pstrFolderPathSVG + strSlash + pstrFolder + ".dmp OWNER=" + pstrFolder + strSep;
+                        strEnvCmd = strEnvCmd + "exp system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " file=" + pstrFolderPathSVG + strSlash + pstrFolder + ".dmp OWNER=" + pstrFolder + strSep;
                         strExpDBaseFile = pstrFolderPathSVG + strSlash + pstrFolder + ".dmp";
                     }
                 }
                 else // A priori v9
                 {
 
-                    strCdm = strCdm + "exp system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " file=" + pstrFolderPathSVG + strSlash + pstrFolder + ".dmp OWNER=" + pstrFolder + strSep;
+                    strEnvCmd = strEnvCmd + "exp system/" + AdxServeur.decryptPasswd(_strDBAdminPasswd) + " file=" + pstrFolderPathSVG + strSlash + pstrFolder + ".dmp OWNER=" + pstrFolder + strSep;
                     strExpDBaseFile = pstrFolderPathSVG + strSlash + pstrFolder + ".dmp";
                 }
 
-                string strRetour = this._sadfsqSolutionSrc.runCmd(strCdm, out strCmdOut, out strCmdErr);
+                string strRetour = this._sadfsqSolutionSrc.runCmd(strEnvCmd, out strCmdOut, out strCmdErr);
 
                 //on le copie
                 if (this._sadfsqSolutionSrc.PlateForm == ConfigCST.CST_UNIX)
@@ -1350,11 +1350,11 @@ namespace BeldeLix.Console.Solution.Configurators
                 }
                 else
                 {
-                    strCdm = pstrFolderPathSVG.Substring(0, 2) + "\r\n";
-                    strCdm = strCdm + "cd " + pstrFolderPathSVG + "\r\n";
-                    strCdm = strCdm + "ren " + pstrFolder + ".pdmp " + pstrFolder + ".pdmp";
+                    strEnvCmd = pstrFolderPathSVG.Substring(0, 2) + "\r\n";
+                    strEnvCmd = strEnvCmd + "cd " + pstrFolderPathSVG + "\r\n";
+                    strEnvCmd = strEnvCmd + "ren " + pstrFolder + ".pdmp " + pstrFolder + ".pdmp";
 
-                    this._sadfsqSolutionSrc.runCmd(strCdm, out strCmdOut, out strCmdErr);
+                    this._sadfsqSolutionSrc.runCmd(strEnvCmd, out strCmdOut, out strCmdErr);
                 }
 
                 //on verifie quil sest bien cree

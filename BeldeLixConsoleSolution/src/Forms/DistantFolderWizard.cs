@@ -1044,8 +1044,8 @@ namespace BeldeLix.Console.Solution.Forms
 					string strNewFoldID = wizardFrame7.textBox9.Text.Trim();
 					// The derived name is "H" plus the new ID, cut to 10 characters. For
 					// "ABCDEFGHIJ" it gives "HABCDEFGHI".
-					string strNewFoldIDMoth1 = "H" + strNewFoldID;
-					strNewFoldIDMoth1 = (strNewFoldIDMoth1.Length>10? strNewFoldIDMoth1.Substring(0,10) : strNewFoldIDMoth1);
+					string strNewFoldIDHisto = "H" + strNewFoldID;
+					strNewFoldIDHisto = (strNewFoldIDHisto.Length>10? strNewFoldIDHisto.Substring(0,10) : strNewFoldIDHisto);
 					if (strNewFoldID.Trim() == "")
 					{
 						MessageBox.Show(_txtHelper.getText("errFolderNameRequire"), _txtHelper.getText("errIncorrectParam"),

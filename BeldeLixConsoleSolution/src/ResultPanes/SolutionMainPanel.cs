@@ -1315,10 +1315,9 @@ namespace BeldeLix.Console.Solution.ResultPanes {
                 return false;
             }
 
-            // The service port value of the panel-updated main runtime is passed as the service
-            // name to check.
-            string strAdxdName = compMainRuntime.dictionnaryGet("runtime.adxd.adxport");
-            string strResult = this._solutionCtrl.verifRuntime(this._adxSolution, strAdxdName, compMainRuntime, serveurRt);
+            // The service port value of the panel-updated main runtime is the port to check.
+            string strAdxdPort = compMainRuntime.dictionnaryGet("runtime.adxd.adxport");
+            string strResult = this._solutionCtrl.verifRuntime(this._adxSolution, strAdxdPort, compMainRuntime, serveurRt);
 
             if (strResult != AdxServeur.CST_RESPONSE_OK) {
                 MessageBox.Show(strResult, this._txtHelper.getText("titVerifAdxParams"), MessageBoxButtons.OK, MessageBoxIcon.Error);

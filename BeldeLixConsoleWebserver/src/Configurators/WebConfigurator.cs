@@ -550,7 +550,7 @@ namespace BeldeLix.Console.Webserver.Configurators
     		if (_lstEntriesDel != null && _lstEntriesDel.Count > 0)
     		{
     		    // TRAITEMENT PREALABLE DECONNEXION DES WSS
-    		    //-------------------------[TICKET X3-24270 Probleme de déconnexion des WSS]
+    		    //-------------------------[Probleme de déconnexion des WSS]
                 if (!majPoolSupv(_lstEntriesDel, "pooldeldef") ) return "ko";
     		
     			//------------------[Info]
@@ -760,14 +760,14 @@ namespace BeldeLix.Console.Webserver.Configurators
 	                        ArrayList llstParams = new ArrayList();
 
 	                        ArrayList reply = null;
-                            string entires;
+                            string lstrRemoteFunction;
 	                        
 	                        // Parameter order and types are fixed by the remote call. In
 	                        // "poolsetdef" mode the four numeric fields are sent as ints, and 0
 	                        // replaces any value that does not parse (for example "" or "abc").
 	                        if (pstrMode == "poolsetdef")
 	                        {
-						      entires = "ADEFPOOLWS:POOLWS";
+						      lstrRemoteFunction = "ADEFPOOLWS:POOLWS";
 						      llstParams.Add(lstrPoolName);
 						      llstParams.Add(lstrSrvDemo);
 						      llstParams.Add(lstrIdSol);
@@ -787,7 +787,7 @@ namespace BeldeLix.Console.Webserver.Configurators
 	                        {
 					          // Any mode other than "poolsetdef" sends the removal call, with an
 					          // empty string and 0 as its last two arguments.
-					          entires = "ADEFPOOLWS:SUPPOOLWS";
+					          lstrRemoteFunction = "ADEFPOOLWS:SUPPOOLWS";
 						      llstParams.Add(lstrIdSol);
 						      llstParams.Add(lstrFolder);
 						      llstParams.Add(lstrAppliWeb);
@@ -796,7 +796,7 @@ namespace BeldeLix.Console.Webserver.Configurators
 						      llstParams.Add(0);
 	                        }
 
-						    lstrResult = lacCli.sendCallRemote(entires, llstParams, out reply);
+						    lstrResult = lacCli.sendCallRemote(lstrRemoteFunction, llstParams, out reply);
 						    // The client is closed right after the call, before the result is
 						    // checked.
 						    lacCli.close();

@@ -1062,9 +1062,9 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                     // The configurator runs in a modal progress dialog. Once the dialog closes,
                     // the cached poolgetdef reply is dropped so the refresh below fetches the
                     // definitions again, while the cached solution list and repository are kept.
-                    AdxFrmProgress loteryprog = new AdxFrmProgress(dwConfigurator, _cfgConfig);
-                    loteryprog.StrTitre = _txtHelper.getText("msgSetPoolWSSPool");
-                    loteryprog.ShowDialog();
+                    AdxFrmProgress frmProgress = new AdxFrmProgress(dwConfigurator, _cfgConfig);
+                    frmProgress.StrTitre = _txtHelper.getText("msgSetPoolWSSPool");
+                    frmProgress.ShowDialog();
 
                     // On efface l'état des pools si ils existent
                     if (_xmlWebServer.DocumentElement.SelectSingleNode("./poolgetdef") != null)
