@@ -49,7 +49,7 @@ Partial Public Class ServeurAppli
 
         Dim firstFic As String
         Dim fileNoExt As String
-        Dim portsavc As String
+        Dim resStatus As String
         Dim vaction As String
         Dim resCmdCode As String
         Dim resCmdStr As String
@@ -90,15 +90,15 @@ Partial Public Class ServeurAppli
 
         ' Leftover .srf and .fde files are removed so that the existence checks after the test run
         ' only see files that run produced.
-        portsavc = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".srf")
+        resStatus = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".srf")
 
-        If portsavc = AdxServeur.CST_RESPONSE_OK Then
+        If resStatus = AdxServeur.CST_RESPONSE_OK Then
             _adxAdmSolution.AdxSadfsqCli.delFile(wDirDossier & "\FIL\" & fileNoExt & ".srf")
         End If
 
-        portsavc = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".fde")
+        resStatus = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".fde")
 
-        If portsavc = AdxServeur.CST_RESPONSE_OK Then
+        If resStatus = AdxServeur.CST_RESPONSE_OK Then
             _adxAdmSolution.AdxSadfsqCli.delFile(wDirDossier & "\FIL\" & fileNoExt & ".fde")
         End If
 
@@ -133,40 +133,40 @@ Partial Public Class ServeurAppli
 
         ' The test run uses the long timeout; the default is restored before the trace check.
         _adxAdmSolution.AdxSadfsqCli.setLongTimeout()
-        portsavc = _adxAdmSolution.AdxSadfsqCli.runCmd(vaction, resCmdCode, resCmdStr)
+        resStatus = _adxAdmSolution.AdxSadfsqCli.runCmd(vaction, resCmdCode, resCmdStr)
 
         longResCmd = resCmdStr.Length
         ' Any console output from the script counts as a failure, even when the command itself
         ' reports OK.
-        If portsavc <> AdxServeur.CST_RESPONSE_OK OrElse resCmdStr.Trim <> "" Then
-            Tra.error("Error while performing valfil test on " & fileNoExt & " : " & portsavc & ". (LibAdmAdonix.CheckValfilNT)" & vbCrLf & resCmdStr)
+        If resStatus <> AdxServeur.CST_RESPONSE_OK OrElse resCmdStr.Trim <> "" Then
+            Tra.error("Error while performing valfil test on " & fileNoExt & " : " & resStatus & ". (LibAdmAdonix.CheckValfilNT)" & vbCrLf & resCmdStr)
             Return "ERR_VALFIL_TEST"
         End If
 
         _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
-        portsavc = CheckValFilTrace(wDirDossier & "\" & wRepFilplat & "\_valfiltest.tra")
+        resStatus = CheckValFilTrace(wDirDossier & "\" & wRepFilplat & "\_valfiltest.tra")
         ' Both "ERR_VALFIL" and "ERR_VALFIL_TEST" from CheckValFilTrace start with "ERR_", so
         ' trace content and transfer errors are handled alike.
-        If portsavc.StartsWith("ERR_") Then
-            Tra.error("Error while checking valfil test on " & fileNoExt & " : " & portsavc & ". (LibAdmAdonix.CheckValfilNT)")
+        If resStatus.StartsWith("ERR_") Then
+            Tra.error("Error while checking valfil test on " & fileNoExt & " : " & resStatus & ". (LibAdmAdonix.CheckValfilNT)")
             Return "ERR_VALFIL_TEST"
         End If
 
-        portsavc = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".srf")
-        If portsavc <> AdxServeur.CST_RESPONSE_OK Then
-            Tra.error("Error while checking valfil test on " & fileNoExt & " : " & portsavc & ". (LibAdmAdonix.CheckValfilNT)")
+        resStatus = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".srf")
+        If resStatus <> AdxServeur.CST_RESPONSE_OK Then
+            Tra.error("Error while checking valfil test on " & fileNoExt & " : " & resStatus & ". (LibAdmAdonix.CheckValfilNT)")
             Return "ERR_VALFIL_TEST"
         End If
 
-        portsavc = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".fde")
-        If portsavc <> AdxServeur.CST_RESPONSE_OK Then
-            Tra.error("Error while checking valfil test on " & fileNoExt & " : " & portsavc & ". (LibAdmAdonix.CheckValfilNT)")
+        resStatus = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".fde")
+        If resStatus <> AdxServeur.CST_RESPONSE_OK Then
+            Tra.error("Error while checking valfil test on " & fileNoExt & " : " & resStatus & ". (LibAdmAdonix.CheckValfilNT)")
             Return "ERR_VALFIL_TEST"
         End If
 
         ' After the test run the .dat must no longer be in FIL; finding it means the check failed.
-        portsavc = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".dat")
-        If portsavc = AdxServeur.CST_RESPONSE_OK Then
+        resStatus = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".dat")
+        If resStatus = AdxServeur.CST_RESPONSE_OK Then
             Tra.error("Error while checking valfil test on " & fileNoExt & ". (LibAdmAdonix.CheckValfilNT)")
             Return "ERR_VALFIL_TEST"
         End If
@@ -174,33 +174,33 @@ Partial Public Class ServeurAppli
         vaction = "call """ & _AdxDir & "\bin\env.bat""" & CrLf
         vaction = vaction & "cd """ & wDirDossier & "\FIL""" & CrLf
         vaction = vaction & "VALFIL -d " & wFldName & " " & fileNoExt & " > " & wDirDossier & "\" & wRepFilplat & "\_valfiltest.tra" & CrLf
-        portsavc = _adxAdmSolution.AdxSadfsqCli.runCmd(vaction, resCmdCode, resCmdStr)
+        resStatus = _adxAdmSolution.AdxSadfsqCli.runCmd(vaction, resCmdCode, resCmdStr)
 
         longResCmd = resCmdStr.Length
         ' Unlike the test run, this output is not trimmed, so whitespace alone counts as a
         ' failure.
-        If portsavc <> AdxServeur.CST_RESPONSE_OK OrElse resCmdStr <> "" Then
-            Tra.error("Error while performing valfil -d test on " & fileNoExt & " : " & portsavc & ". (LibAdmAdonix.CheckValfilNT)" & vbCrLf & resCmdStr)
+        If resStatus <> AdxServeur.CST_RESPONSE_OK OrElse resCmdStr <> "" Then
+            Tra.error("Error while performing valfil -d test on " & fileNoExt & " : " & resStatus & ". (LibAdmAdonix.CheckValfilNT)" & vbCrLf & resCmdStr)
             Return "ERR_VALFIL_TEST"
         End If
 
         'Check trace file
-        portsavc = CheckValFilTrace(wDirDossier & "\" & wRepFilplat & "\_valfiltest.tra")
-        If portsavc.StartsWith("ERR_") Then
-            Tra.error("Error while checking valfil test on " & fileNoExt & " : " & portsavc & ". (LibAdmAdonix.CheckValfilNT)")
+        resStatus = CheckValFilTrace(wDirDossier & "\" & wRepFilplat & "\_valfiltest.tra")
+        If resStatus.StartsWith("ERR_") Then
+            Tra.error("Error while checking valfil test on " & fileNoExt & " : " & resStatus & ". (LibAdmAdonix.CheckValfilNT)")
             Return "ERR_VALFIL_TEST"
         End If
 
         'R______0.SRF apres valfil -d ne doit plus exister
-        portsavc = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".srf")
-        If portsavc = AdxServeur.CST_RESPONSE_OK Then
+        resStatus = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".srf")
+        If resStatus = AdxServeur.CST_RESPONSE_OK Then
             Tra.error("Error while checking valfil -d test on ACONSULT. (LibAdmAdonix.CheckValfilNT)")
             Return "ERR_VALFIL_TEST"
         End If
 
         'R______0.FDE apres valfil -d ne doit plus exister
-        portsavc = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".fde")
-        If portsavc = AdxServeur.CST_RESPONSE_OK Then
+        resStatus = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".fde")
+        If resStatus = AdxServeur.CST_RESPONSE_OK Then
             Tra.info("Error while checking valfil -d test on ACONSULT. (LibAdmAdonix.CheckValfilNT)")
             Return "ERR_VALFIL_TEST"
         End If

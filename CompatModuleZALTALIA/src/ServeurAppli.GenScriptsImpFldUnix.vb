@@ -40,7 +40,7 @@ Partial Public Class ServeurAppli
         Dim seqName As String
         Dim LstcurFil As String
         Dim LstcurSeqFil As String
-        Dim curlolly As String
+        Dim LstcurSeqSh As String
 
         ' Local working directory for the generated scripts and fetched listings, one per server,
         ' folder and type.
@@ -54,7 +54,7 @@ Partial Public Class ServeurAppli
         dirFil = _FldDir & "/" & _FldImport
         seqName = "_adx" & LCase(_FldImport) & "seq" 'Scripts
         LstcurSeqFil = "_lstfilseq" & LCase(_FldImport) & ".txt"
-        curlolly = "_lstfilseq" & LCase(_FldImport) & ".sh" 'Scripts
+        LstcurSeqSh = "_lstfilseq" & LCase(_FldImport) & ".sh" 'Scripts
         ResultImport = ("OK")
 
         'Creation du fichier dans le dossier d'administration
@@ -96,7 +96,7 @@ Partial Public Class ServeurAppli
                         If _adxSolution.ComponentApplication.Version.StartsWith("V14") OrElse _adxSolution.ComponentApplication.Version.StartsWith("140") Then
                             file.Write("{0}/ebin/adcrap -d {2} -i {3} {1} {1}" & vbLf, _AdxDir, _FldImport, _
                             _ImpOraSizDat, _ImpOraSizIdx)
-                            'HDM 46757 : Concernant le dossier DOS des dev.
+                            'Concernant le dossier DOS des dev.
                         ElseIf _FldImport <> _DosDOS Then
                             ' The decrypted system password is argument {4}, which the format
                             ' string never references; adcrap gets the password from $1, the

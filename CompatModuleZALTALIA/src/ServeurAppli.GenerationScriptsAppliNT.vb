@@ -20,13 +20,12 @@ Partial Public Class ServeurAppli
         Dim sr As String
         Dim sw As String
         Dim oraSID As String
-        Dim fdt As String
-        Dim spf As String
+        Dim sqlSrvInstance As String
         Dim filplat_dir_NT As String
         Dim filplatsys_dir_NT As String
         Dim readerligne As String
         Dim dbbase As String
-        Dim sqlsrvinstance As String
+        Dim sqlBinnDir As String
         Dim Sout As String
         Dim Serr As String
         'UPGRADE_WARNING: Couldn't resolve default property of object scripts_dir. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
@@ -181,10 +180,7 @@ Partial Public Class ServeurAppli
         If UCase(_DbType) = "SQLSERVER" And _bUpdate = False Then
 
             Dim datafld As Object
-            Dim fgsqlbinn As String
             sw = ""
-            fdt = ""
-            fgsqlbinn = _DbHome & "\Binn\"
             datafld = _FldDirMain & "\FILPLAT" & "\"
             script_file = New StreamWriter(scripts_dir & Config.PLATFORMSEP & _SqlBase & "_CrUsr.bat", False, Codage_8859_1)
             script_file.WriteLine("Call ""{0}\bin\env.bat""", _AdxDir)
@@ -423,17 +419,17 @@ Partial Public Class ServeurAppli
         script_file.WriteLine(" ")
 
         If UCase(_DbType) = "SQLSERVER" Then
-            sqlsrvinstance = _DbHome & "\binn\"
+            sqlBinnDir = _DbHome & "\binn\"
             If _SqlInstance = "MSSQLSERVER" Then
                 ' Index 5, the password, is not referenced; osql gets the sa password from the
                 ' batch argument %1. The default instance MSSQLSERVER is reached without -S.
-                script_file.WriteLine("""{3}osql"" /U sa /P %1 /d {0} /i ""{1}\{4}_misc.sql""", _SqlBase, filplat_dir_NT, _FldNameMain, sqlsrvinstance, _MainFldName, _SqlInternalPwd)
+                script_file.WriteLine("""{3}osql"" /U sa /P %1 /d {0} /i ""{1}\{4}_misc.sql""", _SqlBase, filplat_dir_NT, _FldNameMain, sqlBinnDir, _MainFldName, _SqlInternalPwd)
             Else
-                spf = _DbServer & "\" & _SqlInstance
+                sqlSrvInstance = _DbServer & "\" & _SqlInstance
                 ' A named instance is addressed as server\instance, so server SRV1 with
                 ' instance X3V6 gives "-S SRV1\X3V6". Index 4 is unused here, and in both
                 ' branches the script is named after _MainFldName.
-                script_file.WriteLine("""{0}osql"" -S {1} /U sa /P %1 /d {2} /i ""{3}\{5}_misc.sql""", sqlsrvinstance, spf, _SqlBase, filplat_dir_NT, _FldNameMain, _MainFldName, _SqlInternalPwd)
+                script_file.WriteLine("""{0}osql"" -S {1} /U sa /P %1 /d {2} /i ""{3}\{5}_misc.sql""", sqlBinnDir, sqlSrvInstance, _SqlBase, filplat_dir_NT, _FldNameMain, _MainFldName, _SqlInternalPwd)
             End If
         End If
 

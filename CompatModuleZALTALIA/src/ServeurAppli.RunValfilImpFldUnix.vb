@@ -49,7 +49,7 @@ Partial Public Class ServeurAppli
         Dim stdout As String
         Dim stderr As String
 
-        Dim srvexeoutput As String
+        Dim systemPwd As String
 
         ' For example, _FldDir "/data", _FldImport "X3" and _FldImpData "SVG" give "/data/X3/SVG".
         sFldImpDir = _FldDir + "/" + _FldImport + "/" + _FldImpData
@@ -227,7 +227,7 @@ Partial Public Class ServeurAppli
         ' Import de la DB
         If _UseDBImp Then
             Tra.info("Loading data from dump file ... (LibAdmLornetro.RunValfilImpFldUnix)")
-            srvexeoutput = AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd"))
+            systemPwd = AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd"))
             dbdir = srvPath4Dat & "/" & _FldImpData & "/" & _FldImport
             dbfile = srvPath4Dat & "/" & _FldImpData & "/" & _FldImport & ".log"
 
@@ -251,7 +251,7 @@ Partial Public Class ServeurAppli
                     Tra.info("Found dump file " + dbdir + " ! (LibAdmLornetro.RunValfilImpFldUnix)")
                     ' ignore=yes lets rows load into existing tables, and grants=no skips
                     ' privileges.
-                    strCmd &= "$ORACLE_HOME/bin/imp  system/" & srvexeoutput & " file=" & dbdir & " fromuser=" & _FldImport & " touser=" & _FldImport & " commit=yes ignore=yes grants=no > " & dbfile & " 2>&1" & " " & vbLf
+                    strCmd &= "$ORACLE_HOME/bin/imp  system/" & systemPwd & " file=" & dbdir & " fromuser=" & _FldImport & " touser=" & _FldImport & " commit=yes ignore=yes grants=no > " & dbfile & " 2>&1" & " " & vbLf
                 Else
                     'for dbver = 11 or including year export 2012 and up , pdmp file by expdp
                     r = _adxAdmSolution.AdxSadfsqCli.isFileExist(dbdir & ".pdmp")
@@ -262,10 +262,10 @@ Partial Public Class ServeurAppli
                         ' that points at sFldImpDir. It is created through a temporary sqlplus
                         ' script, which is deleted after the run.
                         _adxAdmSolution.AdxSadfsqCli.putFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", "create directory " & _FldImport & "_" & _FldImpData & " as '" & sFldImpDir & "';" & vbCrLf & "exit;")
-                        _adxAdmSolution.AdxSadfsqCli.runCmd(strCmd + "sqlplus -L system/" & srvexeoutput & " @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", stdout, stderr)
+                        _adxAdmSolution.AdxSadfsqCli.runCmd(strCmd + "sqlplus -L system/" & systemPwd & " @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", stdout, stderr)
                         _adxAdmSolution.AdxSadfsqCli.delFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql")
                         ' This loads rows only, into tables that must already exist in the schema.
-                        strCmd &= "$ORACLE_HOME/bin/impdp  system/" & srvexeoutput & " logfile=" & _FldImport & ".log" & " directory=" & _FldImport & "_" & _FldImpData & " dumpfile=" & _FldImport & ".pdmp" & " schemas=" & _FldImport & " content=DATA_ONLY 2>&1" & " " & vbLf
+                        strCmd &= "$ORACLE_HOME/bin/impdp  system/" & systemPwd & " logfile=" & _FldImport & ".log" & " directory=" & _FldImport & "_" & _FldImpData & " dumpfile=" & _FldImport & ".pdmp" & " schemas=" & _FldImport & " content=DATA_ONLY 2>&1" & " " & vbLf
                     Else
                         r = _adxAdmSolution.AdxSadfsqCli.runCmd("cd " + sFldImpDir + vbLf + "ls -1 *.pdmp", stdout, stderr)
                         If r <> AdxServeur.CST_RESPONSE_OK OrElse stderr <> "" Then
@@ -286,12 +286,12 @@ Partial Public Class ServeurAppli
                             ' the bare file name is kept.
                             dbdir = stdout
                             _adxAdmSolution.AdxSadfsqCli.putFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", "create directory " & _FldImport & "_" & _FldImpData & " as '" & sFldImpDir & "';" & vbLf & "exit;")
-                            _adxAdmSolution.AdxSadfsqCli.runCmd(strCmd + "sqlplus -L system/" & srvexeoutput & " @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", stdout, stderr)
+                            _adxAdmSolution.AdxSadfsqCli.runCmd(strCmd + "sqlplus -L system/" & systemPwd & " @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", stdout, stderr)
                             _adxAdmSolution.AdxSadfsqCli.delFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql")
                             ' The source schema is the file name up to its first dot. For example,
                             ' ABC.pdmp gives remap_schema=ABC:<_FldImport>.
                             tmp = dbdir.Split(".").GetValue(0)
-                            strCmd &= "$ORACLE_HOME/bin/impdp  system/" & srvexeoutput & " logfile=" & _FldImport & ".log" & " directory=" & _FldImport & "_" & _FldImpData & " dumpfile=" & dbdir & " remap_schema=" & tmp & ":" & _FldImport & " content=DATA_ONLY 2>&1" & " " & vbLf
+                            strCmd &= "$ORACLE_HOME/bin/impdp  system/" & systemPwd & " logfile=" & _FldImport & ".log" & " directory=" & _FldImport & "_" & _FldImpData & " dumpfile=" & dbdir & " remap_schema=" & tmp & ":" & _FldImport & " content=DATA_ONLY 2>&1" & " " & vbLf
                         Else
                             Tra.error("Error when searching for dump file " + r + "  ... (LibAdmLornetro.RunValfilImpFldUnix)")
                             Tra.error(stdout)
@@ -312,7 +312,7 @@ Partial Public Class ServeurAppli
                     Return "ERR_DATABASE_DUMP_FILE"
                 Else
                     Tra.info("Found dump file " + dbdir + " ! (LibAdmLornetro.RunValfilImpFldUnix)")
-                    strCmd &= "$ORACLE_HOME/bin/imp  system/" & srvexeoutput & " file=" & dbdir & " fromuser=" & _FldImport & " touser=" & _FldImport & " commit=yes ignore=yes grants=no > " & dbfile & " 2>&1" & " " & vbLf
+                    strCmd &= "$ORACLE_HOME/bin/imp  system/" & systemPwd & " file=" & dbdir & " fromuser=" & _FldImport & " touser=" & _FldImport & " commit=yes ignore=yes grants=no > " & dbfile & " 2>&1" & " " & vbLf
                 End If
             End If
 

@@ -217,7 +217,7 @@ Partial Public Class ServeurAppli
             Dim tablespacesOnline As Boolean
             Dim sr As StreamReader = Nothing
             Dim tmpString As String = Nothing
-            Dim sheet As String()
+            Dim tsFields As String()
             Dim nbTS As Integer
             tablespacesOnline = True
             nbTS = 0
@@ -257,19 +257,19 @@ Partial Public Class ServeurAppli
                     tmpString = tmpString.Trim()
 
                     If Not tmpString = "" Then
-                        sheet = tmpString.Trim().Split("*"c)
+                        tsFields = tmpString.Trim().Split("*"c)
                         ' Fields are tablespace name, tablespace status, file name and file
                         ' status; the file status is checked only when the tablespace is ONLINE,
                         ' so one message at most is logged per row.
-                        If sheet.Length = 4 Then
+                        If tsFields.Length = 4 Then
                             ' String.Compare is case sensitive, so only the exact uppercase values
                             ' pass.
-                            If String.Compare(sheet(1).Trim(), "ONLINE") <> 0 Then
+                            If String.Compare(tsFields(1).Trim(), "ONLINE") <> 0 Then
                                 tablespacesOnline = False
-                                Tra.info("Tablespace " & sheet(0).Trim() & " is not online !")
-                            ElseIf String.Compare(sheet(3).Trim(), "AVAILABLE") <> 0 Then
+                                Tra.info("Tablespace " & tsFields(0).Trim() & " is not online !")
+                            ElseIf String.Compare(tsFields(3).Trim(), "AVAILABLE") <> 0 Then
                                 tablespacesOnline = False
-                                Tra.info("Datafile " & sheet(2).Trim() & " is not available !")
+                                Tra.info("Datafile " & tsFields(2).Trim() & " is not available !")
                             End If
                         Else
                             Tra.error("Error in checking user tablespaces : " & tmpString & " (LibAdmAdonix.RunVerifSchemaBaseOracle))")

@@ -25,7 +25,6 @@ Partial Public Class ServeurMoteur
         Dim AEnv As StringWriter
         Dim srvWINDIR As String
         Dim value As Object
-        Dim valuelpf As Object
 
         Dim strComponentTmpPath As String
         ' Temporary working folder shared by all three methods, for example
@@ -233,8 +232,8 @@ Partial Public Class ServeurMoteur
     ''' and copies it back when needed. Returns OK, WNG_UPDATE_SERVICE_FILE or ERR_ADDING_SERVICE.
     ''' </summary>
     Private Function UpdServicesFile() As String
-        Dim LineServices As String, Copieservices As Boolean, ErrorServiceFile As String, updateis2RequestedImp As Boolean
-        Dim AdxTempConfig As String, electrical As Object, GetServiceOk As Boolean, ErrorRestoreFile As Boolean
+        Dim LineServices As String, Copieservices As Boolean, ServicesFilePath As String, updateis2RequestedImp As Boolean
+        Dim AdxTempConfig As String, GetServiceOk As Boolean, PortAlreadyUsed As Boolean
         Dim TabPort() As String, ReadSrv As StreamReader, WriteSrv As StreamWriter, LineSeparator As String, StrRes As String
         Dim strComponentTmpPath As String
         Dim warningOnUpdate As Boolean = False
@@ -244,7 +243,7 @@ Partial Public Class ServeurMoteur
         ' Unix servers use /etc/services with LF line endings. Windows servers use the WINDIR
         ' services file with CRLF.
         If UCase(_AdxPlatform) = "UNIX" Then
-            ErrorServiceFile = "/etc/services"
+            ServicesFilePath = "/etc/services"
             LineSeparator = ControlChars.Lf
         Else
             StrRes = _adxAdmAdxInstall.AdxdWhatCli.AskWhat("WINDIR")
@@ -253,12 +252,12 @@ Partial Public Class ServeurMoteur
                 Tra.error("Error while retrieving value for WINDIR : " & StrRes & ". (LibAdmAdonix.UpdServicesFile)")
                 Return "ERR_ADDING_SERVICE"
             End If
-            ErrorServiceFile = StrRes & "\system32\drivers\etc\Services"
+            ServicesFilePath = StrRes & "\system32\drivers\etc\Services"
             LineSeparator = CrLf
         End If
 
         'Copy the server's Services file to the local temporary folder
-        StrRes = _adxAdmAdxInstall.AdxSadfsqCli.getFile(ErrorServiceFile, strComponentTmpPath & Config.PLATFORMSEP & "services")
+        StrRes = _adxAdmAdxInstall.AdxSadfsqCli.getFile(ServicesFilePath, strComponentTmpPath & Config.PLATFORMSEP & "services")
         If (StrRes <> AdxServeur.CST_RESPONSE_OK) Then
             Tra.error("Error while retrieving Services file : " & StrRes & ". (LibAdmAdonix.UpdServicesFile)")
             Return "ERR_ADDING_SERVICE"
@@ -284,7 +283,7 @@ Partial Public Class ServeurMoteur
                 ElseIf _AdxName = TabPort(0).Trim() Then
                     Tra.warning("Service name already used in Services file : " & _AdxName & ". Port assigned to service will be updated.(LibAdmAdonix.UpdServicesFile)")
                 ElseIf TabPort(1).Trim() = _AdxPort & "/tcp" Then
-                    ErrorRestoreFile = True
+                    PortAlreadyUsed = True
                     Tra.error("Port number already used in Services file : " & LineServices & ". (LibAdmAdonix.UpdServicesFile)")
                 Else
                     WriteSrv.Write(LineServices & LineSeparator)
@@ -298,7 +297,7 @@ Partial Public Class ServeurMoteur
         End While
         ReadSrv.Close()
         If Not GetServiceOk Then
-            If Not ErrorRestoreFile Then
+            If Not PortAlreadyUsed Then
                 ' Example of the appended line: "X3RUN    1801/tcp    #Adonix SolutionSOL1". The
                 ' solution name follows "Solution" with no space.
                 WriteSrv.Write(_AdxName & "    " & _AdxPort & "/tcp    #Adonix Solution" & _adxSolution.Name & LineSeparator)
@@ -308,7 +307,7 @@ Partial Public Class ServeurMoteur
         WriteSrv.Flush()
         WriteSrv.Close()
 
-        If (ErrorRestoreFile) Then
+        If (PortAlreadyUsed) Then
             Return "ERR_ADDING_SERVICE"
         End If
 
@@ -316,7 +315,7 @@ Partial Public Class ServeurMoteur
         ' downgraded to a warning, and the method returns WNG_UPDATE_SERVICE_FILE instead of an
         ' error.
         If Not GetServiceOk Then
-            StrRes = _adxAdmAdxInstall.AdxSadfsqCli.copyFile(strComponentTmpPath & Config.PLATFORMSEP & "servicesnew", ErrorServiceFile)
+            StrRes = _adxAdmAdxInstall.AdxSadfsqCli.copyFile(strComponentTmpPath & Config.PLATFORMSEP & "servicesnew", ServicesFilePath)
             If StrRes <> AdxServeur.CST_RESPONSE_OK Then
                 Tra.warning("Could not update Services file, using port number instead of service name to start service . (LibAdmAdonix.UpdServicesFile)")
                 warningOnUpdate = True
@@ -341,13 +340,12 @@ Partial Public Class ServeurMoteur
     Private Function GenEnvNT() As String
         Dim KeyName As String, KeyValue As String
         Dim AEnv As StreamWriter
-        Dim strComponentTmpPath As Object, electrical As String
+        Dim strComponentTmpPath As Object, strLowPerf As String
         Dim tmpClient As String, strEnvSup As String, Env As String, NormEnvPath As String, StrRes As String
         Dim value_ADXNOAR As Object
         Dim srvADXDIR As String
         Dim srvEnvPath As String
         Dim value As Object
-        Dim valuelpf As Object
 
         strComponentTmpPath = RessourceHelper.getTempDirectory(cfg) & Config.PLATFORMSEP & "Components" & Config.PLATFORMSEP & _AdxServer & "_" & _AdxName & "_" & _AdxType & Config.PLATFORMSEP & "Scripts"
 
@@ -383,8 +381,8 @@ Partial Public Class ServeurMoteur
         ' text, or an error while reading gives 0.
         If _xmlComposantRuntime.SelectSingleNode("/module/runtime.system.lowperformance") IsNot Nothing Then
             Try
-                electrical = _xmlComposantRuntime.SelectSingleNode("/module/runtime.system.lowperformance").InnerText.Trim().ToLower()
-                If electrical = "true" Then
+                strLowPerf = _xmlComposantRuntime.SelectSingleNode("/module/runtime.system.lowperformance").InnerText.Trim().ToLower()
+                If strLowPerf = "true" Then
                     strEnvSup = "1"
                 End If
             Catch e As Exception

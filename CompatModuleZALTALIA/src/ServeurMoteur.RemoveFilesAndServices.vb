@@ -512,7 +512,7 @@ Partial Public Class ServeurMoteur
         Dim retourstdout As String
         Dim returncode As String
         Dim comp As CAdxComponent
-        Dim listeners As String
+        Dim runtimePort As String
 
         cmd = "net stop " & _AdxName
         returncode = _adxAdmAdxInstall.AdxSadfsqCli.runCmd(cmd, retourstdout, retourstderr)
@@ -532,16 +532,16 @@ Partial Public Class ServeurMoteur
             ' family, upper-cased type and server. If there is no match or the value is empty,
             ' _AdxPort is used.
             If comp.Name = _AdxName AndAlso comp.Family = "RUNTIME" AndAlso comp.Type = UCase(_AdxType) AndAlso comp.ServerName = _AdxServer Then
-                listeners = comp.dictionnaryGet("runtime.adxd.adxport")
+                runtimePort = comp.dictionnaryGet("runtime.adxd.adxport")
                 Exit For
             End If
         Next
-        If listeners Is Nothing OrElse listeners = "" Then
-            listeners = _AdxPort
+        If runtimePort Is Nothing OrElse runtimePort = "" Then
+            runtimePort = _AdxPort
         End If
 
         serveur = ServeurProvider.getServeur(_AdxServer, cfg)
-        serveur.setPort(listeners)
+        serveur.setPort(runtimePort)
         ' Any exception from the probe counts as "not stopped", so the caller never gets OK
         ' without a confirmed shutdown.
         Try

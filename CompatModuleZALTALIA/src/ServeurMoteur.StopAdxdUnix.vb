@@ -10,51 +10,51 @@ Partial Public Class ServeurMoteur
 		Dim sADFsq As BeldeLix.Console.Comm.Client.SadFsq
 		Dim sTabADxService() As String
 		Dim adxService As String
-		Dim sParamSup As String
-		Dim shostname As String
+		Dim sStdErr As String
+		Dim sSavedPort As String
 		Dim spid As String
 
-		Dim runtimeName As String = Nothing
+		Dim sRuntimePort As String = Nothing
 		' If several components match, the last one wins. An empty value falls back to _AdxPort.
 		For Each currentComp As BeldeLix.Console.AdxComponents.IAdxComponent In _adxSolution.Components
 			If currentComp.Name = _xmlComposantRuntime.DocumentElement.Attributes("name").InnerText _
 			AndAlso currentComp.Type = _xmlComposantRuntime.DocumentElement.Attributes("type").InnerText _
 			AndAlso currentComp.Family = _xmlComposantRuntime.DocumentElement.Attributes("family").InnerText _
 			AndAlso currentComp.ServerName = _xmlComposantRuntime.SelectSingleNode("/module/component.runtime.servername").InnerText Then
-				runtimeName = currentComp.dictionnaryGet("runtime.adxd.adxport")
+				sRuntimePort = currentComp.dictionnaryGet("runtime.adxd.adxport")
 			End If
 		Next
-		If runtimeName Is Nothing OrElse runtimeName = "" Then
-			runtimeName = _AdxPort
+		If sRuntimePort Is Nothing OrElse sRuntimePort = "" Then
+			sRuntimePort = _AdxPort
 		End If
 		'Drop connection to Runtime
-		shostname = serveur.getPort()
-		serveur.setPort(runtimeName)
+		sSavedPort = serveur.getPort()
+		serveur.setPort(sRuntimePort)
 		' If the runtime port does not answer, nothing is killed and no service connection is
 		' opened.
 		If Not isRuntimeStarted(serveur, cfg) Then
 			Return "OK"
 		End If
 
-		serveur.setPort(shostname)
+		serveur.setPort(sSavedPort)
 		serveur.setUser(_AdxServiceUsr)
 		serveur.setPwd(_AdxServicePwd)
 		sADFsq = New BeldeLix.Console.Comm.Client.SadFsq(serveur.getHostName(), serveur.getPort(), serveur.getUser(), serveur.getPwd(), cfg)
 
 		' Both the listener name and the runtime port are matched as the -s argument.
-		sTabADxService = New String() {_AdxName, runtimeName}
+		sTabADxService = New String() {_AdxName, sRuntimePort}
 		For Each adxService In sTabADxService
 			' Escaping backslash, double quote, dollar and backtick keeps the name inside the
 			' double-quoted grep pattern. A Nothing name becomes empty.
 			Dim sEscapedService As String = If(adxService, "").Replace("\", "\\").Replace("""", "\""").Replace("$", "\$").Replace("`", "\`")
 			' grep -v drops the grep process itself, and awk prints the PID column.
-			resultat = sADFsq.runUnixCmd("ps -ef | grep ""adxd"" | grep ""\\-s " & sEscapedService & """ | grep -v ""grep"" | awk '{print $2}'", spid, sParamSup)
+			resultat = sADFsq.runUnixCmd("ps -ef | grep ""adxd"" | grep ""\\-s " & sEscapedService & """ | grep -v ""grep"" | awk '{print $2}'", spid, sStdErr)
 			If resultat <> BeldeLix.Console.Comm.Client.AdxServeur.CST_RESPONSE_OK Then Exit For
-			If sParamSup <> "" Then Exit For
+			If sStdErr <> "" Then Exit For
 			If spid.Trim() <> "" Then
-				resultat = sADFsq.runUnixCmd("kill -9 " & spid.Trim, spid, sParamSup)
+				resultat = sADFsq.runUnixCmd("kill -9 " & spid.Trim, spid, sStdErr)
 				If resultat <> BeldeLix.Console.Comm.Client.AdxServeur.CST_RESPONSE_OK Then Exit For
-				If sParamSup <> "" Then Exit For
+				If sStdErr <> "" Then Exit For
 			End If
 		Next
 		sADFsq.close()

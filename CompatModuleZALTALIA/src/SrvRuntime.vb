@@ -173,7 +173,6 @@ Public Class SrvRuntime
                 tra.error(_txtHelper.getText("errCantOpenServer"))
                 tra.error(_adxAdmSolution.getHostName())
                 tra.error(sCR)
-                'PLSO #1355
                 Throw New ApplicationException
             End If
         End If
@@ -372,7 +371,6 @@ Public Class SrvRuntime
             tra.error(_txtHelper.getText("errCantOpenServer"))
             tra.error(AdxReqSrv.getHostName())
             tra.error(sCR)
-            'PLSO #1355
             Throw New ApplicationException
         End If
 
@@ -444,7 +442,6 @@ Public Class SrvRuntime
             tra.error(_txtHelper.getText("errCantOpenServer"))
             tra.error(AdxReqSrv.getHostName())
             tra.error(sCR)
-            'PLSO #1355
             Throw New ApplicationException
         End If
 
@@ -515,7 +512,6 @@ Public Class SrvRuntime
             tra.error(_txtHelper.getText("errCantOpenServer"))
             tra.error(AdxReqSrv.getHostName())
             tra.error(sCR)
-            'PLSO #1355
             Throw New ApplicationException
         End If
 
@@ -566,7 +562,6 @@ Public Class SrvRuntime
             tra.error(_txtHelper.getText("errCantOpenServer"))
             tra.error(FldReqSrv.getHostName())
             tra.error(sCR_2)
-            'PLSO #1355
             Throw New ApplicationException
         End If
         ' The platform here comes from the server entry, whereas the runtime platform comes from
@@ -612,7 +607,6 @@ Public Class SrvRuntime
             tra.error(_txtHelper.getText("errCantOpenServer"))
             tra.error(AdxReqSrv.getHostName())
             tra.error(sCR)
-            'PLSO #1355
             Throw New ApplicationException
         End If
         sm.AdxPlatform = _adxAdmAdxInstall.PlateForm
@@ -637,7 +631,6 @@ Public Class SrvRuntime
             tra.error(_txtHelper.getText("errCantOpenServer"))
             tra.error(FldReqSrv.getHostName())
             tra.error(sCR1)
-            'PLSO #1355
             Throw New ApplicationException
         End If
         sm.FLdPlatform = FldReqSrv.PlateForm
@@ -772,7 +765,6 @@ Public Class SrvRuntime
             tra.info("Error code : " & ErrStr)
         End If
         tra.info("[Error]")
-        'PLSO #1355
         Throw New ApplicationException
     End Sub
 
