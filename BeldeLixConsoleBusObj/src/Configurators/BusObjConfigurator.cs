@@ -144,10 +144,6 @@ namespace BeldeLix.Console.BusObj.Configurators
 			}
 			_strParameter = strbuParameter.ToString();
 
-			// Licence stages are read from the resources directory. A missing or unreadable file
-			// leaves the table empty, except in debug mode, where the built-in stages are loaded.
-			string strLicKeysFile = RessourceHelper.getDefaultResourcesDirectory() + Config.PLATFORMSEP + "scripts" + Config.PLATFORMSEP
-				+ "BUSOBJ" + Config.PLATFORMSEP + "licensekeys.xml";
 			try
 			{
 				// R2 ou R3 si il existe. Sinon R2
@@ -163,6 +159,10 @@ namespace BeldeLix.Console.BusObj.Configurators
 			if(_busobjversion != "R3")
 				_busobjversion = "R2";
 			
+			// Licence stages are read from the resources directory. A missing or unreadable file
+			// leaves the table empty, except in debug mode, where the built-in stages are loaded.
+			string strLicKeysFile = RessourceHelper.getDefaultResourcesDirectory() + Config.PLATFORMSEP + "scripts" + Config.PLATFORMSEP
+				+ "BUSOBJ" + Config.PLATFORMSEP + "licensekeys.xml";
 			if(File.Exists(strLicKeysFile))
 			{
 				try

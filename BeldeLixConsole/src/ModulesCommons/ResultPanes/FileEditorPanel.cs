@@ -499,11 +499,10 @@ namespace BeldeLix.Console.ModulesCommons.ResultPanes
 
 		private void textBox1_KeyDown(object sender, System.Windows.Forms.KeyEventArgs e)
 		{
+			// The Delete key changes the text without raising a key press.
 			if ( e.KeyCode == Keys.Delete )
 			{
-				_bHasModif = true;
-				if ( ! label1.Text.EndsWith( "*" ) )
-					label1.Text = _strFilename + "*";
+				textBox1_Keypress(sender, null);
 			}
 		}
 
