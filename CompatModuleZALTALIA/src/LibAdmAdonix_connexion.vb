@@ -32,12 +32,16 @@ Partial Public Class ServeurAppli
                                                       "_APPLICATION_" & _FldType & _
                                                       Config.PLATFORMSEP & "Scripts"
         Dim flux As StreamReader = New StreamReader(tmpDir & Config.PLATFORMSEP & lstfil, Codage_8859_1)
-        Dim fileSRF As String = flux.ReadLine()
-        ' Drops the last four characters of the first line of the list file, so a line "ABCD.xyz"
-        ' gives the base name "ABCD". A line shorter than four characters throws, and an empty
-        ' file gives Nothing, which also throws.
-        fileSRF = fileSRF.Substring(0, fileSRF.Length - 4)
-        flux.Close()
+        Dim fileSRF As String = Nothing
+        Try
+            fileSRF = flux.ReadLine()
+            ' Drops the last four characters of the first line of the list file, so a line "ABCD.xyz"
+            ' gives the base name "ABCD". A line shorter than four characters throws, and an empty
+            ' file gives Nothing, which also throws.
+            fileSRF = fileSRF.Substring(0, fileSRF.Length - 4)
+        Finally
+            flux.Close()
+        End Try
 
         ' Each script sources the profile and changes into FIL itself instead of relying on state
         ' from an earlier run.
@@ -106,8 +110,8 @@ Partial Public Class ServeurAppli
         cmdRes = cmdRes & "    " & valfilCmd & " -s " & wFldName & " " & fileSRF & " > " & wDirDossier & "/" & wRepFilplat & "/_valfiltest.tra" & ControlChars.Lf
         cmdRes = cmdRes & "fi" & ControlChars.Lf
 
-        ' The valfil -s run gets the long timeout. The default timeout is restored only when that
-        ' run succeeds.
+        ' The valfil -s run gets the long timeout. The default timeout is restored once that
+        ' run returns.
         _adxAdmSolution.AdxSadfsqCli.setLongTimeout()
 
         cmdLog = _adxAdmSolution.AdxSadfsqCli.runCmd(cmdRes, cmdErr, cmdRes)
@@ -115,6 +119,7 @@ Partial Public Class ServeurAppli
         ' response other than OK, counts as a failed run.
         If cmdLog <> AdxServeur.CST_RESPONSE_OK OrElse cmdRes <> "" Then
             Tra.error("Error while performing valfil test on " & fileSRF & " : " & cmdLog & ". (LibAdmAdonix.CheckValfilUnix) Executing vafil error !" & ControlChars.NewLine & cmdRes)
+            _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
             Return "ERR_VALFIL_TEST"
         Else
             _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
@@ -138,12 +143,12 @@ Partial Public Class ServeurAppli
         End If
         fileNameSRF = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "/FIL/" & fileSRF & ".fde")
         If fileNameSRF <> AdxServeur.CST_RESPONSE_OK Then
-            Tra.info("Error while checking valfil test on " & fileSRF & " : " & fileNameSRF & ". (LibAdmAdonix.CheckValfilUnix) " & fileSRF & ".srf not Found !")
+            Tra.error("Error while checking valfil test on " & fileSRF & " : " & fileNameSRF & ". (LibAdmAdonix.CheckValfilUnix) " & fileSRF & ".srf not Found !")
             Return "ERR_VALFIL_TEST"
         End If
         fileNameSRF = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "/FIL/" & fileSRF & ".dat")
         If fileNameSRF = AdxServeur.CST_RESPONSE_OK Then
-            Tra.info("Error while checking valfil test on " & fileSRF & ". (LibAdmAdonix.CheckValfilUnix) " & fileSRF & ".dat still exist !")
+            Tra.error("Error while checking valfil test on " & fileSRF & ". (LibAdmAdonix.CheckValfilUnix) " & fileSRF & ".dat still exist !")
             Return "ERR_VALFIL_TEST"
         Else
         End If
