@@ -218,7 +218,7 @@ Partial Public Class ServeurAppli
 
         ' The START marker was found without a matching END, so everything from it to the end
         ' of the file was dropped. The truncated local copy is not uploaded.
-        If bSuppressLine Then
+        If bSuppressLine OrElse bSuppressMPM Then
             'An error occured
             Return "WNG_CANT_CONFIGURE_HTTP"
         End If
@@ -328,8 +328,8 @@ Partial Public Class ServeurAppli
 
         If bApacheMpm Then
 
-            ' Defaults apply only when a key is absent. When a value is present but does not
-            ' parse, TryParse leaves 0 in the variable, and 0 is written to the file.
+            ' Defaults apply when a key is absent, and are restored when a value is present but
+            ' does not parse.
             Dim ApacheMPMStartServer As Integer = 5
             Dim ApacheMPMMinSpareServers As Integer = 5
             Dim ApacheMPMMaxSpareServers As Integer = 10
@@ -348,6 +348,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_prefork.startservers") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_prefork.startservers"), ApacheMPMStartServer) Then
                     Tra.warning("Error parsing application.http.mpm_prefork.startservers value " & cmp.dictionnaryGet("application.http.mpm_prefork.startservers") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheMPMStartServer = 5
                     bWarningError = True
                 End If
             End If
@@ -355,6 +356,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_prefork.minspareservers") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_prefork.minspareservers"), ApacheMPMMinSpareServers) Then
                     Tra.warning("Error parsing application.http.mpm_prefork.minspareservers value " & cmp.dictionnaryGet("application.http.mpm_prefork.minspareservers") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheMPMMinSpareServers = 5
                     bWarningError = True
                 End If
             End If
@@ -362,6 +364,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_prefork.maxspareservers") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_prefork.maxspareservers"), ApacheMPMMaxSpareServers) Then
                     Tra.warning("Error parsing application.http.mpm_prefork.maxspareservers value " & cmp.dictionnaryGet("application.http.mpm_prefork.maxspareservers") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheMPMMaxSpareServers = 10
                     bWarningError = True
                 End If
             End If
@@ -369,6 +372,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_prefork.serverlimit") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_prefork.serverlimit"), ApacheMPMServerLimit) Then
                     Tra.warning("Error parsing application.http.mpm_prefork.serverlimit value " & cmp.dictionnaryGet("application.http.mpm_prefork.serverlimit") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheMPMServerLimit = 256
                     bWarningError = True
                 End If
             End If
@@ -376,6 +380,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_prefork.maxclients") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_prefork.maxclients"), ApacheMPMMaxClients) Then
                     Tra.warning("Error parsing application.http.mpm_prefork.maxclients value " & cmp.dictionnaryGet("application.http.mpm_prefork.maxclients") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheMPMMaxClients = 256
                     bWarningError = True
                 End If
             End If
@@ -383,6 +388,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_prefork.maxrequestsperchild") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_prefork.maxrequestsperchild"), ApacheMPMMaxRequestPerChild) Then
                     Tra.warning("Error parsing application.http.mpm_prefork.maxrequestsperchild value " & cmp.dictionnaryGet("application.http.mpm_prefork.maxrequestsperchild") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheMPMMaxRequestPerChild = 10000
                     bWarningError = True
                 End If
             End If
@@ -392,6 +398,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_worker.startservers") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_worker.startservers"), ApacheWKStartServer) Then
                     Tra.warning("Error parsing application.http.mpm_worker.startserverss value " & cmp.dictionnaryGet("application.http.mpm_worker.startservers") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheWKStartServer = 3
                     bWarningError = True
                 End If
             End If
@@ -399,6 +406,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_worker.minsparethreads") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_worker.minsparethreads"), ApacheWKMinSpareThreads) Then
                     Tra.warning("Error parsing application.http.mpm_worker.minsparethreads value " & cmp.dictionnaryGet("application.http.mpm_worker.minsparethreads") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheWKMinSpareThreads = 75
                     bWarningError = True
                 End If
             End If
@@ -406,6 +414,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_worker.maxsparethreads") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_worker.maxsparethreads"), ApacheWKMaxSpareThreads) Then
                     Tra.warning("Error parsing application.http.mpm_worker.maxsparethreads value " & cmp.dictionnaryGet("application.http.mpm_worker.maxsparethreads") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheWKMaxSpareThreads = 250
                     bWarningError = True
                 End If
             End If
@@ -413,6 +422,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_worker.maxclients") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_worker.maxclients"), ApacheWKMaxClients) Then
                     Tra.warning("Error parsing application.http.mpm_worker.maxclients value " & cmp.dictionnaryGet("application.http.mpm_worker.maxclients") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheWKMaxClients = 400
                     bWarningError = True
                 End If
             End If
@@ -420,6 +430,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_worker.serverlimit") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_worker.serverlimit"), ApacheWKServerLimit) Then
                     Tra.warning("Error parsing application.http.mpm_worker.serverlimit value " & cmp.dictionnaryGet("application.http.mpm_worker.serverlimit") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheWKServerLimit = 16
                     bWarningError = True
                 End If
             End If
@@ -427,6 +438,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_worker.threadsperchild") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_worker.threadsperchild"), ApacheWKThreadsPerChild) Then
                     Tra.warning("Error parsing application.http.mpm_worker.threadsperchild value " & cmp.dictionnaryGet("application.http.mpm_worker.threadsperchild") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheWKThreadsPerChild = 25
                     bWarningError = True
                 End If
             End If
@@ -434,6 +446,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_worker.maxrequestsperchild") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_worker.maxrequestsperchild"), ApacheWKMaxRequestPerChild) Then
                     Tra.warning("Error parsing application.http.mpm_worker.maxrequestsperchild value " & cmp.dictionnaryGet("application.http.mpm_worker.maxrequestsperchild") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheWKMaxRequestPerChild = 10000
                     bWarningError = True
                 End If
             End If
@@ -449,6 +462,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_winnt.threadlimit") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_winnt.threadlimit"), ApacheWNTThreadLimit) Then
                     Tra.warning("Error parsing application.http.mpm_winnt.threadlimit value " & cmp.dictionnaryGet("application.http.mpm_winnt.threadlimit") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheWNTThreadLimit = 1920
                     bWarningError = True
                 End If
             End If
@@ -456,6 +470,7 @@ Partial Public Class ServeurAppli
             If cmp.dictionnaryContainsKey("application.http.mpm_winnt.threadsperchild") Then
                 If Not Integer.TryParse(cmp.dictionnaryGet("application.http.mpm_winnt.threadsperchild"), ApacheWNTThreadsPerChild) Then
                     Tra.warning("Error parsing application.http.mpm_winnt.threadsperchild value " & cmp.dictionnaryGet("application.http.mpm_winnt.threadsperchild") & "  (LibAdmLornetro.ConfigureHttpServer)" & vbCrLf & MessError)
+                    ApacheWNTThreadsPerChild = 64
                     bWarningError = True
                 End If
             End If
