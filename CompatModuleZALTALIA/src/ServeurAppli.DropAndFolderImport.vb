@@ -80,9 +80,15 @@ Partial Public Class ServeurAppli
 
             'Suppression du bloc conditionnel
             If LTrim(_strReadLine).IndexOf("<If") = 0 Then
+                Dim _depth As Integer = 1
                 Do
                     _strReadLine = _adxFileHttpd.ReadLine()
-                Loop While LTrim(_strReadLine).IndexOf("</If") <> 0
+                    If LTrim(_strReadLine).IndexOf("<If") = 0 Then
+                        _depth += 1
+                    ElseIf LTrim(_strReadLine).IndexOf("</If") = 0 Then
+                        _depth -= 1
+                    End If
+                Loop While _depth > 0
             End If
 
             ' Only the first Listen line outside a conditional block is used. "Listen 8080" gives
@@ -167,9 +173,10 @@ Partial Public Class ServeurAppli
         _strProgressValue = "[End]"
         nodelist = _runtimeSolutionSrv.XmlProgress.SelectNodes("/progress/step/status")
 
-        ' The last status that is not "ok" decides the result: "warn" sets the warning marker, and
-        ' "ko", "wait", "run" or an unknown value clears it. So "ko" then "warn" gives a warning,
-        ' and "warn" then "ko" gives an error. "[End]" survives only when every step is "ok".
+        ' A status that is not "ok" decides the result: "warn" sets the warning marker unless an
+        ' earlier step already cleared it, and "ko", "wait", "run" or an unknown value clears it for
+        ' good. So "ko" then "warn", like "warn" then "ko", gives an error. "[End]" survives only
+        ' when every step is "ok".
         For Each _node In nodelist
             state = _node.InnerText
             If _node.InnerText = "ko" Then
@@ -179,7 +186,9 @@ Partial Public Class ServeurAppli
             ElseIf _node.InnerText = "run" Then
                 _strProgressValue = ""
             ElseIf _node.InnerText = "warn" Then
-                _strProgressValue = "[Warning]"
+                If _strProgressValue <> "" Then
+                    _strProgressValue = "[Warning]"
+                End If
             ElseIf _node.InnerText = "ok" Then
             Else
                 _strProgressValue = ""

@@ -125,10 +125,12 @@ Public Class ConfiguratorJobs
         Using h As New SolutionHost("active", "active")
             Dim conf As String = Path.Combine(h.Dir, "apache/conf/httpd.conf")
             Directory.CreateDirectory(Path.GetDirectoryName(conf))
-            File.WriteAllText(conf, "Listen 8080" & vbLf)
+            ' the Listen of a nested conditional block is not the server's port
+            File.WriteAllText(conf, "<IfModule ssl_module>" & vbLf & "  <IfModule mod_headers.c>" & vbLf & "  </IfModule>" & vbLf & "  Listen 443" & vbLf & "</IfModule>" & vbLf & "Listen 8080" & vbLf)
             h.Sol.ComponentApplication.dictionnarySet("application.http.apachedir", Path.Combine(h.Dir, "apache"))
             Assert.EndsWith("[End]", Application(h, "/HTTP").TrimEnd())
             Assert.Contains("Alias ""/Lornetro_" & h.Sol.Name & """", File.ReadAllText(conf))
+            Assert.Contains("<application.http.port>8080<", File.ReadAllText(Path.Combine(h.Sol.ConfigPath, "solution.xml")))
         End Using
     End Sub
 
