@@ -125,7 +125,7 @@ Partial Public Class ServeurAppli
                         ' Each file is deleted only when present, so a missing file is not treated
                         ' as an error.
                         If _adxAdmSolution.AdxSadfsqCli.isFileExist(_FldDir & "\" & _FldImport & "\adxodbc") = AdxServeur.CST_RESPONSE_OK Then
-                            sysLine = "DEL /F /Q " & _FldDir & "\" & _FldImport & "\adxodbc" & vbCrLf
+                            sysLine = "DEL /F /Q """ & _FldDir & "\" & _FldImport & "\adxodbc""" & vbCrLf
                             sRes = _adxAdmSolution.AdxSadfsqCli.runCmd(sysLine, allFileLine, errLine)
                             If sRes <> AdxServeur.CST_RESPONSE_OK OrElse errLine <> "" Then
                                 Tra.error("Error while deleting existing files adxodbc et adxora. (LibAdmLornetro.RunBaseImpFldNT)" & vbCrLf & errLine)
@@ -135,7 +135,7 @@ Partial Public Class ServeurAppli
                         End If
 
                         If _adxAdmSolution.AdxSadfsqCli.isFileExist(_FldDir & "\" & _FldImport & "\adxora") = AdxServeur.CST_RESPONSE_OK Then
-                            sysLine = "DEL /F /Q " & _FldDir & "\" & _FldImport & "\adxora" & vbCrLf
+                            sysLine = "DEL /F /Q """ & _FldDir & "\" & _FldImport & "\adxora""" & vbCrLf
                             sRes = _adxAdmSolution.AdxSadfsqCli.runCmd(sysLine, allFileLine, errLine)
                             If sRes <> AdxServeur.CST_RESPONSE_OK OrElse errLine <> "" Then
                                 Tra.error("Error while deleting existing files adxodbc et adxora. (LibAdmLornetro.RunBaseImpFldNT)" & vbCrLf & errLine)
@@ -189,7 +189,7 @@ Partial Public Class ServeurAppli
                         Tra.info("Directory FIL initialized. (LibAdmLornetro.GenerationScripsAppliNT)")
 
                         If _adxAdmSolution.AdxSadfsqCli.isFileExist(_FldDir & "\" & _FldImport & "\adxodbc") = AdxServeur.CST_RESPONSE_OK Then
-                            sysLine = "DEL /F /Q " & _FldDir & "\" & _FldImport & "\adxodbc" & vbCrLf
+                            sysLine = "DEL /F /Q """ & _FldDir & "\" & _FldImport & "\adxodbc""" & vbCrLf
                             sRes = _adxAdmSolution.AdxSadfsqCli.runCmd(sysLine, allFileLine, errLine)
                             If sRes <> AdxServeur.CST_RESPONSE_OK OrElse errLine <> "" Then
                                 Tra.error("Error while deleting existing files adxodbc et adxora. (LibAdmLornetro.RunBaseImpFldNT)" & vbCrLf & errLine)
@@ -199,7 +199,7 @@ Partial Public Class ServeurAppli
                         End If
 
                         If _adxAdmSolution.AdxSadfsqCli.isFileExist(_FldDir & "\" & _FldImport & "\adxora") = AdxServeur.CST_RESPONSE_OK Then
-                            sysLine = "DEL /F /Q " & _FldDir & "\" & _FldImport & "\adxora" & vbCrLf
+                            sysLine = "DEL /F /Q """ & _FldDir & "\" & _FldImport & "\adxora""" & vbCrLf
                             sRes = _adxAdmSolution.AdxSadfsqCli.runCmd(sysLine, allFileLine, errLine)
                             If sRes <> AdxServeur.CST_RESPONSE_OK OrElse errLine <> "" Then
                                 Tra.error("Error while deleting existing files adxodbc et adxora. (LibAdmLornetro.RunBaseImpFldNT)" & vbCrLf & errLine)
@@ -215,6 +215,7 @@ Partial Public Class ServeurAppli
 
                 Case Else
                     Tra.error("Unknown database type : " & _DbType & ". ( LibAdmLornetro.GenScriptsImpFldNT)")
+                    ObjTexte.Close()
                     Return "ERR_UNKNOWN_DATABASE_TYPE"
             End Select
         End If
@@ -257,17 +258,17 @@ Partial Public Class ServeurAppli
         ObjTexte.WriteLine("Rem *****************************************************")
         ObjTexte.WriteLine(" ")
         ' The single ">" creates or empties the list. Every line after it appends with ">>".
-        ObjTexte.WriteLine("echo List of seq files with sequence number > {0}\{1}", PathFilTmp, sLstSeq)
+        ObjTexte.WriteLine("echo List of seq files with sequence number > ""{0}\{1}""", PathFilTmp, sLstSeq)
         MyFic = New StreamReader(FldScriptDir & Config.PLATFORMSEP & sLstDat, Codage_8859_1)
         MyLu = MyFic.ReadLine()
         While Not MyLu Is Nothing
-            MyLu = MyLu.TrimEnd(".dat".ToCharArray()).ToUpper
+            MyLu = System.IO.Path.GetFileNameWithoutExtension(MyLu).ToUpper
             MyLu = MyLu & ".seq"
             ' Each table contributes its .seq file name followed by that file's contents, which is
             ' the layout RecupSeqVal searches by table name.
-            ObjTexte.WriteLine("echo {0} >> {2}\{1}", MyLu, sLstSeq, PathFilTmp)
-            ObjTexte.WriteLine("type {2}\{0} >> {2}\{1}", MyLu, sLstSeq, PathFilTmp)
-            ObjTexte.WriteLine("echo  >> {2}\{1}", MyLu, sLstSeq, PathFilTmp)
+            ObjTexte.WriteLine("echo {0} >> ""{2}\{1}""", MyLu, sLstSeq, PathFilTmp)
+            ObjTexte.WriteLine("type ""{2}\{0}"" >> ""{2}\{1}""", MyLu, sLstSeq, PathFilTmp)
+            ObjTexte.WriteLine("echo.>> ""{2}\{1}""", MyLu, sLstSeq, PathFilTmp)
 
             MyLu = MyFic.ReadLine()
         End While
@@ -329,7 +330,7 @@ Partial Public Class ServeurAppli
         MyLu = MyFic.ReadLine()
         MyLu2 = ""
         While Not MyLu Is Nothing
-            MyLu = UCase(MyLu.TrimEnd(".dat".ToCharArray()))
+            MyLu = UCase(System.IO.Path.GetFileNameWithoutExtension(MyLu))
 
             ' On recupere la valeur courant de la sequence ( une valeur vide tester)
             MyLu2 = RecupSeqVal(FldScriptDir & Config.PLATFORMSEP & sLstSeq, MyLu)
@@ -385,6 +386,8 @@ Partial Public Class ServeurAppli
                 MyLu = MyFic.ReadLine()
             Else
                 Tra.error("Error while retrieving tables sequence number in " & sLstSeq & " for table : " & MyLu & ". (LibAdmLornetro.GenScriptsImpFldNT)")
+                ObjTexte.Close()
+                MyFic.Close()
                 Return "ERR_SEQNUMBER_NOT_FOUND"
             End If
         End While
@@ -433,7 +436,7 @@ Partial Public Class ServeurAppli
         End If
 
         ' importer sur le serveur d'appli, le fichier .sql 
-        sRes = _adxAdmSolution.AdxSadfsqCli.copyFile(FldScriptDir & "\" & BatSeq & ".sql",
+        sRes = _adxAdmSolution.AdxSadfsqCli.copyFile(FldScriptDir & Config.PLATFORMSEP & BatSeq & ".sql",
                                                     PathFilTmp & "\" & BatSeq & ".sql")
         If (sRes = AdxServeur.CST_RESPONSE_OK) Then
             Tra.info("File " & BatSeq & ".sql sent on application server with success. (LibAdmLornetro.GenScriptsImpFldNT)")
