@@ -193,6 +193,7 @@ Partial Public Class ServeurAppli
 
             'Build srf processing script
             Tra.info("Processing srf files... (LibAdmAdonix.CreateSrfFiles)")
+            MessageTrace.Append("@echo off").Append(SepLigne)
             ' The first character of the folder path is the drive letter. "D:\Sage" gives the line
             ' "D:". The drive has to change first because cd alone does not switch drives in cmd.
             ' An empty path throws here and ends in ERR_CANT_CREATE_SRF_FILES.
