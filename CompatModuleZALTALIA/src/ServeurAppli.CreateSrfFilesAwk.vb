@@ -114,6 +114,7 @@ Partial Public Class ServeurAppli
             Tra.info("Processing srf files... (LibAdmAdonix.CreateSrfFiles)")
 
             If Me._adxAdmSolution.AdxSadfsqCli.PlateForm <> ConfigCST.CST_UNIX Then
+                strSrfScriptContent.Append("@echo off").Append(strCR)
                 ' cmd's cd does not change the current drive, so the drive letter is switched
                 ' first. This assumes strInputDir starts with a drive letter.
                 strSrfScriptContent.Append(strInputDir.Chars(0)).Append(":").Append(strCR)
@@ -148,9 +149,9 @@ Partial Public Class ServeurAppli
             ' uploaded and run.
             Do While strSrfFile IsNot Nothing
 
-                ' The ordinal, case-sensitive match strips only a lowercase ".srf". The bare
+                ' The case-insensitive match strips ".srf" in any letter case. The bare
                 ' name is later combined with .dat, .viw, .srf and .sr_.
-                If strSrfFile.EndsWith(".srf", StringComparison.Ordinal) Then
+                If strSrfFile.EndsWith(".srf", StringComparison.OrdinalIgnoreCase) Then
                     strSrfFile = strSrfFile.Substring(0, strSrfFile.Length - 4)
                 End If
 
