@@ -92,7 +92,8 @@ Partial Public Class ServeurAppli
             ' Only the first listed file is sampled, and the encoding of all files is decided
             ' from it. An empty listing makes ReadLine return Nothing, and the outer Catch
             ' turns that into ERR_CANT_CREATE_SRF_FILES.
-            Dim srfName As String = srfList.ReadLine.TrimEnd(".srf".ToCharArray)
+            Dim srfName As String = srfList.ReadLine
+            If srfName.EndsWith(".srf", System.StringComparison.Ordinal) Then srfName = srfName.Substring(0, srfName.Length - 4)
             srfList.Close()
 
             version = _adxAdmSolution.AdxSadfsqCli.getFile(dir_adm & "" + FSep + "" & _FldImpData & "" + FSep + "" & srfName & ".srf", response & Config.PLATFORMSEP & srfName & ".srf")
@@ -226,7 +227,7 @@ Partial Public Class ServeurAppli
                 _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
                 nbSrfFiles = nbSrfFiles + 1
 
-                srfName = srfName.TrimEnd(".srf".ToCharArray)
+                If srfName.EndsWith(".srf", System.StringComparison.Ordinal) Then srfName = srfName.Substring(0, srfName.Length - 4)
 
                 version = _adxAdmSolution.AdxSadfsqCli.readFile(dir_adm & "" + FSep + "" & _FldImpData & "" + FSep + "" & srfName & ".srf", output, AdxServeur.ENCODING_UTF_8)
                 ' Only the getFile result decides success. A failure gets exactly one retry
