@@ -309,7 +309,9 @@ Partial Public Class ServeurAppli
                                     Tra.error("Error when searching for dump file " & flgTmp & "  ... (LibAdmLornetro.RunValfilImpFldNT)")
                                     Tra.error(cmd_out)
                                     Tra.error(cmd_err)
+                                    Seq_writer.Close()
                                     _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
+                                    SetTableSpaceLogging("Logging")
                                     Return "ERR_DATABASE_DUMP_FILE"
                                 End If
                                 cmd_out = cmd_out.Trim
@@ -330,7 +332,9 @@ Partial Public Class ServeurAppli
                                 Else
                                     Tra.error("Error when searching for dump file " & flgTmp & "  ... (LibAdmLornetro.RunValfilImpFldNT)")
                                     Tra.error(cmd_out)
+                                    Seq_writer.Close()
                                     _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
+                                    SetTableSpaceLogging("Logging")
                                     Return "ERR_DATABASE_DUMP_FILE"
                                 End If
                             End If
@@ -341,7 +345,9 @@ Partial Public Class ServeurAppli
                         If Not flgTmp = Comm.Client.AdxServeur.CST_RESPONSE_OK Then
                             Tra.error("Could not find dump file " & fImpData & "  ... (LibAdmLornetro.RunValfilImpFldNT)")
                             Tra.error(flgTmp)
+                            Seq_writer.Close()
                             _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
+                            SetTableSpaceLogging("Logging")
                             Return "ERR_DATABASE_DUMP_FILE"
                         End If
 
@@ -390,6 +396,7 @@ Partial Public Class ServeurAppli
         Else
             _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
             Tra.error("Error when sending file " & sSeqFic & ".bat on application server : " & flgTmp & ". (LibAdmLornetro.GenerationScripsAppliNT)")
+            SetTableSpaceLogging("Logging")
             Return flgTmp
         End If
 
@@ -412,6 +419,7 @@ Partial Public Class ServeurAppli
         If Not flgTmp = Comm.Client.AdxServeur.CST_RESPONSE_OK Then
             _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
             Tra.error("Error while executing " & sSeqFic & ".bat : " & flgTmp & ". (LibAdmLornetro.RunValfilImpFldNT)" & vbCrLf & cmd_err)
+            SetTableSpaceLogging("Logging")
             Return flgTmp
         End If
         Tra.info("Execution of " & sSeqFic & ".bat done. (LibAdmLornetro.RunValfilImpFldNT)")
@@ -426,6 +434,7 @@ Partial Public Class ServeurAppli
                 _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
                 Tra.error("Error while loading data from dump file : " & flgTmp & ". (LibAdmLornetro.RunValfilImpFldNT)" & vbCrLf & cmd_err)
                 Tra.error("Please check file " & fPathLogImp & ". (LibAdmLornetro.RunValfilImpFldNT)")
+                SetTableSpaceLogging("Logging")
                 Return flgTmp
             End If
             Tra.info("Execution of data loading from dump file done. (LibAdmLornetro.RunValfilImpFldNT)")
