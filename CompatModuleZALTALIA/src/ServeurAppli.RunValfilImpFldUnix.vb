@@ -74,7 +74,7 @@ Partial Public Class ServeurAppli
             Tra.info("Valfil test performed with success. (LibAdmLornetro.RunValfilImpFldUnix)")
         End If
 
-        ' This is restored by SetTableSpaceLogging("Logging") before the two final returns.
+        ' This is restored by SetTableSpaceLogging("Logging") before every return that follows.
         SetTableSpaceLogging("Nologging")
         Tra.info("Loading database ... (LibAdmLornetro.RunValfilImpFldUnix)")
         _adxAdmSolution.AdxSadfsqCli.setLongTimeout()
@@ -115,7 +115,7 @@ Partial Public Class ServeurAppli
                 End Select
             End If
 
-            buffer = buffer.TrimEnd(".dat".ToCharArray())
+            If buffer.EndsWith(".dat", StringComparison.Ordinal) Then buffer = buffer.Substring(0, buffer.Length - 4)
 
             ' Table files must be uppercase. Any other casing is skipped with a warning and still
             ' counts in cmpt.
@@ -219,6 +219,7 @@ Partial Public Class ServeurAppli
         If r <> AdxServeur.CST_RESPONSE_OK OrElse stderr <> "" Then
             _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
             Tra.error("Error while executing " + seqFilScript + ".sh : " + r + ". (LibAdmLornetro.RunValfilImpFldUnix)" + vbCrLf + stderr)
+            SetTableSpaceLogging("Logging")
             Return r
         Else
             Tra.info("Execution of " + seqFilScript + ".sh done. (LibAdmLornetro.RunValfilImpFldUnix)")
@@ -273,6 +274,7 @@ Partial Public Class ServeurAppli
                             Tra.error(stdout)
                             Tra.error(stderr)
                             _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
+                            SetTableSpaceLogging("Logging")
                             Return "ERR_DATABASE_DUMP_FILE"
                         End If
 
@@ -296,6 +298,7 @@ Partial Public Class ServeurAppli
                             Tra.error("Error when searching for dump file " + r + "  ... (LibAdmLornetro.RunValfilImpFldUnix)")
                             Tra.error(stdout)
                             _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
+                            SetTableSpaceLogging("Logging")
                             Return "ERR_DATABASE_DUMP_FILE"
                         End If
 
@@ -309,6 +312,7 @@ Partial Public Class ServeurAppli
                     Tra.error("Could not find dump file " + dbdir + "  ... (LibAdmLornetro.RunValfilImpFldUnix)")
                     Tra.error(r)
                     _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
+                    SetTableSpaceLogging("Logging")
                     Return "ERR_DATABASE_DUMP_FILE"
                 Else
                     Tra.info("Found dump file " + dbdir + " ! (LibAdmLornetro.RunValfilImpFldUnix)")
