@@ -57,10 +57,12 @@ Partial Public Class ServeurAppli
 
         ' Only the first line of the list file is used. It must end in a four-character extension,
         ' so "ABC.srf" gives "ABC". An empty file or a shorter line fails here.
-        firstFic = fs.ReadLine
-        fileNoExt = firstFic.Substring(0, firstFic.Length - 4)
-
-        fs.Close()
+        Try
+            firstFic = fs.ReadLine
+            fileNoExt = firstFic.Substring(0, firstFic.Length - 4)
+        Finally
+            fs.Close()
+        End Try
 
         '--- GERER le fil valfil verification de la list
 
@@ -201,7 +203,7 @@ Partial Public Class ServeurAppli
         'R______0.FDE apres valfil -d ne doit plus exister
         resStatus = _adxAdmSolution.AdxSadfsqCli.isFileExist(wDirDossier & "\FIL\" & fileNoExt & ".fde")
         If resStatus = AdxServeur.CST_RESPONSE_OK Then
-            Tra.info("Error while checking valfil -d test on ACONSULT. (LibAdmAdonix.CheckValfilNT)")
+            Tra.error("Error while checking valfil -d test on ACONSULT. (LibAdmAdonix.CheckValfilNT)")
             Return "ERR_VALFIL_TEST"
         End If
 
