@@ -146,6 +146,7 @@ Partial Public Class ServeurAppli
 
                 Case Else
                     Tra.error("Unknown database type : " + _DbType + ". (LibAdmAdonix.GenerationScriptsAppliUnix)")
+                    sr.Close()
                     Return "ERR_UNKNOWN_DATABASE_TYPE"
             End Select
             ' Fields are separated by '#' and the main folder name appears twice. For example,
@@ -240,7 +241,7 @@ Partial Public Class ServeurAppli
                     ' Suppression pour 150 des fichiers adxora et adxodbc s'ils existent deja : on veut eviter une erreur des le debut, et ils seront regeneres
                     If _adxAdmSolution.AdxSadfsqCli.isFileExist(_FldDir + "/" + _FldImport + "/adxodbc") = AdxServeur.CST_RESPONSE_OK Then
 
-                        strCommand = "rm -f " + _FldDir + "/" + _FldImport + "/adxodbc" + vbCrLf
+                        strCommand = "rm -f " + _FldDir + "/" + _FldImport + "/adxodbc" + vbLf
 
                         strRep = _adxAdmSolution.AdxSadfsqCli.runCmd(strCommand, strResult, strError)
                         If strRep <> AdxServeur.CST_RESPONSE_OK OrElse strError <> "" Then
@@ -252,7 +253,7 @@ Partial Public Class ServeurAppli
                     If _adxAdmSolution.AdxSadfsqCli.isFileExist(_FldDir + "/" + _FldImport + "/adxora") = AdxServeur.CST_RESPONSE_OK Then
 
 
-                        strCommand = "rm -f " + _FldDir + "/" + _FldImport + "/adxora" + vbCrLf
+                        strCommand = "rm -f " + _FldDir + "/" + _FldImport + "/adxora" + vbLf
 
                         strRep = _adxAdmSolution.AdxSadfsqCli.runCmd(strCommand, strResult, strError)
                         If strRep <> AdxServeur.CST_RESPONSE_OK OrElse strError <> "" Then
@@ -297,11 +298,13 @@ Partial Public Class ServeurAppli
             Tra.info("Tables list from FILPLAT in main folder created. (LibAdmAdonix.GenerationScriptsAppliUnix)")
         Else
             Tra.error("Error while creating tables list from FILPLAT in main folder : " + strRep + ". (LibAdmAdonix.GenerationScriptsAppliUnix)" + vbCrLf + strError)
+            sr.Close()
             Return strRep
         End If
         strRep = _adxAdmSolution.AdxSadfsqCli.getFile(strDir + "/" + "_lstfil" + LCase(_MainFldName) + ".txt", res & Config.PLATFORMSEP & "_lstfil" & LCase(_MainFldName) & ".txt")
         If strRep <> AdxServeur.CST_RESPONSE_OK Then
             Tra.error("Error while retrieving tables list from FILPLAT in main folder : " + strRep + ". (LibAdmAdonix.GenerationScriptsAppliUnix)")
+            sr.Close()
             Return strRep
         End If
 
@@ -314,7 +317,7 @@ Partial Public Class ServeurAppli
         While buffer IsNot Nothing
 
             ' suppression sytstematique de l'extension du tableau
-            buffer = buffer.TrimEnd(".dat".ToCharArray)
+            If buffer.EndsWith(".dat") Then buffer = buffer.Substring(0, buffer.Length - 4)
 
             sr.Write("echo {0}@{1}" & vbLf, _FldNameMain, buffer)
             sr.Write("rm -f {0}/FIL/{1}.tra  > /dev/null 2>&1" & vbLf, _FldDirMain, buffer)
@@ -327,6 +330,8 @@ Partial Public Class ServeurAppli
                 sr.Write(" cp -f {0}/{1}.ora {2}/FIL/{1}.srf" & vbLf, strDir, buffer, _FldDirMain)
             Else
                 Tra.error("Unknown database type : " + _DbType + ". ( LibAdmAdonix.GenerationScriptsAppliUnix)")
+                reader.Close()
+                sr.Close()
                 Return "ERR_UNKNOWN_DATABASE_TYPE"
             End If
             sr.Write(" valfil -n " + _FldNameMain + " {1}" & vbLf, _FldDirMain, buffer)
