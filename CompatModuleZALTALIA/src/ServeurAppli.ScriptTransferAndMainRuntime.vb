@@ -108,7 +108,7 @@ Partial Public Class ServeurAppli
                 ' Any output on stderr counts as a failure, even when the command response is OK.
                 If strResult <> AdxServeur.CST_RESPONSE_OK OrElse strErr <> "" Then
                     Tra.error("Error while granting rights on file " + strDbScript + ".sh : " + strResult + ". (LibAdmAdonix.TransfertScriptsAppliUnix)" + vbCrLf + strErr)
-                    Return strResult
+                    Return If(strResult = AdxServeur.CST_RESPONSE_OK, strErr, strResult)
                 End If
             Else
                 Tra.error("Error when sending file " + strDbScript + ".sh on application server : " + strResult + ". (LibAdmAdonix.TransfertScriptsAppliUnix)")
@@ -182,9 +182,10 @@ Partial Public Class ServeurAppli
             Dim statusText As String
             For Each node In vNodeStatusRuntime
                 statusText = node.InnerText
-                ' Each status other than "ok" overwrites the footer, so the outcome follows the
-                ' last step in document order whose status is not "ok". If every status is "ok",
-                ' or there are no status nodes at all, "[End]" is kept and the result is OK.
+                ' A status other than "ok" decides the outcome: "warn" sets "[Warning]" unless an
+                ' earlier step already cleared the footer, and any other status clears it for
+                ' good. If every status is "ok", or there are no status nodes at all, "[End]" is
+                ' kept and the result is OK.
                 If node.InnerText = "ko" Then
                     strFooter = ""
                 ElseIf node.InnerText = "wait" Then
@@ -192,7 +193,9 @@ Partial Public Class ServeurAppli
                 ElseIf node.InnerText = "run" Then
                     strFooter = ""
                 ElseIf node.InnerText = "warn" Then
-                    strFooter = "[Warning]"
+                    If strFooter <> "" Then
+                        strFooter = "[Warning]"
+                    End If
                 ElseIf node.InnerText = "ok" Then
                 Else
                     strFooter = ""
