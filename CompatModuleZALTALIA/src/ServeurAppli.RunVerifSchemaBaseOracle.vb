@@ -58,6 +58,7 @@ Partial Public Class ServeurAppli
 
 
         strCmdSQL = ""
+        strCmdSQL = strCmdSQL & "connect system/" & BeldeLix.Console.Comm.Client.AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "     " & vbLf
         'On spool
         strCmdSQL = strCmdSQL & "spool " & strNewTnsFicLst & "     " & vbLf
         ' With headings and feedback off, the spool holds only data rows, so every nonblank line
@@ -139,12 +140,12 @@ Partial Public Class ServeurAppli
         ' same sqlplus command line.
         If _bNTiers And lcodeRetour = CST_RESPONSE_OK Then
             If CType(_adxAdmSolution, BeldeLix.Console.Comm.Client.AdxServeur).PlateForm = CST_UNIX Then
-                strCmdFic = strCmdFic & _DbHome & FSys & "bin" & FSys & "sqlplus -L system/" & BeldeLix.Console.Comm.Client.AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & strNewTnsFic
+                strCmdFic = strCmdFic & _DbHome & FSys & "bin" & FSys & "sqlplus /nolog @" & strNewTnsFic
             Else
-                strCmdFic = strCmdFic & _DbHome & FSys & "bin" & FSys & "sqlplus -L system/" & BeldeLix.Console.Comm.Client.AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & strNewTnsFic
+                strCmdFic = strCmdFic & _DbHome & FSys & "bin" & FSys & "sqlplus /nolog @" & strNewTnsFic
             End If
         Else
-            strCmdFic = strCmdFic & _DbHome & FSys & "bin" & FSys & "sqlplus -L system/" & BeldeLix.Console.Comm.Client.AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & strNewTnsFic
+            strCmdFic = strCmdFic & _DbHome & FSys & "bin" & FSys & "sqlplus /nolog @" & strNewTnsFic
         End If
 
         If CType(_adxAdmSolution, BeldeLix.Console.Comm.Client.AdxServeur).PlateForm() = CST_UNIX Then
@@ -158,7 +159,7 @@ Partial Public Class ServeurAppli
 
             ' The script must be made executable before runCmd can start it; the .cmd file on
             ' Windows needs no such step.
-            lcodeRetour = _adxAdmSolution.AdxSadfsqCli.runCmd("chmod 755 " & strNewTnsFicCmd & ".sh", stdout, instDebSSL)
+            lcodeRetour = _adxAdmSolution.AdxSadfsqCli.runCmd("chmod 700 " & strNewTnsFicCmd & ".sh " & strNewTnsFic, stdout, instDebSSL)
 
             ' Any text in instDebSSL counts as failure even when the return code is OK.
             If lcodeRetour <> CST_RESPONSE_OK Or Not instDebSSL = "" Then
