@@ -320,6 +320,14 @@ Partial Public Class ServeurAppli
                                 Tra.Info("found : " & lineTra)
                             End If
                             bAdonixExist = True
+                        ElseIf tab_lineTra(1) = pstrSchema + "_ADX" AndAlso tab_lineTra.Length < 4 Then
+                            ' The 8/2000 query returns only the login and role columns, so
+                            ' membership in <schema>_ADX is all that can be checked there.
+                            If cfg.BDEBUG Then
+                                Tra.Info("found : " & lineTra)
+                            End If
+                            bUserAdonixExist = True
+                            bAdminAdonixExist = True
                         ElseIf tab_lineTra(1) = pstrSchema + "_ADX" AndAlso tab_lineTra(2) = "ALTER" AndAlso tab_lineTra(3) = pstrSchema Then
                             If cfg.BDEBUG Then
                                 Tra.Info("found : " & lineTra)
