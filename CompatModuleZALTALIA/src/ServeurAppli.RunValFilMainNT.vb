@@ -109,7 +109,7 @@ Partial Public Class ServeurAppli
             End If
 
 
-            Fln_Str = Fln_Str.TrimEnd(extension.ToCharArray())
+            If Fln_Str.EndsWith(extension, StringComparison.Ordinal) Then Fln_Str = Fln_Str.Substring(0, Fln_Str.Length - extension.Length)
 
             StringBuilder = New StringBuilder()
             StringWriter = New StringWriter(StringBuilder)
@@ -119,7 +119,7 @@ Partial Public Class ServeurAppli
             StringWriter.WriteLine("Echo {0}@{1}", Me._FldNameMain, Fln_Str)
 
             ' Removes any earlier trace, so the size check below only sees output from this run.
-            StringWriter.WriteLine("del /F /Q {2}\FIL\{1}.tra > NUL 2>&1", Me._FldNameMain, Fln_Str, Me._FldDirMain, AdxMainFil)
+            StringWriter.WriteLine("del /F /Q ""{2}\FIL\{1}.tra"" > NUL 2>&1", Me._FldNameMain, Fln_Str, Me._FldDirMain, AdxMainFil)
 
             ' These steps run only when the table definition is already present in FIL.
             StringWriter.WriteLine("If Exist ""{0}\FIL\{1}.fde"" (", Me._FldDirMain, Fln_Str)
@@ -131,6 +131,7 @@ Partial Public Class ServeurAppli
                 Case "SQLSERVER"
                     StringWriter.WriteLine(" Copy ""{0}\{1}.ss7"" ""{2}\FIL\{1}.srf""", monRepertoire, Fln_Str, Me._FldDirMain)
                 Case Else
+                    objReader.Close()
                     Me.Tra.error("Unknown database type : " & Me._DbType & ". ( LibAdmAdonix.RunValFilMainNT)")
                     Me._adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
                     Return "ERR_UNKNOWN_DATABASE_TYPE"
@@ -158,8 +159,8 @@ Partial Public Class ServeurAppli
             StringWriter.WriteLine("Copy ""{0}\{1}.fde"" ""{2}\FIL\{1}.fde""", monRepertoire, Fln_Str, Me._FldDirMain)
             StringWriter.WriteLine("If Exist ""{0}\{1}.cfg"" Copy ""{0}\{1}.cfg"" ""{2}\FIL\{1}.cfg""", monRepertoire, Fln_Str, Me._FldDirMain)
 
-            StringWriter.WriteLine("VALFIL -s {0} {1} > {2}\FIL\{1}.tra", Me._FldNameMain, Fln_Str, Me._FldDirMain, AdxMainFil)
-            StringWriter.WriteLine("type {2}\FIL\{1}.tra", Me._FldNameMain, Fln_Str, Me._FldDirMain, AdxMainFil)
+            StringWriter.WriteLine("VALFIL -s {0} {1} > ""{2}\FIL\{1}.tra""", Me._FldNameMain, Fln_Str, Me._FldDirMain, AdxMainFil)
+            StringWriter.WriteLine("type ""{2}\FIL\{1}.tra""", Me._FldNameMain, Fln_Str, Me._FldDirMain, AdxMainFil)
 
             CmdText = StringBuilder.ToString()
 
@@ -217,7 +218,7 @@ Partial Public Class ServeurAppli
             End If
 
 
-            Plf_Str = Plf_Str.TrimEnd(extension.ToCharArray())
+            If Plf_Str.EndsWith(extension, StringComparison.Ordinal) Then Plf_Str = Plf_Str.Substring(0, Plf_Str.Length - extension.Length)
 
             StringBuilder = New StringBuilder()
             StringWriter = New StringWriter(StringBuilder)
@@ -234,15 +235,16 @@ Partial Public Class ServeurAppli
                 Case "SQLSERVER"
                     StringWriter.WriteLine("Copy ""{0}\{1}.ss7"" ""{2}\FIL\{1}.srf""", monRepertoirePlatsys, Plf_Str, Me._FldDirMain)
                 Case Else
+                    F_Plf_comp.Close()
                     Me.Tra.error("Unknown database type : " & Me._DbType & ". ( LibAdmAdonix.GenerationScripsAppliNT)")
                     Me._adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
                     Return "ERR_UNKNOWN_DATABASE_TYPE"
             End Select
 
             StringWriter.WriteLine("If Exist ""{0}\{1}.cfg"" Copy ""{0}\{1}.cfg"" ""{2}\FIL\{1}.cfg""", monRepertoirePlatsys, Plf_Str, Me._FldDirMain)
-            StringWriter.WriteLine("DEL /F /Q {2}\FIL\{1}.tra > NUL 2>&1", Me._FldNameMain, Plf_Str, Me._FldDirMain, AdxMainFil)
-            StringWriter.WriteLine("VALFIL -s {0} {1} > {2}\FIL\{1}.tra", Me._FldNameMain, Plf_Str, Me._FldDirMain, AdxMainFil)
-            StringWriter.WriteLine("type {2}\FIL\{1}.tra", Me._FldNameMain, Plf_Str, Me._FldDirMain, AdxMainFil)
+            StringWriter.WriteLine("DEL /F /Q ""{2}\FIL\{1}.tra"" > NUL 2>&1", Me._FldNameMain, Plf_Str, Me._FldDirMain, AdxMainFil)
+            StringWriter.WriteLine("VALFIL -s {0} {1} > ""{2}\FIL\{1}.tra""", Me._FldNameMain, Plf_Str, Me._FldDirMain, AdxMainFil)
+            StringWriter.WriteLine("type ""{2}\FIL\{1}.tra""", Me._FldNameMain, Plf_Str, Me._FldDirMain, AdxMainFil)
 
             CmdText = StringBuilder.ToString()
 
@@ -312,6 +314,7 @@ Partial Public Class ServeurAppli
                     Me._adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
                     Me._adxAdmSolution.AdxSadfsqCli.setLongTimeout()
                 End If
+                Me._adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
                 Return Resultat ' Resultat means error msg
             End If
 
