@@ -83,7 +83,7 @@ Partial Public Class ServeurAppli
                         Tra.info(currentCount.ToString + " tables loaded - " + percent.ToString + "% - " + line)
                 End Select
             End If
-            line = line.TrimEnd(ext.ToCharArray)
+            If line.EndsWith(ext, StringComparison.Ordinal) Then line = line.Substring(0, line.Length - ext.Length)
             Dim sb As New System.Text.StringBuilder()
             Dim wtr As New System.IO.StringWriter(sb)
             ' The script is joined with vbLf for the Unix shell. ORACLE_HOME is exported but not
@@ -110,6 +110,7 @@ Partial Public Class ServeurAppli
             Else
                 Tra.error("Unknown database type : " + _DbType + ". ( LibAdmLornetro.RunValFilMainUnix)")
                 _adxAdmSolution.AdxSadfsqCli.setDefaultTimeout()
+                FileList.Close()
                 Return "ERR_UNKNOWN_DATABASE_TYPE"
             End If
 
