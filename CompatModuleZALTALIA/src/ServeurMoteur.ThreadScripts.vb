@@ -76,10 +76,14 @@ Partial Public Class ServeurMoteur
                                     res = SqlNetOraAuthent(err)
                                     StepMaj(res)
                                 ElseIf Left(UCase(res), 4) = "WNG_" Then
-                                    ' After a warning the authentication result is discarded, so
-                                    ' the step stays a warning even if the authentication fails.
-                                    SqlNetOraAuthent(err)
-                                    StepMaj(res)
+                                    ' After a warning the step stays a warning if the
+                                    ' authentication succeeds; otherwise its result decides.
+                                    Dim resAuth As String = SqlNetOraAuthent(err)
+                                    If UCase(resAuth) = "OK" Then
+                                        StepMaj(res)
+                                    Else
+                                        StepMaj(resAuth)
+                                    End If
                                 Else
                                     StepMaj(res)
                                 End If
@@ -198,10 +202,14 @@ Partial Public Class ServeurMoteur
                                 res = SqlNetOraAuthent(err)
                                 StepMaj(res)
                             ElseIf Left(UCase(res), 4) = "WNG_" Then
-                                ' As on Windows, a warning from GenAdxvolumes is kept and the
-                                ' authentication result is ignored.
-                                SqlNetOraAuthent(err)
-                                StepMaj(res)
+                                ' As on Windows, a warning from GenAdxvolumes is kept when the
+                                ' authentication succeeds; otherwise its result decides.
+                                Dim resAuth As String = SqlNetOraAuthent(err)
+                                If UCase(resAuth) = "OK" Then
+                                    StepMaj(res)
+                                Else
+                                    StepMaj(resAuth)
+                                End If
                             Else
                                 StepMaj(res)
                             End If
