@@ -206,6 +206,7 @@ Partial Public Class ServeurMoteur
 
         ValAmp = TmpString & _AdxDir & "\bin;" & _AdxDir & "\ebin;" & _AdxDir & "\lib;%PATH%"
         KeyName = "PATH" : KeyValue = ValAmp
+        KeyValue = KeyValue.Replace("\", "\\")
         AEnv.WriteLine(Chr(34) & KeyName & Chr(34) & "=" & Chr(34) & KeyValue & Chr(34))
         ' Closing a StringWriter still lets ToString return the accumulated text, which is read
         ' just below.
@@ -262,14 +263,14 @@ Partial Public Class ServeurMoteur
             Tra.error("Error while retrieving Services file : " & StrRes & ". (LibAdmAdonix.UpdServicesFile)")
             Return "ERR_ADDING_SERVICE"
         End If
-        ReadSrv = New StreamReader(strComponentTmpPath & Config.PLATFORMSEP & "services")
+        ReadSrv = New StreamReader(strComponentTmpPath & Config.PLATFORMSEP & "services", Encoding.GetEncoding("ISO-8859-1"))
 
         ' The rewritten copy is always written as ISO-8859-1 and overwrites any earlier
         ' servicesnew.
         WriteSrv = New StreamWriter(strComponentTmpPath & Config.PLATFORMSEP & "servicesnew", False, Encoding.GetEncoding("ISO-8859-1"))
         LineServices = ReadSrv.ReadLine()
         While Not LineServices Is Nothing
-            TabPort = LineServices.Split()
+            TabPort = LineServices.Split(New Char() {}, System.StringSplitOptions.RemoveEmptyEntries)
 
             ' Lines with fewer than two whitespace-separated fields, such as blank lines, are
             ' copied unchanged.
