@@ -164,6 +164,7 @@ Partial Public Class ServeurMoteur
         ' Both a non-OK response and any text in retourSrvSql count as failure.
         If retour <> AdxServeur.CST_RESPONSE_OK Or retourSrvSql <> "" Then
             Tra.error("Error retreiving sgbd client version. (LibAdmAdonix.GenProfileUnix)" + vbCrLf + retourSrvSql)
+            monProfile.Close()
             Return "ERR_SGBD_CLIENT_VERSION"
         Else
             ' The client version is found by substring search in the sqlplus banner, and the
@@ -183,6 +184,7 @@ Partial Public Class ServeurMoteur
                 DbSVer = 2
             Else
                 Tra.error("Error retreiving sgbd client version. (LibAdmAdonix.GenProfileUnix)" + vbCrLf + retourSadfsq)
+                monProfile.Close()
                 Return "ERR_SGBD_CLIENT_VERSION"
             End If
         End If
