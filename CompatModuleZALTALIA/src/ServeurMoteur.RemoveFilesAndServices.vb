@@ -102,14 +102,14 @@ Partial Public Class ServeurMoteur
                 Dim words() As String
 
                 bEntryFound = False
-                reader = New StreamReader(sTmpDir & Config.PLATFORMSEP & "services")
+                reader = New StreamReader(CStr(sTmpDir & Config.PLATFORMSEP & "services"), System.Text.Encoding.GetEncoding("ISO-8859-1"))
                 writer = New StreamWriter(CStr(sTmpDir & Config.PLATFORMSEP & "servicesnew"), False, System.Text.Encoding.GetEncoding("ISO-8859-1"))
 
                 line = reader.ReadLine()
 
                 Do While Not line Is Nothing
 
-                    words = line.Split()
+                    words = line.Split(New Char() {}, StringSplitOptions.RemoveEmptyEntries)
 
                     ' Only lines whose first field is the runtime name and whose second field is
                     ' "<port>/tcp" are dropped; every other line is copied unchanged. For example,
@@ -247,14 +247,14 @@ Partial Public Class ServeurMoteur
             Dim words() As String
 
             bEntryFound = False
-            reader = New StreamReader(sTmpDir & Config.PLATFORMSEP & "services")
+            reader = New StreamReader(CStr(sTmpDir & Config.PLATFORMSEP & "services"), System.Text.Encoding.GetEncoding("ISO-8859-1"))
             writer = New StreamWriter(CStr(sTmpDir & Config.PLATFORMSEP & "servicesnew"), False, System.Text.Encoding.GetEncoding("ISO-8859-1"))
 
             line = reader.ReadLine()
 
             Do While Not line Is Nothing
 
-                words = line.Split()
+                words = line.Split(New Char() {}, StringSplitOptions.RemoveEmptyEntries)
                 If words.Length > 1 Then
 
 

@@ -55,6 +55,8 @@ Public Class ConfiguratorJobs
             rt.Status = CAdxComponentStatus.ACTIVE
             Assert.EndsWith("[End]", Runtime(h, rt, "/MAIN", "/drop").TrimEnd())
             Assert.False(SolutionHost.Listening(h.Port))
+            ' the services file line that the configuration added is gone
+            Assert.DoesNotContain(" " & h.Port & "/tcp", File.ReadAllText(Path.Combine(TestHost.AdxDir, ".host/etc/services")))
             Assert.False(File.Exists(rt.Path & "/.profile"))
             Assert.Null(h.Sol.ComponentRuntimeMain)
         End Using
