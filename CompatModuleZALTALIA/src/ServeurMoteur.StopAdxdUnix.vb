@@ -58,7 +58,7 @@ Partial Public Class ServeurMoteur
 			End If
 		Next
 		sADFsq.close()
-		serveur.setPort(_AdxPort)
+		serveur.setPort(sRuntimePort)
 		' An exception during the status check is reported as a failed stop.
 		Try
 			If isRuntimeStarted(serveur, cfg) Then
@@ -88,19 +88,22 @@ Partial Public Class ServeurMoteur
 		Dim sAdxdWhat As New BeldeLix.Console.Comm.Client.AdxdWhat(psrvRuntime.getHostName(), psrvRuntime.getPort(), psrvRuntime.getUser(), psrvRuntime.getPwd(), pConfig)
 		Dim sRetWhat As String
 
-		sRetWhat = sAdxdWhat.AskWhat(BeldeLix.Console.Comm.CommCST.CST_ADXDIR)
-		If sRetWhat.StartsWith(BeldeLix.Console.Comm.CommCST.CST_ERR_MESSAGE_PREFIX) Then
-			If sRetWhat = "ERR_CANT_LAUNCH" Then
-				Tra.warning("Service started but account " & psrvRuntime.getUser() & " could not connect : " & sRetWhat & ". (LibAdmAdonix.StopAdxdNT)")
-				Tra.warning("Please check the account " & psrvRuntime.getUser() & "for a valid account !")
+		Try
+			sRetWhat = sAdxdWhat.AskWhat(BeldeLix.Console.Comm.CommCST.CST_ADXDIR)
+			If sRetWhat.StartsWith(BeldeLix.Console.Comm.CommCST.CST_ERR_MESSAGE_PREFIX) Then
+				If sRetWhat = "ERR_CANT_LAUNCH" Then
+					Tra.warning("Service started but account " & psrvRuntime.getUser() & " could not connect : " & sRetWhat & ". (LibAdmAdonix.StopAdxdNT)")
+					Tra.warning("Please check the account " & psrvRuntime.getUser() & "for a valid account !")
+				End If
+				If sRetWhat = "ERR_CONNECT" OrElse sRetWhat = "ERR_CANT_OPEN" Then
+					bisStarted = False
+				End If
+			Else
+				psrvRuntime.PlateForm = sAdxdWhat.PlateForm
 			End If
-			If sRetWhat = "ERR_CONNECT" OrElse sRetWhat = "ERR_CANT_OPEN" Then
-				bisStarted = False
-			End If
-		Else
-			psrvRuntime.PlateForm = sAdxdWhat.PlateForm
-		End If
-		sAdxdWhat.close()
+		Finally
+			sAdxdWhat.close()
+		End Try
 
 		Return bisStarted
 	End Function
