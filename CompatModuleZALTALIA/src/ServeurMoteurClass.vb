@@ -192,7 +192,7 @@ Partial Public Class ServeurMoteur
         ' The check script goes to %ADXDIR%\tmp rather than to %3. Each select returns a row only
         ' when the user or file group is missing, so show_user_<folder>.log holds a "NOT FOUND"
         ' line only on failure.
-        scrAdcrapss7.WriteLine("echo use %2 						>> %REP_TMP%\show_user_%1.sql")
+        scrAdcrapss7.WriteLine("echo use %2 						> %REP_TMP%\show_user_%1.sql")
 
         scrAdcrapss7.WriteLine("echo go								>> %REP_TMP%\show_user_%1.sql")
         scrAdcrapss7.WriteLine()
@@ -339,7 +339,7 @@ Partial Public Class ServeurMoteur
         ' which receives it as %2.
         scrSs_Tables = New StreamWriter(RepEnv & Config.PLATFORMSEP & "ss_tables.sql", False, Codage_8859_1)
 
-        scrSs_Tables.WriteLine("@echo off")
+        scrSs_Tables.WriteLine("--")
         scrSs_Tables.WriteLine("--")
         scrSs_Tables.WriteLine("-- Appuyez sur la touche F5 pour excuter ce script, s.v.p.")
         scrSs_Tables.WriteLine("-- Please, use the F5 key to launch this script, s.v.p.")
