@@ -221,10 +221,10 @@ Partial Public Class ServeurAppli
         LineSeq = FileReader.ReadLine
         ResultSeq = ("")
         While Not (LineSeq Is Nothing)
-            ' TrimEnd with a character array strips any trailing run of '.', 'd', 'a' and 't', not
-            ' the literal suffix; "STOJOU.dat" becomes "STOJOU", which is then used for the SEQ_
-            ' name and the sequence lookup.
-            LineSeq = UCase(LineSeq.TrimEnd(".dat".ToCharArray))
+            ' Only the ".dat" suffix is dropped; "STOJOU.dat" becomes "STOJOU", which is then used
+            ' for the SEQ_ name and the sequence lookup.
+            If LineSeq.EndsWith(".dat", StringComparison.Ordinal) Then LineSeq = LineSeq.Substring(0, LineSeq.Length - 4)
+            LineSeq = UCase(LineSeq)
             ResultSeq = RecupSeqValUnix(TempDir & Config.PLATFORMSEP & LstcurSeqFil, LineSeq)
             If ResultSeq <> "WNG_SEQNUMBER_NOT_FOUND" Then
                 file.Write("/* Update sequence table for {0} */" & vbLf, LineSeq)

@@ -295,10 +295,8 @@ Partial Public Class ServeurAppli
 
         readerligne = ScriptFileReader.ReadLine
         Do While readerligne IsNot Nothing
-            ' TrimEnd strips every trailing '.', 'd', 'a' and 't' character rather than the
-            ' ".dat" suffix as a unit, and it is case-sensitive: "ITMMASTER.dat" gives
-            ' "ITMMASTER", but a lowercase name ending in one of those letters loses them too.
-            readerligne = readerligne.TrimEnd(".dat".ToCharArray())
+            ' Only a lowercase ".dat" suffix is dropped: "ITMMASTER.dat" gives "ITMMASTER".
+            If readerligne.EndsWith(".dat", StringComparison.Ordinal) Then readerligne = readerligne.Substring(0, readerligne.Length - 4)
             ' Order within each table block: the old .tra is removed. Only if FIL already
             ' holds the .fde is the structure copied and VALFIL -n and -d run. The .srf is
             ' then copied again unconditionally, before the .dat, the .fde and the optional
@@ -387,8 +385,8 @@ Partial Public Class ServeurAppli
 
         readerligne = ScriptFileReader.ReadLine
         Do While readerligne IsNot Nothing
-            ' The same rule applies with '.', 's', 'r' and 'f': "ADOCLOB.srf" gives "ADOCLOB".
-            readerligne = readerligne.TrimEnd(".srf".ToCharArray())
+            ' The same rule applies to ".srf": "ADOCLOB.srf" gives "ADOCLOB".
+            If readerligne.EndsWith(".srf", StringComparison.Ordinal) Then readerligne = readerligne.Substring(0, readerligne.Length - 4)
             script_file.WriteLine("Echo {0}@{1}", _FldNameMain, readerligne)
 
             Select Case UCase(_DbType)

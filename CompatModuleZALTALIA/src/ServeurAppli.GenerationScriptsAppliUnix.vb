@@ -387,7 +387,7 @@ Partial Public Class ServeurAppli
         reader = New StreamReader(res & Config.PLATFORMSEP & "_lstfilplatsys.txt", Codage_8859_1)
         buffer = reader.ReadLine
         While buffer IsNot Nothing
-            buffer = buffer.TrimEnd(".srf".ToCharArray)
+            If buffer.EndsWith(".srf", StringComparison.Ordinal) Then buffer = buffer.Substring(0, buffer.Length - 4)
 
             sr.Write("echo {0}@{1}" & vbLf, _FldNameMain, buffer)
 

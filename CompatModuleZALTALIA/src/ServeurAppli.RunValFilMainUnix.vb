@@ -193,7 +193,7 @@ Partial Public Class ServeurAppli
                         Tra.info(currentCount.ToString + " tables loaded - " + percent.ToString + "% - " + line)
                 End Select
             End If
-            line = line.TrimEnd(ext.ToCharArray)
+            If line.EndsWith(ext, StringComparison.Ordinal) Then line = line.Substring(0, line.Length - ext.Length)
             Dim sb As New System.Text.StringBuilder()
             Dim wtr As New System.IO.StringWriter(sb)
 

@@ -113,10 +113,7 @@ Partial Public Class ServeurAppli
                 End Select
             End If
 
-            ' This strips any trailing run of the characters '.', 'd', 'a' and 't', not the ".dat"
-            ' suffix as a unit. Upper-case names keep their last letters because only lower-case
-            ' letters are in the set.
-            fname = fname.TrimEnd(ext.ToCharArray)
+            If fname.EndsWith(ext, StringComparison.Ordinal) Then fname = fname.Substring(0, fname.Length - ext.Length)
 
             ' 16/03/07 : Case testing for table name
             If Not fname = fname.ToUpper Then
