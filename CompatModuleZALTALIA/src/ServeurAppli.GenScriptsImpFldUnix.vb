@@ -324,7 +324,7 @@ Partial Public Class ServeurAppli
         result = _adxAdmSolution.AdxSadfsqCli.runCmd(CmdLine, stdOut, stdErr)
         If result <> AdxServeur.CST_RESPONSE_OK OrElse stdErr <> "" Then
             Tra.error("Error while granting rights on file " & fileName & ".sh : " & result & ". (LibAdmAdonix.GenScriptsImpFldUnix)" & vbCrLf & stdErr)
-            Return result
+            Return If(result = AdxServeur.CST_RESPONSE_OK, stdErr, result)
         End If
 
         ' Copie du fichier du poste vers le serveur d'applications avec les proprietes DOS
