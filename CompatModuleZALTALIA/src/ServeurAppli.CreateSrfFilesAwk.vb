@@ -59,11 +59,9 @@ Partial Public Class ServeurAppli
         Dim strSrfScriptContent As New StringBuilder
         Try
             Tra.info("Using new style Srf generation. (LibAdmAdonix.CreateSrfFiles)")
-            ' #I9104 - T4852 - Conversion batch des tables fichiers - Génération massive des fichiers SRF à importer
-            ' On élimine les anciens srf en écrasant les caracteres accentués par des points (2000SR)
+            ' On élimine les anciens srf en écrasant les caracteres accentués par des points
             ' Pour éviter que cette opération ne renvoie une erreur si ces anciens fichiers sont absents, on la passe dans un cmd
 
-            ' #I9876 - T4852 - Optimisations traitement d'import analyse des srf errors
             ' la fonction de suppression des anciens srf a été déplacée avant la génération des nouvelles srf
             ' sinon elle écrase par erreur les nouveaux srf sur les sites où le code page Unix est UTF8
 
@@ -76,9 +74,6 @@ Partial Public Class ServeurAppli
             ' The response is not checked, so a failed delete does not stop generation.
             strResponse = Me._adxAdmSolution.AdxSadfsqCli.runCmd(strStatus, strReturnCmd, strException)
 
-            ' #I12371 - T5192 -- Import ERP types fichiers - Ajouter un warning pour les anomalies "à équilibrer"
-            ' Debut rajout 
-            ' Ajout du module de gestion d'erreurs de la génération des SRFs
 
             strStatus = Me._adxAdmSolution.AdxSadfsqCli.isFileExist(strInputDir & strFS & Me._FldImpData & strFS & "srf-errors.tra")
             If strStatus = AdxServeur.CST_RESPONSE_OK Then
@@ -91,11 +86,7 @@ Partial Public Class ServeurAppli
             End If
 
 
-            ' Fin 
 
-            ' #I12371 - T5192 -- Import ERP types fichiers - Ajouter un warning pour les anomalies "à équilibrer"
-            ' Debut rajout 
-            ' Ajout du module de gestion d'erreurs de la génération des SRFs
 
             ' On supprime le fichier srf-gen.tra pour éviter de le mailer à support en cas d'erreur par 
             ' rapport aux traces de Xprotocol précédentes (qui sont aussi dans ce répertoire)
@@ -109,7 +100,6 @@ Partial Public Class ServeurAppli
                 End If
             End If
 
-            'Fin 
 
             Tra.info("Processing srf files... (LibAdmAdonix.CreateSrfFiles)")
 
@@ -182,12 +172,11 @@ Partial Public Class ServeurAppli
                     End If 'sloSrfSize > 10MB
                 End If 'sloSrfSize <=0
 
-                ' If we are working on a unix platform we change | and & char 2000SR
+                ' If we are working on a unix platform we change | and & char
                 If Me._FldPlatform = ConfigCST.CST_UNIX Then
                     ' A table whose .viw file already exists is skipped; no .sr_ is produced
                     ' for it.
                     strSrfScriptContent.Append("if [ ! -f ").Append(strSrfFile).Append(".viw ]").Append(strCR).Append("     then ")
-                    ' Modif 25/04/2012 cf REG Dos Unix BUG_2000SR
                     If UCase(_DbType) = "ORACLE" Then
                         strSrfScriptContent.Append(strAwkExe).Append(" '/AdxFJ/ {print FILENAME >> (FILENAME "".v130"");}{ if (NR == 4 ) { z = substr ($0,1,1); if (""3"" == z || ""1"" == z || ""2"" == z ) print ""3\t" & strSrfSizeToUse & "\t\t"" ; else {print FILENAME "" : "" $0 >> ""srf-errors.tra""; print ""3\t" & strSrfSizeToUse & "\t\t"" ;}} else print $0 }' ").Append(strSrfFile).Append(".srf > ").Append(strSrfFile).Append(".sr_").Append(strCR)
                     ElseIf UCase(_DbType) = "SQLSERVER" Then
@@ -196,7 +185,6 @@ Partial Public Class ServeurAppli
                     strSrfScriptContent.Append("fi").Append(strCR)
                 Else
                     strSrfScriptContent.Append("IF NOT EXIST ").Append(strSrfFile).Append(".viw").Append(" ")
-                    ' Modif 25/04/2012 cf REG Dos Unix BUG_2000SR
                     If UCase(_DbType) = "ORACLE" Then
                         ' Same program as the Unix branch, quoted for cmd: the whole awk text
                         ' sits in double quotes and every inner quote is escaped as \" for
@@ -275,11 +263,7 @@ Partial Public Class ServeurAppli
             End If
 
 
-            ' #I12371 - T5192 -- Import ERP types fichiers - Ajouter un warning pour les anomalies "à équilibrer"
-            ' Debut modif 
-            ' Ajout du module de gestion d'erreurs de la génération des SRFs
             ' La génération est en erreur, mais il faut continuer pour traiter les srf-gen.tra
-            'Fin
 
         Catch ex As Exception
             Tra.error("Error : " + ex.Message + " - " + ex.Source + " (LibAdmAdonix.CreateSrfFiles)")
@@ -288,9 +272,6 @@ Partial Public Class ServeurAppli
             Return "ERR_CANT_CREATE_SRF_FILES"
         End Try
 
-        ' #I12371 - T5192 -- Import ERP types fichiers - Ajouter un warning pour les anomalies "à équilibrer"
-        ' Debut modif 
-        ' Ajout du module de gestion d'erreurs de la génération des SRFs
         If (sinSrfFilesError Or sinSrfFilesOK) Then
             ' On met un message bleu pas rouge
             Tra.warning("Warning : some srf files could not be processed. Please import concerned table manually in application. (LibAdmAdonix.CreateSrfFiles)")
@@ -301,7 +282,6 @@ Partial Public Class ServeurAppli
             Tra.info("Srf files process done.(LibAdmAdonix.CreateSrfFiles)")
             Return "OK"
         End If
-        'Fin
     End Function
 
 #End Region

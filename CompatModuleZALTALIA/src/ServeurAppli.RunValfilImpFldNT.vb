@@ -65,13 +65,11 @@ Partial Public Class ServeurAppli
         End If
         Tra.info("Valfil test performed with success. (LibAdmLornetro.RunValfilImpFldNT)")
 
-        ' added SetTableSpaceLogging -- start
         SetTableSpaceLogging("Nologging")
         Tra.info("Loading database ... (LibAdmLornetro.GenScriptsImpFldNT)")
         ' Every return after this point resets the default timeout, so new exit paths must do the
         ' same.
         _adxAdmSolution.AdxSadfsqCli.setLongTimeout()
-        ' -- end
 
         '-------------------- CALCUL DU NOMBRE DE TABLES ----------------------------------------------
         sSeq = "_lstfil" & LCase(_FldImport) & ".txt"

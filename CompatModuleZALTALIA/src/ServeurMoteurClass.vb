@@ -226,7 +226,6 @@ Partial Public Class ServeurMoteur
         scrAdcrapss7.WriteLine("")
         scrAdcrapss7.WriteLine(":VERIFSUITE")
 
-        'MODIF DU 10/02/2010
         scrAdcrapss7.WriteLine("REM -- ")
         scrAdcrapss7.WriteLine("REM Execution du script")
         scrAdcrapss7.WriteLine("REM ")
@@ -273,7 +272,6 @@ Partial Public Class ServeurMoteur
                 scrAdcrapss7.WriteLine("""{2}osql"" -U sa -S {1} -d %2 -i %3\ss_tables.sql -P {0}", _SqlInternalPwd, srvname, chtmp)
             End If
         End If
-        'FIN MODIF DU 10/02/2010
 
         scrAdcrapss7.WriteLine("goto fin")
         ' Batch labels are case-insensitive, so the "goto Usage" guards at the top reach this

@@ -201,7 +201,6 @@ Public Class SrvApplication
             _adxAdmSolution = New AdxAdmin(srvSol.getHostName(), srvSol.getPort(), srvSol.getUser(), srvSol.getPwd(), Cfg)
         End If
 
-        'Patch BAC-F4F-VJT
         If Not _adxAdmSolution.isServerConnected() Then
 
             ' A connection that is already open is kept, and connect is called only when
@@ -244,13 +243,11 @@ Public Class SrvApplication
         End If
 
 
-        'Patch BAC-F4F-VJT
         If _adxAdmAdxRuntime Is Nothing Then
             Dim srvRT As Serveur = ServeurProvider.getServeur(_adxSolution.ComponentRuntimeMain.ServerName, Cfg)
             _adxAdmAdxRuntime = New AdxAdmin(srvRT.getHostName(), srvRT.getPort(), srvRT.getUser(), srvRT.getPwd(), Cfg)
         End If
 
-        'Patch BAC-F4F-VJT
         If Not _adxAdmAdxRuntime.isServerConnected() Then
             Dim rep As String = _adxAdmAdxRuntime.connect()
             If rep <> AdxServeur.CST_RESPONSE_OK Then
@@ -417,7 +414,6 @@ Public Class SrvApplication
         tra.info("Information from adxinstalls.xml retrieved with success.")
         OutPut("Ok")
 
-        'Patch BAC-F4F-VJT
         If UCase(_adxSolution.ComponentDatabase.dictionnaryGet("component.database.installstatus")) <> "ACTIVE" Then
             ErrMess(ErrCode("ERR_DATABASE_NOT_ACTIVE"))
         End If
@@ -540,7 +536,7 @@ Public Class SrvApplication
 
                 tra.info("Update of solution.xml on application server ok.")
 
-                'Patch BAC-BBM-HVZ Supprimer FOLDERS.XML
+                'Supprimer FOLDERS.XML
                 If (sa.bConfigHttp = False) Then
                     Dim sFolderXmlPath As String = _adxSolution.ComponentApplication.Path
                     ' A path starting with "/" gets a forward-slash separator, and any other path
@@ -562,7 +558,6 @@ Public Class SrvApplication
                         tra.info("Delete of FOLDERS.xml on application server ok.")
                     End If
                 End If
-                'Patch BAC-BBM-HVZ
 
                 OutPut("Ok")
             Else
@@ -596,7 +591,6 @@ Public Class SrvApplication
 
 
     Private Sub LoadParams()
-        ' BAC-HG9-QHC Nettoyage : supprimer cette classe devenu inutile
     End Sub
 
     Private Function Params() As String
@@ -606,7 +600,6 @@ Public Class SrvApplication
         'Chargement Serveur Applicatif
         sa.FldServer = _adxSolution.ComponentApplication.ServerName
         FldReqSrv = ServeurProvider.getServeur(_adxSolution.ComponentApplication.ServerName, Cfg)
-        'Patch BAC-F4F-VJT
 
         Try
             _adxAdmAdxInstall = New AdxAdmin(FldReqSrv.getHostName(), FldReqSrv.getPort(), FldReqSrv.getUser(), FldReqSrv.getPwd(), Cfg)
@@ -621,7 +614,6 @@ Public Class SrvApplication
         ' so LaunchConfigurator will call close again.
         rep = _adxAdmAdxInstall.connect
         If rep <> AdxServeur.CST_RESPONSE_OK Then
-            ' BAC-D3Z-PKP UTF8
             _adxAdmAdxInstall.close()
 
             tra.error(_txtHelper.getText("errCantOpenServer"))
@@ -642,7 +634,6 @@ Public Class SrvApplication
         sa.DbServer = _adxSolution.ComponentDatabase.ServerName
         DbReqSrv = ServeurProvider.getServeur(_adxSolution.ComponentDatabase.ServerName, Cfg)
 
-        'Patch BAC-F4F-VJT
         If Boolean.Parse(_adxSolution.ComponentDatabase.dictionnaryGet("component.database.manualconf")) = False Then
             Try
                 _adxAdmAdxDatabase = New AdxAdmin(DbReqSrv.getHostName(), DbReqSrv.getPort(), DbReqSrv.getUser(), DbReqSrv.getPwd(), Cfg)
@@ -654,7 +645,6 @@ Public Class SrvApplication
             End Try
             rep = _adxAdmAdxDatabase.connect
             If rep <> AdxServeur.CST_RESPONSE_OK Then
-                'BAC-D3Z-PKP UTF8
                 _adxAdmAdxDatabase.close()
 
                 tra.error(_txtHelper.getText("errCantOpenServer"))
@@ -668,7 +658,6 @@ Public Class SrvApplication
 
         sa.DbName = _adxSolution.ComponentDatabase.Name
 
-        'Patch BAC-4YA-8NL
         sa.DbHome = _xmlComposantRuntime.SelectSingleNode("/module/runtime.odbc.dbhome").InnerText
 
         sa.ApacheDir = _xmlComposantApplication.SelectSingleNode("/module/application.http.apachedir").InnerText
@@ -681,7 +670,6 @@ Public Class SrvApplication
             sa.bConfigHttp = True
         End If
 
-        'Patch BAC-GMP-Z8C
 
         sa.HttpHostPublic = ""
         sa.HttpPortPublic = ""
@@ -700,7 +688,6 @@ Public Class SrvApplication
         sa.FldServer = _adxSolution.ComponentApplication.ServerName
         FldReqSrv = ServeurProvider.getServeur(_adxSolution.ComponentApplication.ServerName, Cfg)
 
-        'Patch BAC-F4F-VJT
         Try
             _adxAdmAdxInstall = New AdxAdmin(FldReqSrv.getHostName(), FldReqSrv.getPort(), FldReqSrv.getUser(), FldReqSrv.getPwd(), Cfg)
         Catch ex As Exception
@@ -711,7 +698,6 @@ Public Class SrvApplication
         End Try
         rep = _adxAdmAdxInstall.connect
         If rep <> AdxServeur.CST_RESPONSE_OK Then
-            'BAC-D3Z-PKP UTF8
             _adxAdmAdxInstall.close()
 
             tra.error(_txtHelper.getText("errCantOpenServer"))
@@ -725,7 +711,6 @@ Public Class SrvApplication
 
         sa.SolutionName = _adxSolution.Name
 
-        'Patch BAC-4YA-8NL
         sa.ApacheDir = _xmlComposantApplication.SelectSingleNode("/module/application.http.apachedir").InnerText
 
         Return "OK"
@@ -743,7 +728,6 @@ Public Class SrvApplication
         sa.FldServer = _adxSolution.ComponentApplication.ServerName
         FldReqSrv = ServeurProvider.getServeur(_adxSolution.ComponentApplication.ServerName, Cfg)
 
-        'Patch BAC-F4F-VJT
         Try
             _adxAdmAdxInstall = New AdxAdmin(FldReqSrv.getHostName(), FldReqSrv.getPort(), FldReqSrv.getUser(), FldReqSrv.getPwd(), Cfg)
         Catch ex As Exception
@@ -754,7 +738,6 @@ Public Class SrvApplication
         End Try
         rep = _adxAdmAdxInstall.connect
         If rep <> AdxServeur.CST_RESPONSE_OK Then
-            'BAC-D3Z-PKP UTF8
             _adxAdmAdxInstall.close()
 
             tra.error(_txtHelper.getText("errCantOpenServer"))
@@ -768,12 +751,10 @@ Public Class SrvApplication
 
         sa.SolutionName = _adxSolution.Name
 
-        'Patch BAC-4YA-8NL
         sa.ApacheDir = _xmlComposantApplication.SelectSingleNode("/module/application.http.apachedir").InnerText
         sa.HttpHostPublic = _xmlComposantApplication.SelectSingleNode("/module/application.http.hostnamepublic").InnerText
         sa.HttpPortPublic = _xmlComposantApplication.SelectSingleNode("/module/application.http.portpublic").InnerText
 
-        'Patch BAC-GMP-Z8C
         Try
             sa.HttpUncPath = _xmlComposantApplication.SelectSingleNode("/module/application.http.uncx3path").InnerText
         Catch ex As Exception
@@ -793,7 +774,6 @@ Public Class SrvApplication
 
         sa.FldServer = _adxSolution.ComponentApplication.ServerName
         FldReqSrv = ServeurProvider.getServeur(_adxSolution.ComponentApplication.ServerName, Cfg)
-        'Patch BAC-F4F-VJT
         Try
             _adxAdmAdxInstall = New AdxAdmin(FldReqSrv.getHostName(), FldReqSrv.getPort(), FldReqSrv.getUser(), FldReqSrv.getPwd(), Cfg)
         Catch ex As Exception
@@ -804,7 +784,6 @@ Public Class SrvApplication
         End Try
         rep = _adxAdmAdxInstall.connect
         If rep <> AdxServeur.CST_RESPONSE_OK Then
-            'BAC-D3Z-PKP UTF8
             _adxAdmAdxInstall.close()
             tra.error(_txtHelper.getText("errCantOpenServer"))
             tra.error(FldReqSrv.getHostName())
@@ -817,7 +796,6 @@ Public Class SrvApplication
 
         sa.SolutionName = _adxSolution.Name
 
-        'Patch BAC-4YA-8NL
         sa.FldImport = Args(i)
         sa.FldImpData = Args(i + 1)
         ' The comparison is case-insensitive against "TRUE", and any other text, including empty,
@@ -827,7 +805,6 @@ Public Class SrvApplication
         sa.DbServer = _adxSolution.ComponentDatabase.ServerName
         DbReqSrv = ServeurProvider.getServeur(_adxSolution.ComponentDatabase.ServerName, Cfg)
 
-        'Patch BAC-F4F-VJT
         If Boolean.Parse(_adxSolution.ComponentDatabase.dictionnaryGet("component.database.manualconf")) = False Then
             Try
                 _adxAdmAdxDatabase = New AdxAdmin(DbReqSrv.getHostName(), DbReqSrv.getPort(), DbReqSrv.getUser(), DbReqSrv.getPwd(), Cfg)
@@ -839,7 +816,6 @@ Public Class SrvApplication
             End Try
             rep = _adxAdmAdxDatabase.connect
             If rep <> AdxServeur.CST_RESPONSE_OK Then
-                'BAC-D3Z-PKP UTF8
                 _adxAdmAdxDatabase.close()
                 tra.error(_txtHelper.getText("errCantOpenServer"))
                 tra.error(DbReqSrv.getHostName())
@@ -939,7 +915,6 @@ Public Class SrvApplication
 
     End Sub
 
-    ' BAC-LXT-4MV suppr si verif patch ancienne console
     Private Function Progression() As String
         Return "OK"
     End Function
@@ -1124,7 +1099,7 @@ Public Class SrvApplication
         Cfg = pConfig
         _Ctrl = pCtrl
 
-        ' BAC-HG9-QHC Nettoyage : getText retourne déjà IText
+        ' getText retourne déjà IText
         _txtHelper = Resources.RessourceHelper.getText(Cfg)
         tra = New Traces.MonitoredMemoryTrace()
         _adxSolution = padxSol
@@ -1227,7 +1202,6 @@ Public Class SrvApplication
                 _adxAdmAdxRuntime.close()
             End If
 
-            ' Patch/Synchro BAC-DDQ-6T0
             ' Mise a jour horaire de fin du progess
             If Not Me.XmlProgress Is Nothing Then
                 ' This requires the progress document to contain /progress/header/endtime. It is
@@ -1260,7 +1234,6 @@ Public Class SrvApplication
                 tra.fatal(ex.StackTrace)
             End If
 
-            ' Patch/Synchro BAC-DDQ-6T0
             ' Mise a jour horaire de fin du progess
             If Not Me.XmlProgress Is Nothing Then
                 Me.XmlProgress.SelectSingleNode("/progress/header/endtime").InnerText = Date.Now.ToShortTimeString
