@@ -105,7 +105,7 @@ Partial Public Class ServeurAppli
         End If
 
 
-        If CType(_adxAdmSolution, AdxServeur).PlateForm = "UNIX" Then
+        If _adxAdmSolution.PlateForm = "UNIX" Then
             ' A trailing separator is trimmed so later joins do not double it, e.g.
             ' "C:\Apache\" becomes "C:\Apache", giving "C:\Apache\conf\httpd.conf".
             If _ApacheDir.EndsWith("/") Then _ApacheDir = _ApacheDir.Substring(0, _ApacheDir.Length - 1)
@@ -279,7 +279,7 @@ Partial Public Class ServeurAppli
                                 ' Cookies set by the backend for host:tomcat-port are
                                 ' rewritten to this server's host name and HTTP port, so the
                                 ' browser sends them back through the proxy.
-                                swApacheRunConfig.Write("        ProxyPassReverseCookieDomain """ & SolutionCmp.ServerName & ":" & SolutionCmp.dictionnaryGet("busobj.tomcat.port") & """ """ & CType(_adxAdmSolution, Serveur).getHostName() & ":" & HttpPort & """" & LineSep)
+                                swApacheRunConfig.Write("        ProxyPassReverseCookieDomain """ & SolutionCmp.ServerName & ":" & SolutionCmp.dictionnaryGet("busobj.tomcat.port") & """ """ & _adxAdmSolution.getHostName() & ":" & HttpPort & """" & LineSep)
                                 swApacheRunConfig.Write("        ProxyPassReverseCookiePath ""/"" """ & BOProxyPass & """" & LineSep)
                             Else
                                 swApacheRunConfig.Write("    <Location " & BOProxyPass & ">" & LineSep)
@@ -557,7 +557,7 @@ Partial Public Class ServeurAppli
         _xmlComposantApplication.SelectSingleNode("/module/application.http.port").InnerText = _HttpPort
         ' e.g. "appsrv:80/Lornetro_PROD". When _bDrop is set, _HttpAlias keeps whatever value
         ' the field already held.
-        _xmlComposantApplication.SelectSingleNode("/module/application.http.url").InnerText = CType(_adxAdmSolution, Serveur).getHostName() + ":" + _HttpPort + _HttpAlias
+        _xmlComposantApplication.SelectSingleNode("/module/application.http.url").InnerText = _adxAdmSolution.getHostName() + ":" + _HttpPort + _HttpAlias
 
         'Stop et start du servier apache
         Select Case UCase(_FldPlatform)

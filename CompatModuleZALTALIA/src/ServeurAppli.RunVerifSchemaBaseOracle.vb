@@ -41,7 +41,7 @@ Partial Public Class ServeurAppli
         lcodeRetour = "OK"
         ' The separator follows the remote server platform; the local copy uses Config.PLATFORMSEP
         ' instead.
-        If CType(_adxAdmSolution, BeldeLix.Console.Comm.Client.AdxServeur).PlateForm() = CST_UNIX Then
+        If _adxAdmSolution.PlateForm() = CST_UNIX Then
             FSys = "/"
         Else
             FSys = "\"
@@ -110,7 +110,7 @@ Partial Public Class ServeurAppli
 
         strCmdFic = ""
 
-        If CType(_adxAdmSolution, BeldeLix.Console.Comm.Client.AdxServeur).PlateForm() = CST_UNIX Then
+        If _adxAdmSolution.PlateForm() = CST_UNIX Then
             ' An existing .profile is sourced in place of the explicit exports, and TWO_TASK is
             ' then not set.
             lcodeRetour = _adxAdmSolution.AdxSadfsqCli.isFileExist(_AdxDir & "/.profile")
@@ -139,7 +139,7 @@ Partial Public Class ServeurAppli
         ' lcodeRetour here still holds the isFileExist result, and all three branches build the
         ' same sqlplus command line.
         If _bNTiers And lcodeRetour = CST_RESPONSE_OK Then
-            If CType(_adxAdmSolution, BeldeLix.Console.Comm.Client.AdxServeur).PlateForm = CST_UNIX Then
+            If _adxAdmSolution.PlateForm = CST_UNIX Then
                 strCmdFic = strCmdFic & _DbHome & FSys & "bin" & FSys & "sqlplus /nolog @" & strNewTnsFic
             Else
                 strCmdFic = strCmdFic & _DbHome & FSys & "bin" & FSys & "sqlplus /nolog @" & strNewTnsFic
@@ -148,7 +148,7 @@ Partial Public Class ServeurAppli
             strCmdFic = strCmdFic & _DbHome & FSys & "bin" & FSys & "sqlplus /nolog @" & strNewTnsFic
         End If
 
-        If CType(_adxAdmSolution, BeldeLix.Console.Comm.Client.AdxServeur).PlateForm() = CST_UNIX Then
+        If _adxAdmSolution.PlateForm() = CST_UNIX Then
             lcodeRetour = _adxAdmSolution.AdxSadfsqCli.putFile(strNewTnsFicCmd & ".sh", strCmdFic)
 
             If lcodeRetour <> CST_RESPONSE_OK Then
@@ -182,7 +182,7 @@ Partial Public Class ServeurAppli
         ' Outside debug mode the scripts are removed before the run result is checked, so they go
         ' even when the run failed.
         If cfg.BDEBUG = False Then
-            If CType(_adxAdmSolution, BeldeLix.Console.Comm.Client.AdxServeur).PlateForm() = CST_UNIX Then
+            If _adxAdmSolution.PlateForm() = CST_UNIX Then
                 _adxAdmSolution.AdxSadfsqCli.delFile(strNewTnsFicCmd & ".sh")
             Else
                 _adxAdmSolution.AdxSadfsqCli.delFile(strNewTnsFicCmd & ".cmd")

@@ -1065,7 +1065,7 @@ Partial Public Class ServeurAppli
         Dim SolutionInfo As String
         Dim Sep As String
 
-        If CType(_adxAdmSolution, AdxServeur).PlateForm = ConfigCST.CST_UNIX Then
+        If _adxAdmSolution.PlateForm = ConfigCST.CST_UNIX Then
             Sep = "/"
         Else
             Sep = "\"

@@ -52,7 +52,7 @@ Partial Public Class ServeurAppli
         LFhDir = _FldDir & "\" & _FldImport & "\adxora"
         LNomFicSql = _adxAdmSolution.StrAdxDirTmp & "\loggingmode.sql"
         ' A Unix server needs "/" in both the adxora path and the temporary SQL script path.
-        If CType(_adxAdmSolution, AdxServeur).PlateForm = ConfigCST.CST_UNIX Then
+        If _adxAdmSolution.PlateForm = ConfigCST.CST_UNIX Then
             SepDir = "/"
             LFhDir = _FldDir & "/" & _FldImport & "/adxora"
             LNomFicSql = _adxAdmSolution.StrAdxDirTmp & "/loggingmode.sql"
@@ -145,7 +145,7 @@ Partial Public Class ServeurAppli
                     Return "ERR_CANT_WRITE_SQL_FILE"
                 End If
                 LLogFic = ""
-                If CType(_adxAdmSolution, AdxServeur).PlateForm = ConfigCST.CST_UNIX Then
+                If _adxAdmSolution.PlateForm = ConfigCST.CST_UNIX Then
                     ' Loads the server environment in the same shell before sqlplus is called.
                     LLogFic &= ". " & _AdxDir & "/.profile" & ControlChars.Lf
                     ' -L makes sqlplus try the logon only once instead of prompting again on
@@ -172,7 +172,7 @@ Partial Public Class ServeurAppli
                     If pstrLoggingMode = "Nologging" Then
                         Tra.info("Checking whether valfil accepting nologging mode ... (LibAdmLornetro.SetTableSpaceLogging)")
                         LLogFic = ""
-                        If CType(_adxAdmSolution, AdxServeur).PlateForm = ConfigCST.CST_UNIX Then
+                        If _adxAdmSolution.PlateForm = ConfigCST.CST_UNIX Then
                             LLogFic &= ". " & _AdxDir & "/.profile" & ControlChars.Lf
                             ' valfil is run without arguments so that its usage text can be
                             ' scanned for the -g option.
@@ -224,7 +224,7 @@ Partial Public Class ServeurAppli
                             Return "ERR_CANT_WRITE_SQL_FILE"
                         End If
                         LLogFic = ""
-                        If CType(_adxAdmSolution, AdxServeur).PlateForm = ConfigCST.CST_UNIX Then
+                        If _adxAdmSolution.PlateForm = ConfigCST.CST_UNIX Then
                             LLogFic &= ". " & _AdxDir & "/.profile" & ControlChars.Lf
                             LLogFic &= "sqlplus -L system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & LNomFicSql & ControlChars.Lf
                         Else

@@ -102,8 +102,8 @@ Partial Public Class ServeurMoteur
                 Dim words() As String
 
                 bEntryFound = False
-                reader = New StreamReader(CStr(sTmpDir & Config.PLATFORMSEP & "services"), System.Text.Encoding.GetEncoding("ISO-8859-1"))
-                writer = New StreamWriter(CStr(sTmpDir & Config.PLATFORMSEP & "servicesnew"), False, System.Text.Encoding.GetEncoding("ISO-8859-1"))
+                reader = New StreamReader(sTmpDir & Config.PLATFORMSEP & "services", System.Text.Encoding.GetEncoding("ISO-8859-1"))
+                writer = New StreamWriter(sTmpDir & Config.PLATFORMSEP & "servicesnew", False, System.Text.Encoding.GetEncoding("ISO-8859-1"))
 
                 line = reader.ReadLine()
 
@@ -140,7 +140,7 @@ Partial Public Class ServeurMoteur
                 ' unchanged Services file is never rewritten.
                 If bEntryFound Then
 
-                    returncode = _adxAdmAdxInstall.AdxSadfsqCli.copyFile(CStr(sTmpDir & Config.PLATFORMSEP & "servicesnew"), sFile)
+                    returncode = _adxAdmAdxInstall.AdxSadfsqCli.copyFile(sTmpDir & Config.PLATFORMSEP & "servicesnew", sFile)
                     If Not returncode = AdxServeur.CST_RESPONSE_OK Then
                         Tra.warning("Error while sending Services file : " & returncode & ". (LibAdmLornetro.RemoveFilesUnix)")
                         bError = True
@@ -247,8 +247,8 @@ Partial Public Class ServeurMoteur
             Dim words() As String
 
             bEntryFound = False
-            reader = New StreamReader(CStr(sTmpDir & Config.PLATFORMSEP & "services"), System.Text.Encoding.GetEncoding("ISO-8859-1"))
-            writer = New StreamWriter(CStr(sTmpDir & Config.PLATFORMSEP & "servicesnew"), False, System.Text.Encoding.GetEncoding("ISO-8859-1"))
+            reader = New StreamReader(sTmpDir & Config.PLATFORMSEP & "services", System.Text.Encoding.GetEncoding("ISO-8859-1"))
+            writer = New StreamWriter(sTmpDir & Config.PLATFORMSEP & "servicesnew", False, System.Text.Encoding.GetEncoding("ISO-8859-1"))
 
             line = reader.ReadLine()
 
@@ -282,7 +282,7 @@ Partial Public Class ServeurMoteur
 
             If bEntryFound Then
 
-                returncode = _adxAdmAdxInstall.AdxSadfsqCli.copyFile(CStr(sTmpDir & Config.PLATFORMSEP & "servicesnew"), sFile)
+                returncode = _adxAdmAdxInstall.AdxSadfsqCli.copyFile(sTmpDir & Config.PLATFORMSEP & "servicesnew", sFile)
                 If Not returncode = AdxServeur.CST_RESPONSE_OK Then
                     Tra.warning("Error while sending Services file : " & returncode & ". (LibAdmLornetro.RemoveFilesUnix)")
                     bError = True
