@@ -31,7 +31,7 @@ Partial Public Class ServeurAppli
         Dim fLogSrvDir As String
         Dim fImpDataPath As String
         Dim fPathSql As String
-        Dim pwdDba As String
+        Dim sourceSchema As String
         Dim pwdSys As String
         Dim Obj_writer As StringWriter
         Dim Str_Builder As StringBuilder
@@ -321,9 +321,9 @@ Partial Public Class ServeurAppli
                                     ' The source schema is the part of the file name before the
                                     ' first dot, e.g. "PROD.pdmp" gives
                                     ' remap_schema=PROD:<import>.
-                                    pwdDba = fImpData.Split(CChar(".")).GetValue(0)
+                                    sourceSchema = fImpData.Split(CChar(".")).GetValue(0)
                                     impCmd &= "%ORACLE_HOME%\bin\impdp.exe  system/" & pwdSys & " logfile=" & _FldImport _
-                                    & ".log directory=" & _FldImport & "_" & _FldImpData & " dumpfile=" & fImpData & " remap_schema=" & pwdDba & ":" & _FldImport & " content=DATA_ONLY 2>&1 " & vbCrLf
+                                    & ".log directory=" & _FldImport & "_" & _FldImpData & " dumpfile=" & fImpData & " remap_schema=" & sourceSchema & ":" & _FldImport & " content=DATA_ONLY 2>&1 " & vbCrLf
                                 Else
                                     Tra.error("Error when searching for dump file " & flgTmp & "  ... (LibAdmLornetro.RunValfilImpFldNT)")
                                     Tra.error(cmd_out)
@@ -360,19 +360,19 @@ Partial Public Class ServeurAppli
                 Seq_writer.Close()
             Case "SQLSERVER"
                 Dim writer As StreamWriter
-                Dim oSrv As Object
-                Dim oInst As Object
+                Dim binnDir As Object
+                Dim serverInstance As Object
 
                 writer = New StreamWriter(fPathSql & "\" & sSeqFic & ".bat", False, Codage_8859_1)
                 writer.WriteLine(" ")
-                oSrv = _DbHome & "\binn\"
+                binnDir = _DbHome & "\binn\"
                 ' The default instance is reached without -S; a named instance needs -S
                 ' server\instance.
                 If _SqlInstance = "MSSQLSERVER" Then
-                    writer.WriteLine("""{3}osql"" /U sa /P %1 /d {0} /i ""{1}\{4}.sql""", _SqlBase, fImpDataPath, _FldImport, oSrv, sSeqFic)
+                    writer.WriteLine("""{3}osql"" /U sa /P %1 /d {0} /i ""{1}\{4}.sql""", _SqlBase, fImpDataPath, _FldImport, binnDir, sSeqFic)
                 Else
-                    oInst = _DbServer & "\" & _SqlInstance
-                    writer.WriteLine("""{0}osql"" -S {1} /U sa /P %1 /d {2} /i ""{3}\{5}.sql""", oSrv, oInst, _SqlBase, fImpDataPath, _FldImport, sSeqFic)
+                    serverInstance = _DbServer & "\" & _SqlInstance
+                    writer.WriteLine("""{0}osql"" -S {1} /U sa /P %1 /d {2} /i ""{3}\{5}.sql""", binnDir, serverInstance, _SqlBase, fImpDataPath, _FldImport, sSeqFic)
                 End If
                 writer.Close()
 

@@ -35,7 +35,7 @@ Partial Public Class ServeurAppli
 
         Dim lcodeRetour As Object
         Dim foncRet As String
-        Dim instDebSSL As String
+        Dim stderr As String
 
         foncRet = "OK"
         lcodeRetour = "OK"
@@ -159,16 +159,16 @@ Partial Public Class ServeurAppli
 
             ' The script must be made executable before runCmd can start it; the .cmd file on
             ' Windows needs no such step.
-            lcodeRetour = _adxAdmSolution.AdxSadfsqCli.runCmd("chmod 700 " & strNewTnsFicCmd & ".sh " & strNewTnsFic, stdout, instDebSSL)
+            lcodeRetour = _adxAdmSolution.AdxSadfsqCli.runCmd("chmod 700 " & strNewTnsFicCmd & ".sh " & strNewTnsFic, stdout, stderr)
 
-            ' Any text in instDebSSL counts as failure even when the return code is OK.
-            If lcodeRetour <> CST_RESPONSE_OK Or Not instDebSSL = "" Then
+            ' Any text in stderr counts as failure even when the return code is OK.
+            If lcodeRetour <> CST_RESPONSE_OK Or Not stderr = "" Then
                 _adxAdmSolution.AdxSadfsqCli.delFile(strNewTnsFic)
-                Tra.error("Error sending command file for tablespace checking. " & lcodeRetour & " (LibAdmAdonix.RunVerifSchemaBaseOracle)" & CrLf & instDebSSL)
+                Tra.error("Error sending command file for tablespace checking. " & lcodeRetour & " (LibAdmAdonix.RunVerifSchemaBaseOracle)" & CrLf & stderr)
                 Return "ERR_CHECK_TABLESPACE"
             End If
 
-            lcodeRetour = _adxAdmSolution.AdxSadfsqCli.runCmd(strNewTnsFicCmd & ".sh", stdout, instDebSSL)
+            lcodeRetour = _adxAdmSolution.AdxSadfsqCli.runCmd(strNewTnsFicCmd & ".sh", stdout, stderr)
         Else
             lcodeRetour = _adxAdmSolution.AdxSadfsqCli.putFile(strNewTnsFicCmd & ".cmd", strCmdFic)
             If lcodeRetour <> CST_RESPONSE_OK Then
@@ -176,7 +176,7 @@ Partial Public Class ServeurAppli
                 Tra.error("Error sending command file for tablespace checking. " & lcodeRetour & " (LibAdmAdonix.RunVerifSchemaBaseOracle)")
                 Return "ERR_CHECK_TABLESPACE"
             End If
-            lcodeRetour = _adxAdmSolution.AdxSadfsqCli.runCmd(strNewTnsFicCmd & ".cmd", stdout, instDebSSL)
+            lcodeRetour = _adxAdmSolution.AdxSadfsqCli.runCmd(strNewTnsFicCmd & ".cmd", stdout, stderr)
         End If
 
         ' Outside debug mode the scripts are removed before the run result is checked, so they go
@@ -189,8 +189,8 @@ Partial Public Class ServeurAppli
             End If
             _adxAdmSolution.AdxSadfsqCli.delFile(strNewTnsFic)
         End If
-        If lcodeRetour <> CST_RESPONSE_OK Or instDebSSL <> "" Then
-            Tra.error("Error lauching sql file for tablespace checking. " & lcodeRetour & " (LibAdmAdonix.RunVerifSchemaBaseOracle)" & CrLf & stdout & CrLf & instDebSSL)
+        If lcodeRetour <> CST_RESPONSE_OK Or stderr <> "" Then
+            Tra.error("Error lauching sql file for tablespace checking. " & lcodeRetour & " (LibAdmAdonix.RunVerifSchemaBaseOracle)" & CrLf & stdout & CrLf & stderr)
             Return "ERR_CHECK_TABLESPACE"
         End If
 
