@@ -79,11 +79,7 @@ Partial Public Class ServeurMoteur
                                     ' After a warning the step stays a warning if the
                                     ' authentication succeeds; otherwise its result decides.
                                     Dim resAuth As String = SqlNetOraAuthent(err)
-                                    If UCase(resAuth) = "OK" Then
-                                        StepMaj(res)
-                                    Else
-                                        StepMaj(resAuth)
-                                    End If
+                                    StepMaj(If(UCase(resAuth) = "OK", res, resAuth))
                                 Else
                                     StepMaj(res)
                                 End If
@@ -205,11 +201,7 @@ Partial Public Class ServeurMoteur
                                 ' As on Windows, a warning from GenAdxvolumes is kept when the
                                 ' authentication succeeds; otherwise its result decides.
                                 Dim resAuth As String = SqlNetOraAuthent(err)
-                                If UCase(resAuth) = "OK" Then
-                                    StepMaj(res)
-                                Else
-                                    StepMaj(resAuth)
-                                End If
+                                StepMaj(If(UCase(resAuth) = "OK", res, resAuth))
                             Else
                                 StepMaj(res)
                             End If
