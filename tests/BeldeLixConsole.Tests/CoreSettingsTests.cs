@@ -40,6 +40,20 @@ namespace BeldeLix.Console.Tests
 			CoreUi.OnModal("MessageBoxForm", f => f.DialogResult = DialogResult.Yes);
 			panel.ClickMnuCancel(null, null);
 			Assert.Contains("<port>1819</port>", File.ReadAllText(file));
+
+			// a refresh of the default configuration reloads every key it showed, one without its prefix too
+			cfg.SetValue("console.width", "800");
+			panel = new AdxConfigPanel(new CVirtualConsole(), cfg);
+			((IModuleResultPane) panel).load();
+			tabs = CoreUi.Find<TabControl>(panel, "tabControl1");
+			tabs.SelectedTab = tabs.TabPages["global"];
+			keys = (DataTable) tabs.SelectedTab.Tag;
+			int rows = keys.Rows.Count;
+			setPort(keys, "1900");
+			CoreUi.OnModal("MessageBoxForm", f => f.DialogResult = DialogResult.Yes);
+			panel.ClickMnuRefresh(null, null);
+			cfg.delValue("console.width");
+			Assert.Equal(rows, keys.Rows.Count);
 		}
 	}
 }

@@ -261,7 +261,7 @@ namespace BeldeLix.Console.AdxScreens
 					{
 						if (! _key.StartsWith(ConfigCST.CST_CONSTANT_PREFIX))
 						{
-							if (_key.StartsWith("config." + _curTabName + ".") || _key == ConfigCST.CST_DEFAULT_CONFIG)
+							if (_key.StartsWith("config." + _curTabName + ".") || _curTabName == ConfigCST.CST_DEFAULT_CONFIG)
 							{
 								DataRow _dr;
 								_dr = _dtParams.NewRow();
