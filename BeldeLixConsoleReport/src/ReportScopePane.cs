@@ -462,6 +462,9 @@ namespace BeldeLix.Console.Report
 						}
 					}
 					
+					// An old server whose lock was not released stays recorded, and no other is locked.
+					if (oldSelectedElement != null)
+						return;
 				}
 				
 				if (newElemName != null && newElemName != "") {
@@ -563,6 +566,9 @@ namespace BeldeLix.Console.Report
 						}
 					}
 					
+					// An old server whose lock was not released stays recorded, and no other is locked.
+					if (oldSelectedElement != null)
+						return;
 				}
 				
 				if (newElemName != null && newElemName != "") {
@@ -653,6 +659,9 @@ namespace BeldeLix.Console.Report
 						}
 					}
 					
+					// An old server whose lock was not released stays recorded, and no other is locked.
+					if (oldSelectedElement != null)
+						return;
 				}
 				
 				if (newElemName != null && newElemName != "") {
@@ -748,6 +757,9 @@ namespace BeldeLix.Console.Report
 					}
 				}
 				
+				// An old server whose lock was not released stays recorded, and no other is locked.
+				if (oldSelectedElement != null)
+					return;
 			}
 			
 			if (newElemName != null && newElemName != "") {
@@ -861,6 +873,9 @@ namespace BeldeLix.Console.Report
 					}
 				}
 				
+				// An old server whose lock was not released stays recorded, and no other is locked.
+				if (oldSelectedElement != null)
+					return;
 			}
 			
 			if (newElemName != null && newElemName != "") {

@@ -1,6 +1,8 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
 using System.Xml;
 using BeldeLix.Console.AdxComponents;
@@ -105,6 +107,31 @@ namespace BeldeLix.Console.Tests
 			_module.ReportScopePane.DelReportServer(null, null);
 			reports.Load(_module.CST_REPORT_FILE);
 			Assert.Equal(0, reports.DocumentElement.ChildNodes.Count);
+		}
+
+		[Fact]
+		public void ALockThatCannotBeReleasedIsReleasedAtTheNextSwitch()
+		{
+			string path2 = CoreUi.Component("R2");
+			File.Delete(Path.Combine(path2, "lock.lck"));
+			File.WriteAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml"), File.ReadAllText(Path.Combine(TestHost.AdxDir, "inst/adxinstalls.xml")).Replace("</install>",
+				"<module name=\"R2\" type=\"V6\" family=\"REPORT\"><component.report.servername>localhost</component.report.servername><component.report.path>" + path2
+				+ "</component.report.path><component.report.version>V7</component.report.version><component.report.installstatus>idle</component.report.installstatus></module></install>"));
+			AddR1();
+			CoreUi.Install("R2");
+			_module.ReportScopePane.NewReportServer(null, null);
+			Assert.False(File.Exists(Path.Combine(_path, "lock.lck")));
+			MethodInfo open = _module.ReportScopePane.GetType().GetMethod("elem_DoubleClicked", BindingFlags.Instance | BindingFlags.NonPublic);
+			IModuleScopeElement r1 = _module.ReportScopePane.Elements.First(e => ((XmlDocument) e.Tag).DocumentElement.GetAttribute("name") == "R1");
+
+			// another console holds R2 now: R2's lock can't be released, so R1 is not locked
+			File.WriteAllText(Path.Combine(path2, "lock.lck"), "other");
+			open.Invoke(_module.ReportScopePane, new object[] { r1 });
+			Assert.False(File.Exists(Path.Combine(_path, "lock.lck")));
+			// once it is released, the next switch locks R1
+			File.Delete(Path.Combine(path2, "lock.lck"));
+			open.Invoke(_module.ReportScopePane, new object[] { r1 });
+			Assert.True(File.Exists(Path.Combine(_path, "lock.lck")));
 		}
 
 		[Fact]
