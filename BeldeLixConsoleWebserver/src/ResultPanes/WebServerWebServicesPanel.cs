@@ -1118,8 +1118,8 @@ namespace BeldeLix.Console.Webserver.ResultPanes
                 if (lstrSolFolder.Contains("@"))
                 {
                     arrFolder = lstrSolFolder.Split('@');
-                    strServer = arrFolder[1];
-                    lstrSolFolder = arrFolder[0];
+                    strServer = arrFolder[0];
+                    lstrSolFolder = arrFolder[1];
                 }
                 else
                 {
