@@ -83,9 +83,8 @@ Partial Public Class ServeurAppli
         Try
             ' BOM detection stays on here, so a BOM still overrides SourceEnc.
             Using SourceLn As System.IO.StreamReader = New System.IO.StreamReader(CStr(PathParam & Config.PLATFORMSEP & "PARAM.ini"), SourceEnc)
-                ' No encoding is given, so the output is always UTF-8 without a BOM, whatever the
-                ' source encoding was.
-                Using DestWr As System.IO.StreamWriter = New System.IO.StreamWriter(CStr(PathParam & Config.PLATFORMSEP & "PARAM.tmp"))
+                ' The output keeps the source encoding, and UTF-8 is written without a BOM.
+                Using DestWr As System.IO.StreamWriter = New System.IO.StreamWriter(CStr(PathParam & Config.PLATFORMSEP & "PARAM.tmp"), False, If(SourceEnc.CodePage = 65001, New System.Text.UTF8Encoding(False), SourceEnc))
                     ' Lines end with LF only, whatever platform runs this.
                     DestWr.NewLine = vbLf
                     Do
