@@ -574,7 +574,7 @@ Partial Public Class ServeurAppli
                     FichierParam.Close()
                 End If
 
-                ' sqlplus keeps waiting for input after a script unless the script ends with exit.
+                ' The script ends with exit, so sqlplus stops when it is done.
                 If UCase(_DbType) = "ORACLE" Then
                     'Ajout dans le script
                     CreationTraFile.Write(EndOfLine)
@@ -638,12 +638,12 @@ Partial Public Class ServeurAppli
                             ' NLS_LANG with AL32UTF8 makes sqlplus read the script as UTF-8, which
                             ' is how it was written.
                             CommandTmp = CommandTmp & "export NLS_LANG=AMERICAN_AMERICA.AL32UTF8" & Chr(10)
-                            CommandTmp = CommandTmp & "${ORACLE_HOME}/bin/sqlplus system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & _FldDir & "/" & _FldImport & "/" & _FldImpData & "/" & Bk_Param_sql
+                            CommandTmp = CommandTmp & "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "; echo @" & _FldDir & "/" & _FldImport & "/" & _FldImpData & "/" & Bk_Param_sql & ") | ${ORACLE_HOME}/bin/sqlplus /nolog"
                             CommandTmp = CommandTmp & " > " & fic_trace
                         Else
                             CommandTmp = "Call """ & _AdxDir & "\bin\env.bat""" & vbCrLf
                             CommandTmp = CommandTmp & "set NLS_LANG=AMERICAN_AMERICA.AL32UTF8" & Chr(10)
-                            CommandTmp = CommandTmp & "%ORACLE_HOME%\bin\sqlplus system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @""" & _FldDir & "\" & _FldImport & "\" & _FldImpData & "\" & Bk_Param_sql & """"
+                            CommandTmp = CommandTmp & "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "& echo @""" & _FldDir & "\" & _FldImport & "\" & _FldImpData & "\" & Bk_Param_sql & """) | %ORACLE_HOME%\bin\sqlplus /nolog"
                             CommandTmp = CommandTmp & " > """ & fic_trace & """"
                         End If
                     Case "SQLSERVER"
@@ -654,9 +654,9 @@ Partial Public Class ServeurAppli
                         ' The default instance takes osql from the PATH with no -S. A named
                         ' instance uses the Binn directory under _DbHome with server\instance.
                         If _SqlInstance = "MSSQLSERVER" Then
-                            CommandTmp = "osql -U sa -P " & _SqlInternalPwd & " -d " & _SqlBase & " -i " & _FldDir & "\" & _FldImport & "\" & _FldImpData & "\" & Bk_Param_sql
+                            CommandTmp = "set OSQLPASSWORD=" & _SqlInternalPwd & vbCrLf & "osql -U sa -d " & _SqlBase & " -i " & _FldDir & "\" & _FldImport & "\" & _FldImpData & "\" & Bk_Param_sql
                         Else
-                            CommandTmp = """" & osql & "osql"" -U sa -P " & _SqlInternalPwd & " -S " & sqlserver & " -d " & _SqlBase & " -i """ & _FldDir & "\" & _FldImport & "\" & _FldImpData & "\" & Bk_Param_sql & """"
+                            CommandTmp = "set OSQLPASSWORD=" & _SqlInternalPwd & vbCrLf & """" & osql & "osql"" -U sa -S " & sqlserver & " -d " & _SqlBase & " -i """ & _FldDir & "\" & _FldImport & "\" & _FldImpData & "\" & Bk_Param_sql & """"
                         End If
                         CommandTmp = CommandTmp & " > """ & fic_trace & """"
                 End Select
@@ -760,8 +760,8 @@ initConsole:
 
                     CommandTmp = ". " & _AdxDir & "/.profile" & vbLf
                     CommandTmp = CommandTmp & "export NLS_LANG=AMERICAN_AMERICA.AL32UTF8" & vbLf
-                    CommandTmp = CommandTmp & "${ORACLE_HOME}/bin/sqlplus system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & rmfile & vbLf
-                    CommandTmp = CommandTmp & "${ORACLE_HOME}/bin/sqlplus system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & rm2file & vbLf
+                    CommandTmp = CommandTmp & "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "; echo @" & rmfile & ") | ${ORACLE_HOME}/bin/sqlplus /nolog" & vbLf
+                    CommandTmp = CommandTmp & "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "; echo @" & rm2file & ") | ${ORACLE_HOME}/bin/sqlplus /nolog" & vbLf
                     CommandTmp = CommandTmp & "cd " & _FldDir & "/" & _FldImport & "/FIL" & vbLf
                     CommandTmp = CommandTmp & "echo ""#!/bin/sh"" > clean_views.sh " & vbLf
                     CommandTmp = CommandTmp & "echo >> clean_views.sh " & vbLf
@@ -774,8 +774,8 @@ initConsole:
                 Else
                     CommandTmp = "Call """ & _AdxDir & "\bin\env.bat""" & vbCrLf
                     CommandTmp = CommandTmp & "set NLS_LANG=AMERICAN_AMERICA.AL32UTF8" & vbCrLf
-                    CommandTmp = CommandTmp & "%ORACLE_HOME%\bin\sqlplus system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @""" & rmfile & """" & vbCrLf
-                    CommandTmp = CommandTmp & "%ORACLE_HOME%\bin\sqlplus system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @""" & rm2file & """" & vbCrLf
+                    CommandTmp = CommandTmp & "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "& echo @""" & rmfile & """) | %ORACLE_HOME%\bin\sqlplus /nolog" & vbCrLf
+                    CommandTmp = CommandTmp & "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "& echo @""" & rm2file & """) | %ORACLE_HOME%\bin\sqlplus /nolog" & vbCrLf
                     ' cd in cmd does not switch drives, so the first two characters of _FldDir, a
                     ' drive such as "D:", are emitted first. _FldDir must start with a drive
                     ' letter.

@@ -292,7 +292,7 @@ Partial Public Class ServeurAppli
                                 ' <import>_<data folder> is created on the import data path before
                                 ' the impdp line is built.
                                 _adxAdmSolution.AdxSadfsqCli.putFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "\dirsql.sql", "create directory " & _FldImport & "_" & _FldImpData & " as '" & fImpDataPath & "';" & vbCrLf & "exit;")
-                                _adxAdmSolution.AdxSadfsqCli.runCmd(impCmd & "sqlplus -L system/" & pwdSys & " @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "\dirsql.sql", cmd_out, cmd_err)
+                                _adxAdmSolution.AdxSadfsqCli.runCmd(impCmd & "(echo connect system/" & pwdSys & "& echo @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "\dirsql.sql) | sqlplus -L /nolog", cmd_out, cmd_err)
                                 _adxAdmSolution.AdxSadfsqCli.delFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "\dirsql.sql")
                                 impCmd &= "%ORACLE_HOME%\bin\impdp.exe  system/" & pwdSys & " logfile=" & _FldImport _
                                 & ".log directory=" & _FldImport & "_" & _FldImpData & " dumpfile=" & _FldImport & ".pdmp schemas=" & _FldImport & " content=DATA_ONLY 2>&1 " & vbCrLf
@@ -316,7 +316,7 @@ Partial Public Class ServeurAppli
                                     Tra.info("Found dump file " & fImpData & " ! (LibAdmLornetro.RunValfilImpFldNT)")
                                     fImpData = cmd_out
                                     _adxAdmSolution.AdxSadfsqCli.putFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "\dirsql.sql", "create directory " & _FldImport & "_" & _FldImpData & " as '" & fImpDataPath & "';" & vbCrLf & "exit;")
-                                    _adxAdmSolution.AdxSadfsqCli.runCmd(impCmd & "sqlplus -L system/" & pwdSys & " @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "\dirsql.sql", cmd_out, cmd_err)
+                                    _adxAdmSolution.AdxSadfsqCli.runCmd(impCmd & "(echo connect system/" & pwdSys & "& echo @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "\dirsql.sql) | sqlplus -L /nolog", cmd_out, cmd_err)
                                     _adxAdmSolution.AdxSadfsqCli.delFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "\dirsql.sql")
                                     ' The source schema is the part of the file name before the
                                     ' first dot, e.g. "PROD.pdmp" gives

@@ -263,7 +263,7 @@ Partial Public Class ServeurAppli
                         ' that points at sFldImpDir. It is created through a temporary sqlplus
                         ' script, which is deleted after the run.
                         _adxAdmSolution.AdxSadfsqCli.putFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", "create directory " & _FldImport & "_" & _FldImpData & " as '" & sFldImpDir & "';" & vbCrLf & "exit;")
-                        _adxAdmSolution.AdxSadfsqCli.runCmd(strCmd + "sqlplus -L system/" & systemPwd & " @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", stdout, stderr)
+                        _adxAdmSolution.AdxSadfsqCli.runCmd(strCmd + "(echo connect system/" & systemPwd & "; echo @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql) | sqlplus -L /nolog", stdout, stderr)
                         _adxAdmSolution.AdxSadfsqCli.delFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql")
                         ' This loads rows only, into tables that must already exist in the schema.
                         strCmd &= "$ORACLE_HOME/bin/impdp  system/" & systemPwd & " logfile=" & _FldImport & ".log" & " directory=" & _FldImport & "_" & _FldImpData & " dumpfile=" & _FldImport & ".pdmp" & " schemas=" & _FldImport & " content=DATA_ONLY 2>&1" & " " & vbLf
@@ -288,7 +288,7 @@ Partial Public Class ServeurAppli
                             ' the bare file name is kept.
                             dbdir = stdout
                             _adxAdmSolution.AdxSadfsqCli.putFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", "create directory " & _FldImport & "_" & _FldImpData & " as '" & sFldImpDir & "';" & vbLf & "exit;")
-                            _adxAdmSolution.AdxSadfsqCli.runCmd(strCmd + "sqlplus -L system/" & systemPwd & " @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql", stdout, stderr)
+                            _adxAdmSolution.AdxSadfsqCli.runCmd(strCmd + "(echo connect system/" & systemPwd & "; echo @" & _adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql) | sqlplus -L /nolog", stdout, stderr)
                             _adxAdmSolution.AdxSadfsqCli.delFile(_adxAdmSolution.AdxSadfsqCli.StrAdxDirTmp & "/dirsql.sql")
                             ' The source schema is the file name up to its first dot. For example,
                             ' ABC.pdmp gives remap_schema=ABC:<_FldImport>.

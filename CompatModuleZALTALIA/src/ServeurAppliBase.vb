@@ -148,12 +148,12 @@ Partial Public Class ServeurAppli
                 If _adxAdmSolution.PlateForm = ConfigCST.CST_UNIX Then
                     ' Loads the server environment in the same shell before sqlplus is called.
                     LLogFic &= ". " & _AdxDir & "/.profile" & ControlChars.Lf
-                    ' -L makes sqlplus try the logon only once instead of prompting again on
-                    ' failure.
-                    LLogFic &= "sqlplus -L system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & LNomFicSql & ControlChars.Lf
+                    ' The logon reaches sqlplus on its input, which keeps the password out of the
+                    ' process list.
+                    LLogFic &= "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "; echo @" & LNomFicSql & ") | sqlplus -L /nolog" & ControlChars.Lf
                 Else
                     LLogFic &= "Call """ & _AdxDir & "\bin\env.bat""" & vbCrLf
-                    LLogFic &= "sqlplus -L system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & LNomFicSql & CrLf
+                    LLogFic &= "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "& echo @" & LNomFicSql & ") | sqlplus -L /nolog" & CrLf
                 End If
                 LResultat = _adxAdmSolution.AdxSadfsqCli.runCmd(LLogFic, LCommande, LErreur)
                 ' The temporary script is deleted before the result is checked, so it is removed
@@ -226,10 +226,10 @@ Partial Public Class ServeurAppli
                         LLogFic = ""
                         If _adxAdmSolution.PlateForm = ConfigCST.CST_UNIX Then
                             LLogFic &= ". " & _AdxDir & "/.profile" & ControlChars.Lf
-                            LLogFic &= "sqlplus -L system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & LNomFicSql & ControlChars.Lf
+                            LLogFic &= "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "; echo @" & LNomFicSql & ") | sqlplus -L /nolog" & ControlChars.Lf
                         Else
                             LLogFic &= "Call """ & _AdxDir & "\bin\env.bat""" & vbCrLf
-                            LLogFic &= "sqlplus -L system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & " @" & LNomFicSql & CrLf
+                            LLogFic &= "(echo connect system/" & AdxServeur.decryptPasswd(_adxSolution.ComponentDatabase.dictionnaryGet("database.software.sqlsystempwd")) & "& echo @" & LNomFicSql & ") | sqlplus -L /nolog" & CrLf
                         End If
                         LResultat = _adxAdmSolution.AdxSadfsqCli.runCmd(LLogFic, LCommande, LErreur)
                         _adxAdmSolution.AdxSadfsqCli.delFile(LNomFicSql)

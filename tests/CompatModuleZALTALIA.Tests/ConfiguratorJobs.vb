@@ -117,6 +117,8 @@ Public Class ConfiguratorJobs
             Assert.Contains("adcrap -p manager -r X3 -d 400 -i 220 DEMO DEMO", Database())
             Assert.Contains("valfil -s DEMO ACCES", Database())
             Assert.Contains("insert into X3.ADOSSIER", Database())
+            ' the folder definition script gets the system logon on sqlplus's input, not on its command line
+            Assert.DoesNotContain("system/manager @" & Path.Combine(h.Dir, "app/DEMO/SVG/_adxsqldemo.sql"), Database())
             ' the application server lists the folder under the main folder it keeps in FOLDERS.xml
             Assert.Contains("<FOLDER ID=""DEMO"" MOTH1=""X3"">", File.ReadAllText(Path.Combine(h.Dir, "app/FOLDERS.xml")))
         End Using
