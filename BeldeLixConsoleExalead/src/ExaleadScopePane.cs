@@ -926,10 +926,8 @@ namespace BeldeLix.Console.Exalead
                   }
                   else
                   {
-                    // A runtimes file with no module entries sets Childs to null. That also drops
-                    // any publication children added just before, so the server node ends up with
-                    // no children at all.
-                    exaleadelem.Childs = null;
+                    // A runtimes file with no module entries adds no child: the publication
+                    // children set just before stay.
                     this.SelectedElement = exaleadelem;
                     // On reste sur le root
                     ArrayList lstChildElements = new ArrayList(_lstExaleadElements.Values);

@@ -105,6 +105,10 @@ namespace BeldeLix.Console.Tests
 			XmlDocument srv = Added(mod);
 			Assert.Contains("name=\"EXA1\"", File.ReadAllText(Path.Combine(Config.CONFIGHOME, "exaleads.xml")));
 			Assert.Equal(2, mod.ExaleadScopePane.Elements[0].Childs.Length);
+			// a runtimes file without entries leaves the publication
+			File.WriteAllText(Path.Combine(Data, "runtimes.xml"), "<runtimes/>");
+			Assert.True(mod.ExaleadScopePane.loadExaleadServer(srv));
+			Assert.Single(mod.ExaleadScopePane.Elements[0].Childs);
 			mod.ExaleadScopePane.RefreshExalead(null, null);
 			Assert.Equal(1, mod.ExaleadScopePane.Elements.Length);
 			CoreUi.Select(mod.ExaleadScopePane, "EXA1");
@@ -170,11 +174,11 @@ namespace BeldeLix.Console.Tests
 		public void SearchApplicationSettingsAreWrittenIntoTheInstanceConfiguration()
 		{
 			Installed("EXA1");
-			Directory.CreateDirectory(Path.Combine(Data, "SageSearchUI/war-directory/WEB-INF"));
 			FrmConsole frm = CoreUi.Start(out ModuleExalead mod);
 			ExaleadConfigurator cfg = new ExaleadConfigurator(Xml(Added(mod).SelectSingleNode("//module").OuterXml), "config", (IAdxSolution) null, null, mod.ExaleadCtrl, Config.getConfig("Exalead"));
 			Assert.True(cfg.configSpe() == "ok", ((BeldeLix.Console.Traces.MemoryTrace) cfg.ConfiguratorTrace).getTraceContent());
 			Assert.True(File.Exists(Path.Combine(Data, "javabin/sage.jar")));
+			Assert.True(File.Exists(Path.Combine(Data, "SageSearchUI/war-directory/WEB-INF/web.xml")));
 			Assert.Contains("<gatewayPort>15011</gatewayPort>", File.ReadAllText(Path.Combine(Data, "SageSearchUI/war-directory/WEB-INF/Instal.xml")));
 			Assert.Contains("JavaAnalyzer", File.ReadAllText(Path.Combine(Data, "config/Deployment.xml")));
 			frm.Close();

@@ -1196,8 +1196,8 @@ namespace BeldeLix.Console.Exalead.Configurators
 			String buffWebAppPath = _xmlExalead.SelectSingleNode("/module/exalead.files.datapath").InnerText;
 			buffWebAppPath = buffWebAppPath + pstrSep + "SageSearchUI";
 			if (_adxAdmAdxInstall.getPlatForm()==ConfigCST.CST_UNIX){
-				pstrCmd = "cd "+_xmlExalead.SelectSingleNode("/module/exalead.files.datapath").InnerText + "/bin\n"
-						 +"./postinstall.sh --numberOfIndexSlices="+_xmlExalead.SelectSingleNode("/module/exalead.tools.slices").InnerText;
+				pstrCmd = "mkdir -p "+buffWebAppPath+"\n"
+						 +"cp -R "+_xmlExalead.SelectSingleNode("/module/exalead.tools.path").InnerText+pstrSep+"webapp"+pstrSep+". "+buffWebAppPath;
 			}
 			else{
 				// On Windows, mkdir creates the target folder and xcopy copies the webapp tree
