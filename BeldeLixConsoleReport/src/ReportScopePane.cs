@@ -1120,7 +1120,10 @@ namespace BeldeLix.Console.Report
 					}
 				}
 				
-			} catch (Exception) {}
+			} catch (Exception e) {
+				_console.FastDialog.closeAlert();
+				MessageBox.Show(_consoleTextHelper.getText("errLoadPubs") + "\r\n" + e.Message, _consoleTextHelper.getText("errCommandLaunch"), MessageBoxButtons.OK, MessageBoxIcon.Hand);
+			}
 			return true;
 		}
 		

@@ -797,8 +797,8 @@ namespace BeldeLix.Console.Report
             }
 
             // If -N was given, the definition must carry exactly that name (exit 70); otherwise a
-            // non-empty name in the definition becomes ReportName, and with neither the run exits
-            // 70.
+            // non-empty name in the definition becomes ReportName. With neither, the run exits 70
+            // unless a host was given: loadReportFromHost then takes the name from its install.
             if (ReportName != null && ReportName.Trim() != "")
             {
                 if (AdxXmlDefTargetReport.DocumentElement.Attributes["name"].InnerText != ReportName.Trim())
@@ -813,10 +813,8 @@ namespace BeldeLix.Console.Report
             {
                 ReportName = AdxXmlDefTargetReport.DocumentElement.Attributes["name"].InnerText.Trim();
             }
-            else
+            else if (ReportHost == null || ReportHost.Trim() == "")
             {
-                // This branch also catches a host-only definition, whose name attribute is empty,
-                // so a target must always end up with a name.
                 if (log.IsFatalEnabled) { log.Fatal("Target report loading failed ! no name given !"); }
                 // TRACE
                 _cfgConfig.MODULETRACE.fatal("Target report loading failed ! no name given !");
@@ -937,8 +935,8 @@ namespace BeldeLix.Console.Report
                 Config.Exit(Config.CST_ERR_CONFIG, "Report Component not found on host ! - " + server.getHostName());
             }
 
-            // Trim never returns null, so this test is true only when ReportName itself is null.
-            if (ReportName == null || ReportName.Trim() == null)
+            // Without a name, the definition takes the remote module's.
+            if (ReportName == null || ReportName.Trim() == "")
             {
                 AdxXmlDefTargetReport.DocumentElement.Attributes["name"].InnerText = remote_report_component.Attributes["name"].InnerText;
             }

@@ -884,8 +884,8 @@ namespace BeldeLix.Console.Webserver
             else if ((WebHost != null) && (WebHost.Trim() != ""))
             {
                 XmlDocument newTarget = new XmlDocument();
-                // With only a host, the name is left empty here and is checked by the name step
-                // below, which ends the run with exit code 0x46 when no name is present.
+                // With only a host, the name is left empty here; loadWebFromHost takes it from the
+                // host's install.
                 newTarget.LoadXml(@"<webserver name='' type='WEB'>" +
                                   "<label /><comment /><configpath/><servername>" +
                                   Serveur.getFullHostName(WebHost, this._cfgConfig) +
@@ -923,7 +923,7 @@ namespace BeldeLix.Console.Webserver
                     // pick that module.
                     WebName = AdxXmlDefTargetWeb.DocumentElement.Attributes["name"].InnerText.Trim();
                 }
-                else
+                else if ((WebHost == null) || (WebHost.Trim() == ""))
                 {
                     if (log.IsFatalEnabled)
                     {
@@ -1047,7 +1047,7 @@ namespace BeldeLix.Console.Webserver
                 adxAdmin.close();
                 Config.Exit(0x1A, "Web Component not found on host ! - " + serveur.getHostName());
             }
-            if ((WebName == null) || (WebName.Trim() == null))
+            if ((WebName == null) || (WebName.Trim() == ""))
             {
                 AdxXmlDefTargetWeb.DocumentElement.Attributes["name"].InnerText = xmlWeb.Attributes["name"].InnerText;
             }

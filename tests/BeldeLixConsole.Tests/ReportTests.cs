@@ -100,6 +100,10 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal(_path, reports.SelectSingleNode("/reportservers/reportserver[@name='R1']/configpath").InnerText);
 			Assert.True(File.Exists(Path.Combine(_path, "lock.lck")));
 			Assert.IsType<ReportServerPanel>(CoreUi.Pane(_console));
+			// a solution without an application-server connection can't be listed, and the loading says so
+			Publications("<solution id=\"RSOL\"><dossiers><dossier id=\"X3\"/></dossiers></solution>");
+			_module.ReportScopePane.loadReportServer((XmlDocument) _module.ReportScopePane.Elements[0].Tag);
+			Assert.Contains(RessourceText("errCommandLaunch"), _answers.Captions);
 
 			_module.ReportScopePane.RefreshReportServer(null, null);
 			Assert.Single(_module.ReportScopePane.Elements);
@@ -228,6 +232,8 @@ namespace BeldeLix.Console.Tests
 			string account = "-a \"host=localhost;user=" + TestHost.User + ";pass=" + TestHost.Password + "\" ";
 			Assert.Equal(0, Launch(account + "-N R1 -H localhost -C \"\""));
 			Assert.Equal("1890", Module()["report.service.printport"].InnerText);
+			// with a host alone, the name is the host's report server's
+			Assert.Equal(0, Launch(account + "-H localhost -C \"\""));
 
 			string pub = Path.Combine(TestHost.Root, "rpub.xml");
 			File.WriteAllText(pub, "<x3webadmin><request id=\"setadxsols\"><data><solutions><solution id=\"RSOL\"><dossiers><dossier id=\"X3\"/></dossiers>"

@@ -231,6 +231,7 @@ namespace BeldeLix.Console.Tests
 			Assert.Equal(0, Launch("-N WEB1 -H localhost -C \"" + cfg + "\""));
 			Assert.Equal("active", InstallValue("component.web.installstatus"));
 			Assert.Equal("8300", InstallValue("web.http.port"));
+			Assert.Equal(0, Launch("-H localhost -C \"" + cfg + "\""));
 			Assert.Equal(0, Launch("-W \"" + _module.CST_WEB_FILE + "\" -P \"" + pub + "\""));
 			Assert.NotNull(State("x3world").SelectSingleNode("//solution[@id='SOL1']"));
 
