@@ -841,7 +841,10 @@ namespace BeldeLix.Console.Webserver.Configurators
     		    }
     		    else
     		    {
-    		        // error while getPubs || getPoolRepository
+    		        // error while getPubs || getPoolRepository || getRepository || getConfig
+    		        _traceHelper.error(_txtHelper.getText("errMajSupvWss"));
+    		        _traceHelper.error(lstrResult);
+    		        return false;
     		    }
     		    
     			//------------------[Info]
