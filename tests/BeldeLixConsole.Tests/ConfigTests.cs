@@ -38,6 +38,15 @@ namespace BeldeLix.Console.Tests
 			Config cfg = Config.getConfig();
 			Assert.Equal("Version", RessourceHelper.getText(cfg).getText("lblVersion"));
 			Assert.Equal("@noSuchText", RessourceHelper.getText(cfg).getText("noSuchText"));
+
+			// another language is read from its own file beside the first
+			string dir = Directory.CreateDirectory(Path.Combine(TestHost.Root, "languages")).FullName;
+			foreach (string lang in new[] { "Eng", "Fra" })
+				File.WriteAllText(Path.Combine(dir, lang + ".xml"), "<NewDataSet><txts><txt id=\"lblVersion\">" + lang + "</txt></txts></NewDataSet>");
+			BeldeLix.Console.Resources.Texts.IText texts = (BeldeLix.Console.Resources.Texts.IText) typeof(RessourceHelper).Assembly
+				.GetType("BeldeLix.Console.Resources.Texts.TextFactory").GetMethod("getTextHelper").Invoke(null, new object[] { "xmlfile", Path.Combine(dir, "Eng.xml") });
+			Assert.True(texts.setLang("Fra"));
+			Assert.Equal("Fra", texts.getText("lblVersion"));
 		}
 
 		[Fact]

@@ -93,6 +93,10 @@ namespace BeldeLix.Console.Resources.Texts
 
 		protected override bool load()
 		{
+			// The file is the working language's, beside the current one: "eng.xml" becomes
+			// "fra.xml" once the language is "fra".
+			FileInfo finfo = new FileInfo(getFilename());
+			setFilename(Path.Combine(finfo.DirectoryName, getLang() + finfo.Name.Substring(finfo.Name.IndexOf("."))));
 			Config.GLOBALTRACE.debug(string.Format("Loading XML Text source @filename='{0}'",
 				getFilename()));
 
