@@ -126,7 +126,7 @@ Partial Public Class ServeurAppli
                         ' Each file is deleted only if the server reports that it exists; a failed
                         ' deletion aborts generation.
                         If _adxAdmSolution.AdxSadfsqCli.isFileExist(_FldDir & "/" & _FldImport & "/adxodbc") = AdxServeur.CST_RESPONSE_OK Then
-                            CmdLine = "rm -f " & _FldDir & "/" & _FldImport & "/adxodbc" & vbCrLf
+                            CmdLine = "rm -f " & _FldDir & "/" & _FldImport & "/adxodbc" & vbLf
                             result = _adxAdmSolution.AdxSadfsqCli.runCmd(CmdLine, stdOut, stdErr)
                             If result <> AdxServeur.CST_RESPONSE_OK OrElse stdErr <> "" Then
                                 Tra.error("Error while deleting existing files adxodbc et adxora. (LibAdmAdonix.GenScriptsImpFldUnix)" & vbCrLf & stdErr)
@@ -136,7 +136,7 @@ Partial Public Class ServeurAppli
                         End If
 
                         If _adxAdmSolution.AdxSadfsqCli.isFileExist(_FldDir & "/" & _FldImport & "/adxora") = AdxServeur.CST_RESPONSE_OK Then
-                            CmdLine = "rm -f " & _FldDir & "/" & _FldImport & "/adxora" & vbCrLf
+                            CmdLine = "rm -f " & _FldDir & "/" & _FldImport & "/adxora" & vbLf
                             result = _adxAdmSolution.AdxSadfsqCli.runCmd(CmdLine, stdOut, stdErr)
                             If result <> AdxServeur.CST_RESPONSE_OK OrElse stdErr <> "" Then
                                 Tra.error("Error while deleting existing files adxodbc et adxora. (LibAdmAdonix.GenScriptsImpFldUnix)" & vbCrLf & stdErr)

@@ -145,7 +145,7 @@ Partial Public Class ServeurAppli
 
                 'Suppression de l'import odbc et oracle existant
                 If _adxAdmSolution.AdxSadfsqCli.isFileExist((_FldDir & "\" & _FldImport & "\" & "adxodbc")) = CST_RESPONSE_OK Then
-                    StrErrMess = "DEL /F /Q " & _FldDir & "\" & _FldImport & "\adxodbc" & vbCrLf
+                    StrErrMess = "DEL /F /Q """ & _FldDir & "\" & _FldImport & "\adxodbc""" & vbCrLf
                     StrErrMess = _adxAdmSolution.AdxSadfsqCli.runCmd(StrErrMess, Sout, Serr)
 
                     If StrErrMess <> CST_RESPONSE_OK OrElse Serr <> "" Then
@@ -156,7 +156,7 @@ Partial Public Class ServeurAppli
                 End If
 
                 If _adxAdmSolution.AdxSadfsqCli.isFileExist((_FldDir & "\" & _FldImport & "\" & "adxora")) = CST_RESPONSE_OK Then
-                    StrErrMess = "DEL /F /Q " & _FldDir & "\" & _FldImport & "\adxora" & vbCrLf
+                    StrErrMess = "DEL /F /Q """ & _FldDir & "\" & _FldImport & "\adxora""" & vbCrLf
                     StrErrMess = _adxAdmSolution.AdxSadfsqCli.runCmd(StrErrMess, Sout, Serr)
 
                     If StrErrMess <> CST_RESPONSE_OK OrElse Serr <> "" Then
@@ -219,7 +219,7 @@ Partial Public Class ServeurAppli
                 'Suppression de l'import odbc et sqlsvr existant
                 If _adxAdmSolution.AdxSadfsqCli.isFileExist((_FldDir & "\" & _FldImport & "\" & "adxodbc")) = CST_RESPONSE_OK Then
 
-                    StrErrMess = "DEL /F /Q " & _FldDir & "\" & _FldImport & "\adxodbc" & vbCrLf
+                    StrErrMess = "DEL /F /Q """ & _FldDir & "\" & _FldImport & "\adxodbc""" & vbCrLf
 
                     StrErrMess = _adxAdmSolution.AdxSadfsqCli.runCmd(StrErrMess, Sout, Serr)
 
@@ -232,7 +232,7 @@ Partial Public Class ServeurAppli
 
                 If _adxAdmSolution.AdxSadfsqCli.isFileExist((_FldDir & "\" & _FldImport & "\" & "adxora")) = CST_RESPONSE_OK Then
 
-                    StrErrMess = "DEL /F /Q " & _FldDir & "\" & _FldImport & "\adxora" & vbCrLf
+                    StrErrMess = "DEL /F /Q """ & _FldDir & "\" & _FldImport & "\adxora""" & vbCrLf
 
                     StrErrMess = _adxAdmSolution.AdxSadfsqCli.runCmd(StrErrMess, Sout, Serr)
 
@@ -252,7 +252,7 @@ Partial Public Class ServeurAppli
             ' The .end file in FILPLAT is written by the batch's last command, so it appears
             ' only once the batch reaches its last line. It is written whether or not the user
             ' was created.
-            script_file.WriteLine("Echo " & _SqlBase & "_CrUsr.bat" & " > " & datafld & _SqlBase & "_CrUsr.end")
+            script_file.WriteLine("Echo " & _SqlBase & "_CrUsr.bat" & " > """ & datafld & _SqlBase & "_CrUsr.end""")
             script_file.Close()
             Tra.info("Creation of " & _SqlBase & "_CrUsr.bat done. (LibAdmAdonix.GenerationScripsAppliNT)")
         End If
@@ -304,7 +304,7 @@ Partial Public Class ServeurAppli
             script_file.WriteLine("Echo {0}@{1}", _FldNameMain, readerligne)
 
             'Delete the old tra file
-            script_file.WriteLine("del /F /Q {2}\FIL\{1}.tra > NUL 2>&1", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
+            script_file.WriteLine("del /F /Q ""{2}\FIL\{1}.tra"" > NUL 2>&1", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
 
             'Copy .ora in FIL 
             script_file.WriteLine("If Exist ""{0}\FIL\{1}.fde"" (", _FldDirMain, readerligne)
@@ -349,8 +349,8 @@ Partial Public Class ServeurAppli
             script_file.WriteLine("If Exist ""{0}\{1}.cfg"" Copy ""{0}\{1}.cfg"" ""{2}\FIL\{1}.cfg""", filplat_dir_NT, readerligne, _FldDirMain)
 
             'Test available space in the database
-            script_file.WriteLine("VALFIL -s {0} {1} > {2}\FIL\{1}.tra", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
-            script_file.WriteLine("type {2}\FIL\{1}.tra", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
+            script_file.WriteLine("VALFIL -s {0} {1} > ""{2}\FIL\{1}.tra""", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
+            script_file.WriteLine("type ""{2}\FIL\{1}.tra""", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
             script_file.WriteLine("Rem -----------------------------------------------------")
 
             readerligne = ScriptFileReader.ReadLine
@@ -403,9 +403,9 @@ Partial Public Class ServeurAppli
             script_file.WriteLine("If Exist ""{0}\{1}.cfg"" Copy ""{0}\{1}.cfg"" ""{2}\FIL\{1}.cfg""", filplatsys_dir_NT, readerligne, _FldDirMain)
 
             'Test available space in the database
-            script_file.WriteLine("DEL /F /Q {2}\FIL\{1}.tra > NUL 2>&1", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
-            script_file.WriteLine("VALFIL -s {0} {1} > {2}\FIL\{1}.tra", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
-            script_file.WriteLine("type {2}\FIL\{1}.tra", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
+            script_file.WriteLine("DEL /F /Q ""{2}\FIL\{1}.tra"" > NUL 2>&1", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
+            script_file.WriteLine("VALFIL -s {0} {1} > ""{2}\FIL\{1}.tra""", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
+            script_file.WriteLine("type ""{2}\FIL\{1}.tra""", _FldNameMain, readerligne, _FldDirMain, AdxMainFil)
 
             script_file.WriteLine("Rem -----------------------------------------------------")
             readerligne = ScriptFileReader.ReadLine

@@ -113,8 +113,11 @@ Public Class ConfiguratorJobs
             File.Copy(Path.Combine(TestHost.Out, "hostbin/pgm/AINSTCONS.sh"), Path.Combine(TestHost.AdxDir, "pgm/AINSTCONS.sh"), True)
             File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/PARAM.ini"), String.Join(vbLf, {"ADS", "DOSSIER", "4", "", "#", "ADA", "#", "ADE", "#", ""}))
             File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/APL.ini"), "[APL]" & vbLf & "adxmother(0) = ""X3""" & vbLf & "adxlan = ""ENG""" & vbLf)
+            ' the folder's old database connection file, which the schema creation removes
+            File.WriteAllText(Path.Combine(h.Dir, "app/DEMO/adxodbc"), "")
             Assert.EndsWith("[End]", Application(h, "/IMPFLD", "DEMO", "SVG", "false", "", "", "", TestHost.User, TestHost.Password, "X3", "", "DEMO", "", "false").TrimEnd())
             Assert.Contains("adcrap -p manager -r X3 -d 400 -i 220 DEMO DEMO", Database())
+            Assert.False(File.Exists(Path.Combine(h.Dir, "app/DEMO/adxodbc")))
             Assert.Contains("valfil -s DEMO ACCES", Database())
             Assert.Contains("insert into X3.ADOSSIER", Database())
             ' the folder definition script gets the system logon on sqlplus's input, not on its command line
