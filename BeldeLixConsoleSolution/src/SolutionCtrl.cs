@@ -1422,10 +1422,10 @@ namespace BeldeLix.Console.Solution
 			if (response != AdxServeur.CST_RESPONSE_OK && !response.StartsWith(this._textHelper.getText("errRegistryKeyNotFound"))) return response;
 			// When the 32-bit and 64-bit registry views return different numbers of paths, the
 			// missing path is rebuilt from the "Path" value by dropping its last 6 characters,
-			// placed first or last depending on the "32" prefix.
+			// placed first or last depending on the "32" prefix (first when no SQLPath was read).
 			if (arlPath.Count < alsWow6432Node.Count)
 			{
-				if (((string)arlPath[0]).StartsWith("32"))
+				if (arlPath.Count == 0 || ((string)arlPath[0]).StartsWith("32"))
 					arlPath.Insert(0, ((string)alsWow6432Node[0]).Remove(((string)alsWow6432Node[0]).Length - 6));
 				else
 					arlPath.Add(((string)alsWow6432Node[1]).Remove(((string)alsWow6432Node[1]).Length - 6));
